@@ -1,0 +1,9 @@
+namespace Evsator.Application.Framework
+{
+    public enum AuthenticationType
+    {
+        AssuranceProfile,
+        AssuranceProfileWithCardPassthrough,
+        CardPassthroughOnly
+    }
+}

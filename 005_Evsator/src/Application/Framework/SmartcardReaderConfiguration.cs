@@ -1,0 +1,9 @@
+using System.Reflection;
+
+namespace Evsator.Application.Framework
+{
+  [Obfuscation]
+  public class SmartcardReaderConfiguration : ConfiguredDevice, ISmartcardReaderConfiguration
+  {
+  }
+}

@@ -1,0 +1,25 @@
+namespace Evsator.Application.Framework
+{
+    public enum ChuidResults
+    {
+        /// <summary>
+        /// Card ok but not checked.
+        /// </summary>
+        Ok,
+
+        /// <summary>
+        /// Got an error while trying to check the CHUID.
+        /// </summary>
+        Error,
+
+        /// <summary>
+        /// Card not checked.
+        /// </summary>
+        NotChecked,
+
+        /// <summary>
+        /// PIV card failed CHUID signature.
+        /// </summary>
+        Invalid,
+    }
+}

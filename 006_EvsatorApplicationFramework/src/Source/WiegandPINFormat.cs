@@ -1,0 +1,18 @@
+namespace Evsator.Application.Framework.Source
+{
+	/// <summary>
+	/// Specifies the formats that are allowed to be set in the ChuidCredentialSource.PINFormat property.
+	/// </summary>
+	public enum WiegandPINFormat
+	{
+		/// <summary>
+		/// The FASC-N PIV Wiegand 67-bit format.
+		/// </summary>
+		Standard = 2,
+
+		/// <summary>
+		/// The Dorado PIV and PIV-I Wiegand 75-bit format.
+		/// </summary>
+		Dorado = 4,
+	}
+}

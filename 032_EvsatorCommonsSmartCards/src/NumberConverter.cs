@@ -1,0 +1,23 @@
+using System;
+using Org.BouncyCastle.Math;
+
+namespace Evsator.Commons.SmartCards
+{
+	/// <summary>
+	/// Converts raw data to a printable number.
+	/// </summary>
+	internal class NumberConverter : IDataConverter
+	{
+		/// <summary>
+		/// Treats the data as little-endian. The caller's array is reversed in place, so the caller
+		/// sees it modified afterward.
+		/// </summary>
+		public object Convert( byte[] data )
+		{
+			Array.Reverse( data );
+			// BigInteger(byte[]) is signed two's complement, so a set high bit in the original
+			// last byte gives a negative number.
+			return new BigInteger( data ).ToString( 10 );
+		}
+	}
+}

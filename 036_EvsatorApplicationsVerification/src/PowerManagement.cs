@@ -1,0 +1,62 @@
+namespace Evsator.Applications.Verification
+{
+	using System.Windows.Forms;
+
+	/// <summary>
+	/// Provides power management utilities.
+	/// </summary>
+	public static class PowerManagement
+	{
+		#region Public properties
+
+		/// <summary>
+		/// Gets the power level of this device.
+		/// </summary>
+		public static BatteryChargeStatus PowerLevel
+		{
+			get
+			{
+				return SystemInformation.PowerStatus.BatteryChargeStatus;
+			}
+		}
+
+		#endregion
+
+		#region Public methods
+
+		/// <summary>
+		/// Checks the power of this device, informing the user if it might be too low to
+		/// perform secure operations.
+		/// </summary>
+		/// <remarks>
+		/// <para>Returns whether the customer aggreed to proceed or there is enough power to go ahead.</para>
+		/// </remarks>
+		public static bool CheckPower()
+		{
+			bool proceed = true;
+			PowerStatus powerStatus = SystemInformation.PowerStatus;
+			// The prompt is skipped on line power. Offline and Unknown line status both count as
+			// battery.
+			if (powerStatus.PowerLineStatus != PowerLineStatus.Online)
+			{
+				// Removes the Charging flag, so Critical combined with Charging still compares
+				// equal to Critical.
+				BatteryChargeStatus batteryStatus = powerStatus.BatteryChargeStatus &
+					~BatteryChargeStatus.Charging;
+				// Only Critical prompts the user; Low or a combination such as Low|Critical does
+				// not.
+				if (batteryStatus == BatteryChargeStatus.Critical)
+				{
+					// The default button is No, so pressing Enter declines to continue.
+					proceed = MessageBox.Show("Your device's battery level is currently reported as " +
+						batteryStatus + ". Would you like to continue and risk the possibility of losing data?", "PIVCheck Low Power",
+						MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) ==
+						DialogResult.Yes;
+				}
+			}
+			return proceed;
+		}
+
+		#endregion
+	}
+}
