@@ -16,5 +16,9 @@ namespace Evsator.Application.Framework {
         /// Got an error while trying to perfrom the biometric comparison.
         /// </summary>
         Error,
+        /// <summary>
+        /// The card holds no fingerprint to compare with.
+        /// </summary>
+        NoSample,
     }
 }

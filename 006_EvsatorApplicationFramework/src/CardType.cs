@@ -6,6 +6,14 @@ namespace Evsator.Application.Framework {
         TWIC = 3,
         PIVI = 4,		// PIV Interoperable HSPD-12 Card
         CIV = 5,		// Personal Identity Verification - Interoperable Card
+        Undetermined = 6,	// The card's data doesn't tell its type
+
+        // Other spellings of the types above, as the smart-card library and its callers write them
+        PivI = PIVI,
+        PIV_I = PIVI,
+        PIVII = PIVI,
+        PUIV = PIVI,
+        Twic = TWIC,
 
         // Card Discovery Bits - PLUS Server will not send these type to the PACS
         // May be usefull to understand card readers features limitations

@@ -5,7 +5,6 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Text;
-using Evsator.Application.Framework.Extensions;
 using log4net;
 using Org.BouncyCastle.X509;
 

@@ -26,6 +26,11 @@ namespace Evsator.Application.Framework
 			_required = false;
 		}
 
+		public Certificate(string name, byte[] content, bool required)
+			: this(name, content, required, DateTime.MinValue)
+		{
+		}
+
 		public Certificate(string name, byte[] content, bool required, DateTime nextUpdate)
 		{
 			this._name = name;

@@ -21,5 +21,15 @@ namespace Evsator.Application.Framework
         /// PIV card failed CHUID signature.
         /// </summary>
         Invalid,
+
+        /// <summary>
+        /// The CHUID passed its check (the smart-card library's spelling of Ok).
+        /// </summary>
+        None = Ok,
+
+        /// <summary>
+        /// The CHUID signature failed (the smart-card library's spelling of Invalid).
+        /// </summary>
+        BadSignature = Invalid,
     }
 }

@@ -1,4 +1,3 @@
-using Evsator.Application.Framework.Core;
 
 namespace Evsator.Application.Framework
 {

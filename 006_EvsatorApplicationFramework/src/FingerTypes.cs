@@ -17,6 +17,23 @@ namespace Evsator.Application.Framework {
         /// <summary>
         /// Any is the last value, after the ten specific fingers numbered 0 to 9.
         /// </summary>
-        Any = 10
+        Any = 10,
+
+        /// <summary>
+        /// A finger position that names none of the above.
+        /// </summary>
+        Unknown = 11,
+
+        // Other spellings of the values above, as callers write them.
+        LeftIndex = LeftIndexFinger,
+        LeftLittle = LeftLittleFinger,
+        LeftMiddle = LeftMiddleFinger,
+        LeftRing = LeftRingFinger,
+        RightIndex = RightIndexFinger,
+        RightLittle = RightLittleFinger,
+        RightMiddle = RightMiddleFinger,
+        RightRing = RightRingFinger,
+        AnyRightThumb = RightThumb,
+        AnyFinger = Any
     }
 }

@@ -1,4 +1,3 @@
-using Evsator.Application.Framework.Registration;
 
 namespace Evsator.Application.Framework
 {

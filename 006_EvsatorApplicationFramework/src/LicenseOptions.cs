@@ -24,6 +24,21 @@ namespace Evsator.Application.Framework
         FIPS201SDK,
         FIPS140,
         DataImport,
-        IDPublisher
+        IDPublisher,
+        PIVCheck,
+        OMNICheck,
+        PIVCheckPlus,
+        OMNICheckPlus,
+        UsePivModulo,
+
+        // Other spellings of the options above; they share their option's licence bit.
+        CredentialManager = CertManager,
+        WorkstationRegistration = Registration,
+        WorkstationAudit = AuditTrail,
+        ReaderServicesSdk = ReaderServices,
+        FeatureFips140 = FIPS140,
+        IdPublisher = IDPublisher,
+        IdPublish = IDPublisher,
+        PivCheck = PIVCheck
     }
 }

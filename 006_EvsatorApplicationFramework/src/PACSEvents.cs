@@ -15,6 +15,18 @@ namespace Evsator.Application.Framework
         FailedValidation,
         PassedValidation,
         CertificateManagerActivated,
-        AccessGranted
+        AccessGranted,
+
+        // Other spellings of the events above, as the configuration forms and the PACS controller
+        // write them. An event-log message is a reader message; its successful or granted ones are
+        // access-granted messages.
+        CredentialRevoked = CertificateManagerRevoked,
+        CredentialValidationError = CertificateManagerError,
+        CardValidationFailed = FailedValidation,
+        CardValidation = PassedValidation,
+        CredentialActivated = CertificateManagerActivated,
+        AccessGrantedMessage = AccessGranted,
+        EventLogMessage = ReaderMessage,
+        EventLogNotificationSucces = AccessGranted
     }
 }

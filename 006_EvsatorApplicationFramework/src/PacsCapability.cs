@@ -39,6 +39,23 @@ namespace Evsator.Application.Framework
 		CanSendCertificateManagerCardActivatedEvent,
 		CanSendCertificateManagerCardRevokedEvent,
 		CanSendCertificateManagerErrorEvent,
-		CanSendReaderMessageEvent
+		CanSendReaderMessageEvent,
+
+		// Other spellings of the capabilities above, as the configuration forms write them. Access
+		// granted messages go out as reader messages.
+		CanImportCardData = CanImportCredentialData,
+		CanImportCardStatus = CanImportCredentialStatus,
+		CanReceiveCredentialValidationError = CanSendCertificateManagerErrorEvent,
+		CanReceiveCredentialRevoked = CanSendCertificateManagerCardRevokedEvent,
+		CanReceiveCredentialActivated = CanSendCertificateManagerCardActivatedEvent,
+		CanReceiveCardValidation = CanSendCardValidatedEvent,
+		CanReceiveCardValidationFailed = CanSendCardFailedValidationEvent,
+		CanReceiveAccessGrantedMessage = CanSendReaderMessageEvent,
+		SendCardValidationEvent = CanSendCardValidatedEvent,
+		SendCardValidationFailedEvent = CanSendCardFailedValidationEvent,
+		SendCredentialActivatedEvent = CanSendCertificateManagerCardActivatedEvent,
+		SendCredentialRevokedEvent = CanSendCertificateManagerCardRevokedEvent,
+		SendCredentialValidationErrorEvent = CanSendCertificateManagerErrorEvent,
+		SendReaderMessage = CanSendReaderMessageEvent
 	}
 }

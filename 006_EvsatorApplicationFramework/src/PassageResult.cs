@@ -24,6 +24,31 @@ namespace Evsator.Application.Framework
 		/// <summary>
 		/// Represents an action failed because of some unexpected error.
 		/// </summary>
-		Error
+		Error,
+
+		/// <summary>
+		/// Door control isn't licensed, so passage is left to the site.
+		/// </summary>
+		GrantedPublic,
+
+		/// <summary>
+		/// The card read went to the door (or to a virtual end point).
+		/// </summary>
+		GrantedBadBio,
+
+		/// <summary>
+		/// Sending the card read failed.
+		/// </summary>
+		Denied,
+
+		/// <summary>
+		/// The PACS knows no card identifier for the card.
+		/// </summary>
+		DeniedNoPacsId,
+
+		/// <summary>
+		/// The Wiegand converter couldn't be reached.
+		/// </summary>
+		CommunicationError
 	}
 }

@@ -24,6 +24,18 @@ namespace Evsator.Application.Framework
 		/// <summary>
 		/// There was an unexpected error that prevented the PKI-CRL check from completing.
 		/// </summary>
-		Error
+		Error,
+		/// <summary>
+		/// The check was postponed and not run.
+		/// </summary>
+		NotChecked,
+		/// <summary>
+		/// The PKI plug-in's spelling of NotRevoked.
+		/// </summary>
+		Success = NotRevoked,
+		/// <summary>
+		/// The PKI plug-in's spelling of Error.
+		/// </summary>
+		Unknown = Error
 	}
 }

@@ -25,6 +25,18 @@ namespace Evsator.Application.Framework
 		/// <summary>
 		/// There was an unexpected error that prevented the CCL check from completing.
 		/// </summary>
-		Error
+		Error,
+		/// <summary>
+		/// The check was postponed and not run.
+		/// </summary>
+		NotChecked,
+		/// <summary>
+		/// The CCL plug-in's spelling of NotFound: the card isn't on the list.
+		/// </summary>
+		Verified = NotFound,
+		/// <summary>
+		/// The CCL plug-in's spelling of Found: the card is on the list.
+		/// </summary>
+		Failed = Found
 	}
 }

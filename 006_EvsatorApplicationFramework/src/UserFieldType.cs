@@ -17,6 +17,9 @@ namespace Evsator.Application.Framework
         Text,
         Date,
         MultipleChoice,
-        Password
+        Password,
+
+        // The API's name for a multiple-choice field.
+        Dropdown = MultipleChoice
     }
 }

@@ -152,6 +152,11 @@ namespace Evsator.Application.Framework.Pacs
 		/// This status is returned by Get Smart Card Status when the smart card you are 
 		/// attempting to get the status of is not in AccessControl.
 		/// </summary>
-		DoesNotExist
+		DoesNotExist,
+
+		/// <summary>
+		/// PacsPluginBase's name for a card or cardholder that isn't active, which is a suspended one.
+		/// </summary>
+		Inactive = Suspended
 	}
 }

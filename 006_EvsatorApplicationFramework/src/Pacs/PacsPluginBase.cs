@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using log4net;
 using Evsator.Application.Framework.Config;
-using Evsator.Application.Framework.Registration;
 
 namespace Evsator.Application.Framework.Pacs
 {

@@ -14,5 +14,14 @@ namespace Evsator.Application.Framework.Source
 		/// The Dorado PIV and PIV-I Wiegand 75-bit format.
 		/// </summary>
 		Dorado = 4,
+
+		/// <summary>
+		/// The PIN digits as binary-coded decimal.
+		/// </summary>
+		BCD = 0,
+
+		// The names the panel settings give the formats above.
+		TornerioStandard = Standard,
+		DoradoFormat = Dorado,
 	}
 }
