@@ -78,6 +78,11 @@ namespace TorriBex.Biometric
 		/// <summary>
 		/// Composite image of four or more fingers
 		/// </summary>
-		Composite = 16
+		Composite = 16,
+
+		/// <summary>
+		/// No finger given; a match without a finger number is indexless
+		/// </summary>
+		Unspecified = 0xFF
 	}
 }

@@ -3,11 +3,6 @@ using System;
 namespace TorriBex.Biometric
 {
     /// <summary>
-    /// Callback used by a fingerprint scanner to report the capture status
-    /// </summary>
-    public delegate void CaptureStatusCallback(CaptureStatusInfo args);
-
-    /// <summary>
     /// Thrown by the scanner when another operation already holds its lock; callers may retry
     /// later.
     /// </summary>

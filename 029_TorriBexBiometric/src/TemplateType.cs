@@ -33,6 +33,11 @@ namespace TorriBex.Biometric
 		/// <summary>
 		/// PerfectTrust App Note compliant template
 		/// </summary>
-		MPK
+		MPK,
+
+		/// <summary>
+		/// Template format not yet known
+		/// </summary>
+		Unknown
 	}
 }

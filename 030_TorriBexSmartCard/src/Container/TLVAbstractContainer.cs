@@ -111,7 +111,7 @@ namespace TorriBex.SmartCard.Container
 
             //check what the response was....
             if (sw1 != 0x90 && sw1 != 0x61)
-                throw new Parser.SmartCardException(Resource.DatasetGetException, responseBuffer[responseBuffer.Length - 2], responseBuffer[responseBuffer.Length - 1]);
+                throw new SmartCardException(Resource.DatasetGetException, responseBuffer[responseBuffer.Length - 2], responseBuffer[responseBuffer.Length - 1]);
 
             // The data part is everything except the trailing SW1 SW2. A 2-byte response gives an
             // empty array.
@@ -148,7 +148,7 @@ namespace TorriBex.SmartCard.Container
                             sw1 = responseBuffer[responseBuffer.Length - 2];
                             sw2 = responseBuffer[responseBuffer.Length - 1];
                             if (sw1 != 0x90 && sw1 != 0x61)
-                                throw new Parser.SmartCardException(Resource.DatasetGetException, responseBuffer[responseBuffer.Length - 2], responseBuffer[responseBuffer.Length - 1]);
+                                throw new SmartCardException(Resource.DatasetGetException, responseBuffer[responseBuffer.Length - 2], responseBuffer[responseBuffer.Length - 1]);
 
                             //resize the data to accomodate this reads data
                             if (responseBuffer.Length > 2)

@@ -1,6 +1,5 @@
 using System;
 using System.Linq;
-using TorriBex.SmartCard.Container.PIV.DataElement;
 using TorriBex.SmartCard.Parser;
 using TorriBex.SmartCard.Parser.CBEFF;
 using TorriBex.SmartCard.Properties;

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using TorriBex.SmartCard.Container.PIV.DataElement;
 using TorriBex.SmartCard.Parser;
 using TorriBex.SmartCard.Parser.CBEFF;
 using TorriBex.SmartCard.Properties;

@@ -1,5 +1,4 @@
 using System;
-using TorriBex.SmartCard.Container.PIV.DataElement;
 using TorriBex.SmartCard.Parser;
 using TorriBex.SmartCard.Parser.CBEFF;
 using TorriBex.SmartCard.Properties;
