@@ -46,9 +46,11 @@ namespace Evsator.SecureStorage
     /// <summary>
     /// Read-only view of a stored item as returned by the directory listings.
     /// </summary>
-    public interface IObjectEntry
+    public interface IObjectEntry : IComparable<IObjectEntry>
     {
+        bool Free { get; }
         string Name { get; }
+        int InitialBlock { get; }
         int Size { get; }
         /// <summary>
         /// Pages allocated on disk, which can be more than Size needs.

@@ -62,7 +62,7 @@ namespace Evsator.Commons.SmartCards
 		public uint RemainingBytes
 		{
 			// SW2 counts remaining bytes only under SW1 0x61; any other status reports zero.
-			get { return _returnCode != ApduReturnCodes.NUMBER_OF_BYTES ? 0 : _SW2; }
+			get { return _returnCode != ApduReturnCodes.NUMBER_OF_BYTES ? 0u : _SW2; }
 		} // RemainingBytes
 
 
@@ -96,7 +96,7 @@ namespace Evsator.Commons.SmartCards
 		/// </summary>
 		public uint Le
 		{
-			get { return _returnCode != ApduReturnCodes.WRONG_LENGTH_LE ? 0 : _SW2; }
+			get { return _returnCode != ApduReturnCodes.WRONG_LENGTH_LE ? 0u : _SW2; }
 		} // Le
 
 		/// <summary>

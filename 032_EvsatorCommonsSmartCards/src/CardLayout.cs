@@ -1,8 +1,5 @@
 using System;
 using System.Collections.Generic;
-using ApplicationFramework.Interfaces.CardServices;
-using ApplicationFramework.Interfaces.Common;
-using ApplicationFramework.Interfaces.GuiServices;
 using Org.BouncyCastle.Asn1;
 
 namespace Evsator.Commons.SmartCards

@@ -4,6 +4,8 @@ namespace Evsator.Commons.SmartCards
     using Evsator.Application.Framework;
     using log4net;
 
+    using ReturnCode = Evsator.Commons.SmartCards.CoreCardServices.ReturnCode;
+
     /// <summary>
     /// Factory to create instances that implement the <see cref="IDataModel"/> interface.
     /// </summary>

@@ -39,7 +39,7 @@ namespace Evsator.Commons.SmartCards
 		{
 		}
 
-		public ApduResponse SelectApplication(byte[] aid)
+		public DesFireSelectApplicationResponse SelectApplication(byte[] aid)
 		{
 			ApduCommand command = new ApduCommand();
 			command.CLA = 0x90;
@@ -48,7 +48,7 @@ namespace Evsator.Commons.SmartCards
 			command.DataField = aid;
 			TransmitResult result = TransmitDetermineBufferSize(command);
 			logger.DebugFormat("Return code: {0}", result.Response.DESFireRetcode);
-			return result.Response;
+			return new DesFireSelectApplicationResponse(result.Response);
 		}
 
 		public ApduResponse Authenticate1(byte keyNum)

@@ -348,6 +348,12 @@ namespace Evsator.Commons.SmartCards
 			ECC384 = 20,
 			CS2 = 39,
 			CS7 = 46,
+			ALG_RSA_1024 = RSA1024,
+			ALG_RSA_2048 = RSA2048,
+			ALG_ECC_256 = ECC256,
+			ALG_ECC_384 = ECC384,
+			P256 = CS2,
+			P384 = CS7,
 		} // Algorithms
 
 

@@ -3,6 +3,8 @@ namespace Evsator.Commons.SmartCards
     using System;
     using log4net;
 
+    using ReturnCode = Evsator.Commons.SmartCards.CoreCardServices.ReturnCode;
+
     /// <summary>
     /// Converse with a smart card that implements the GSC-IS Section 13 Annex F standard
     /// with a file system.

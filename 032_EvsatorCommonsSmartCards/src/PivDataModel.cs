@@ -22,7 +22,6 @@ using Org.BouncyCastle.Math.EC;
 using Org.BouncyCastle.Security;
 using Org.BouncyCastle.X509;
 using Org.BouncyCastle.X509.Store;
-using Evsator.Commons.SmartCards.CardServices;
 
 using Evsator.Application.Framework;
 using Evsator.Commons.SmartCards;

@@ -10,11 +10,6 @@ using Org.BouncyCastle.X509;
 using Org.BouncyCastle.Security;
 using Org.BouncyCastle.Crypto;
 using log4net;
-using ApplicationFramework.Interfaces;
-using ApplicationFramework.Interfaces.CardServices;
-using ApplicationFramework.Interfaces.Common;
-using ApplicationFramework.Interfaces.GuiServices;
-using ApplicationFramework.Interfaces.UserContext;
 
 namespace Evsator.Commons.SmartCards
 {

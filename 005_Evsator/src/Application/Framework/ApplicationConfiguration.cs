@@ -8,18 +8,9 @@ using CompactFormatter.Attributes;
 
 
 using Evsator.Application.Framework.DoorControl;
-using Evsator.Application.Framework.Password;
-using Evsator.Application.Framework.XCard;
-using Evsator.Baseline;
 using Evsator.Commons.SmartCards;
 using Evsator.Identity;
-using Evsator.License;
-using Evsator.Net;
-using Evsator.PKI.Blacklists;
-using Evsator.PKI.Certificates;
-using Evsator.PKI.PACS;
 
-using DynamicLoader = Evsator.Commons.DynamicLoading.DynamicLoader;
 
 
 namespace Evsator.Application.Framework
@@ -123,7 +114,7 @@ namespace Evsator.Application.Framework
         private bool _enablePacsAccessRightImport = false;
         private bool _readPivCert = false;
 
-        private OnlineMode _onlineMode = OnlineMode.Operational;
+        private OnlineMode _onlineMode = OnlineMode.Auto;
         private bool _sendAuditRecordToServer = false;
         private bool _lookupPersonData = false;
 		private bool _requirePersonData = false;
@@ -470,8 +461,8 @@ namespace Evsator.Application.Framework
 							foreach (IJavelinPanel oldPanel in _javelinConfiguration.Panels) {
 								// This matches a new panel to an old one. PAMv4 panels match on
 								// PamLockId only, and all other panel types match on IP only.
-								if ((panel.Type == JavelinPanel.PanelType.PAMv4 || panel.IP == oldPanel.IP) &&
-										(panel.Type != JavelinPanel.PanelType.PAMv4 || panel.PamLockId == oldPanel.PamLockId)) {
+								if ((panel.Type == PanelType.PAMv4 || panel.IP == oldPanel.IP) &&
+										(panel.Type != PanelType.PAMv4 || panel.PamLockId == oldPanel.PamLockId)) {
 									bool panelModified = !panel.Equals(oldPanel);
 									// An unchanged panel keeps its old LastModified and a changed
 									// one gets the current time, so consumers of the timestamp see
@@ -487,7 +478,7 @@ namespace Evsator.Application.Framework
 																							DateTime.Now : oldPanel.Readers[i].AssuranceProfileLastModified;
 										}
 									}
-									if (panel.Type == JavelinPanel.PanelType.PAMv4) {
+									if (panel.Type == PanelType.PAMv4) {
 										// A change to either PAMv4 output format refreshes
 										// PamWiegandTimestamp, even when the panel otherwise
 										// compares equal.

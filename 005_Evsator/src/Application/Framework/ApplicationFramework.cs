@@ -8,7 +8,6 @@ using Evsator.Application.Framework.DoorControl;
 using System.Configuration;
 using System.Threading;
 using System.Linq;
-using Evsator.Licensing;
 
 
 

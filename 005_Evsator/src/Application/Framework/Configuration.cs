@@ -134,5 +134,14 @@ namespace Evsator.Application.Framework
             get { return assemblyPath; }
             set { assemblyPath = value; }
         }
+
+        /// <summary>
+        /// True when the device's assembly file exists; a bare file name is looked up in the
+        /// application directory, as DynamicLoader does.
+        /// </summary>
+        public bool Verify()
+        {
+            return !String.IsNullOrEmpty(assemblyPath) && System.IO.File.Exists(System.IO.Path.Combine(AppFramework.ApplicationDirectory, assemblyPath));
+        }
     }
 }

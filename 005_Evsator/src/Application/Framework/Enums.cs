@@ -38,19 +38,19 @@ namespace Evsator.Application.Framework
     public enum PamReaderModel
     {
         HIDpivCLASSPkiPlusPinReader = 0,
-        BelrodorMultiMode = 1,
-        BelrodorGuardDog = 2,
+        VeridtMultiMode = 1,
+        VeridtGuardDog = 2,
         ScmPat1241 = 3,
         HIDpivCLASSBioReader = 4,
         HIDpivCLASSCakReader = 5,
-        BelrodorStealthBio = 6,
-        BelrodorStealthDual = 7,
-        BelrodorStealthLite = 8,
+        VeridtStealthBio = 6,
+        VeridtStealthDual = 7,
+        VeridtStealthLite = 8,
         IdentivUTrustTSReader = 9,
         IdentivUTrustTSReaderPinToPacs = 10,
         IdentivUTrustTSReaderContactPin = 11,
-        BelrodorStealth = 12,
-        BelrodorStealthDualLite = 13,
+        VeridtStealth = 12,
+        VeridtStealthDualLite = 13,
     }
 
     /// <summary>

@@ -3,12 +3,9 @@ using System.Collections.Generic;
 using System.IO;
 using System.Net.Sockets;
 using System.Windows.Forms;
-using Evsator.PivCheck;
 using Evsator.PivCheck.Fingerprints;
 using Evsator.SecureStorage;
-using KellermanSoftware.CompareNetObjects;
 using log4net;
-using KeyUsage=Evsator.PivCheck.KeyUsage;
 
 namespace Evsator.Application.Framework
 {

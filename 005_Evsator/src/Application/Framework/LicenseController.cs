@@ -30,7 +30,7 @@ namespace Evsator.Application.Framework {
 			ObtainSystemID();
 
 			foreach (LicenseOptions option in GetLicenseOptionsArray()) {
-				_LicenseOptions.Add(option, false);
+				_LicenseOptions[option] = false;
 			}
 			ReadKey();
 		}
@@ -246,7 +246,7 @@ namespace Evsator.Application.Framework {
 
 			foreach (LicenseOptions option in GetLicenseOptionsArray()) {
 				bool value = (flagsValue & (1 << (int) option)) != 0;
-				_LicenseOptions.Add(option, value);
+				_LicenseOptions[option] = value;
 			}
 
 		}
@@ -273,10 +273,10 @@ namespace Evsator.Application.Framework {
 		}
 
 		private static string GetProductID() {
-			string value = Registry.GetValue(
+			string value = (Registry.GetValue(
 				@"HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion",
 				"ProductId",
-				"").ToString();
+				"") ?? "").ToString();
 
 			string hexString = "";
 
@@ -301,6 +301,15 @@ namespace Evsator.Application.Framework {
 		}
 
 		private static string GetMacAddress() {
+			try {
+				return GetMacAddressFromWmi();
+			} catch (Exception ex) when (ex is NotImplementedException || ex is PlatformNotSupportedException || ex is ManagementException || ex is TypeInitializationException) {
+				// no WMI on this platform (Mono)
+				return string.Empty;
+			}
+		}
+
+		private static string GetMacAddressFromWmi() {
 			ManagementClass mc = new ManagementClass("Win32_NetworkAdapterConfiguration");
 			ManagementObjectCollection moc = mc.GetInstances();
 			string value = string.Empty;
@@ -323,6 +332,15 @@ namespace Evsator.Application.Framework {
 		}
 
 		private static string GetProcessorID() {
+			try {
+				return GetProcessorIDFromWmi();
+			} catch (Exception ex) when (ex is NotImplementedException || ex is PlatformNotSupportedException || ex is ManagementException || ex is TypeInitializationException) {
+				// no WMI on this platform (Mono)
+				return string.Empty;
+			}
+		}
+
+		private static string GetProcessorIDFromWmi() {
 			ManagementClass mc = new ManagementClass("Win32_Processor");
 			ManagementObjectCollection moc = mc.GetInstances();
 			string value = string.Empty;
@@ -342,6 +360,15 @@ namespace Evsator.Application.Framework {
 		}
 
 		private static string GetVolumeSerialNo() {
+			try {
+				return GetVolumeSerialNoFromWmi();
+			} catch (Exception ex) when (ex is NotImplementedException || ex is PlatformNotSupportedException || ex is ManagementException || ex is TypeInitializationException) {
+				// no WMI on this platform (Mono)
+				return string.Empty;
+			}
+		}
+
+		private static string GetVolumeSerialNoFromWmi() {
 			using (
 				ManagementObject disk = new ManagementObject("win32_logicaldisk.deviceid=\"C:\""))
 			{

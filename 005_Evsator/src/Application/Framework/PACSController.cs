@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.IO;
 using System.Reflection;
 using Evsator.Application.Framework.Pacs;
-using Evsator.Application.Framework.Pacs.Plugin;
 using log4net;
 
 namespace Evsator.Application.Framework

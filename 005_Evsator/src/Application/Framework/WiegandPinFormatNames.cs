@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using Evsator.Application.Framework.Source;
 
 namespace Evsator.Application.Framework
 {

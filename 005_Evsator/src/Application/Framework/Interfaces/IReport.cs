@@ -16,7 +16,7 @@ namespace Evsator.Application.Framework.Interfaces
         /// <summary>
         /// Runs Query through the given remote service and returns the rows as a table.
         /// </summary>
-        DataTable Run(Evsator.Application.Framework.Interfaces.IRemoteCommunications remote);
+        DataTable Run(Evsator.Application.Framework.IRemoteCommunications remote);
         void Save();
     }
 }

@@ -49,7 +49,7 @@ namespace Evsator.Application.Framework.Platforms
                 }
                 // An unconfigured capture device, or a name that matches none of the above, falls
                 // back to the Identix/NEC controller.
-                return new IdentixNecVerificationController(Framework);
+                return new Evsator.Identity.IdentixNecVerificationController(Framework);
             }
         }
         #endregion Interface Implementation

@@ -1,0 +1,33 @@
+using System.Collections.Generic;
+using Evsator.Identity;
+
+namespace Evsator.Application.Framework
+{
+    /// <summary>
+    /// Matcher used with the AuthenTec scanner: its templates are minutiae records, compared as the
+    /// default matcher does.
+    /// </summary>
+    internal class AuthenTecVerificationController : BaseVerificationController
+    {
+        public AuthenTecVerificationController(IApplicationFramework framework) : base(framework) { }
+
+        public override string Matcher
+        {
+            get { return "AuthenTec"; }
+        }
+
+        public override int DefaultThreshold
+        {
+            get { return (int)IdentixNecVerificationController.DefaultMatchThreshold; }
+        }
+
+        protected override float PerformAuthentication(ICollection<byte[]> cbeffs, byte[] fingerprint)
+        {
+            var probe = IdentixNecVerificationController.ReadMinutiae(fingerprint);
+            float score = 0;
+            foreach (var fmr in GetFmrs(cbeffs, false, true))
+                score = System.Math.Max(score, IdentixNecVerificationController.Compare(probe, IdentixNecVerificationController.ReadMinutiae(fmr)));
+            return score;
+        }
+    }
+}
