@@ -28,7 +28,23 @@ namespace CertConfig
             appAlveZa,
             appEnrollmentListener,
             appBraveVan,
-            appTouchSecureListener
+            appTouchSecureListener,
+
+            // The names the callers (008, 009) use, one spelling each (VB ignores case).
+            AlveZa = appAlveZa,
+            NORNETROListener = appNornetroListener,
+            BraveVan = appBraveVan,
+            TouchSecureListener = appTouchSecureListener,
+            CertScheduler = appCertScheduler,
+            cscu_scheduler = appCertScheduler,
+            EnrollmentListener = appEnrollmentListener,
+            Enrollment = appEnrollmentListener,
+            // 009's unattended-enrollment form edits the alveZaConfig keys (credentialTemplateId...).
+            CC_SERVERCONFIG = appAlveZa,
+            // 009 reads the NORNETRO listener section (connString) through this name.
+            _UNATTENDED_ENROLLMENT = appNornetroListener,
+            // 009 only reads the solution root (certValidatorPath) through this name.
+            _CERT_VALIDATOR = appUNDEFINED
         }
 
         public CConfig()

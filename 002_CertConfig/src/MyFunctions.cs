@@ -8,7 +8,7 @@ using Microsoft.VisualBasic.CompilerServices;
 
 namespace CertConfig
 {
-	internal partial class MyFunctions
+	public partial class MyFunctions
 	{
 		public MyFunctions()
 		{

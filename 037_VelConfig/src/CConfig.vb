@@ -7,6 +7,14 @@ Public Class CConfig
     Enum enCCServerMode
         smDEFAULT
         smVelocity
+        ' The names other parts use, one spelling each (VB ignores case).
+        ccsmUNDEFINED = smDEFAULT
+        cmNOTSET = smDEFAULT
+        _UNDEFINED_ = smDEFAULT
+        VelocityPIV = smDEFAULT
+        Velocity = smVelocity
+        cmVelocity = smVelocity
+        ccmCCSchedulerSvc = smVelocity
     End Enum
     ''' <summary>
     ''' Matching is case-insensitive. An unknown string still sets eMode to smDEFAULT but returns

@@ -152,7 +152,7 @@ namespace DalbeTia.Common.Log
             string text = message == string.Empty ? ex.ToString() : message + " - " + ex.ToString();
 
             // Exceptions are written at ERRO whatever LogMode is set to.
-            this.WriteLogEx(LoggingMode.ERRO, text + '\n', LoggingFile.EXCEPTION, caller);
+            this.WriteLogEx(Severity.ERRO, text + '\n', LoggingFile.EXCEPTION, caller);
         }
         #endregion exception        
 

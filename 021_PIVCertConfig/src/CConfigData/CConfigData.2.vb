@@ -14,11 +14,13 @@ Namespace CConfigData
     Public Enum enValidCertCheckAction
         DoNothing = 0
         EnableCredential = 1
+        Enable = EnableCredential
     End Enum
 
     Public Enum enInvalidCertCheckAction
         DoNothing = 0
         DisableCredential = 1
+        Disable = DisableCredential
     End Enum
 
 
@@ -36,6 +38,7 @@ Namespace CConfigData
     Public Enum enIncludeCreds
         All = 0
         PIV_Credentials = 1
+        PIV = PIV_Credentials
     End Enum
 
 
