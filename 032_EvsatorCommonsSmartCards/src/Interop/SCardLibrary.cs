@@ -43,7 +43,8 @@ namespace Evsator.Commons.SmartCards.Interop {
         /// <summary>
         /// Pass a null buffer to get only the required length in chars, terminators included.
         /// </summary>
-        [DllImport("winscard.dll", CharSet = CharSet.Auto)]
+        // Unicode, as Auto is on Windows: Mono marshals an Auto char[] as ANSI and copies nothing back.
+        [DllImport("winscard.dll", CharSet = CharSet.Unicode)]
         internal static extern SCardReturnCodes SCardListReaders(nint hContext, string mszGroups, [MarshalAs(UnmanagedType.LPArray, SizeParamIndex=3)] char[] mszReaders, out uint pcchReaders);
         [DllImport("winscard.dll", CharSet = CharSet.Auto)]
         internal static extern SCardReturnCodes SCardForgetReader(nint hContext, [MarshalAs(UnmanagedType.LPArray)] char[] szReaderName);
