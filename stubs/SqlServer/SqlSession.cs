@@ -51,23 +51,29 @@ namespace SqlServerStandIn
                 || name.Equals("master", StringComparison.OrdinalIgnoreCase) || name.Equals("tempdb", StringComparison.OrdinalIgnoreCase);
         }
 
-        public SqliteConnection Get(string name)
+        public SqliteConnection Get(string name, bool create = false)
         {
             SqliteConnection conn;
             if (open.TryGetValue(name, out conn)) return conn;
-            if (!Exists(name)) return null;
+            if (!create && !Exists(name)) return null;
             bool created = !File.Exists(FilePath(name));
             conn = new SqliteConnection("Data Source=" + FilePath(name) + ";Version=3;");
             conn.Open();
             if (created && File.Exists(SchemaPath(name)))
                 using (var cmd = conn.CreateCommand())
                 {
-                    cmd.CommandText = File.ReadAllText(SchemaPath(name));
+                    cmd.CommandText = CaseInsensitive(File.ReadAllText(SchemaPath(name)));
                     cmd.ExecuteNonQuery();
                 }
             open[name] = conn;
             attached[conn] = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
             return conn;
+        }
+
+        /// <summary>Text columns compare without regard to case, as under SQL Server's default collation.</summary>
+        public static string CaseInsensitive(string ddl)
+        {
+            return Regex.Replace(ddl, @"\b((?:n?var)?n?char\s*\(\s*(?:\d+|max)\s*\)|n?text)(?=[\s,)])(?!\s+COLLATE)", "$1 COLLATE NOCASE", RegexOptions.IgnoreCase);
         }
 
         /// <summary>Makes another database reachable as "name".table from conn.</summary>
@@ -213,6 +219,12 @@ namespace SqlServerStandIn
                         return;
                     }
             }
+            var createDb = Regex.Match(s, @"^CREATE\s+DATABASE\s+\[?(\w+)\]?", RegexOptions.IgnoreCase);
+            if (createDb.Success)
+            {
+                dbs.Get(createDb.Groups[1].Value, true);
+                return;
+            }
             if (first == "EXEC" || first == "EXECUTE" || first.StartsWith("SP_"))
             {
                 var m = Regex.Match(s, @"^(?:EXEC(?:UTE)?\s+)?([\w.\[\]]+)\s*(.*)$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
@@ -230,7 +242,7 @@ namespace SqlServerStandIn
                 results.AddRange(Procedure(m.Groups[1].Value, names, values));
                 return;
             }
-            Run(s, prms, positional, results);
+            Run(first == "CREATE" || first == "ALTER" ? Databases.CaseInsensitive(s) : s, prms, positional, results);
             if (first == "INSERT")
             {
                 using (var cmd = dbs.Get(Database).CreateCommand())
@@ -278,7 +290,12 @@ namespace SqlServerStandIn
                     {
                         if (r.FieldCount == 0) continue;
                         var res = new StatementResult { Names = new string[r.FieldCount], DeclaredTypes = new string[r.FieldCount], Rows = new List<object[]>() };
-                        for (int i = 0; i < r.FieldCount; i++) { res.Names[i] = r.GetName(i); res.DeclaredTypes[i] = r.GetDataTypeName(i); }
+                        for (int i = 0; i < r.FieldCount; i++)
+                        {
+                            // like SQL Server, an expression without an alias has no column name
+                            res.Names[i] = Regex.IsMatch(r.GetName(i), @"^\w+$") ? r.GetName(i) : "";
+                            res.DeclaredTypes[i] = r.GetDataTypeName(i);
+                        }
                         while (r.Read())
                         {
                             var row = new object[r.FieldCount];

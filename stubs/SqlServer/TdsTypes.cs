@@ -40,29 +40,12 @@ namespace SqlServerStandIn
             }
             switch (type)
             {
-                case 0x26: case 0x68: case 0x6D: case 0x6F: case 0x6E: case 0x24:
-                case 0x6A: case 0x6C: case 0x37: case 0x3F:
+                case 0x26: case 0x68: case 0x6D: case 0x6F: case 0x24:
                     {
                         U8(); // max length
-                        if (type == 0x6A || type == 0x6C || type == 0x37 || type == 0x3F) { U8(); U8(); }
                         int len = U8();
                         if (len == 0) return DBNull.Value;
                         return FixedValue(type, len);
-                    }
-                case 0x28: { int len = U8(); if (len == 0) return DBNull.Value; int days = m[Pos] | m[Pos + 1] << 8 | m[Pos + 2] << 16; Pos += 3; return Sqlite.Date(new DateTime(1, 1, 1).AddDays(days)); }
-                case 0x29: case 0x2A: case 0x2B:
-                    {
-                        int scale = U8(), len = U8();
-                        if (len == 0) return DBNull.Value;
-                        int tlen = len - (type == 0x2A ? 3 : type == 0x2B ? 5 : 0);
-                        long t = 0;
-                        for (int i = 0; i < tlen; i++) t |= (long)m[Pos + i] << (8 * i);
-                        Pos += tlen;
-                        var time = TimeSpan.FromTicks(t * (long)Math.Pow(10, 7 - scale));
-                        if (type == 0x29) return time.ToString();
-                        int days = m[Pos] | m[Pos + 1] << 8 | m[Pos + 2] << 16; Pos += 3;
-                        if (type == 0x2B) Pos += 2;
-                        return Sqlite.Date(new DateTime(1, 1, 1).AddDays(days).Add(time));
                     }
                 case 0xE7: case 0xEF: case 0xA7: case 0xAF: case 0xA5: case 0xAD:
                     {
@@ -74,13 +57,12 @@ namespace SqlServerStandIn
                         if (!text) return data;
                         return type == 0xE7 || type == 0xEF ? Encoding.Unicode.GetString(data) : Encoding.Default.GetString(data);
                     }
-                case 0x22: case 0x23: case 0x63: case 0xF1:
+                case 0x22: case 0x23: case 0x63:
                     {
-                        if (type == 0xF1) { if (U8() != 0) throw new NotSupportedException("typed xml"); }
-                        else { I32(); if (type != 0x22) Pos += 5; }
-                        byte[] data;
-                        if (type == 0xF1) data = Plp();
-                        else { int len = I32(); data = len == -1 ? null : Bytes(len); }
+                        I32();
+                        if (type != 0x22) Pos += 5;
+                        int len = I32();
+                        byte[] data = len == -1 ? null : Bytes(len);
                         if (data == null) return DBNull.Value;
                         return type == 0x22 ? (object)data : type == 0x23 ? Encoding.Default.GetString(data) : Encoding.Unicode.GetString(data);
                     }
@@ -107,14 +89,7 @@ namespace SqlServerStandIn
                 case 0x68: return (long)U8();
                 case 0x6D: { double d = len == 4 ? BitConverter.ToSingle(m, Pos) : BitConverter.ToDouble(m, Pos); Pos += len; return d; }
                 case 0x6F: return DateTimeValue(len);
-                case 0x6E: { long v = len == 4 ? I32() : ((long)I32() << 32) | (uint)I32(); return v / 10000.0; }
-                case 0x24: return new Guid(Bytes(16)).ToString().ToUpperInvariant();
-                default:
-                    {
-                        int sign = U8();
-                        var mag = new System.Numerics.BigInteger(Bytes(len - 1).Concat0());
-                        return (double)(sign == 1 ? mag : -mag);
-                    }
+                default: return new Guid(Bytes(16)).ToString().ToUpperInvariant();
             }
         }
 
@@ -124,12 +99,6 @@ namespace SqlServerStandIn
             int days = I32(); uint ticks = (uint)I32();
             return Sqlite.Date(new DateTime(1900, 1, 1).AddDays(days).AddMilliseconds(Math.Round(ticks * 10 / 3.0)));
         }
-    }
-
-    static class ByteArrayExtensions
-    {
-        /// <summary>Adds a zero byte so BigInteger reads the magnitude as positive.</summary>
-        public static byte[] Concat0(this byte[] b) { var r = new byte[b.Length + 1]; Buffer.BlockCopy(b, 0, r, 0, b.Length); return r; }
     }
 
     /// <summary>Writes a result set: the column types follow the declared SQLite types, else the values.</summary>
