@@ -3,7 +3,7 @@ using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Data;
-using System.Data.OleDb;
+using System.Data.SqlClient;
 
 namespace VelocityCertCheck
 {
@@ -44,9 +44,9 @@ namespace VelocityCertCheck
 
 		private string GetOleDbConnString()
 		{
-			// Uses Windows authentication; OLE DB Services=-2 and Pooling=False keep connections
-			// out of the pool, and a connect attempt gives up after 15 seconds.
-			return "Provider=SQLOLEDB;Server=" + this.m_strSqlServerName + ";Database=" + this.m_strDbName + ";Trusted_Connection=yes" + ";OLE DB Services= -2" + ";Connect Timeout=15;Pooling=False";
+			// Uses Windows authentication; Pooling=False keeps connections out of the pool, and a
+			// connect attempt gives up after 15 seconds.
+			return "Server=" + this.m_strSqlServerName + ";Database=" + this.m_strDbName + ";Trusted_Connection=yes" + ";Connect Timeout=15;Pooling=False";
 		}
 
 		public bool VerifyCertHashFields(ref string strSqlResult, ref string strDbError)
@@ -233,7 +233,7 @@ namespace VelocityCertCheck
 							ref int reference = ref intUpdateCount;
 							string strSql2 = strSql;
 							string connectionString = this.m_strConn;
-							OleDbConnection connection = null;
+							SqlConnection connection = null;
 							reference = MyData.ExecOleDbNonQuery(strSql2, connectionString, ref connection, true, true, this.m_strAppRole, this.m_strAppRolePassword);
 						}
 						catch (Exception ex)

@@ -26,7 +26,13 @@ namespace VelocityCertCheck
 			NotYetValid,
 			UnknownPath,
 			CouldNotBeDetermined,
-			Inactive
+			Inactive,
+			// Names the callers use (010, 014, 024).
+			Valid = Active,
+			cstValid = Active,
+			EnrollListener_ValidEnrollmentCert = Active,
+			eCertStatusUnknown = UNDEFINED,
+			Skipped = CouldNotBeDetermined
 		}
 
 		public enum enLastCheckStatus
@@ -34,7 +40,13 @@ namespace VelocityCertCheck
 			UNDEFINED,
 			GoodCheck,
 			CertCheckError,
-			Unknown
+			Unknown,
+			// Names the callers use (010, 014, 024).
+			Valid = GoodCheck,
+			lcsCurrent = GoodCheck,
+			eLastCheckStatus_OK = GoodCheck,
+			Fail = CertCheckError,
+			Incomplete = Unknown
 		}
 
 		/// <summary>

@@ -40,7 +40,7 @@ namespace TouchSecureMsg
             strReaderStatus = "";
             bFascn = null;
             fCertFoundInVelocity = false;
-            eVelocityStatus = VelocityCertCheck.CertCheck.enCertStatus.Invalid;
+            eVelocityStatus = VelocityCertCheck.CertCheck.enCertStatus.UNDEFINED;
             lngHostUserId = -1;
             strFirstName = "";
             strLastName = "";
@@ -55,7 +55,7 @@ namespace TouchSecureMsg
                 {
                     if (networkStreamReader.DataAvailable)
                     {
-                        int bytesRead = networkStreamReader.Read(bytesFrom, 0, clientSocket.ReceiveBufferSize);
+                        int bytesRead = networkStreamReader.Read(bytesFrom, 0, Math.Min(bytesFrom.Length, clientSocket.ReceiveBufferSize));
                         if (bytesRead == 0) { throw new Exception("Socket was closed"); }
                         memoryStreamRequest.Seek(0, SeekOrigin.End);
                         memoryStreamRequest.Write(bytesFrom, 0, bytesRead);
@@ -238,7 +238,7 @@ namespace TouchSecureMsg
                 ref String strFirstName, ref String strLastName, ref String strValidateVelocityCertError )
         {
             fCertFound = false;
-            eStatus = VelocityCertCheck.CertCheck.enCertStatus.Invalid;
+            eStatus = VelocityCertCheck.CertCheck.enCertStatus.UNDEFINED;
             lngHostUserId = -1;
             strFirstName = "";
             strLastName = "";
@@ -297,7 +297,7 @@ namespace TouchSecureMsg
 
                 if (!fCertFound || strValidateVelocityCertError != "")
                 { authenticationResponse.certificateStatus = CertificateStatus.INVALID; }
-                else if (eStatus == VelocityCertCheck.CertCheck.enCertStatus.Valid)
+                else if (eStatus == VelocityCertCheck.CertCheck.enCertStatus.Active)
                 { authenticationResponse.certificateStatus = CertificateStatus.VALID; }
                 else
                 { authenticationResponse.certificateStatus = CertificateStatus.INVALID; }
@@ -319,7 +319,7 @@ namespace TouchSecureMsg
 
         public static byte[] getFasnc(Org.BouncyCastle.X509.X509Certificate certificate)
         {
-            System.Collections.ArrayList x500SerialNumber = certificate.SubjectDN.GetValues(Org.BouncyCastle.Asn1.X509.X509Name.SerialNumber);
+            System.Collections.IList x500SerialNumber = certificate.SubjectDN.GetValueList(Org.BouncyCastle.Asn1.X509.X509Name.SerialNumber);
             if (x500SerialNumber != null && x500SerialNumber.Count > 0)
             {
                 string temp = (string)x500SerialNumber[0];
