@@ -91,7 +91,7 @@ VALUES (
 							// IssuerDN is unique, so a second import for the same issuer hits a
 							// constraint error and instead updates the existing row and reuses its
 							// id.
-							if (ex.ErrorCode == SQLiteErrorCode.Constraint)
+							if (ex.ResultCode == SQLiteErrorCode.Constraint)
 							{
 								com.CommandText = @"
  UPDATE
@@ -155,7 +155,7 @@ VALUES (
 									// Duplicate serials are skipped quietly; any other database
 									// error aborts the import and the transaction is not
 									// committed.
-									if (ex.ErrorCode != SQLiteErrorCode.Constraint)
+									if (ex.ResultCode != SQLiteErrorCode.Constraint)
 									{
 										throw;
 									}

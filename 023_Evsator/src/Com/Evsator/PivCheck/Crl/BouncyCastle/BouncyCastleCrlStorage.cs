@@ -45,7 +45,7 @@ namespace Com.Evsator.PivCheck.Crl.BouncyCastle
 				{
 					// A single file may contain several CRLs, and each one is tested against the
 					// issuer.
-					foreach(var crl in x509Parser.ReadCrls(crlFile))
+					foreach(X509Crl crl in x509Parser.ReadCrls(crlFile))
                     {
                         // Equivalent compares names by value rather than by their string form,
                         // unlike the text match in the SQLite store.
@@ -72,7 +72,7 @@ namespace Com.Evsator.PivCheck.Crl.BouncyCastle
 			// Returns every CRL in every file, regardless of issuer.
 			foreach (var fi in folder.GetFiles("*.crl"))
 				using (Stream crlFile = fi.Open(FileMode.Open))
-					foreach(var crl in x509Parser.ReadCrls(crlFile))
+					foreach(X509Crl crl in x509Parser.ReadCrls(crlFile))
 						crls.Add(new BouncyCastleCrl(crl));
 
 		    return crls;

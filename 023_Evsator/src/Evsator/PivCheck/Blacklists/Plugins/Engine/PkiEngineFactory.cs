@@ -1,3 +1,4 @@
+using System;
 using log4net;
 
 namespace Evsator.PivCheck.Blacklists.Plugins.Engine
@@ -26,8 +27,12 @@ namespace Evsator.PivCheck.Blacklists.Plugins.Engine
             {
                 if (pkiEngine == null)
                 {
-                    // The CAPI engine is always chosen; UseFips140 does not affect this choice.
-                    pkiEngine = new CapiPkiEngine();
+                    // The CAPI engine needs Windows' native chain (X509Chain.ChainContext); elsewhere
+                    // the managed engine runs. UseFips140 does not affect this choice.
+                    if (Environment.OSVersion.Platform == PlatformID.Win32NT && Type.GetType("Mono.Runtime") == null)
+                        pkiEngine = new CapiPkiEngine();
+                    else
+                        pkiEngine = new BouncyCastlePkiEngine();
                     if (Logger.IsInfoEnabled) Logger.InfoFormat("Loaded {0} PKI engine.", pkiEngine.Type);
                 }
                 return pkiEngine;
