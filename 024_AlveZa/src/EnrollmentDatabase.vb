@@ -1,4 +1,3 @@
-Imports System.Data.OleDb
 Imports System.Text
 Imports VelocityCertCheck
 Imports VelocityCertCheck.CertCheck
@@ -45,13 +44,13 @@ Public Class EnrollmentDatabase
    End Sub
 
    ''' <summary>
-   ''' This is an OLE DB provider string built from the member server and database names.
+   ''' This is a SqlClient connection string built from the member server and database names.
    ''' Pooling is off here and in the registry-built string, so each open starts a new session
    ''' before sp_setAppRole runs on it.
    ''' </summary>
    Function GetConnString() As String
-      Return "Provider=SQLOLEDB;Server=" & m_strSqlServerName & ";Database=" & m_strDbName & ";Trusted_Connection=yes" &
-         ";OLE DB Services= -2" & ";Connect Timeout=15;Pooling=False"
+      Return "Server=" & m_strSqlServerName & ";Database=" & m_strDbName & ";Trusted_Connection=yes" &
+         ";Connect Timeout=15;Pooling=False"
    End Function
 
    Function OLD_GetFascnVelocityUserId(arrUdfs() As CConfig.CFascnUDF, ByRef lngUserId As Long,
@@ -513,7 +512,7 @@ Public Class EnrollmentDatabase
       lngPrevPhotoId = -1
 
       Dim strConn As String = GetConnString()
-      Dim conn As New OleDbConnection(strConn)
+      Dim conn As New SqlConnection(strConn)
       Dim strCmd As String
 
       Try
@@ -522,7 +521,7 @@ Public Class EnrollmentDatabase
          ' The application role is set on this connection first, and every later command in
          ' this method runs on the same conn.
          strCmd = "sp_setAppRole " & SqlForString(m_strAppRole, False) & "," & SqlForString(m_strAppRolePassword, False)
-         Dim cmd As New OleDbCommand(strCmd, conn)
+         Dim cmd As New SqlCommand(strCmd, conn)
          cmd.ExecuteNonQuery()
 
          'Get the user's Current PhotoID (null if they don't have one)
@@ -543,17 +542,15 @@ Public Class EnrollmentDatabase
             newPhotoAssociationRequired = True
             ' The INSERT and the SELECT run as one batch on the same connection, so da.Fill
             ' receives the new identity as the first value of its result.
-            strCmd = "INSERT INTO " & m_strDbName & "..UserImages (Image) VALUES (?) SELECT @@IDENTITY AS NewUserImageID"
-            Dim cmdInsert As New OleDbCommand(strCmd, conn)
-            ' OLE DB binds the ? placeholders by position, not by name; "@image" is only a
-            ' label, and this single parameter fills the single ?.
-            cmdInsert.Parameters.Add("@image", OleDbType.Binary)
+            strCmd = "INSERT INTO " & m_strDbName & "..UserImages (Image) VALUES (@image) SELECT @@IDENTITY AS NewUserImageID"
+            Dim cmdInsert As New SqlCommand(strCmd, conn)
+            cmdInsert.Parameters.Add("@image", SqlDbType.VarBinary)
             cmdInsert.Parameters.Item("@image").Value = bPhoto
             ' Size is set to the full array length so the whole photo is sent, whatever its
             ' size.
             cmdInsert.Parameters.Item("@image").Size = bPhoto.Length
 
-            Dim da As New OleDbDataAdapter(cmdInsert)
+            Dim da As New SqlDataAdapter(cmdInsert)
             ds = New DataSet
             da.Fill(ds)
 
@@ -568,14 +565,14 @@ Public Class EnrollmentDatabase
             WriteToLog("UserImages, new button: " & lngNewButtonId, True)
          Else
             'else update the associated userImage.id (lngImageID)
-            strCmd = "UPDATE " & m_strDbName & "..UserImages SET Image=? WHERE UserImageId=" & lngImageId
-            Dim cmdUpdate As New OleDbCommand(strCmd, conn)
+            strCmd = "UPDATE " & m_strDbName & "..UserImages SET Image=@image WHERE UserImageId=" & lngImageId
+            Dim cmdUpdate As New SqlCommand(strCmd, conn)
             ' These out values are set before the UPDATE runs, so if it throws, the caller
             ' gets False with fPrevPhotoOverwritten already True and lngPrevPhotoId already
             ' filled.
             fPrevPhotoOverwritten = True
             lngPrevPhotoId = lngImageId
-            cmdUpdate.Parameters.Add("@image", OleDbType.Binary)
+            cmdUpdate.Parameters.Add("@image", SqlDbType.VarBinary)
             cmdUpdate.Parameters.Item("@image").Value = bPhoto
             cmdUpdate.Parameters.Item("@image").Size = bPhoto.Length()
             cmdUpdate.ExecuteNonQuery()
@@ -588,7 +585,7 @@ Public Class EnrollmentDatabase
 
       End Try
 
-      Dim cmd2 As OleDbCommand = Nothing
+      Dim cmd2 As SqlCommand = Nothing
 
       'If the user didn't have a photoId originally, we set that photoId to the 
       'new userImage.id (lngNewButtonID)
@@ -596,7 +593,7 @@ Public Class EnrollmentDatabase
          strCmd = "UPDATE " & m_strDbName & "..Users SET PhotoID=" & lngNewButtonId & " WHERE HostUserId=" &
                   lngUserId
          Try
-            cmd2 = New OleDbCommand(strCmd, conn)
+            cmd2 = New SqlCommand(strCmd, conn)
             cmd2.ExecuteNonQuery()
          Catch ex As Exception
             strDbError = "Error updating user record's PhotoID: " & ex.Message
@@ -772,11 +769,11 @@ Public Class EnrollmentDatabase
          If fInsert Then
             strCmd = "INSERT INTO " & m_strDbName & "..UserCertificates " &
                      "(HostUserId,CertificateType,Certificate,SHA256) " &
-                     "VALUES (" & lngUserId & "," & SqlForString(strCertType, False) & ",?," &
+                     "VALUES (" & lngUserId & "," & SqlForString(strCertType, False) & ",@Certificate," &
                      SqlForString(strSha256Hash, False) & ")"
          Else
                 strCmd = "UPDATE " & m_strDbName & "..UserCertificates " &
-                         "SET Certificate=?, SHA256=" & SqlForString(strSha256Hash, False) & ", " &
+                         "SET Certificate=@Certificate, SHA256=" & SqlForString(strSha256Hash, False) & ", " &
                          "CertStatus=NULL, LastCheckDate=NULL, " &
                          "LastCheckStatus=NULL WHERE " &
                          "HostUserId=" & lngUserId &
@@ -788,11 +785,11 @@ Public Class EnrollmentDatabase
          If fInsert Then
                strCmd = "INSERT INTO " & m_strDbName & "..UserCertificates " &
                         "(HostUserId,CertificateType,Certificate,SHA256,CertStatus,LastCheckDate,LastCheckStatus) VALUES (" &
-                        lngUserId & "," & SqlForString(strCertType, False) & ",?," & SqlForString(strSha256Hash, False) &
+                        lngUserId & "," & SqlForString(strCertType, False) & ",@Certificate," & SqlForString(strSha256Hash, False) &
                         "," & SqlForString(objCertStatus, True) & ",GetDate()," & SqlForString(objCheckStatus, True) & ")"
          Else
                strCmd = "UPDATE " & m_strDbName & "..UserCertificates " &
-                        "SET Certificate=?, SHA256=" & SqlForString(strSha256Hash, False) &
+                        "SET Certificate=@Certificate, SHA256=" & SqlForString(strSha256Hash, False) &
                         ", CertStatus=" & SqlForString(objCertStatus, True) & ", " &
                         "LastCheckDate=GetDate(), LastCheckStatus=" & SqlForString(objCheckStatus, True) &
                         " WHERE HostUserId=" & lngUserId &
@@ -801,13 +798,12 @@ Public Class EnrollmentDatabase
       End If
 
       Try
-         Dim conn As New OleDbConnection(m_strConn)
+         Dim conn As New SqlConnection(m_strConn)
          conn.Open()
 
-         ' Each of the four statements has exactly one ?, in the Certificate position, and
-         ' this parameter fills it.
-         Dim cmdUpdate As New OleDbCommand(strCmd, conn)
-         cmdUpdate.Parameters.Add("@Certificate", OleDbType.Binary)
+         ' Each of the four statements has exactly one @Certificate, and this parameter fills it.
+         Dim cmdUpdate As New SqlCommand(strCmd, conn)
+         cmdUpdate.Parameters.Add("@Certificate", SqlDbType.VarBinary)
          cmdUpdate.Parameters.Item("@Certificate").Value = bAuthCert
          cmdUpdate.Parameters.Item("@Certificate").Size = bAuthCert.Length
          cmdUpdate.ExecuteNonQuery()

@@ -463,13 +463,11 @@ Partial Friend Class ServiceFunctions
 
     ' The connection uses the service's Windows identity. The application role name and password
     ' go to EnrollmentDatabase separately.
-    Dim objTemp = "Provider=SQLOLEDB;" _
-                  & "Server=" & m_strSqlServer & ";" _
+    Dim objTemp = "Server=" & m_strSqlServer & ";" _
                   & "Database=" & m_strDb & ";" _
                   & "Trusted_Connection=yes"
-    ' OLE DB Services=-2 keeps all OLE DB services except pooling. Together with Pooling=False,
-    ' every call opens an unpooled connection that waits at most 15 seconds to connect.
-    objTemp &= ";OLE DB Services= -2"
+    ' With Pooling=False every call opens an unpooled connection that waits at most 15 seconds
+    ' to connect.
     objTemp &= ";Connect Timeout=15;Pooling=False"
     Return New EnrollmentDatabase(objTemp,
                    m_strAppRole, m_strAppRolePassword,

@@ -11,7 +11,7 @@ Partial Friend Class ServiceFunctions
   ''' Exit Sub or the thread count stays high.
   ''' </summary>
   Private Sub ProcessNORNETROListenerTransaction(ByVal objCollection As Object)
-    Dim objMessage As New Text.StringBuilder
+    Dim objMessage As New System.Text.StringBuilder
     objMessage.AppendLine("Processing NORNETRO Transaction from event received at: " & Now.ToString)
 
     IncrementThreadCount()

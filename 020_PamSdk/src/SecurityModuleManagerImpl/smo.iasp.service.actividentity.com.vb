@@ -9,171 +9,6 @@ Namespace SecurityModuleManagerImpl
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://contract.common.api.iasp.actividentity.com"),  _
-     System.Xml.Serialization.XmlIncludeAttribute(GetType(WalletActionTarget))>  _
-    Partial Public Class Managed
-        
-        ''' <summary>
-        ''' Base type for managed entities. XmlInclude lets a Managed reference carry a
-        ''' WalletActionTarget, written with xsi:type. Without it, the serializer cannot write a
-        ''' derived instance held in a base-typed member. Because the class is Partial, members can
-        ''' be added in another file without touching this one.
-        ''' </summary>
-        Private IdentifierField As Identifier
-        
-        ''' <summary>
-        ''' This follows the XmlSerializer "&lt;name&gt;Specified" convention. Only when it is True
-        ''' is created written on send, and it is set True only when created was present on receipt.
-        ''' Setting created alone does not send it.
-        ''' </summary>
-        Private createdFieldSpecified As Boolean
-        
-        ''' <summary>
-        ''' Same rule as created: the value is meaningful only when expirySpecified is True.
-        ''' </summary>
-        Private expiryField As Date
-        
-        ''' <summary>
-        ''' Must be set True alongside expiry, or the expiry element is left out of the outgoing
-        ''' message.
-        ''' </summary>
-        Private expiryFieldSpecified As Boolean
-        
-        ''' <summary>
-        ''' Same rule as created: the value is meaningful only when updatedSpecified is True.
-        ''' </summary>
-        Private updatedField As Date
-        
-        ''' <summary>
-        ''' Must be set True alongside updated, or the updated element is left out of the outgoing
-        ''' message.
-        ''' </summary>
-        Private updatedFieldSpecified As Boolean
-        
-        ''' <summary>
-        ''' Integer defaults to 0. A version of 0 with versionSpecified False means no version
-        ''' element, not version zero.
-        ''' </summary>
-        Private versionField As Integer
-        
-        ''' <summary>
-        ''' Must be True for version to be written. It is also the only way to tell whether the
-        ''' server returned a version.
-        ''' </summary>
-        Private versionFieldSpecified As Boolean
-        
-        Public Property Identifier() As Identifier
-            Get
-                Return Me.IdentifierField
-            End Get
-            Set
-                Me.IdentifierField = value
-            End Set
-        End Property
-        
-        Public Property created() As Date
-            Get
-                Return Me.createdField
-            End Get
-            Set
-                Me.createdField = value
-            End Set
-        End Property
-        
-        ''' <summary>
-        ''' XmlIgnore keeps this flag off the wire. The serializer still reads it by naming
-        ''' convention to decide whether created is emitted.
-        ''' </summary>
-        <System.Xml.Serialization.XmlIgnoreAttribute()>  _
-        Public Property createdSpecified() As Boolean
-            Get
-                Return Me.createdFieldSpecified
-            End Get
-            Set
-                Me.createdFieldSpecified = value
-            End Set
-        End Property
-        
-        Public Property expiry() As Date
-            Get
-                Return Me.expiryField
-            End Get
-            Set
-                Me.expiryField = value
-            End Set
-        End Property
-        
-        ''' <summary>
-        ''' Off the wire by XmlIgnore. It still controls whether expiry is emitted.
-        ''' </summary>
-        <System.Xml.Serialization.XmlIgnoreAttribute()>  _
-        Public Property expirySpecified() As Boolean
-            Get
-                Return Me.expiryFieldSpecified
-            End Get
-            Set
-                Me.expiryFieldSpecified = value
-            End Set
-        End Property
-        
-        Public Property updated() As Date
-            Get
-                Return Me.updatedField
-            End Get
-            Set
-                Me.updatedField = value
-            End Set
-        End Property
-        
-        ''' <summary>
-        ''' Off the wire by XmlIgnore. It still controls whether updated is emitted.
-        ''' </summary>
-        <System.Xml.Serialization.XmlIgnoreAttribute()>  _
-        Public Property updatedSpecified() As Boolean
-            Get
-                Return Me.updatedFieldSpecified
-            End Get
-            Set
-                Me.updatedFieldSpecified = value
-            End Set
-        End Property
-        
-        Public Property version() As Integer
-            Get
-                Return Me.versionField
-            End Get
-            Set
-                Me.versionField = value
-            End Set
-        End Property
-        
-        ''' <summary>
-        ''' Off the wire by XmlIgnore. It still controls whether version is emitted.
-        ''' </summary>
-        <System.Xml.Serialization.XmlIgnoreAttribute()>  _
-        Public Property versionSpecified() As Boolean
-            Get
-                Return Me.versionFieldSpecified
-            End Get
-            Set
-                Me.versionFieldSpecified = value
-            End Set
-        End Property
-    End Class
-    
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.6.1055.0"),  _
-     System.SerializableAttribute(),  _
-     System.Diagnostics.DebuggerStepThroughAttribute(),  _
-     System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://contract.common.api.iasp.actividentity.com")>  _
-    Partial Public Class Identifier
-        
-    End Class
-    
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.6.1055.0"),  _
-     System.SerializableAttribute(),  _
-     System.Diagnostics.DebuggerStepThroughAttribute(),  _
-     System.ComponentModel.DesignerCategoryAttribute("code"),  _
      System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://contract.common.api.iasp.actividentity.com")>  _
     Partial Public Class WalletActionTarget
         Inherits Managed
@@ -212,31 +47,7 @@ Namespace SecurityModuleManagerImpl
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://smo.iasp.service.actividentity.com")>  _
-    Partial Public Class SecurityModuleComponentRef
-        Inherits WalletActionTarget
-        
-        ''' <summary>
-        ''' Element name and namespace come from this class. Renaming the property or changing the
-        ''' XmlType namespace breaks matching with the server's XML.
-        ''' </summary>
-        Private typeField As String
-        
-        Public Property type() As String
-            Get
-                Return Me.typeField
-            End Get
-            Set
-                Me.typeField = value
-            End Set
-        End Property
-    End Class
-    
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.6.1055.0"),  _
-     System.SerializableAttribute(),  _
-     System.Diagnostics.DebuggerStepThroughAttribute(),  _
-     System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://smo.iasp.service.actividentity.com")>  _
+     System.ServiceModel.MessageContractAttribute(WrapperName:="deleteSecurityModuleResponse", WrapperNamespace:="http://smo.iasp.service.actividentity.com", IsWrapped:=True)>  _
     Partial Public Class deleteSecurityModuleResponse
         
     End Class
@@ -245,7 +56,7 @@ Namespace SecurityModuleManagerImpl
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://smo.iasp.service.actividentity.com")>  _
+     System.ServiceModel.MessageContractAttribute(WrapperName:="findSecurityModulesSizeResponse", WrapperNamespace:="http://smo.iasp.service.actividentity.com", IsWrapped:=True)>  _
     Partial Public Class findSecurityModulesSizeResponse
         
         ''' <summary>
@@ -255,6 +66,7 @@ Namespace SecurityModuleManagerImpl
         Private sizeField As Integer
         
         <System.Xml.Serialization.XmlElementAttribute("size")>  _
+        <System.ServiceModel.MessageBodyMemberAttribute([Namespace]:="http://smo.iasp.service.actividentity.com", Order:=0)>  _
         Public Property size() As Integer
             Get
                 Return Me.sizeField
@@ -269,70 +81,16 @@ Namespace SecurityModuleManagerImpl
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://smo.iasp.service.actividentity.com")>  _
-    Partial Public Class findSecurityModuleIdsResponse
-        
-        ''' <summary>
-        ''' The ids arrive wrapped in a securityModuleIds element, one securityModuleId element
-        ''' each. The property is left Nothing when the wrapper element is absent, so check for
-        ''' Nothing before iterating.
-        ''' </summary>
-        Private securityModuleIdsField() As String
-        
-        ''' <summary>
-        ''' IsNullable False means Nothing entries are not written as nil elements. An array holding
-        ''' Nothing does not round-trip with its length intact.
-        ''' </summary>
-        <System.Xml.Serialization.XmlArrayAttribute("securityModuleIds"),  _
-         System.Xml.Serialization.XmlArrayItemAttribute("securityModuleId", IsNullable:=False)>  _
-        Public Property securityModuleIds() As String()
-            Get
-                Return Me.securityModuleIdsField
-            End Get
-            Set
-                Me.securityModuleIdsField = value
-            End Set
-        End Property
-    End Class
-    
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.6.1055.0"),  _
-     System.SerializableAttribute(),  _
-     System.Diagnostics.DebuggerStepThroughAttribute(),  _
-     System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://smo.iasp.service.actividentity.com")>  _
-    Partial Public Class findSecurityModulesResponse
-        
-        ''' <summary>
-        ''' Same wrapping rule as the id list, with items named securityModuleComponent. It may be
-        ''' Nothing when the wrapper is absent.
-        ''' </summary>
-        Private securityModulesField() As SecurityModuleComponentRef
-        
-        <System.Xml.Serialization.XmlArrayAttribute("securityModules"),  _
-         System.Xml.Serialization.XmlArrayItemAttribute("securityModuleComponent", IsNullable:=false)>  _
-        Public Property securityModules() As SecurityModuleComponentRef()
-            Get
-                Return Me.securityModulesField
-            End Get
-            Set
-                Me.securityModulesField = value
-            End Set
-        End Property
-    End Class
-    
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.6.1055.0"),  _
-     System.SerializableAttribute(),  _
-     System.Diagnostics.DebuggerStepThroughAttribute(),  _
-     System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://smo.iasp.service.actividentity.com")>  _
+     System.ServiceModel.MessageContractAttribute(WrapperName:="getSecurityModuleResponse", WrapperNamespace:="http://smo.iasp.service.actividentity.com", IsWrapped:=True)>  _
     Partial Public Class getSecurityModuleResponse
         
         ''' <summary>
         ''' Nothing when the response carries no securityModule element.
         ''' </summary>
-        Private securityModuleField As SecurityModuleComponentRef
+        Private securityModuleField As SecurityModule
         
-        Public Property securityModule() As SecurityModuleComponentRef
+        <System.ServiceModel.MessageBodyMemberAttribute([Namespace]:="http://smo.iasp.service.actividentity.com", Order:=0), System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property securityModule() As SecurityModule
             Get
                 Return Me.securityModuleField
             End Get
@@ -346,16 +104,17 @@ Namespace SecurityModuleManagerImpl
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://smo.iasp.service.actividentity.com")>  _
+     System.ServiceModel.MessageContractAttribute(WrapperName:="importSecurityModuleResponse", WrapperNamespace:="http://smo.iasp.service.actividentity.com", IsWrapped:=True)>  _
     Partial Public Class importSecurityModuleResponse
         
         ''' <summary>
         ''' The id the server assigned to the imported module. It can be passed to the other
         ''' operations that take a module id.
         ''' </summary>
-        Private securityModuleIdField As String
+        Private securityModuleIdField As SecurityModuleId
         
-        Public Property securityModuleId() As String
+        <System.ServiceModel.MessageBodyMemberAttribute([Namespace]:="http://smo.iasp.service.actividentity.com", Order:=0), System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property securityModuleId() As SecurityModuleId
             Get
                 Return Me.securityModuleIdField
             End Get
@@ -369,7 +128,7 @@ Namespace SecurityModuleManagerImpl
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://smo.iasp.service.actividentity.com")>  _
+     System.ServiceModel.MessageContractAttribute(WrapperName:="performProcessResponse", WrapperNamespace:="http://smo.iasp.service.actividentity.com", IsWrapped:=True)>  _
     Partial Public Class performProcessResponse
         
     End Class
@@ -378,16 +137,13 @@ Namespace SecurityModuleManagerImpl
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://smo.iasp.service.actividentity.com")>  _
+     System.ServiceModel.MessageContractAttribute(WrapperName:="exportSecurityModuleResponse", WrapperNamespace:="http://smo.iasp.service.actividentity.com", IsWrapped:=True)>  _
     Partial Public Class exportSecurityModuleResponse
         
-        ''' <summary>
-        ''' XmlSerializer writes Byte() as base64 text, so the message is about a third larger than
-        ''' the byte count. For example, 3000 bytes become 4000 characters.
-        ''' </summary>
-        Private serializableSecurityModuleField As Byte()
+        Private serializableSecurityModuleField As SerializableSecurityModule
         
-        Public Property serializableSecurityModule() As Byte()
+        <System.ServiceModel.MessageBodyMemberAttribute([Namespace]:="http://smo.iasp.service.actividentity.com", Order:=0), System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property serializableSecurityModule() As SerializableSecurityModule
             Get
                 Return Me.serializableSecurityModuleField
             End Get
