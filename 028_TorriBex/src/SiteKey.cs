@@ -197,7 +197,7 @@ namespace TorriBex
             string path = Assembly.GetExecutingAssembly().GetName().CodeBase;
             if (path.StartsWith("file://", StringComparison.InvariantCultureIgnoreCase))
             {
-                path = path.Remove(0, 8);
+                path = new Uri(path).LocalPath;
             }
             string pathName = Path.GetDirectoryName(path);
             return Path.Combine(pathName, "sitekey");

@@ -235,6 +235,13 @@ namespace TorriBex.Cryptography
 			X509_NDR_ENCODING = 0x00000002,
 			PKCS_7_ASN_ENCODING = 0x00010000,
 			PKCS_7_NDR_ENCODING = 0x00020000,
+			X509AsnEncoding = X509_ASN_ENCODING,
+			PKCSAsnEncoding = PKCS_7_ASN_ENCODING,
+		}
+
+		public static class CertificateDecodeType
+		{
+			public const Int32 X509Cert = X509_CERT;
 		}
 
 		public enum MessageType : uint

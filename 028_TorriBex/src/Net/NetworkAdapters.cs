@@ -148,6 +148,9 @@ namespace TorriBex.Net
         /// <returns>The local network adapters that have a MAC address.</returns>
         public static IEnumerable<AdapterInfo> GetAdapterInfo()
         {
+            // iphlpapi exists on Windows only; elsewhere the framework's interface list serves.
+            if (Environment.OSVersion.Platform == PlatformID.Unix || Environment.OSVersion.Platform == PlatformID.MacOSX)
+                return GetManagedAdapterInfo();
             // Adapters whose hardware address is all zeros are skipped entirely, so none of their
             // other fields are read or returned.
             List<AdapterInfo> result = new List<AdapterInfo>();
@@ -253,6 +256,41 @@ namespace TorriBex.Net
                     a.Description = stringBuffer;
                     result.Add(a);
                 }
+            }
+            return result;
+        }
+
+        /// <summary>
+        /// The adapters with a MAC address from System.Net.NetworkInformation, those that are up
+        /// first. Interface types share iphlpapi's numbers.
+        /// </summary>
+        private static IEnumerable<AdapterInfo> GetManagedAdapterInfo()
+        {
+            List<AdapterInfo> result = new List<AdapterInfo>();
+            var interfaces = System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces()
+                .OrderBy(x => x.OperationalStatus == System.Net.NetworkInformation.OperationalStatus.Up ? 0 : 1);
+            foreach (var nic in interfaces)
+            {
+                byte[] mac = nic.GetPhysicalAddress().GetAddressBytes();
+                if (mac.Length != 6 || mac.All(x => x == 0))
+                    continue;
+
+                AdapterInfo a = new AdapterInfo();
+                a.Name = nic.Name;
+                a.Description = nic.Description;
+                a.Type = (AdapterType)(int)nic.NetworkInterfaceType;
+                a.Address = new MacAddress(mac);
+                var properties = nic.GetIPProperties();
+                foreach (var unicast in properties.UnicastAddresses.Where(x => x.Address.AddressFamily == System.Net.Sockets.AddressFamily.InterNetwork))
+                {
+                    a.IPAddresses.Add(unicast.Address);
+                    a.SubnetMasks.Add(unicast.IPv4Mask != null ? unicast.IPv4Mask.ToString() : string.Empty);
+                }
+                foreach (var gateway in properties.GatewayAddresses)
+                {
+                    a.Gateways.Add(gateway.Address.ToString());
+                }
+                result.Add(a);
             }
             return result;
         }

@@ -636,6 +636,10 @@ namespace TorriBex.Net
 				ai = new List<AdapterInfo>(from x in NetworkAdapters.GetAdapterInfo()
 								select x).FirstOrDefault();
 			}
+			if (ai == null)
+			{
+				return null;
+			}
 
 			string adapterIp;
 		    string adapterMask;

@@ -5,6 +5,7 @@ namespace TorriBex.Messaging.RalleTix2
     using System.Net;
     using TorriBex.Net;
     using System.Net.Sockets;
+    using ProtocolType = TorriBex.Messaging.ProtocolType;
     using System.Threading;
     using System.Security.Permissions;
     using TorriBex.Properties;

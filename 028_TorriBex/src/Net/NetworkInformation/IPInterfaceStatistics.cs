@@ -1,3 +1,5 @@
+using System.Net.NetworkInformation;
+
 namespace TorriBex.Net.NetworkInformation
 {
     /// <summary>

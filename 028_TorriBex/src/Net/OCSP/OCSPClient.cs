@@ -491,7 +491,7 @@ namespace TorriBex.Net.OCSP
                     return OcspResponseStatus.InternalError;
                 case OcspRespStatus.TryLater:
                     return OcspResponseStatus.TryLater;
-                case OcspRespStatus.SignatureRequired:
+                case OcspRespStatus.SigRequired:
                     return OcspResponseStatus.SignatureRequired;
                 case OcspRespStatus.Unauthorized:
                     return OcspResponseStatus.Unauthorized;

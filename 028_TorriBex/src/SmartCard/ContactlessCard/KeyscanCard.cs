@@ -138,13 +138,13 @@ namespace TorriBex.SmartCard.ContactlessCard
 
             if (atr == null)
             {
-                throw new ArgumentNullException("atr", Properties.Resource.ATRNoDataException);
+                throw new ArgumentNullException("atr", TorriBex.Properties.Resource.ATRNoDataException);
             }
 
             // Must have ATR to continue
             if (atr.Length == 0)
             {
-                throw new ArgumentException(Properties.Resource.ATRNoDataException, "atr");
+                throw new ArgumentException(TorriBex.Properties.Resource.ATRNoDataException, "atr");
             }
 
             // A null key keeps the built-in default, so either key may be overridden on its own.
@@ -244,7 +244,7 @@ namespace TorriBex.SmartCard.ContactlessCard
             // or 2.
             if (this.cardMemoryType == 0)
             {
-                throw new InvalidCardException(Properties.Resource.CardNotSupportedException);
+                throw new InvalidCardException(TorriBex.Properties.Resource.CardNotSupportedException);
             }
         }
 
@@ -542,7 +542,7 @@ namespace TorriBex.SmartCard.ContactlessCard
             //  Keyscan NIT)
             if (string.Compare(this.serialNumber, 0, serialNumBytes.ToHexString(), 0, 8) != 0)
             {
-                throw new InvalidCardException(Properties.Resource.CardSerialNumberBioCardDataNoMatchException);
+                throw new InvalidCardException(TorriBex.Properties.Resource.CardSerialNumberBioCardDataNoMatchException);
             }
 
             if (this.cardMemoryType == 1)
