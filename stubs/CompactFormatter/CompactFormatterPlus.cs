@@ -262,7 +262,11 @@ namespace CompactFormatter
             private object ReadFields()
             {
                 Type type = ReadType();
-                object obj = FormatterServices.GetUninitializedObject(type);
+                // A class's parameterless constructor runs first, so fields kept out of the
+                // stream ([NotSerialized]) get their initial values; others are created bare.
+                object obj = !type.IsValueType && type.GetConstructor(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic, null, Type.EmptyTypes, null) != null
+                    ? Activator.CreateInstance(type, true)
+                    : FormatterServices.GetUninitializedObject(type);
                 if (!type.IsValueType) _objects.Add(obj);
                 var fields = FieldsByName(type, true);
                 int count = _r.ReadInt32();
