@@ -95,8 +95,8 @@ Friend Class CDb
         ' written stay in place.
         Dim sql As String
         Dim ds As DataSet
-        Dim cn As OleDb.OleDbConnection
-        Dim cmd As OleDb.OleDbCommand
+        Dim cn As SqlConnection
+        Dim cmd As SqlCommand
 
         strDbError = ""
 
@@ -112,26 +112,19 @@ Friend Class CDb
                 " VALUES(" & MyData.SqlForString(dtDateTime.ToString, False) & "," & MyData.SqlForString(strReaderIP, False) & "," & lngReaderPort & ",?," & lngMessageNumber & ")" &
                 "; SELECT @@IDENTITY AS MessageID"
 
-        ' The binary insert goes through OleDb, and an OleDb connection string needs a Provider
-        ' entry. SQLOLEDB is added only when none is named, and the InStr check ignores case. For
-        ' example, "Server=x;Database=y" becomes "Provider=SQLOLEDB;Server=x;Database=y".
         Dim strOleDb As String = m_strConnString
-        If InStr(strOleDb, "Provider", CompareMethod.Text) = 0 Then
-            strOleDb = "Provider=SQLOLEDB;" & strOleDb
-        End If
 
         Try
 
-            cn = New OleDb.OleDbConnection(strOleDb)
+            cn = New SqlConnection(strOleDb)
             cn.Open()
-            cmd = New OleDb.OleDbCommand(sql, cn)
-            ' OleDb binds parameters by position, so this one fills the single "?" in the VALUES
-            ' list whatever its name.
-            cmd.Parameters.Add("@bMessage", OleDb.OleDbType.Binary)
+            cmd = New SqlCommand(sql, cn)
+            ' This one parameter fills the single "?" in the VALUES list whatever its name.
+            cmd.Parameters.Add("@bMessage", SqlDbType.Binary)
             cmd.Parameters("@bMessage").Value = bReaderMessage
             cmd.Parameters("@bMessage").Size = bReaderMessage.Length
 
-            Dim da As OleDb.OleDbDataAdapter = New OleDb.OleDbDataAdapter(cmd)
+            Dim da As SqlDataAdapter = New SqlDataAdapter(cmd)
             ds = New DataSet
             da.Fill(ds)
 
@@ -246,8 +239,8 @@ Friend Class CDb
         ' is needed.
         Dim sql As String
         Dim ds As DataSet
-        Dim cn As OleDb.OleDbConnection
-        Dim cmd As OleDb.OleDbCommand
+        Dim cn As SqlConnection
+        Dim cmd As SqlCommand
 
         strDbError = ""
 
@@ -263,23 +256,19 @@ Friend Class CDb
                 lngMessageNumber & "," & lngReaderTransactionId & ")" &
                 "; SELECT @@IDENTITY AS MessageID"
 
-        ' Same Provider rule as in StartNewMessageTransaction.
         Dim strOleDb As String = m_strConnString
-        If InStr(strOleDb, "Provider", CompareMethod.Text) = 0 Then
-            strOleDb = "Provider=SQLOLEDB;" & strOleDb
-        End If
 
         Try
 
-            cn = New OleDb.OleDbConnection(strOleDb)
+            cn = New SqlConnection(strOleDb)
             cn.Open()
-            cmd = New OleDb.OleDbCommand(sql, cn)
+            cmd = New SqlCommand(sql, cn)
 
-            cmd.Parameters.Add("@bMessage", OleDb.OleDbType.Binary)
+            cmd.Parameters.Add("@bMessage", SqlDbType.Binary)
             cmd.Parameters("@bMessage").Value = bReaderMessage
             cmd.Parameters("@bMessage").Size = bReaderMessage.Length
 
-            Dim da As OleDb.OleDbDataAdapter = New OleDb.OleDbDataAdapter(cmd)
+            Dim da As SqlDataAdapter = New SqlDataAdapter(cmd)
             ds = New DataSet
             da.Fill(ds)
 
@@ -326,10 +315,10 @@ Friend Class CDb
     Public Function SaveMessageResponse(ByVal lngMessageId As Long, ByVal lngTransactionId As Long, ByVal docParsedData As XmlDocument, ByVal strResponseDescription As String, ByVal bResponse() As Byte, ByVal strMessageError As String, ByVal strCertName As String, ByVal strCertMsg As String, ByVal strCertMsgType As String, ByRef strDbError As String) As Boolean
         ' Fills the columns left empty at insert time. Without a binary response, only the text
         ' columns are updated, through the SqlClient helper. With one, the statement gains
-        ' BinaryResponse=? and runs through OleDb so the bytes can go in as a parameter.
+        ' BinaryResponse=? and runs through its own command so the bytes can go in as a parameter.
         Dim sql As String
-        Dim cn As OleDb.OleDbConnection
-        Dim cmd As OleDb.OleDbCommand
+        Dim cn As SqlConnection
+        Dim cmd As SqlCommand
         Dim strOleDb As String
         Dim vData As Object
 
@@ -365,17 +354,14 @@ Friend Class CDb
         sql = sql & ",BinaryResponse=? WHERE MessageID=" & lngMessageId
 
         strOleDb = m_strConnString
-        If InStr(strOleDb, "Provider", CompareMethod.Text) = 0 Then
-            strOleDb = "Provider=SQLOLEDB;" & strOleDb
-        End If
 
         Try
 
-            cn = New OleDb.OleDbConnection(strOleDb)
+            cn = New SqlConnection(strOleDb)
             cn.Open()
-            cmd = New OleDb.OleDbCommand(sql, cn)
+            cmd = New SqlCommand(sql, cn)
 
-            cmd.Parameters.Add("@bResponse", OleDb.OleDbType.Binary)
+            cmd.Parameters.Add("@bResponse", SqlDbType.Binary)
             cmd.Parameters("@bResponse").Value = bResponse
             cmd.Parameters("@bResponse").Size = bResponse.Length
 

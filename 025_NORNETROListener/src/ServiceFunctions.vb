@@ -3577,7 +3577,7 @@ Friend Class ServiceFunctions
             Dim bCert() As Byte = objAuthCert.m_bCert
             g_mCertStatus.ReleaseMutex()
 
-            If Not (CCertFunctions.CheckCert(GetCertValidatorFile, objAuthCert.m_bCert, strCertName, strCertMsg, eCertStatus, strErrorMsg)) Then
+            If Not (CCertFunctions.CheckCertWithCorestreet(GetCertValidatorFile, objAuthCert.m_bCert, strCertName, strCertMsg, eCertStatus, strErrorMsg)) Then
                 strErrorMsg = "CheckCert failed for reader with IP '" & strIP & "' with the following error: " & strErrorMsg
 
                 'ST-293 Update NORNETROListener to write to VELOCITY db on cert check errors

@@ -1,7 +1,6 @@
 Imports System.Configuration
 Imports System.Data.SqlClient
 Imports System.Xml
-Imports System.Data.OleDb
 
 Public Class MyData
 
@@ -229,7 +228,7 @@ Public Class MyData
         Return False
     End Function
 
-    Public Shared Function ExecOleDbNonQuery(ByVal strSql As String, ByVal strConnKey As String, Optional ByRef conn As OleDbConnection = Nothing, Optional ByVal fCloseConnection As Boolean = True, Optional ByVal fConnKeyIsConnectionString As Boolean = False, Optional ByVal strAppRole As String = "", Optional ByVal strAppRolePassword As String = "") As Integer
+    Public Shared Function ExecOleDbNonQuery(ByVal strSql As String, ByVal strConnKey As String, Optional ByRef conn As SqlConnection = Nothing, Optional ByVal fCloseConnection As Boolean = True, Optional ByVal fConnKeyIsConnectionString As Boolean = False, Optional ByVal strAppRole As String = "", Optional ByVal strAppRolePassword As String = "") As Integer
         Dim intRowsAffected As Integer, strCn As String = ""
         If fConnKeyIsConnectionString = False Then
             ' An unknown key yields Nothing from ConnectionStrings, so ToString throws here.
@@ -238,7 +237,7 @@ Public Class MyData
             strCn = strConnKey
         End If
         If conn Is Nothing Then
-            conn = New OleDbConnection(strCn)
+            conn = New SqlConnection(strCn)
             Try
                 conn.Open()
             Catch ex As Exception
@@ -252,7 +251,7 @@ Public Class MyData
 
         If strAppRole <> "" Then
             Dim strSESS As String = "SELECT SESSION_USER AS SESS_USER"
-            Dim da As New OleDbDataAdapter(strSESS, conn)
+            Dim da As New SqlDataAdapter(strSESS, conn)
             Dim ds As New DataSet
             Dim SESS_USER As String = ""
             da.Fill(ds)
@@ -260,11 +259,11 @@ Public Class MyData
             ' sp_setAppRole switches the session's permissions for the rest of this connection. It
             ' must run before the main statement and on the same connection.
             Dim strSql1 As String = "sp_setAppRole " & SqlForString(strAppRole) & "," & SqlForString(strAppRolePassword)
-            Dim cmd1 As New OleDbCommand(strSql1, conn)
+            Dim cmd1 As New SqlCommand(strSql1, conn)
             cmd1.ExecuteNonQuery()
         End If
 
-        Dim cmd As New OleDbCommand(strSql, conn)
+        Dim cmd As New SqlCommand(strSql, conn)
         intRowsAffected = cmd.ExecuteNonQuery
         ' With fCloseConnection False the open connection stays in conn for the caller, and
         ' passing it back skips opening a new one.
@@ -275,7 +274,7 @@ Public Class MyData
     Public Shared Function GetOleDbDataSet(ByVal strSql As String, ByVal strConn As String, ByVal strAppRole As String, ByVal strAppRolePassword As String) As DataSet
 
         Dim ds As DataSet
-        Dim conn As New OleDbConnection(strConn)
+        Dim conn As New SqlConnection(strConn)
         Try
             conn.Open()
         Catch ex As Exception
@@ -288,18 +287,18 @@ Public Class MyData
         ' check the role name alone.
         If strAppRole <> "" And strAppRolePassword <> "" Then
             Dim strSql1 As String = "sp_setAppRole " & SqlForString(strAppRole) & "," & SqlForString(strAppRolePassword)
-            Dim cmd1 As New OleDbCommand(strSql1, conn)
+            Dim cmd1 As New SqlCommand(strSql1, conn)
             cmd1.ExecuteNonQuery()
         End If
 
-        Dim da As New OleDbDataAdapter(strSql, conn)
+        Dim da As New SqlDataAdapter(strSql, conn)
         ds = New DataSet()
         da.Fill(ds)
         conn.Close()
         Return ds
     End Function
-    Public Shared Function GetOleDbDataSet(ByVal strSQL As String, ByVal strConnKey As String, Optional ByRef conn As OleDbConnection = Nothing, Optional ByVal fCloseConnection As Boolean = True, Optional ByVal fConnKeyIsConnectionString As Boolean = False, Optional ByVal strAppRole As String = "", Optional ByVal strAppRolePassword As String = "", Optional ByVal fOpenOnSeparateThread As Boolean = False) As DataSet
-        Dim da As OleDbDataAdapter
+    Public Shared Function GetOleDbDataSet(ByVal strSQL As String, ByVal strConnKey As String, Optional ByRef conn As SqlConnection = Nothing, Optional ByVal fCloseConnection As Boolean = True, Optional ByVal fConnKeyIsConnectionString As Boolean = False, Optional ByVal strAppRole As String = "", Optional ByVal strAppRolePassword As String = "", Optional ByVal fOpenOnSeparateThread As Boolean = False) As DataSet
+        Dim da As SqlDataAdapter
         Dim ds As DataSet
         Dim strCn As String
         If fConnKeyIsConnectionString = False Then
@@ -308,7 +307,7 @@ Public Class MyData
             strCn = strConnKey
         End If
         If conn Is Nothing Then
-            conn = New OleDbConnection(strCn)
+            conn = New SqlConnection(strCn)
             ' Opening on a second thread lets a hung open be abandoned. The parent polls every 300
             ' ms and gives up after about 20 seconds.
             If fOpenOnSeparateThread = True Then
@@ -372,10 +371,10 @@ Public Class MyData
         End If
         If strAppRole <> "" Then
             Dim strSql1 As String = "sp_setAppRole " & SqlForString(strAppRole) & "," & SqlForString(strAppRolePassword)
-            Dim cmd1 As New OleDbCommand(strSql1, conn)
+            Dim cmd1 As New SqlCommand(strSql1, conn)
             cmd1.ExecuteNonQuery()
         End If
-        da = New OleDbDataAdapter(strSQL, conn)
+        da = New SqlDataAdapter(strSQL, conn)
         ds = New DataSet()
         da.Fill(ds)
 
@@ -386,18 +385,18 @@ Public Class MyData
     Private Shared Sub OpenConnectionInChildThread(ByVal objCollection As Object)
         Dim colParam As Collection
         Dim strCn As Object
-        Dim ocConn As OleDbConnection
+        Dim ocConn As SqlConnection
 
         colParam = CType(objCollection, Collection)
         With colParam
 
             strCn = .Item(1)
-            ocConn = CType(.Item(2), OleDbConnection)
+            ocConn = CType(.Item(2), SqlConnection)
 
         End With
         ' A new connection is built only when Item(2) is Nothing. GetOleDbDataSet always passes
         ' its conn, so that object is the one opened.
-        If ocConn Is Nothing Then ocConn = New OleDbConnection(CStr(strCn))
+        If ocConn Is Nothing Then ocConn = New SqlConnection(CStr(strCn))
         Try
             ocConn.Open()
         Catch ex As Exception

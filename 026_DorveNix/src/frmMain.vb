@@ -300,6 +300,26 @@ Public Class frmMain
         c.Value = dt
         On Error GoTo 0
     End Sub
+    ''' <summary>
+    ''' Reads the NORNETROListener connection string (nornetroListenerConfig/connString/@value) from the
+    ''' service's config.xml next to this program, or from the config file the user picks.
+    ''' </summary>
+    Private Sub LoadConfig()
+        Dim strFile As String = MyFunctions.AppPath() & "config.xml"
+        Dim fOkClicked As Boolean = True
+        If Dir(strFile) = "" Then ShowOpenConfigFileDialog(strFile, fOkClicked)
+        If Not fOkClicked Then Exit Sub
+
+        Dim doc As New Xml.XmlDocument
+        Try
+            doc.Load(strFile)
+        Catch ex As Exception
+            MyFunctions.ShowError("Error loading config file '" & strFile & "': " & ex.Message, "Config Error", Nothing)
+            Exit Sub
+        End Try
+        Dim nd As Xml.XmlNode = doc.SelectSingleNode("config/nornetroListenerConfig/connString")
+        If Not nd Is Nothing Then MyXmlFunctions.GetAttributeValue(nd, "value", m_strConn)
+    End Sub
     Private Sub ShowOpenConfigFileDialog(ByRef strFile As String, ByRef fOkClicked As Boolean)
 
         'show the dialog box
