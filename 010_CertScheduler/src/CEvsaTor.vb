@@ -1,7 +1,5 @@
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Security.Cryptography
-Imports VelCrypt
-Imports VelDB
 
 Friend Class CEvsaTor
 

@@ -48,6 +48,22 @@ Module MyGlobals
         caDoNothing  ' TEMPORARY
         caEnable  ' TEMPORARY
         caUnsuspend
+        caSuspendAndEnable = caUnsuspend
+    End Enum
+
+    ''' <summary>
+    ''' The indent level passed to Log.
+    ''' </summary>
+    Public Enum enLogIndent
+        None
+        Increase
+    End Enum
+
+    ''' <summary>
+    ''' FICAMValidationConfigurationLog.Type; the scheduler's runs are read back with Type 2.
+    ''' </summary>
+    Public Enum enValidationType
+        PCVValidation = 2
     End Enum
 
     Public g_mInitInfo As Mutex
@@ -591,8 +607,9 @@ Module MyGlobals
 
     Public Function GetCertValidatorFile() As String
         ' The parts are joined by plain concatenation, so g_strCertValidatorAssemblyPath must be
-        ' empty or end with a backslash. The same holds for PIVCheckAPI.NET.dll below.
-        Return g_strCertValidatorAssemblyPath & CERT_VALIDATOR_DLL
+        ' empty or end with a backslash. The same holds for PIVCheckAPI.NET.dll below. The
+        ' backslashes are turned into this system's separator, as Assembly.LoadFile needs a rooted path.
+        Return Replace(g_strCertValidatorAssemblyPath & CERT_VALIDATOR_DLL, "\", IO.Path.DirectorySeparatorChar)
     End Function
 
     Public Function GetEvsatorVersionInfo(ByRef strVersionInfo As String, _

@@ -177,10 +177,7 @@ Module ServiceFunctions
 
             ' Trusted_Connection signs in to SQL Server as the Windows account the service runs
             ' under. The app role name and password are passed to CDb separately.
-            m_strConnString = "Provider=SQLOLEDB;Server=" & strSqlServer & ";Database=" & strDatabase & ";Trusted_Connection=yes"
-            ' "OLE DB Services= -2" turns off OLE DB session pooling while keeping the other
-            ' provider services.
-            m_strConnString &= ";OLE DB Services= -2"
+            m_strConnString = "Server=" & strSqlServer & ";Database=" & strDatabase & ";Trusted_Connection=yes"
             m_strConnString &= ";Connect Timeout=15;Pooling=False"
             g_objDb = New CDb(m_strConnString, strAppRole, strAppRolePw, strDatabase, strSqlServer)
 

@@ -389,6 +389,8 @@ namespace SqlServerStandIn
             var sb = new StringBuilder();
             string limit = null;
             sql = Regex.Replace(sql, @"\bIDENT_CURRENT\s*\(\s*'\[?(\w+)\]?'\s*\)", "(SELECT max(rowid) FROM \"$1\")", RegexOptions.IgnoreCase);
+            // SESSION_USER is the app role once sp_setapprole has run, else dbo.
+            sql = Regex.Replace(sql, @"\bSESSION_USER\b", "'" + (AppRole ?? "dbo").Replace("'", "''") + "'", RegexOptions.IgnoreCase);
             sql = Regex.Replace(sql, @"\bOBJECT_ID\s*\(\s*N?'(?:\[?dbo\]?\.)?\[?(\w+)\]?'\s*\)", "(SELECT 1 FROM sqlite_master WHERE name = '$1' COLLATE NOCASE)", RegexOptions.IgnoreCase);
             sql = Regex.Replace(sql, @"\bmaster\.sys\.master_files\b", "(SELECT 'master' AS name, '" + dbs.FilePath("master").Replace("'", "''") + "' AS physical_name)", RegexOptions.IgnoreCase);
             sql = Regex.Replace(sql, @"\bsys\.databases\b", "(SELECT '" + string.Join("' AS name UNION ALL SELECT '", dbs.Names().Select(n => n.Replace("'", "''"))) + "' AS name)", RegexOptions.IgnoreCase);
