@@ -245,8 +245,8 @@ namespace DalbeTia.Common.Database
 							Thread.Sleep(1000);
 						}
 					}
-					else
-						dbConn = AddConnectionToPool(connectionString, appRole);
+					else if ((dbConn = AddConnectionToPool(connectionString, appRole)) != null)
+						dbConn.InUse = true;
 				}
 			}
 			while (dbConn == null);
