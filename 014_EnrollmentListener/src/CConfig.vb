@@ -1,7 +1,7 @@
 Option Explicit On
 Option Strict On
 
-Public Class CConfig
+Public Class CEnrollmentUIConfig
     Public Shared Function CreateEnrollmentUIConfigTable(ByVal strSqlServer As String, ByVal strDb As String, ByRef strError As String) As Boolean
         ' Cleared first so success never leaves a stale message.
         strError = "" ' initialize error value

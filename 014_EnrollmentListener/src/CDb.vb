@@ -1,5 +1,4 @@
 Imports VelocityCertCheck.CertCheck
-Imports System.Data.OleDb
 Imports VelocityCertCheck
 Imports Microsoft.Win32
 Imports System.Data.SqlClient
@@ -33,11 +32,10 @@ Class CDb
 
     Public Function GetConnString() As String
 
-        ' OLE DB Services=-2 turns on every OLE DB service except session pooling. Connections
-        ' from this string are therefore not reused, so the application role that SavePrimaryPhoto
-        ' sets with sp_setAppRole ends when the connection closes.
-        Dim strConnString = "Provider=SQLOLEDB;Server=" & Me.m_strSqlServerName & ";Database=" & Me.m_strDbName & ";Trusted_Connection=yes" &
-                   ";OLE DB Services= -2" & ";Connect Timeout=15;Pooling=False"
+        ' Pooling=False: connections from this string are not reused, so the application role
+        ' that SavePrimaryPhoto sets with sp_setAppRole ends when the connection closes.
+        Dim strConnString = "Server=" & Me.m_strSqlServerName & ";Database=" & Me.m_strDbName & ";Trusted_Connection=yes" &
+                   ";Connect Timeout=15;Pooling=False"
         Return strConnString
     End Function
 
@@ -276,15 +274,15 @@ Class CDb
             End If
         End If
 
-        Dim oleConn As OleDbConnection
+        Dim oleConn As SqlConnection
         Try
-            oleConn = New OleDbConnection(m_strConn)
+            oleConn = New SqlConnection(m_strConn)
             oleConn.Open()
-            Dim oleCmd As New OleDbCommand(strSql, oleConn)
+            Dim oleCmd As New SqlCommand(strSql, oleConn)
             ' OLE DB binds ? placeholders by position, so the parameter name is not matched
             ' against the SQL. This one parameter fills the single ? in each of the four
             ' statements above.
-            oleCmd.Parameters.Add("@Certificate", OleDbType.Binary)
+            oleCmd.Parameters.Add("@Certificate", SqlDbType.Binary)
             oleCmd.Parameters("@Certificate").Value = bAuthCert
             ' Size is set to the full byte count so the whole certificate is sent.
             oleCmd.Parameters("@Certificate").Size = bAuthCert.Length()
@@ -463,13 +461,13 @@ Class CDb
                 strSql = "UPDATE " & m_strDbName & "..PSGUserCredentialCertificates SET AuthCert=? WHERE HostUserId=" & CStr(lngUserId)
             End If
 
-            Dim oleConn As OleDbConnection
+            Dim oleConn As SqlConnection
             Try
-                oleConn = New OleDbConnection(m_strConn)
+                oleConn = New SqlConnection(m_strConn)
                 oleConn.Open()
-                Dim oleCmd As New OleDbCommand(strSql, oleConn)
+                Dim oleCmd As New SqlCommand(strSql, oleConn)
                 ' As above, the single ? is bound by position; the name is not used for matching.
-                oleCmd.Parameters.Add("@authCert", OleDbType.Binary)
+                oleCmd.Parameters.Add("@authCert", SqlDbType.Binary)
                 oleCmd.Parameters("@authCert").Value = bAuthCert
                 oleCmd.Parameters("@authCert").Size = bAuthCert.Length
                 oleCmd.ExecuteNonQuery()
@@ -500,10 +498,10 @@ Class CDb
 
         'create connection with new pooling setting
         Dim strConnString = GetConnString()
-        Dim conTST As New OleDbConnection(strConnString)
+        Dim conTST As New SqlConnection(strConnString)
 
         'first, set the velocity sp_setAppRole role that allows updates
-        Dim comTST As OleDbCommand
+        Dim comTST As SqlCommand
         Dim strSql As String
         Dim dtsAudits As DataSet
 
@@ -519,7 +517,7 @@ Class CDb
             ' The application role must be set first and on this same connection. Every later
             ' command in this method reuses conTST and so runs under that role.
             strEx = "sp_setAppRole " & SqlForString(Me.m_strAppRole) & "," & SqlForString(Me.m_strAppRolePassword)
-            Dim velocityComTST As New OleDbCommand(strEx, conTST)
+            Dim velocityComTST As New SqlCommand(strEx, conTST)
             velocityComTST.ExecuteNonQuery()
 
             'get current PhotoID
@@ -538,13 +536,13 @@ Class CDb
                     fNewUserImageSaved = True
                     'allocate a new UserImages record with the photo in it; then update users with a PhotoID to it.
                     strSql = "INSERT INTO " & m_strDbName & "..UserImages (Image) VALUES (?) SELECT @@IDENTITY AS NewUserImageID"
-                    comTST = New OleDbCommand(strSql, conTST)
-                    comTST.Parameters.Add("@image", OleDbType.Binary)
+                    comTST = New SqlCommand(strSql, conTST)
+                    comTST.Parameters.Add("@image", SqlDbType.Binary)
                     comTST.Parameters("@image").Value = bPhoto
                     ' A Nothing bPhoto throws here or at the UPDATE below, and the Catch turns
                     ' that into a False return with the error set.
                     comTST.Parameters("@image").Size = bPhoto.Length
-                    Dim adapter As New OleDbDataAdapter(comTST)
+                    Dim adapter As New SqlDataAdapter(comTST)
                     dtsAudits = New DataSet
                     adapter.Fill(dtsAudits)
                     If (GetFirstValue(dtsAudits, lngNewUserImageId) = False) Then
@@ -562,8 +560,8 @@ Class CDb
                     ' while the call returns False, so read them only after a True return.
                     fPrevPhotoOverwritten = True
                     lngPrevPhotoId = lngCurPhotoId
-                    comTST = New OleDbCommand(strSql, conTST)
-                    comTST.Parameters.Add("@image", OleDbType.Binary)
+                    comTST = New SqlCommand(strSql, conTST)
+                    comTST.Parameters.Add("@image", SqlDbType.Binary)
                     comTST.Parameters("@image").Value = bPhoto
                     comTST.Parameters("@image").Size = bPhoto.Length()
                     comTST.ExecuteNonQuery()
@@ -583,7 +581,7 @@ Class CDb
             'if we allocated a new photo image for the user, we now have to update his record.
             strSql = "UPDATE " & m_strDbName & "..Users SET PhotoID=" & lngNewUserImageId & " WHERE HostUserId=" & CStr(intUserId)
             Try
-                comTST = New OleDbCommand(strSql, conTST)
+                comTST = New SqlCommand(strSql, conTST)
                 comTST.ExecuteNonQuery()
             Catch e As Exception
                 strDbError = "Error updating user record's PhotoID: " & e.Message

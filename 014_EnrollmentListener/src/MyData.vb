@@ -1,6 +1,5 @@
 Imports System.Data.SqlClient
 Imports System.Runtime.InteropServices
-Imports System.Data.OleDb
 Imports System.Threading
 
 Class MyData
@@ -175,12 +174,12 @@ Class MyData
         Return False
     End Function
     Public Shared Function ExecOleDbNonQuery(ByVal strSql As String, ByVal strConnKey As String,
-    Optional ByRef conn As OleDbConnection = Nothing, Optional ByVal fCloseConnection As Boolean = True,
+    Optional ByRef conn As SqlConnection = Nothing, Optional ByVal fCloseConnection As Boolean = True,
     Optional ByVal fConnKeyIsConnectionString As Boolean = False, Optional ByVal strAppRole As String = "", Optional ByVal strAppRolePassword As String = "") As Integer
         Dim intRows As Integer
-        Dim cmd As OleDbCommand
+        Dim cmd As SqlCommand
         Dim strConn As String = ""
-        Dim da As OleDbDataAdapter
+        Dim da As SqlDataAdapter
         Dim ds As DataSet
         Dim strCurAppRole As String = ""
         Dim strSql2 As String
@@ -193,7 +192,7 @@ Class MyData
 
         'open the connection to the 1 DB
         If (conn Is Nothing) Then
-            conn = New OleDbConnection(strConn)
+            conn = New SqlConnection(strConn)
             Try
                 conn.Open()
             Catch ex As Exception
@@ -209,7 +208,7 @@ Class MyData
         If strAppRole <> "" Then
             'get the current app role
             strSql2 = "SELECT SESSION_USER AS SESS_USER"
-            da = New OleDbDataAdapter(strSql2, conn)
+            da = New SqlDataAdapter(strSql2, conn)
             ds = New DataSet
             da.Fill(ds)
 
@@ -218,21 +217,21 @@ Class MyData
             ' The application role stays in effect for the rest of this connection's session, so
             ' later commands on a reused conn run under it.
             strSql2 = "sp_setAppRole " & MyData.SqlForString(strAppRole) & "," & MyData.SqlForString(strAppRolePassword)
-            cmd = New OleDbCommand(strSql2, conn)
+            cmd = New SqlCommand(strSql2, conn)
             cmd.ExecuteNonQuery()
         End If
 
-        cmd = New OleDbCommand(strSql, conn)
+        cmd = New SqlCommand(strSql, conn)
         intRows = cmd.ExecuteNonQuery()
         If fCloseConnection Then
             conn.Close()
         End If
         Return intRows
     End Function
-    Public Shared Function GetOleDbDataSet(ByVal strSQL As String, ByVal strConnKey As String, Optional ByRef conn As OleDbConnection = Nothing, Optional ByVal fCloseConnection As Boolean = True, Optional ByVal fConnKeyIsConnectionString As Boolean = False, Optional ByVal strAppRole As String = "", Optional ByVal strAppRolePassword As String = "", Optional ByVal fOpenOnSeparateThread As Boolean = False) As DataSet
-        Dim da As OleDbDataAdapter
+    Public Shared Function GetOleDbDataSet(ByVal strSQL As String, ByVal strConnKey As String, Optional ByRef conn As SqlConnection = Nothing, Optional ByVal fCloseConnection As Boolean = True, Optional ByVal fConnKeyIsConnectionString As Boolean = False, Optional ByVal strAppRole As String = "", Optional ByVal strAppRolePassword As String = "", Optional ByVal fOpenOnSeparateThread As Boolean = False) As DataSet
+        Dim da As SqlDataAdapter
         Dim ds As DataSet
-        Dim cmd As OleDbCommand
+        Dim cmd As SqlCommand
         Dim strConn As String
         Dim thConn As Thread
         Dim dteStart As DateTime = Nothing
@@ -248,7 +247,7 @@ Class MyData
 
         'open the connection to the 1 DB
         If (conn Is Nothing) Then
-            conn = New OleDbConnection(strConn)
+            conn = New SqlConnection(strConn)
 
             If fOpenOnSeparateThread Then
                 'start a thread that opens the connection - keep waiting for up to 20 seconds
@@ -295,11 +294,11 @@ Class MyData
 
         If strAppRole <> "" Then
             strSql2 = "sp_setAppRole " & MyData.SqlForString(strAppRole) & "," & MyData.SqlForString(strAppRolePassword)
-            cmd = New OleDbCommand(strSql2, conn)
+            cmd = New SqlCommand(strSql2, conn)
             cmd.ExecuteNonQuery()
         End If
 
-        da = New OleDbDataAdapter(strSQL, conn)
+        da = New SqlDataAdapter(strSQL, conn)
         ds = New DataSet
         da.Fill(ds)
         If fCloseConnection Then
@@ -313,14 +312,14 @@ Class MyData
     ''' and password are non-blank, and the connection is always closed.
     ''' </summary>
     Public Shared Function GetOleDbDataSet(ByVal strSql As String, ByVal strConn As String, ByVal strAppRole As String, ByVal strAppRolePassword As String) As DataSet
-        Dim da As OleDbDataAdapter
+        Dim da As SqlDataAdapter
         Dim ds As DataSet
-        Dim cmd As OleDbCommand
+        Dim cmd As SqlCommand
         Dim strSql2 As String
 
         'open the connection to the 1 DB
-        Dim conn As OleDbConnection
-        conn = New OleDbConnection(strConn)
+        Dim conn As SqlConnection
+        conn = New SqlConnection(strConn)
         Try
             conn.Open()
         Catch ex As Exception
@@ -331,11 +330,11 @@ Class MyData
 
         If strAppRole <> "" And strAppRolePassword <> "" Then
             strSql2 = "sp_setAppRole " & MyData.SqlForString(strAppRole) & "," & MyData.SqlForString(strAppRolePassword)
-            cmd = New OleDbCommand(strSql2, conn)
+            cmd = New SqlCommand(strSql2, conn)
             cmd.ExecuteNonQuery()
         End If
 
-        da = New OleDbDataAdapter(strSql, conn)
+        da = New SqlDataAdapter(strSql, conn)
         ds = New DataSet
         da.Fill(ds)
         conn.Close()
@@ -345,7 +344,7 @@ Class MyData
     Private Shared Sub OpenConnectionInChildThread(ByVal objCollection As Object)
         Dim strConn As String
         Dim colParams As Collection
-        Dim conn As OleDbConnection	'reference to the global connection object
+        Dim conn As SqlConnection	'reference to the global connection object
 
         colParams = objCollection
         strConn = colParams(1)

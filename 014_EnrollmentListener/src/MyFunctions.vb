@@ -339,9 +339,9 @@ Friend Class MyFunctions
             Return ""
         End If
 
-        strPath = Replace(strPath, "/", "\") 'replace forward slash with backslash
-        ' "c:/temp" becomes "c:\temp\".
-        If Right(strPath, 1) <> "\" Then strPath = strPath & "\" 'add Backslash if not present
+        strPath = Replace(strPath, "/", Path.DirectorySeparatorChar) 'replace forward slash with the platform's separator
+        ' "c:/temp" becomes "c:\temp\" on Windows.
+        If Right(strPath, 1) <> Path.DirectorySeparatorChar Then strPath = strPath & Path.DirectorySeparatorChar 'add separator if not present
 
         Return strPath
     End Function
@@ -401,12 +401,12 @@ Friend Class MyFunctions
 
     Public Shared Function FilePathOnly(strPath As String) As String
         'Gets path only (no file prefix or extension) 
-        strPath = Replace(strPath, "/", "\")
+        strPath = Replace(strPath, "/", Path.DirectorySeparatorChar)
 
         'Now separate the path from the file name 
-        Dim lngPos As Integer = InStrRev(strPath, "\")
+        Dim lngPos As Integer = InStrRev(strPath, Path.DirectorySeparatorChar)
 
-        'Return part up to and including "\"
+        'Return part up to and including the separator
         Return Left(strPath, lngPos)
     End Function
 

@@ -558,11 +558,11 @@ Partial Friend Class ServiceFunctions
                     Case 4
                         eField = CConfig.enFascnFields.ffCredentialSeries
                     Case 5
-                        eField = CConfig.enFascnFields.ffIndividualCredentialIssue
+                        eField = CConfig.enFascnFields.ffCredentialCode
                     Case 6
-                        eField = CConfig.enFascnFields.ffPersonIdentifier
+                        eField = CConfig.enFascnFields.ffPersonId
                     Case 7
-                        eField = CConfig.enFascnFields.ffOrgencation
+                        eField = CConfig.enFascnFields.ffOrgCategory
                     Case 8
                         eField = CConfig.enFascnFields.ffCert1CN
                     Case 9

@@ -3,7 +3,6 @@ Imports System.Data.SqlClient
 Imports VelocityCertCheck
 Imports AlveZa
 Imports CertSdk
-Imports PamSdk
 
 Partial Friend Class ServiceFunctions
 
@@ -710,31 +709,31 @@ Partial Friend Class ServiceFunctions
             'Get the proper enum field and field name
             Select Case i
                 Case 1
-                    eField = CConfig.enFascnFields.Agency
+                    eField = CConfig.enFascnFields.ffAgencyCode
                     obj = objPerson.Agency
                 Case 2
-                    eField = CConfig.enFascnFields.SystemCode
+                    eField = CConfig.enFascnFields.ffSystemCode
                     obj = objPerson.SystemCode
                 Case 3
-                    eField = CConfig.enFascnFields.CredentialNo
+                    eField = CConfig.enFascnFields.ffCredentialNumber
                     obj = objPerson.CredentialNo
                 Case 4
-                    eField = CConfig.enFascnFields.CS
+                    eField = CConfig.enFascnFields.ffCredentialSeries
                     obj = objPerson.CS
                 Case 5
-                    eField = CConfig.enFascnFields.ICI
+                    eField = CConfig.enFascnFields.ffCredentialCode
                     obj = objPerson.ICI
                 Case 6
-                    eField = CConfig.enFascnFields.PI
+                    eField = CConfig.enFascnFields.ffPersonId
                     obj = objPerson.PI
                 Case 7
-                    eField = CConfig.enFascnFields.OC
+                    eField = CConfig.enFascnFields.ffOrgCategory
                     obj = objPerson.OC
                 Case 8
-                    eField = CConfig.enFascnFields.OI
+                    eField = CConfig.enFascnFields.ffOrgId
                     obj = objPerson.OI
                 Case 9
-                    eField = CConfig.enFascnFields.POA
+                    eField = CConfig.enFascnFields.ffPersonOrgAssoc
                     obj = objPerson.POA
             End Select
 

@@ -8,7 +8,6 @@ Imports System.Xml
 Imports System.Text
 Imports System.ServiceModel
 Imports CertSdk
-Imports PamSdk
 
 Partial Friend Class ServiceFunctions
 

@@ -20,7 +20,7 @@ Partial Friend Class ServiceFunctions
     Private m_docConfig As XmlDocument = Nothing
     Private m_arrMessageNumbers() As Long = Nothing
     Private m_htFascnUdfs As New Hashtable
-    Private m_objUuidUdf As CConfig.CUuidUDF = Nothing
+    Private m_objUuidUdf As AlveZa.CConfig.CUuidUDF = Nothing
     Private m_fCheckPivIAgencyCodeOnly As Boolean = False
 
     Private m_strConn As String = ""

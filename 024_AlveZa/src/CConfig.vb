@@ -21,6 +21,8 @@ Public Class CConfig
         ffOrgCategory
         ffOrgId
         ffPersonOrgAssoc
+        ffCert1CN
+        ffCert2CN
     End Enum
 
     Public Const UUID_UDF_FIELD As String = "uuid"

@@ -1,0 +1,12 @@
+namespace EnrollListener
+{
+	public enum CertificateStatus
+	{
+		csUndefined,
+		csValid,
+		csInvalid,
+		NotTaken,
+		Passed,
+		Failed
+	}
+}
