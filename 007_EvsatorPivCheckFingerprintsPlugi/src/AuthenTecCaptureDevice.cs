@@ -291,8 +291,7 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                     var imgData = new byte[img.Width * img.Height];
                     // The pixel bytes start right after the five 32-bit fields of AbsImage (5 * 4
                     // = 20 bytes), one byte per pixel, so a 256x360 image copies 92160 bytes.
-                    // ToInt32 limits this address arithmetic to 32-bit processes.
-                    Marshal.Copy(new IntPtr(pd.SampleImage.ToInt32() + sizeof(uint) * 5), imgData, 0, imgData.Length);
+                    Marshal.Copy(IntPtr.Add(pd.SampleImage, sizeof(uint) * 5), imgData, 0, imgData.Length);
 
                     var bmp = new Bitmap((int)img.Width, (int)img.Height, PixelFormat.Format8bppIndexed);
                     var palette = bmp.Palette;

@@ -9,6 +9,8 @@ namespace SecuGen.FDxSDKPro.Windows
         ERROR_INVALID_PARAM = 3,
         ERROR_FUNCTION_FAILED = 2,
         ERROR_INVALID_TEMPLATE_TYPE = 59,
+        ERROR_DEVICE_NOT_FOUND = 55,
+        ERROR_WRONG_IMAGE = 57,
     }
 
     public enum SGFPMTemplateFormat
@@ -17,7 +19,7 @@ namespace SecuGen.FDxSDKPro.Windows
         ANSI378 = 0x0100,
     }
 
-    public class SGFingerPrintManager
+    public partial class SGFingerPrintManager
     {
         private const int MaxTemplateSize = 400 + 6 * 255;
 
