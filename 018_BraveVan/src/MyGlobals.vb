@@ -44,7 +44,7 @@ Public Module MyGlobals
   ' IT IS ASSUMED THAT ThIS FLAG WILL BE SET/UNSET ONCE EARLY ON IN CODE AND AFTERWARDS IN
   ' READ ONLY MODE ONLY.
   ' IN OTHER WORDS, DO NOT CHANGE ITS VALUE IN A SEPARATE THREAD OF EXECUTION.
-  Public g_eCCServerMode As VelConfig.CConfig.enCCServerMode = VelConfig.CConfig.enCCServerMode.cmNOTSET
+  Public g_eCCServerMode As VelConfig.CConfig.enCCServerMode = VelConfig.CConfig.enCCServerMode.smDEFAULT
   ' --------------------------------------------------------------------------------------------
 
   Public g_mInitInfo As Mutex
@@ -168,8 +168,9 @@ Public Module MyGlobals
 
   Public Function GetCertValidatorFile() As String
     ' The path is joined directly to the file name, so it must end in a backslash. An empty path
-    ' gives the bare "CertValidator.dll".
-    Return g_strCertValidatorAssemblyPath & CERT_VALIDATOR_DLL
+    ' gives the bare "CertValidator.dll". The path keeps the system's separator: Assembly.LoadFile
+    ' takes no backslashes under Mono.
+    Return Replace(g_strCertValidatorAssemblyPath & CERT_VALIDATOR_DLL, "\", System.IO.Path.DirectorySeparatorChar)
   End Function
 
 

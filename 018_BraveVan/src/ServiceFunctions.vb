@@ -145,7 +145,7 @@ Friend Class ServiceFunctions
 
         ' Get this app's config data
         ' Are we gonna run off of xml config files or database config tables?
-        If (g_eCCServerMode = VelConfig.CConfig.enCCServerMode.cmVELOCITY) Then
+        If (g_eCCServerMode = VelConfig.CConfig.enCCServerMode.smVelocity) Then
             ' *************************************************************************************************************
             ' Running from VELOCITY database
 
@@ -1629,7 +1629,7 @@ Friend Class ServiceFunctions
         g_mCertStatus.WaitOne()
         Dim bCert() As Byte = objCheckCert.m_bCert
         g_mCertStatus.ReleaseMutex()
-        If (Not CCertFunctions.CheckCert(GetCertValidatorFile(), objCheckCert.m_bCert, strCertName, strCertMsg, eStatus, strError)) Then
+        If (Not CCertFunctions.CheckCertWithCorestreet(GetCertValidatorFile(), objCheckCert.m_bCert, strCertName, strCertMsg, eStatus, strError)) Then
             strError = "CheckCert failed for reader with ID '" & strReaderId & "' with the following error: " & strError
             Dim strTemp2 As String
             strTemp2 = ""
