@@ -26,8 +26,8 @@ Class CDb
         Dim strConn As String
         ' Pooling is switched off in both forms, so a connection that has activated the
         ' application role is never reused by later work.
-        strConn = "Provider=SQLOLEDB;Server=" & m_strSqlServerName & ";Database=" & m_strDbName & _
-            ";Trusted_Connection=yes" & ";OLE DB Services= -2" & ";Connect Timeout=15;Pooling=False"
+        strConn = "Server=" & m_strSqlServerName & ";Database=" & m_strDbName & _
+            ";Trusted_Connection=yes" & ";Connect Timeout=15;Pooling=False"
         Return strConn
     End Function
 
@@ -76,7 +76,7 @@ Class CDb
         If (fUseTrustedConnection) Then
 
             Try
-                MyData.ExecNonQuery(strSql, strListenerConnString, Nothing, True)
+                MyData.ExecOleDbNonQuery(strSql, strListenerConnString, Nothing, True, True)
 
             Catch ex As Exception
                 strDbError = "ExecNonQuery Exception: " & ex.Message

@@ -15,4 +15,14 @@ Module MainModule
     Public servername As String
     Public First_time As Boolean
     Public helppage As String
+
+    Public Const strEMPTY As String = ""
+    Public Const ERROR_SUCCESS As Integer = 0
+
+    ''' <summary>Removes the named attribute from nd, if it has one.</summary>
+    Public Sub RemoveAttribute(ByVal nd As System.Xml.XmlNode, ByVal strName As String)
+        If nd IsNot Nothing AndAlso nd.Attributes IsNot Nothing AndAlso nd.Attributes(strName) IsNot Nothing Then
+            nd.Attributes.Remove(nd.Attributes(strName))
+        End If
+    End Sub
 End Module

@@ -250,23 +250,23 @@ Public Class frmConfigEnrollmentListener
                         ' to the same field, the later one overwrites the earlier.
                         If LoadFascnUdfNode(ndUdf, udfType, lngUdf) Then
                             Select Case udfType
-                                Case enFascnFields.Agency 'cmbAgencyCode "Agency Code;
+                                Case enFascnFields.ffAgencyCode 'cmbAgencyCode "Agency Code;
                                     SetUdfValue(cmbAgencyCode, lngUdf)
-                                Case enFascnFields.CredentialCode 'cmbCredentialCode "Credential Code;
+                                Case enFascnFields.ffCredentialCode 'cmbCredentialCode "Credential Code;
                                     SetUdfValue(cmbCredentialCode, lngUdf)
-                                Case enFascnFields.CredentialNumber 'cmbCredentialNumber "Credential Number;
+                                Case enFascnFields.ffCredentialNumber 'cmbCredentialNumber "Credential Number;
                                     SetUdfValue(cmbCredentialNumber, lngUdf)
-                                Case enFascnFields.CredentialSeries 'cmbCredentialSeries "Credential Series;
+                                Case enFascnFields.ffCredentialSeries 'cmbCredentialSeries "Credential Series;
                                     SetUdfValue(cmbCredentialSeries, lngUdf)
-                                Case enFascnFields.OrgCategory 'cmbOrgCategory "Organizational Category;
+                                Case enFascnFields.ffOrgCategory 'cmbOrgCategory "Organizational Category;
                                     SetUdfValue(cmbOrgCategory, lngUdf)
-                                Case enFascnFields.OrgIdentifier 'cmbOrgId "Organizational Identifier";
+                                Case enFascnFields.ffOrgId 'cmbOrgId "Organizational Identifier";
                                     SetUdfValue(cmbOrgId, lngUdf)
-                                Case enFascnFields.PersonId 'cmbPersonId Person ID;
+                                Case enFascnFields.ffPersonId 'cmbPersonId Person ID;
                                     SetUdfValue(cmbPersonId, lngUdf)
-                                Case enFascnFields.PersonOrgAssociation 'cmbPersonOrgAssoc "Person/Organization Association);
+                                Case enFascnFields.ffPersonOrgAssoc 'cmbPersonOrgAssoc "Person/Organization Association);
                                     SetUdfValue(cmbPersonOrgAssoc, lngUdf)
-                                Case enFascnFields.SystemCode 'cmbSystemCode "System Code;
+                                Case enFascnFields.ffSystemCode 'cmbSystemCode "System Code;
                                     SetUdfValue(cmbSystemCode, lngUdf)
                             End Select
                         End If
@@ -689,31 +689,31 @@ Public Class frmConfigEnrollmentListener
             Dim udfCtl As NumericUpDown = Nothing
             Select Case i
                 Case 1 'cmbAgencyCode "Agency Code;
-                    udfType = enFascnFields.Agency
+                    udfType = enFascnFields.ffAgencyCode
                     udfCtl = cmbAgencyCode
                 Case 2 'cmbCredentialCode "Credential Code;
-                    udfType = enFascnFields.CredentialCode
+                    udfType = enFascnFields.ffCredentialCode
                     udfCtl = cmbCredentialCode
                 Case 3 'cmbCredentialNumber "Credential Number;
-                    udfType = enFascnFields.CredentialNumber
+                    udfType = enFascnFields.ffCredentialNumber
                     udfCtl = cmbCredentialNumber
                 Case 4 'cmbCredentialSeries "Credential Series;
-                    udfType = enFascnFields.CredentialSeries
+                    udfType = enFascnFields.ffCredentialSeries
                     udfCtl = cmbCredentialSeries
                 Case 5 'cmbOrgCategory "Organizational Category;
-                    udfType = enFascnFields.OrgCategory
+                    udfType = enFascnFields.ffOrgCategory
                     udfCtl = cmbOrgCategory
                 Case 6 'cmbOrgId "Organizational Identifier";
-                    udfType = enFascnFields.OrgIdentifier
+                    udfType = enFascnFields.ffOrgId
                     udfCtl = cmbOrgId
                 Case 7 'cmbPersonId Person ID;
-                    udfType = enFascnFields.PersonId
+                    udfType = enFascnFields.ffPersonId
                     udfCtl = cmbPersonId
                 Case 8 'cmbPersonOrgAssoc "Person/Organization Association);
-                    udfType = enFascnFields.PersonOrgAssociation
+                    udfType = enFascnFields.ffPersonOrgAssoc
                     udfCtl = cmbPersonOrgAssoc
                 Case 9 'cmbSystemCode "System Code;
-                    udfType = enFascnFields.SystemCode
+                    udfType = enFascnFields.ffSystemCode
                     udfCtl = cmbSystemCode
             End Select
 

@@ -243,23 +243,23 @@ Public Class frmConfigUnattendedEnrollment
                         Dim lng As Long
                         If AlveZa.CConfig.LoadFascnUdfNode(nodeFascn, enField, lng) Then
                             Select Case enField
-                                Case AlveZa.CConfig.enFascnFields.AGENCY_CODE
+                                Case AlveZa.CConfig.enFascnFields.ffAgencyCode
                                     SetUdfValue(cmbAgencyCode, lng)
-                                Case AlveZa.CConfig.enFascnFields.CREDENTIAL_CODE
+                                Case AlveZa.CConfig.enFascnFields.ffCredentialCode
                                     SetUdfValue(cmbCredentialCode, lng)
-                                Case AlveZa.CConfig.enFascnFields.CREDENTIAL_NUMBER
+                                Case AlveZa.CConfig.enFascnFields.ffCredentialNumber
                                     SetUdfValue(cmbCredentialNumber, lng)
-                                Case AlveZa.CConfig.enFascnFields.CREDENTIAL_SERIES
+                                Case AlveZa.CConfig.enFascnFields.ffCredentialSeries
                                     SetUdfValue(cmbCredentialSeries, lng)
-                                Case AlveZa.CConfig.enFascnFields.ORG_CATEGORY
+                                Case AlveZa.CConfig.enFascnFields.ffOrgCategory
                                     SetUdfValue(cmbOrgCategory, lng)
-                                Case AlveZa.CConfig.enFascnFields.ORG_ID
+                                Case AlveZa.CConfig.enFascnFields.ffOrgId
                                     SetUdfValue(cmbOrgId, lng)
-                                Case AlveZa.CConfig.enFascnFields.PERSON_ID
+                                Case AlveZa.CConfig.enFascnFields.ffPersonId
                                     SetUdfValue(cmbPersonId, lng)
-                                Case AlveZa.CConfig.enFascnFields.PERSON_ORG_ASSOC
+                                Case AlveZa.CConfig.enFascnFields.ffPersonOrgAssoc
                                     SetUdfValue(cmbPersonOrgAssoc, lng)
-                                Case AlveZa.CConfig.enFascnFields.SYSTEM_CODE
+                                Case AlveZa.CConfig.enFascnFields.ffSystemCode
                                     SetUdfValue(cmbSystemCode, lng)
                             End Select
                         End If
@@ -513,31 +513,31 @@ Public Class frmConfigUnattendedEnrollment
             Dim strFascn As String = ""
             Select Case i
                 Case 1
-                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.AGENCY_CODE)
+                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.ffAgencyCode)
                     cmb = cmbAgencyCode
                 Case 2
-                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.CREDENTIAL_CODE)
+                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.ffCredentialCode)
                     cmb = cmbCredentialCode
                 Case 3
-                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.CREDENTIAL_NUMBER)
+                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.ffCredentialNumber)
                     cmb = cmbCredentialNumber
                 Case 4
-                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.CREDENTIAL_SERIES)
+                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.ffCredentialSeries)
                     cmb = cmbCredentialSeries
                 Case 5
-                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.ORG_CATEGORY)
+                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.ffOrgCategory)
                     cmb = cmbOrgCategory
                 Case 6
-                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.ORG_ID)
+                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.ffOrgId)
                     cmb = cmbOrgId
                 Case 7
-                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.PERSON_ID)
+                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.ffPersonId)
                     cmb = cmbPersonId
                 Case 8
-                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.PERSON_ORG_ASSOC)
+                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.ffPersonOrgAssoc)
                     cmb = cmbPersonOrgAssoc
                 Case 9
-                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.SYSTEM_CODE)
+                    strFascn = AlveZa.CConfig.CFascnUDF.GetConfigXmlFieldName(AlveZa.CConfig.enFascnFields.ffSystemCode)
                     cmb = cmbSystemCode
             End Select
             ' A field whose GetConfigXmlFieldName is empty gets no element.

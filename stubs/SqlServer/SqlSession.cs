@@ -37,6 +37,18 @@ namespace SqlServerStandIn
         }
 
         public string FilePath(string name) { return Path.Combine(dataDir, name + ".db"); }
+        public string BackupDir { get { return Path.Combine(dataDir, "backup") + Path.DirectorySeparatorChar; } }
+
+        /// <summary>Closes a database's file, so that it can be replaced or removed.</summary>
+        public void Close(string name)
+        {
+            SqliteConnection conn;
+            if (!open.TryGetValue(name, out conn)) return;
+            open.Remove(name);
+            attached.Remove(conn);
+            conn.Dispose();
+            SqliteConnection.ClearAllPools();
+        }
         string SchemaPath(string name) { return Path.Combine(schemaDir, name + ".sql"); }
 
         public IEnumerable<string> Names()
@@ -96,6 +108,7 @@ namespace SqlServerStandIn
         readonly Databases dbs;
         public string Database;
         public string AppRole;
+        public string Login;
         string loginDb;
         long? lastIdentity;
 
@@ -198,7 +211,8 @@ namespace SqlServerStandIn
 
         void Statement(string stmt, Dictionary<string, object> prms, List<object> positional, List<StatementResult> results)
         {
-            string s = stmt.Trim();
+            // comment lines before a statement are dropped
+            string s = Regex.Replace(stmt, @"^\s*(--[^\n]*(\n|$)\s*)*", "").Trim();
             var first = Regex.Match(s, @"^[\w@]+").Value.ToUpperInvariant();
             switch (first)
             {
@@ -219,6 +233,7 @@ namespace SqlServerStandIn
                         return;
                     }
             }
+            if (BackupOrRestore(s, prms, results)) return;
             var createDb = Regex.Match(s, @"^CREATE\s+DATABASE\s+\[?(\w+)\]?", RegexOptions.IgnoreCase);
             if (createDb.Success)
             {
@@ -251,6 +266,72 @@ namespace SqlServerStandIn
                     lastIdentity = Convert.ToInt64(cmd.ExecuteScalar());
                 }
             }
+        }
+
+        /// <summary>
+        /// BACKUP DATABASE copies the database's file to the disk file, RESTORE VERIFYONLY checks that
+        /// a backup file is a sound database, RESTORE DATABASE ... WITH REPLACE puts it back, and
+        /// DROP DATABASE removes the file (ALTER DATABASE options are taken as they come).
+        /// </summary>
+        bool BackupOrRestore(string s, Dictionary<string, object> prms, List<StatementResult> results)
+        {
+            // a database name or disk file may be written out or be a parameter
+            s = Regex.Replace(s, @"@\w+", p => prms.ContainsKey(p.Value) ? "N'" + Convert.ToString(prms[p.Value]).Replace("'", "''") + "'" : p.Value);
+            s = Regex.Replace(s, @"^(\w+\s+DATABASE\s+)N'(\w+)'", "$1[$2]", RegexOptions.IgnoreCase);
+            var m = Regex.Match(s, @"^BACKUP\s+DATABASE\s+\[?(\w+)\]?\s+TO\s+DISK\s*=\s*N?'((?:[^']|'')*)'", RegexOptions.IgnoreCase);
+            if (m.Success)
+            {
+                string file = m.Groups[2].Value.Replace("''", "'");
+                var conn = dbs.Get(m.Groups[1].Value);
+                if (conn == null) { results.Add(new StatementResult { Error = "Database '" + m.Groups[1].Value + "' does not exist." }); return true; }
+                Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(file)));
+                if (File.Exists(file)) File.Delete(file);
+                using (var cmd = conn.CreateCommand())
+                {
+                    cmd.CommandText = "VACUUM INTO @file";
+                    cmd.Parameters.Add(new SqliteParameter("@file", file));
+                    cmd.ExecuteNonQuery();
+                }
+                return true;
+            }
+            m = Regex.Match(s, @"^RESTORE\s+(VERIFYONLY|DATABASE\s+\[?(\w+)\]?)\s+FROM\s+DISK\s*=\s*N?'((?:[^']|'')*)'", RegexOptions.IgnoreCase);
+            if (m.Success)
+            {
+                string file = m.Groups[3].Value.Replace("''", "'");
+                string check = null;
+                try
+                {
+                    using (var backup = new SqliteConnection("Data Source=" + file + ";Version=3;FailIfMissing=True;Read Only=True;"))
+                    {
+                        backup.Open();
+                        using (var cmd = backup.CreateCommand())
+                        {
+                            cmd.CommandText = "PRAGMA integrity_check";
+                            check = Convert.ToString(cmd.ExecuteScalar());
+                        }
+                    }
+                }
+                catch (SqliteException ex) { check = ex.Message; }
+                if (check != "ok")
+                {
+                    results.Add(new StatementResult { Error = "The media family on device '" + file + "' is incorrectly formed: " + check });
+                    return true;
+                }
+                if (m.Groups[2].Success)
+                {
+                    dbs.Close(m.Groups[2].Value);
+                    File.Copy(file, dbs.FilePath(m.Groups[2].Value), true);
+                }
+                return true;
+            }
+            m = Regex.Match(s, @"^DROP\s+DATABASE\s+\[?(\w+)\]?", RegexOptions.IgnoreCase);
+            if (m.Success)
+            {
+                dbs.Close(m.Groups[1].Value);
+                File.Delete(dbs.FilePath(m.Groups[1].Value));
+                return true;
+            }
+            return Regex.IsMatch(s, @"^ALTER\s+DATABASE\b", RegexOptions.IgnoreCase);
         }
 
         /// <summary>Where the statement that an IF governs begins: the first statement keyword outside parentheses.</summary>
@@ -322,7 +403,7 @@ namespace SqlServerStandIn
         // ---- splitting and rewriting ----
 
         static readonly HashSet<string> StatementWords = new HashSet<string>(StringComparer.OrdinalIgnoreCase)
-            { "SELECT", "INSERT", "UPDATE", "DELETE", "SET", "USE", "DECLARE", "EXEC", "EXECUTE", "IF", "CREATE", "ALTER", "DROP", "GO", "PRINT" };
+            { "SELECT", "INSERT", "UPDATE", "DELETE", "SET", "USE", "DECLARE", "EXEC", "EXECUTE", "IF", "CREATE", "ALTER", "DROP", "GO", "PRINT", "BACKUP", "RESTORE" };
 
         /// <summary>Splits a batch into statements at ';', GO and at a statement keyword that begins a new statement.</summary>
         public static List<string> Split(string sql)
@@ -389,6 +470,12 @@ namespace SqlServerStandIn
             var sb = new StringBuilder();
             string limit = null;
             sql = Regex.Replace(sql, @"\bIDENT_CURRENT\s*\(\s*'\[?(\w+)\]?'\s*\)", "(SELECT max(rowid) FROM \"$1\")", RegexOptions.IgnoreCase);
+            // The server's own properties: its backup folder and the version its login answer gives.
+            sql = Regex.Replace(sql, @"\bSERVERPROPERTY\s*\(\s*N?'InstanceDefaultBackupPath'\s*\)", "'" + dbs.BackupDir.Replace("'", "''") + "'", RegexOptions.IgnoreCase);
+            sql = Regex.Replace(sql, @"\bSERVERPROPERTY\s*\(\s*N?'ProductVersion'\s*\)", "'11.0.3000.0'", RegexOptions.IgnoreCase);
+            // Every login is taken as it comes, with all rights: it is a member of every server role.
+            sql = Regex.Replace(sql, @"\bIS_SRVROLEMEMBER\s*\([^)]*\)", "1", RegexOptions.IgnoreCase);
+            sql = Regex.Replace(sql, @"\bSUSER_SNAME\s*\(\s*\)", "'" + (Login ?? "dbo").Replace("'", "''") + "'", RegexOptions.IgnoreCase);
             // SESSION_USER is the app role once sp_setapprole has run, else dbo.
             sql = Regex.Replace(sql, @"\bSESSION_USER\b", "'" + (AppRole ?? "dbo").Replace("'", "''") + "'", RegexOptions.IgnoreCase);
             sql = Regex.Replace(sql, @"\bOBJECT_ID\s*\(\s*N?'(?:\[?dbo\]?\.)?\[?(\w+)\]?'\s*\)", "(SELECT 1 FROM sqlite_master WHERE name = '$1' COLLATE NOCASE)", RegexOptions.IgnoreCase);

@@ -173,6 +173,8 @@ namespace SqlServerStandIn
             tds72 = tdsVersion >= 0x72000000;
             packetSize = Math.Max(512, Math.Min(32767, BitConverter.ToInt32(m, 8)));
             string db = LoginString(m, 68);
+            Sql.Login = LoginString(m, 40);
+            if (Sql.Login == "") Sql.Login = null;
             int sspiOff = BitConverter.ToUInt16(m, 78), sspiLen = BitConverter.ToUInt16(m, 80);
             if ((m[25] & 0x80) != 0 && sspiLen > 0)
             {

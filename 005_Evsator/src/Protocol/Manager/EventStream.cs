@@ -26,7 +26,8 @@ namespace Evsator.Protocol.Manager
         {
             int read = _inner.Read(buffer, offset, count);
             _received += read;
-            if (_progress != null)
+            // The length prefix is read before TotalLength is known; nothing is reported until then.
+            if (_progress != null && TotalLength > 0)
                 _progress(false, TotalLength, _received);
             return read;
         }

@@ -1,0 +1,149 @@
+Imports System.IO
+Imports CCServerConfig
+Imports D = CCServerConfig.Tests.FormDriverTests
+
+''' <summary>The jobs of the config program, driven through its forms under Xvfb.</summary>
+Public Class ConfigFormsTests
+
+    <Fact>
+    Public Sub SelectTab_TurnsComponentsOnAndOff_InConfigXml()
+        D.WriteConfig(Sub(doc) doc.SelectSingleNode("config/braveVan").InnerText = "true")
+        Using frm As New frmConfig
+            frm.Show()
+            Assert.True(D.Find(Of CheckBox)(frm, "chkBraveVan").Checked)
+            Assert.False(D.Find(Of CheckBox)(frm, "chkCertScheduler").Checked)
+            D.Find(Of CheckBox)(frm, "chkNornetroListener").Checked = True
+            D.Find(Of CheckBox)(frm, "chkCertScheduler").Checked = True
+            D.Find(Of CheckBox)(frm, "chkBraveVan").Checked = False
+            D.Click(D.Find(Of Button)(frm, "btnOk"))
+        End Using
+        Dim root As XmlNode = D.ReadConfig().DocumentElement
+        Assert.Equal("True", root("nornetroListener").InnerText)
+        Assert.Equal("True", root("certScheduler").InnerText)
+        Assert.Equal("False", root("braveVan").InnerText)
+        Assert.Equal("False", root("alveZa").InnerText)
+        Assert.Equal("2001", root.SelectSingleNode("nornetroListenerConfig/port/@value").Value)
+    End Sub
+
+    <Fact>
+    Public Sub NornetroListenerDialog_SavesPortUrlReaderAndPassword_AndShowsThemAgain()
+        D.WriteConfig()
+        Using frm As New frmConfigNornetroListener
+            frm.Show()
+            Assert.Equal("2001", D.Find(Of TextBox)(frm, "txtPort").Text)
+            Assert.Equal("NORNETROListener", D.Find(Of TextBox)(frm, "txtNornetroDb").Text)
+            D.Answer(Of frmAddUrl)(Sub(dlg)
+                                       dlg.Controls.OfType(Of TextBox)().Single().Text = "http://127.0.0.1:8080/ocsp"
+                                       D.Click(dlg.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK"))
+                                   End Sub)
+            D.Click(D.Find(Of Button)(frm, "btnAddUrl"))
+            D.Answer(Of frmAddNornetro)(Sub(dlg)
+                                            D.Find(Of TextBox)(dlg, "txtIP").Text = "127.0.0.1"
+                                            D.Find(Of TextBox)(dlg, "txtPort").Text = "4001"
+                                            D.Find(Of TextBox)(dlg, "txtTimezone").Text = "-5"
+                                            D.Find(Of TextBox)(dlg, "txtXmlIP").Text = "127.0.0.1"
+                                            D.Find(Of TextBox)(dlg, "txtXmlPort").Text = "4002"
+                                            D.Click(D.Find(Of Button)(dlg, "btnOK"))
+                                        End Sub)
+            D.Click(D.Find(Of Button)(frm, "btnAddNornetro"))
+            D.Find(Of TextBox)(frm, "txtPort").Text = "2101"
+            D.Find(Of TextBox)(frm, "txtNornetroSqlServer").Text = "127.0.0.1,1433"
+            D.Find(Of TextBox)(frm, "txtAppRolePassword").Text = "s3cret"
+            D.Find(Of TextBox)(frm, "txtAppRolePassword2").Text = "s3cret"
+            D.Click(D.Find(Of Button)(frm, "btnOk"))
+        End Using
+
+        Dim root As XmlNode = D.ReadConfig().DocumentElement
+        Dim app As XmlNode = root("nornetroListenerConfig")
+        Assert.Equal("2101", app.SelectSingleNode("port/@value").Value)
+        Assert.Equal("Server=127.0.0.1,1433;Database=NORNETROListener;Trusted_Connection=yes", app.SelectSingleNode("connString/@value").Value)
+        Dim reader As XmlNode = app.SelectSingleNode("nornetroReader")
+        Assert.Equal({"127.0.0.1", "4001", "-5"}, {reader.Attributes("ip").Value, reader.Attributes("port").Value, reader.Attributes("timezoneOffset").Value})
+        Assert.Equal("4002", reader.SelectSingleNode("xmlServer/@port").Value)
+        Assert.Contains("http://127.0.0.1:8080/ocsp", root.SelectSingleNode("certCheckConfig/evsatorOcspUrls").InnerText)
+        Dim strStored As String = root.SelectSingleNode("velocityConfig/appRolePassword").InnerText
+        Assert.NotEqual("s3cret", strStored)
+        Assert.Equal("s3cret", D.Decrypt(strStored))
+
+        Using frm As New frmConfigNornetroListener
+            frm.Show()
+            Assert.Equal("2101", D.Find(Of TextBox)(frm, "txtPort").Text)
+            Assert.Equal(1, D.Find(Of ListBox)(frm, "lstNornetro").Items.Count)
+            Assert.Equal("s3cret", D.Find(Of TextBox)(frm, "txtAppRolePassword").Text)
+        End Using
+    End Sub
+
+    ''' <summary>Each component dialog keeps the app-role password encrypted in velocityConfig and shows it decrypted.</summary>
+    <Theory>
+    <InlineData(GetType(frmConfigBraveVan))>
+    <InlineData(GetType(frmConfigTouchSecureListener))>
+    <InlineData(GetType(frmConfigUnattendedEnrollment))>
+    <InlineData(GetType(frmConfigCertScheduler))>
+    <InlineData(GetType(frmConfigEnrollmentListener))>
+    Public Sub ComponentDialog_StoresAppRolePasswordEncrypted_AndReadsItBack(ByVal formType As Type)
+        D.WriteConfig()
+        Using frm As Form = DirectCast(Activator.CreateInstance(formType), Form)
+            frm.Show()
+            D.Find(Of TextBox)(frm, "txtAppRolePassword").Text = "pw-" & formType.Name
+            D.Find(Of TextBox)(frm, "txtAppRolePassword2").Text = "pw-" & formType.Name
+            D.Click(D.Find(Of Button)(frm, "btnOk"))
+        End Using
+        Dim strStored As String = D.ReadConfig().SelectSingleNode("config/velocityConfig/appRolePassword").InnerText
+        Assert.Equal("pw-" & formType.Name, D.Decrypt(strStored))
+        Using frm As Form = DirectCast(Activator.CreateInstance(formType), Form)
+            frm.Show()
+            Assert.Equal("pw-" & formType.Name, D.Find(Of TextBox)(frm, "txtAppRolePassword").Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddNornetroDialog_RefusesAnEmptyPort()
+        D.MessageTitles.Clear()
+        D.Answer(Of Form)(Sub(f) Return) ' starts the timer that closes the message box
+        Using dlg As New frmAddNornetro
+            dlg.Show()
+            D.Find(Of TextBox)(dlg, "txtIP").Text = "127.0.0.1"
+            D.Click(D.Find(Of Button)(dlg, "btnOK"))
+            Assert.Equal({"Invalid Data"}, D.MessageTitles)
+            Assert.NotEqual(DialogResult.OK, dlg.DialogResult)
+            Assert.Null(dlg.m_objReaderData)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DbButton_CreatesTheNornetroListenerDatabase_ThenSaysItExists()
+        Dim strDir As String = Path.Combine(Path.GetTempPath(), "CCServerConfigTests_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(strDir, "schema"))
+        File.WriteAllText(Path.Combine(strDir, "ntlm"), "DOMAIN:tester:secret" & vbLf)
+        Environment.SetEnvironmentVariable("NTLM_USER_FILE", Path.Combine(strDir, "ntlm"))
+        Dim server As New SqlServerStandIn.TdsServer(0, Path.Combine(strDir, "data"), Path.Combine(strDir, "schema"))
+        server.Start()
+        Try
+            Dim strServer As String = "127.0.0.1," & server.Port
+            D.WriteConfig(Sub(doc)
+                              doc.SelectSingleNode("config/velocityConfig/sqlServer").InnerText = strServer
+                              doc.SelectSingleNode("config/velocityConfig/appRole").InnerText = ""
+                              doc.SelectSingleNode("config/nornetroListenerConfig/disableNornetroDb/@value").Value = "false"
+                              doc.SelectSingleNode("config/nornetroListenerConfig/connString/@value").Value = "Server=" & strServer & ";Database=NORNETROListener;Trusted_Connection=yes"
+                          End Sub)
+            Dim statuses As New List(Of String)
+            Using frm As New frmConfig
+                frm.Show()
+                For i As Integer = 1 To 2
+                    D.Answer(Of frmDb)(Sub(dlg)
+                                           D.Click(D.Find(Of Button)(dlg, "btnInstall"))
+                                           statuses.Add(D.Find(Of TextBox)(dlg, "txtStatus").Text)
+                                           dlg.Close()
+                                       End Sub)
+                    D.Click(D.Find(Of Button)(frm, "btnDb"))
+                Next
+            End Using
+            Assert.StartsWith("The database 'NORNETROListener' was created", statuses(0))
+            Assert.True(statuses(0).Contains("Table Messages: present"), statuses(0))
+            Assert.StartsWith("The database 'NORNETROListener' already exists", statuses(1))
+            Assert.True(File.Exists(Path.Combine(strDir, "data", "NORNETROListener.db")))
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+End Class
