@@ -14,8 +14,9 @@ Friend Class CAsmFuncs
         End If
         Try
             ' LoadFile needs an absolute path; a relative one throws and is reported through
-            ' strError.
-            objAsm = [Assembly].LoadFile(strFile)
+            ' strError. Backslashes become this system's separator, so the rooted path is seen
+            ' as one under Mono too.
+            objAsm = [Assembly].LoadFile(Replace(strFile, "\", IO.Path.DirectorySeparatorChar))
         Catch ex As Exception
             strError = "Exception loading assembly file: '" & strFile & "': " & ex.Message
             Return False

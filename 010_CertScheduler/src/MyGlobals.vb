@@ -607,9 +607,8 @@ Module MyGlobals
 
     Public Function GetCertValidatorFile() As String
         ' The parts are joined by plain concatenation, so g_strCertValidatorAssemblyPath must be
-        ' empty or end with a backslash. The same holds for PIVCheckAPI.NET.dll below. The
-        ' backslashes are turned into this system's separator, as Assembly.LoadFile needs a rooted path.
-        Return Replace(g_strCertValidatorAssemblyPath & CERT_VALIDATOR_DLL, "\", IO.Path.DirectorySeparatorChar)
+        ' empty or end with a backslash. The same holds for PIVCheckAPI.NET.dll below.
+        Return g_strCertValidatorAssemblyPath & CERT_VALIDATOR_DLL
     End Function
 
     Public Function GetEvsatorVersionInfo(ByRef strVersionInfo As String, _

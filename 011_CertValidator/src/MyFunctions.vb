@@ -3,10 +3,11 @@ Imports System.Runtime.InteropServices
 
 Class MyFunctions
     ''' <summary>
-    ''' The result keeps its trailing backslash from FilePathOnly.
+    ''' The result ends with the platform's separator (a backslash on Windows), so that the assemblies
+    ''' loaded from it find their own dependencies beside them.
     ''' </summary>
     Public Shared Function AppPath() As String
-        Return FilePathOnly(Reflection.Assembly.GetExecutingAssembly().Location)
+        Return Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location) & Path.DirectorySeparatorChar
     End Function
 
     ''' <summary>

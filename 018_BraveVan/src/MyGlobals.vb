@@ -168,9 +168,8 @@ Public Module MyGlobals
 
   Public Function GetCertValidatorFile() As String
     ' The path is joined directly to the file name, so it must end in a backslash. An empty path
-    ' gives the bare "CertValidator.dll". The path keeps the system's separator: Assembly.LoadFile
-    ' takes no backslashes under Mono.
-    Return Replace(g_strCertValidatorAssemblyPath & CERT_VALIDATOR_DLL, "\", System.IO.Path.DirectorySeparatorChar)
+    ' gives the bare "CertValidator.dll".
+    Return g_strCertValidatorAssemblyPath & CERT_VALIDATOR_DLL
   End Function
 
 

@@ -6,7 +6,7 @@ using Org.BouncyCastle.X509;
 using Org.BouncyCastle.Crypto;
 using Org.BouncyCastle.Crypto.Parameters;
 using Evsator.Commons.SmartCards;
-using Evsator.Commons.SmartCards.GscisCoreCardServices;
+using static Evsator.Commons.SmartCards.GscisCoreCardServices;
 
 namespace Evsator.PIVCheckAPI
 {
@@ -31,16 +31,16 @@ namespace Evsator.PIVCheckAPI
 					// RSA key (CARD_AUTH_KEY_ALG_1_ID = 6) 
 					var pubKeySizeBits = ((RsaKeyParameters)x509Cert.GetPublicKey()).Modulus.BitLength;
 					algorithmID = pubKeySizeBits == 1024 ?
-						(byte)Algorithms.CARD_AUTH_KEY_ALG_1_ID :
-						(byte)Algorithms.CARD_AUTH_KEY_ALG_2_ID;
+						(byte)Algorithms.RSA1024 :
+						(byte)Algorithms.RSA2048;
 					break;
 				case "1.2.840.10045.2.1": // ECC
 					challengeSize = ((ECPublicKeyParameters)asymmetricKeyParameter).Q.Curve.FieldSize;
 					// ECC (CCM_AUTH_KEY_ALG_ECCP256_ID = 17, CCM_AUTH_KEY_ALG_ECCP384_ID = 20)
 					var intPubKeySizeBits = ((ECPublicKeyParameters)x509Cert.GetPublicKey()).Q.Curve.FieldSize;
 					algorithmID = intPubKeySizeBits == 256 ?
-						(byte) Algorithms.CCM_AUTH_KEY_ALG_ECCP256_ID :
-						(byte) Algorithms.CCM_AUTH_KEY_ALG_ECCP384_ID;
+						(byte) Algorithms.ECC256 :
+						(byte) Algorithms.ECC384;
 					break;
 				default:
 					throw new ArgumentException("Unsupported public key algorithm: " + keyType);

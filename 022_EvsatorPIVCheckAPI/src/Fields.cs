@@ -30,7 +30,9 @@ namespace Evsator.PIVCheckAPI {
     }
     public enum UserFieldType {
         Text,
-        Choice
+        Choice,
+        String = Text,
+        Dropdown = Choice
     }
     public enum KeyIdentifier {
         PIVAuthentication,

@@ -41,11 +41,11 @@ namespace Evsator.PIVCheckAPI
 
 				// Local path checking is the default; it is replaced by OCSP only when at least
 				// one server is given.
-				config.PkiModel = PivCheck.Blacklists.Plugins.PKIModels.LocalSettings;
+				config.PkiModel = PivCheck.Blacklists.Plugins.PKIModels.CpvOnly;
 
 				if ((context.Servers != null) && (context.Servers.Length > 0))
 				{
-					config.PkiModel = PivCheck.Blacklists.Plugins.PKIModels.OCSP;
+					config.PkiModel = PivCheck.Blacklists.Plugins.PKIModels.OcspOnly;
 
 					List<PivCheck.Blacklists.Plugins.OcspConfigInfo> servers = new List<PivCheck.Blacklists.Plugins.OcspConfigInfo>();
 
@@ -138,7 +138,7 @@ namespace Evsator.PIVCheckAPI
 				}
 				
 				PivCheck.Blacklists.Plugins.PKIConfigInfo config = new PivCheck.Blacklists.Plugins.PKIConfigInfo();
-				config.PkiModel = PivCheck.Blacklists.Plugins.PKIModels.OCSP;
+				config.PkiModel = PivCheck.Blacklists.Plugins.PKIModels.OcspOnly;
 				config.OcspList = serverList;
 				
 				config.EnforceCriticalKeyUsageExtension = enforceCriticalKeyUsageExtension;
@@ -178,7 +178,7 @@ namespace Evsator.PIVCheckAPI
 				PivCheck.Blacklists.Plugins.Scvp scvp = new PivCheck.Blacklists.Plugins.Scvp(config, PivCheck.Blacklists.Plugins.PKIFlags.AllFlags);
 				// The bytes must parse as an X.509 certificate or X509Certificate2 throws before
 				// any server call.
-				PivCheck.Blacklists.Plugins.ScvpResult result = scvp.PerformScvpCheck(new System.Security.Cryptography.X509Certificates.X509Certificate2(certificate));
+				PivCheck.Blacklists.Plugins.ScvpResult result = scvp.PerformScvpCheck(Org.BouncyCastle.Security.DotNetUtilities.FromX509Certificate(new System.Security.Cryptography.X509Certificates.X509Certificate2(certificate)));
 
                 if (!result.Valid)
                 {
@@ -211,7 +211,7 @@ namespace Evsator.PIVCheckAPI
 			try
 			{
 				PivCheck.Blacklists.Plugins.PKIConfigInfo config = new PivCheck.Blacklists.Plugins.PKIConfigInfo();
-			    config.PkiModel = PivCheck.Blacklists.Plugins.PKIModels.LocalSettings;
+			    config.PkiModel = PivCheck.Blacklists.Plugins.PKIModels.CpvOnly;
 
 			    config.EnforceCriticalKeyUsageExtension = enforceCriticalKeyUsageExtension;
 			    config.UseStrictAKIDChaining = useStrictAkidChaining;

@@ -60,7 +60,7 @@ namespace Evsator.PIVCheckAPI
 			{
 				// Connects in direct mode without needing a card, only to ask the reader about a
 				// PIN pad, and closes the connection before returning.
-				using (ICard card = context.Connect(readerName, CardShareTypes.CARD_SHARE_DIRECT, CardProtocols.CARD_PROTOCOL_T1))
+				using (ICard card = context.Connect(readerName, CardShareTypes.Direct, CardProtocols.T1))
 				{
 					return card.ProvidesPinPad;
 				}
@@ -77,7 +77,7 @@ namespace Evsator.PIVCheckAPI
             {
                 // Shared mode lets other applications use the card; the SmartCard takes ownership
                 // of the connection and must be disposed.
-                return new SmartCard(context.Connect(name, CardShareTypes.CARD_SHARE_SHARED, CardProtocols.CARD_PROTOCOL_TRANSPARENT));
+                return new SmartCard(context.Connect(name, CardShareTypes.Shared, CardProtocols.Tx));
             }
             catch (Exception e)
             {

@@ -138,7 +138,8 @@ Public Class SchedulerTests
         Assert.True(StartScheduler("evsator", 1, strError), strError)
         Assert.Equal(1, WaitForCount(FINISHED_EVENTS, 1))
 
-        Assert.Equal(3, CInt(Scalar("SELECT COUNT(*) FROM FICAMValidationLog WHERE Result='fail' AND Description LIKE '%Exception creating PIVCheckAPICore%'")))
+        ' The two real certificates reach the licence check and fail there; Una's bytes are no certificate.
+        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM FICAMValidationLog WHERE Result='fail' AND Description LIKE '%Exception creating PIVCheckAPICore%'")))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM UserCredentials WHERE fDeactivated=1")))
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM IntegratedEvents WHERE EventID IN (52513, 52514)")))
     End Sub

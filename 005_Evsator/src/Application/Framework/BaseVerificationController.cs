@@ -39,7 +39,7 @@ namespace Evsator.Application.Framework
                     session.MatchType = matchType;
             }
             if (score < threshold)
-                throw new Exception("The fingerprint did not match the card.");
+                throw new NonMatchVerificationException("The fingerprint did not match the card.");
         }
 
         protected IList<byte[]> GetFmrs(ICollection<byte[]> cbeffs, bool truncateMinutae, bool split)
