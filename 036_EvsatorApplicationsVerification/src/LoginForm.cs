@@ -131,6 +131,10 @@ namespace Evsator.Applications.Verification
 							  Icon = (Icon) Icon.FromHandle(phIconLarge[0]).Clone();
 						 }
 					}
+					catch (DllNotFoundException)
+					{
+						 // No shell32 (Mono on Linux): the form keeps its own icon.
+					}
 					finally
 					{
 						 foreach (IntPtr ptr in phIconLarge)

@@ -1,5 +1,6 @@
 namespace Evsator.Applications.Verification
 {
+	using System;
 	using System.Windows.Forms;
 
 	/// <summary>
@@ -16,7 +17,15 @@ namespace Evsator.Applications.Verification
 		{
 			get
 			{
-				return SystemInformation.PowerStatus.BatteryChargeStatus;
+				try
+				{
+					return SystemInformation.PowerStatus.BatteryChargeStatus;
+				}
+				catch (NotImplementedException)
+				{
+					// Mono has no power status.
+					return BatteryChargeStatus.Unknown;
+				}
 			}
 		}
 
@@ -34,7 +43,16 @@ namespace Evsator.Applications.Verification
 		public static bool CheckPower()
 		{
 			bool proceed = true;
-			PowerStatus powerStatus = SystemInformation.PowerStatus;
+			PowerStatus powerStatus;
+			try
+			{
+				powerStatus = SystemInformation.PowerStatus;
+			}
+			catch (NotImplementedException)
+			{
+				// Mono has no power status: nothing to warn about.
+				return proceed;
+			}
 			// The prompt is skipped on line power. Offline and Unknown line status both count as
 			// battery.
 			if (powerStatus.PowerLineStatus != PowerLineStatus.Online)

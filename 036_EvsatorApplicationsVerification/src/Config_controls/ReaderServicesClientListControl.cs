@@ -84,7 +84,7 @@ namespace Evsator.Applications.Verification.Config_controls
 
 				foreach (var panel in ApplicationFramework.Configuration.JavelinConfiguration.Panels)
 				{
-					if (panel.Type != PanelType.None)
+					if (panel.Type != PanelType.EmbeddedAuthentication)
 					{
 						licensesAllocated += panel.Readers.Count(e => e.Enabled);
 					}

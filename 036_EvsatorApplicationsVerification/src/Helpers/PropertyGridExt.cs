@@ -10,7 +10,7 @@ namespace Evsator.Applications.Verification.Helpers
 	/// </summary>
 	public static class PropertyGridExt
 	{
-		public static int GetPropertyGridHelpLines(this PropertyGrid grid)
+		public static int GetPropertyGridHelpLines(this System.Windows.Forms.PropertyGrid grid)
 		{
 			foreach (Control control in grid.Controls)
 			{
@@ -23,23 +23,27 @@ namespace Evsator.Applications.Verification.Helpers
 			return 0;
 		}
 
-		public static int GetPropertyGridSplitterPosition(this PropertyGrid grid)
+		public static int GetPropertyGridSplitterPosition(this System.Windows.Forms.PropertyGrid grid)
 		{
 			var propertyGridView = GetPropertyGridView(grid);
+			if (propertyGridView == null)
+			{
+				return 0;
+			}
 			return
 				Convert.ToInt32(propertyGridView.GetType()
 					.GetProperty("InternalLabelWidth", BindingFlags.NonPublic | BindingFlags.Instance)
 					.GetValue(propertyGridView, null));
 		}
 
-		private static object GetPropertyGridView(this PropertyGrid grid)
+		private static object GetPropertyGridView(this System.Windows.Forms.PropertyGrid grid)
 		{
-			return
-				grid.GetType().GetMethod("GetPropertyGridView", BindingFlags.NonPublic | BindingFlags.Instance)
-					.Invoke(grid, null);
+			// Mono's PropertyGrid has no such method: the view is then null.
+			var method = grid.GetType().GetMethod("GetPropertyGridView", BindingFlags.NonPublic | BindingFlags.Instance);
+			return method == null ? null : method.Invoke(grid, null);
 		}
 
-		public static void SetPropertyGridHelpLines(this PropertyGrid grid, int helpLines)
+		public static void SetPropertyGridHelpLines(this System.Windows.Forms.PropertyGrid grid, int helpLines)
 		{
 			foreach (Control control in grid.Controls)
 			{
@@ -61,9 +65,13 @@ namespace Evsator.Applications.Verification.Helpers
 			}
 		}
 
-		public static void SetPropertyGridSplitterPosition(this PropertyGrid grid, int splitterPosition)
+		public static void SetPropertyGridSplitterPosition(this System.Windows.Forms.PropertyGrid grid, int splitterPosition)
 		{
 			var propertyGridView = GetPropertyGridView(grid);
+			if (propertyGridView == null)
+			{
+				return;
+			}
 			propertyGridView.GetType()
 				.GetMethod("MoveSplitterTo", BindingFlags.NonPublic | BindingFlags.Instance)
 				.Invoke(propertyGridView, new object[] { splitterPosition });

@@ -121,11 +121,11 @@ namespace Evsator.Applications.Verification.PropertyGrid {
       switch (MetaDataElement.ValueTypeHint) {
         default:
           return base.GetEditor(editorBaseType);
-        case ConfigMetaDataElementHint.None:
+        case ConfigMetaDataElementHint.Undefined:
           return base.GetEditor(editorBaseType);
-        case ConfigMetaDataElementHint.FolderPath:
+        case ConfigMetaDataElementHint.Directory:
           return new System.Windows.Forms.Design.FolderNameEditor();
-        case ConfigMetaDataElementHint.FilePath:
+        case ConfigMetaDataElementHint.File:
           return new System.Windows.Forms.Design.FileNameEditor();
         case ConfigMetaDataElementHint.Numeric:
           return new ConfigDataNumericTypeEditor(MetaDataElement);
@@ -139,7 +139,7 @@ namespace Evsator.Applications.Verification.PropertyGrid {
     /// returned unchanged.
     /// </summary>
     public override object GetValue(object component) {
-      var value = Configuration.Get(element: ElementName);
+      var value = Configuration.Get(ElementName);
       if (MetaDataElement.ValueTypeHint == ConfigMetaDataElementHint.Selection) {
         foreach (var selection in MetaDataElement.Selections)
           if (object.Equals(selection.Value, value))
@@ -149,7 +149,7 @@ namespace Evsator.Applications.Verification.PropertyGrid {
     }
 
     public override void ResetValue(object component) {
-      Configuration.Put(element: ElementName, value: Configuration.MetaData.Get(ElementName).DefaultValue);
+      Configuration.Put(ElementName, Configuration.MetaData.Get(ElementName).DefaultValue);
     }
 
     /// <summary>
@@ -166,7 +166,7 @@ namespace Evsator.Applications.Verification.PropertyGrid {
           }
         }
       }
-      Configuration.Put(element: ElementName, value: Convert.ChangeType(value, MetaDataElement.ValueType));
+      Configuration.Put(ElementName, Convert.ChangeType(value, MetaDataElement.ValueType));
     }
 
     /// <summary>
