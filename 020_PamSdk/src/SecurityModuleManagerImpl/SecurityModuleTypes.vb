@@ -41,7 +41,7 @@ Namespace SecurityModuleManagerImpl
     <System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://smo.iasp.service.actividentity.com/")>
     Public Class SecurityModule
         Inherits Managed
-        <System.Xml.Serialization.XmlElementAttribute("aliases", Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>
+        <System.Xml.Serialization.XmlElementAttribute("aliases", Form:=System.Xml.Schema.XmlSchemaForm.Unqualified, Order:=0)>
         Public Property aliases As SecurityModuleAlias()
     End Class
 
