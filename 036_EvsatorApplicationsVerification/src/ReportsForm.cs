@@ -145,6 +145,9 @@ namespace Evsator.Applications.Verification
                 // The runner writes the window title through the out parameter. It shows in Text
                 // only once DoControlSensitivity runs afterwards. A null runner clears the grid.
                 bindingSource.DataSource = mReportRunner == null ? null : mReportRunner(out mReportTitle);
+                // Mono's grid makes no columns when the bound source's list is replaced: bind it again.
+                reportsDataGridView.DataSource = null;
+                reportsDataGridView.DataSource = bindingSource;
                 // Columns are sized to their content after every run, because each report can have
                 // a different shape.
                 reportsDataGridView.AutoResizeColumns(DataGridViewAutoSizeColumnsMode.AllCells);

@@ -19,7 +19,9 @@ namespace ApplicationsVerification.Tests
 			form.Show();
 			Get<PACSServiceConfig>(form, "pacsServiceConfig").ServerPort = 10123;
 			var users = Get<UsersConfig>(form, "usersConfig");
-			Get<TextBox>(users, "userIdTextBox").Text = "operator1";
+			// A new user id each run: the saved configuration outlives the run.
+			string userId = "operator" + System.DateTime.Now.Ticks;
+			Get<TextBox>(users, "userIdTextBox").Text = userId;
 			Get<TextBox>(users, "nameTextBox").Text = "Operator One";
 			Get<TextBox>(users, "passwordTextBox").Text = "secret123";
 			Get<TextBox>(users, "verifyPasswordTextBox").Text = "secret123";
@@ -32,7 +34,7 @@ namespace ApplicationsVerification.Tests
 			var reopened = new ServerConfiguration(framework, false);
 			reopened.Show();
 			Assert.Equal(10123, Get<PACSServiceConfig>(reopened, "pacsServiceConfig").ServerPort);
-			Assert.Contains(Get<UsersConfig>(reopened, "usersConfig").Users, u => u.UserId == "operator1");
+			Assert.Contains(Get<UsersConfig>(reopened, "usersConfig").Users, u => u.UserId == userId);
 			reopened.Dispose();
 		}
 
@@ -72,6 +74,90 @@ namespace ApplicationsVerification.Tests
 			Assert.False(framework.LicenseController.IsLicensed);
 			Answering(() => Click(form, "cancelButton_Click"));
 			form.Dispose();
+		}
+
+		[Fact]
+		public void ServerConfigurationKeepsPkiAndTwicPluginSettings()
+		{
+			var framework = Framework;
+			var form = new ServerConfiguration(framework, false);
+			form.Show();
+			var pki = form.PkiBlacklistControl;
+			var twic = form.TwicCclBlacklistControl;
+			pki.BlacklistEnabled = twic.BlacklistEnabled = true;
+			var model = (ComboBox) pki.Controls.Find("_PkiModelComboBox", true)[0];
+			int newModel = (model.SelectedIndex + 1) % model.Items.Count;
+			model.SelectedIndex = newModel;
+			string url = "file:///tmp/ccl-" + System.Guid.NewGuid().ToString("N") + ".csv";
+			Get<TextBox>(twic, "textBoxUrl").Text = url;
+			var messages = Answering(() => Click(form, "buttonOk_Click"));
+			Assert.Empty(messages);
+			Assert.Equal(DialogResult.OK, form.DialogResult);
+			form.Dispose();
+
+			var reopened = new ServerConfiguration(framework, false);
+			reopened.Show();
+			Assert.True(reopened.PkiBlacklistControl.BlacklistEnabled);
+			Assert.True(reopened.TwicCclBlacklistControl.BlacklistEnabled);
+			Assert.Equal(newModel, ((ComboBox) reopened.PkiBlacklistControl.Controls.Find("_PkiModelComboBox", true)[0]).SelectedIndex);
+			Assert.Equal(url, Get<TextBox>(reopened.TwicCclBlacklistControl, "textBoxUrl").Text);
+			reopened.Dispose();
+		}
+
+		[Fact]
+		public void ServerConfigurationShowsConflictsOnAPortClashAndStaysOpenOnCancel()
+		{
+			var form = new ServerConfiguration(Framework, false);
+			form.Show();
+			int xmlRpcPort = Get<ReaderServicesClientListControl>(form, "rsClientsControl").XmlRpcApiPort;
+			Get<PACSServiceConfig>(form, "pacsServiceConfig").ServerPort = xmlRpcPort;
+			string[] conflicts = null;
+			Answering(() => Click(form, "buttonOk_Click"), dialog =>
+			{
+				if (!(dialog is ConflictsForm))
+				{
+					return false;
+				}
+				conflicts = dialog.Controls.OfType<ListBox>().Single().Items.Cast<string>().ToArray();
+				((Button) dialog.CancelButton).PerformClick();
+				return true;
+			});
+			Assert.Contains("Two or more services have the same port number: " + xmlRpcPort, conflicts.Last());
+			Assert.Equal(DialogResult.None, form.DialogResult);
+			form.Dispose();
+		}
+
+		[Fact]
+		public void ClientInfoDialogKeepsItsDoorControlConverter()
+		{
+			var dialog = new ClientInfoDialog(Framework) { SystemID = "WS-0001", Description = "Lobby" };
+			dialog.Show();
+			var passage = Get<PassageConfig>(dialog, "passageConfig");
+			Get<CheckBox>(passage, "usePassageOptionCheckBox").Checked = true;
+			Answering(() => Click(passage, "addButton_Click"), form =>
+			{
+				if (!(form is WiegandConverterForm))
+				{
+					return false;
+				}
+				Get<TextBox>(form, "descriptionTextBox").Text = "Front door";
+				Get<TextBox>(form, "networkAddressTextBox").Text = "127.0.0.1";
+				Get<TextBox>(form, "portNumberTextBox").Text = "10005";
+				Get<Button>(form, "okButton").PerformClick();
+				return true;
+			});
+			var options = dialog.DoorControlOptions;
+			dialog.Dispose();
+			Assert.True(options.UseDoorControl);
+			var converter = options.WiegandConverters.Single();
+			Assert.Equal("Front door 127.0.0.1 10005", converter.Description + " " + converter.Address + " " + converter.PortNumber);
+
+			var reopened = new ClientInfoDialog(Framework) { SystemID = "WS-0001", Description = "Lobby", DoorControlOptions = options };
+			reopened.Show();
+			passage = Get<PassageConfig>(reopened, "passageConfig");
+			Assert.True(Get<CheckBox>(passage, "usePassageOptionCheckBox").Checked);
+			Assert.Equal("Front door", Get<ListView>(passage, "listView").Items.Cast<ListViewItem>().Single().Text);
+			reopened.Dispose();
 		}
 	}
 }

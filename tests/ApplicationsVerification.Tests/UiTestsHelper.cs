@@ -32,9 +32,9 @@ namespace ApplicationsVerification.Tests
 
 		/// <summary>
 		/// Runs the action while a timer presses the accept button (Yes, OK, Save) of every dialog
-		/// that opens; returns the texts those dialogs showed.
+		/// that opens, unless <paramref name="answer"/> answers it; returns the texts those dialogs showed.
 		/// </summary>
-		public static List<string> Answering(Action action)
+		public static List<string> Answering(Action action, Func<Form, bool> answer = null)
 		{
 			var seen = new List<string>();
 			var before = new HashSet<Form>(Application.OpenForms.Cast<Form>());
@@ -47,8 +47,12 @@ namespace ApplicationsVerification.Tests
 					{
 						continue;
 					}
+					if (answer != null && answer(form))
+					{
+						continue;
+					}
 					// Mono's message box draws its text itself and keeps it in a field of its own.
-					var texts = All(form).Select(c => c.Text).Concat(form.GetType().GetFields(BindingFlags.NonPublic | BindingFlags.Instance)
+					var texts = All(form).Select(c => c.Text).Concat(All(form).OfType<ListBox>().SelectMany(l => l.Items.Cast<object>().Select(Convert.ToString))).Concat(form.GetType().GetFields(BindingFlags.NonPublic | BindingFlags.Instance)
 						.Where(f => f.FieldType == typeof(string)).Select(f => (string) f.GetValue(form)));
 					seen.Add(form.Text + ": " + string.Join(" ", texts));
 					Button accept = All(form).OfType<Button>().FirstOrDefault(b => new[] { "Yes", "OK", "Save", "Ok" }.Contains(b.Text.Replace("&", "")));
