@@ -329,9 +329,8 @@ SecondAttempt:
 
         'We try first in strict mode.
         If bCardAuthLoosened Then
-            ' The strict call passes an empty sPolicy as Nothing, while the weakened call passes
-            ' sPolicy unchanged. A failure falls through to the weakened pass under the same DB
-            ' condition as in CheckCertWithOCSP.
+            ' Both calls pass an empty sPolicy as Nothing. A failure falls through to the weakened
+            ' pass under the same DB condition as in CheckCertWithOCSP.
             Try
                 'First log the security settings
                 MyFunctions.WriteToEventLog(String.Format("CPV Parameters in strict mode: UseStrictAKIDSKIDChaining={0}, UseStrictNameChaining={1}, CPVFlags={2}, ProfileID={3}, Policy={4}", True, True, CType(0, CPVFlags), "0", sPolicy), EventLogEntryType.Information)
@@ -396,7 +395,7 @@ SecondAttempt:
                                                           "ProfileID={3}  " + _
                                                           "Policy={4}", bDbUseStrictAKIDSKIDChaining, bDbUseStrictNameChaining, intDbCPVFlags, ProfileID, sPolicy), EventLogEntryType.Information)
             'Then, weakened settings
-            pcoreCPV.PKIManager.ValidateCPV(bCert, CType(intDbCPVFlags, CPVFlags), sPolicy, True, bDbUseStrictAKIDSKIDChaining, bDbUseStrictNameChaining)
+            pcoreCPV.PKIManager.ValidateCPV(bCert, CType(intDbCPVFlags, CPVFlags), CStr(IIf(sPolicy = "", Nothing, sPolicy)), True, bDbUseStrictAKIDSKIDChaining, bDbUseStrictNameChaining)
             If bCardAuthLoosened Then
                 eCertStatusType = enCertMessageType.mtValidWeak
                 pcoreCPV.Dispose()

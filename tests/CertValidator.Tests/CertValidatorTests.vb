@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net
 Imports System.Reflection
@@ -12,6 +13,7 @@ Imports Org.BouncyCastle.Math
 Imports Org.BouncyCastle.Ocsp
 Imports Org.BouncyCastle.Security
 Imports Org.BouncyCastle.X509
+Imports ScvpServerStandIn
 Imports Xunit
 Imports BcCertificate = Org.BouncyCastle.X509.X509Certificate
 
@@ -57,6 +59,137 @@ Public Class CertValidatorTests
         generator.AddExtension(X509Extensions.KeyUsage, True, New KeyUsage(If(ca, KeyUsage.KeyCertSign Or KeyUsage.CrlSign, KeyUsage.DigitalSignature)))
         Return generator.Generate(New Asn1SignatureFactory("SHA256WITHRSA", RootKey.Private))
     End Function
+
+    ''' <summary>As PIVCheckAPICore.PKIManager: the PKI plug-in is registered with the framework, then the manager made.</summary>
+    Private Shared Function PkiManager() As Object
+        Dim frameworkType As Type = Api("Evsator.Application.Framework.IApplicationFramework")
+        Dim framework As Object = Api("Evsator.Application.Framework.AppFramework").GetMethod("Init", New Type() {GetType(Boolean)}).Invoke(Nothing, New Object() {False})
+        Dim plugin As Object = Activator.CreateInstance(Api("Evsator.PivCheck.Blacklists.Plugins.PkiPlugin"))
+        plugin.Initialize(frameworkType.GetProperty("ConfigSerializer").GetValue(framework), frameworkType.GetProperty("LicenseController").GetValue(framework))
+        Return Activator.CreateInstance(Api("Evsator.PIVCheckAPI.PKIManager"), True)
+    End Function
+
+    ''' <summary>The exception a PKIManager call throws, Nothing when it passes.</summary>
+    Private Shared Function Failure(manager As Object, method As String, ParamArray args As Object()) As Exception
+        Try
+            Api("Evsator.PIVCheckAPI.IPKIManager").GetMethods().First(Function(m) m.Name = method AndAlso m.GetParameters().Length = args.Length).Invoke(manager, args)
+            Return Nothing
+        Catch ex As TargetInvocationException
+            Return ex.InnerException
+        End Try
+    End Function
+
+    Private Shared Sub WriteCrl(ParamArray revoked As BcCertificate())
+        Directory.CreateDirectory(ValidatorDir & "crls")
+        Dim crl As New X509V2CrlGenerator()
+        crl.SetIssuerDN(Root.SubjectDN)
+        crl.SetThisUpdate(DateTime.UtcNow.AddHours(-1))
+        crl.SetNextUpdate(DateTime.UtcNow.AddDays(7))
+        For Each card As BcCertificate In revoked
+            crl.AddCrlEntry(card.SerialNumber, DateTime.UtcNow.AddHours(-1), CrlReason.KeyCompromise)
+        Next
+        File.WriteAllBytes(ValidatorDir & "crls" & Path.DirectorySeparatorChar & "root.crl", crl.Generate(New Asn1SignatureFactory("SHA256WITHRSA", RootKey.Private)).GetEncoded())
+    End Sub
+
+    ''' <summary>The registry values are set just before CDb reads them: Mono's registry is shared by the machine.</summary>
+    Private Shared Function CDb(port As Integer) As Object
+        Const KEY As String = "HKEY_LOCAL_MACHINE\SOFTWARE\Torvodor Electronics\Velocity\Database"
+        Microsoft.Win32.Registry.SetValue(KEY, "ServerName", "127.0.0.1," & port)
+        Microsoft.Win32.Registry.SetValue(KEY, "Database", "Velocity")
+        Return Activator.CreateInstance([Assembly].LoadFile(ValidatorDir & "CertValidator.dll").GetType("CertValidator.CDb"), True)
+    End Function
+
+    Private Shared Sub Exec(port As Integer, sql As String)
+        Using conn As New SqlConnection("Server=127.0.0.1," & port & ";Database=Velocity;Trusted_Connection=yes;Pooling=False"), cmd As New SqlCommand(sql, conn)
+            conn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CorestreetCheckCertAnswersValidAndInvalidThroughThePSGCorestreetComponent()
+        Dim good As BcCertificate = Issue("CN=Good Card", NewKey().Public, False)
+        Dim revoked As BcCertificate = Issue("CN=Revoked Card", NewKey().Public, False)
+        Dim status As String = Path.GetTempFileName()
+        File.WriteAllText(status, New X509Certificate2(revoked.GetEncoded()).SerialNumber & vbLf)
+        Environment.SetEnvironmentVariable("PSGCORESTREET_STATUS_FILE", status)
+        Try
+            Dim checkCert As MethodInfo = [Assembly].LoadFile(ValidatorDir & "CertValidator.dll").GetTypes().First(Function(t) LCase(t.Name) = "ccorestreetvalidator").GetMethod("CheckCert")
+            Dim args As Object() = {good.GetEncoded(), "", "", "", ""}
+            Assert.True(checkCert.Invoke(Nothing, args))
+            Assert.Equal({"valid", ""}, {args(3), args(4)})
+            Assert.Contains("Good Card", CStr(args(1)))
+            args = New Object() {revoked.GetEncoded(), "", "", "", ""}
+            Assert.True(checkCert.Invoke(Nothing, args))
+            Assert.Equal({"invalid", "certificate is revoked"}, {args(3), args(2)})
+        Finally
+            Environment.SetEnvironmentVariable("PSGCORESTREET_STATUS_FILE", Nothing)
+            File.Delete(status)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Behind PIVCheckAPICore's licence check: CheckCertWithCPV's strict and weakened (default DB settings) calls
+    ''' against the root's CRL, and CheckCertWithSCVP's call against the SCVP stand-in.
+    ''' </summary>
+    <Fact>
+    Public Sub BehindTheLicenceCpvAndScvpFindAGoodCertificateValidAndARevokedOneInvalid()
+        Dim good As BcCertificate = Issue("CN=Good Card", NewKey().Public, False)
+        Dim revoked As BcCertificate = Issue("CN=Revoked Card", NewKey().Public, False)
+        Dim store As New X509Store(StoreName.Root, StoreLocation.CurrentUser)
+        store.Open(OpenFlags.ReadWrite)
+        store.Add(New X509Certificate2(Root.GetEncoded()))
+        WriteCrl(revoked)
+        Dim scvp As New ScvpServer(Root)
+        scvp.Revoked.Add(revoked.SerialNumber)
+        Try
+            Dim manager As Object = PkiManager()
+            Dim strict As Object = [Enum].ToObject(Api("Evsator.PIVCheckAPI.CPVFlags"), 0)
+            Dim weakened As Object = [Enum].ToObject(Api("Evsator.PIVCheckAPI.CPVFlags"), 3840)
+            Assert.Null(Failure(manager, "ValidateCPV", good.GetEncoded(), strict, Nothing, True, True, True))
+            Assert.Null(Failure(manager, "ValidateCPV", good.GetEncoded(), weakened, Nothing, True, False, False))
+            Assert.Null(Failure(manager, "ValidateSCVP", good.GetEncoded(), scvp.Url, 5, ""))
+            For Each failed As Exception In {Failure(manager, "ValidateCPV", revoked.GetEncoded(), strict, Nothing, True, True, True),
+                                             Failure(manager, "ValidateCPV", revoked.GetEncoded(), weakened, Nothing, True, False, False),
+                                             Failure(manager, "ValidateSCVP", revoked.GetEncoded(), scvp.Url, 5, "")}
+                ' the PKIException that the check methods report as "invalid"
+                Assert.Equal("Evsator.PIVCheckAPI.PKIException", failed.GetType().FullName)
+                Assert.Contains("revoked", failed.Message, StringComparison.OrdinalIgnoreCase)
+            Next
+        Finally
+            scvp.Dispose()
+            store.Remove(New X509Certificate2(Root.GetEncoded()))
+            store.Close()
+            WriteCrl()
+        End Try
+    End Sub
+
+    ''' <summary>CDb as each check method makes it: the registry names the SQL Server stand-in, which holds the Velocity schema.</summary>
+    <Fact>
+    Public Sub TheDbSettingsComeFromTheServerTheRegistryNamesForTheCardProfile()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "CertValidatorTests_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        File.WriteAllText(Path.Combine(dir, "ntlm"), "DOMAIN:tester:secret" & vbLf)
+        Environment.SetEnvironmentVariable("NTLM_USER_FILE", Path.Combine(dir, "ntlm"))
+        Dim server As New SqlServerStandIn.TdsServer(0, Path.Combine(dir, "data"), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "008_CCServer", "schema"))
+        server.Start()
+        Try
+            Exec(server.Port, "INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value], CardProfileID) VALUES ('FRTCValidationOptions', 'CPVFlags', '3840', 0), ('FRTCValidationOptions', 'CPVFlags', '16', 7), ('FRTCValidationOptions', 'UseStrictNameChaining', 'True', 0)")
+            Dim db As Object = CDb(server.Port)
+            Dim err As String = ""
+            Assert.False(db.GetVelocityDBMode(err))
+            Exec(server.Port, "INSERT INTO VelocityServices (ServiceName, Installed) VALUES ('Velocity Cert Check Service', 1)")
+            Assert.True(db.GetVelocityDBMode(err))
+            Assert.Equal("16", db.GetPIVCertCheckSetting("FRTCValidationOptions", "CPVFlags", err, 7))
+            Assert.Equal("3840", db.GetPIVCertCheckSetting("FRTCValidationOptions", "CPVFlags", err, 3))
+            Assert.Equal("True", db.GetPIVCertCheckSetting("FRTCValidationOptions", "UseStrictNameChaining", err, 7))
+            Assert.Equal("", db.GetPIVCertCheckSetting("FRTCValidationOptions", "UseStrictAKIDSKIDChaining", err, 7))
+            Assert.Equal("", err)
+        Finally
+            server.Stop()
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 
     <Fact>
     Public Sub GetApiSystemIdReturnsTheSystemIdOfPIVCheckAPI()
@@ -137,19 +270,9 @@ Public Class CertValidatorTests
         Dim store As New X509Store(StoreName.Root, StoreLocation.CurrentUser)
         store.Open(OpenFlags.ReadWrite)
         store.Add(New X509Certificate2(Root.GetEncoded()))
-        Directory.CreateDirectory(ValidatorDir & "crls")
-        Dim crl As New X509V2CrlGenerator()
-        crl.SetIssuerDN(Root.SubjectDN)
-        crl.SetThisUpdate(DateTime.UtcNow.AddHours(-1))
-        crl.SetNextUpdate(DateTime.UtcNow.AddDays(7))
-        File.WriteAllBytes(ValidatorDir & "crls" & Path.DirectorySeparatorChar & "root.crl", crl.Generate(New Asn1SignatureFactory("SHA256WITHRSA", RootKey.Private)).GetEncoded())
+        WriteCrl()
         Try
-            ' As PIVCheckAPICore.PKIManager: the PKI plug-in is registered with the framework, then the manager made.
-            Dim frameworkType As Type = Api("Evsator.Application.Framework.IApplicationFramework")
-            Dim framework As Object = Api("Evsator.Application.Framework.AppFramework").GetMethod("Init", New Type() {GetType(Boolean)}).Invoke(Nothing, New Object() {False})
-            Dim plugin As Object = Activator.CreateInstance(Api("Evsator.PivCheck.Blacklists.Plugins.PkiPlugin"))
-            plugin.Initialize(frameworkType.GetProperty("ConfigSerializer").GetValue(framework), frameworkType.GetProperty("LicenseController").GetValue(framework))
-            Dim manager As Object = Activator.CreateInstance(Api("Evsator.PIVCheckAPI.PKIManager"), True)
+            Dim manager As Object = PkiManager()
             Dim validate As MethodInfo = Api("Evsator.PIVCheckAPI.IPKIManager").GetMethod("ValidateCertificate")
             Dim noFlags As Object = [Enum].ToObject(Api("Evsator.PIVCheckAPI.CPVFlags"), 0)
 

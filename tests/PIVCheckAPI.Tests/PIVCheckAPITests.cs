@@ -13,7 +13,9 @@ using Org.BouncyCastle.Crypto.Operators;
 using Org.BouncyCastle.Math;
 using Org.BouncyCastle.Ocsp;
 using Org.BouncyCastle.X509;
+using PacsServiceStandIn;
 using PkiPlugin.Tests;
+using ScvpServerStandIn;
 using Xunit;
 using LicenseException = Evsator.PIVCheckAPI.LicenseException;
 
@@ -142,6 +144,84 @@ namespace PIVCheckAPI.Tests
             ccl.Check("70998888000002221234567890123452");
             Assert.Throws<PIVCheckAPIException>(() => ccl.Check(listed));
         }
+
+        /// <summary>A synthetic finger on the scanner stand-in: dark ridges at places drawn from the seed.</summary>
+        private static void PlaceFinger(string file, int seed)
+        {
+            var random = new Random(seed);
+            var pixels = Enumerable.Repeat((byte)230, 256 * 360).ToArray();
+            for (int r = 0; r < 14; r++)
+            {
+                int x0 = random.Next(30, 226), y0 = random.Next(30, 330);
+                double angle = random.NextDouble() * Math.PI;
+                for (int t = -20; t <= 20; t++)
+                    for (int dx = -2; dx <= 2; dx++)
+                        for (int dy = -2; dy <= 2; dy++)
+                            pixels[(int)(y0 + t * Math.Sin(angle) + dy) * 256 + (int)(x0 + t * Math.Cos(angle) + dx)] = 20;
+            }
+            File.WriteAllBytes(file, System.Text.Encoding.ASCII.GetBytes("P5\n256 360\n255\n").Concat(pixels).ToArray());
+        }
+
+        [Fact]
+        public void AFingerCapturedThroughTheMorphoTrakPluginMatchesItsOwnTemplateBest()
+        {
+            string dir = Path.Combine(Path.GetTempPath(), "pivcheckapi-bio-" + Guid.NewGuid());
+            Directory.CreateDirectory(dir);
+            Environment.SetEnvironmentVariable("FINGERPRINT_SCANNER", Path.Combine(dir, "finger.pgm"));
+            try
+            {
+                var manager = Manager<IBiometricsManager>("BiometricsManager");
+                PlaceFinger(Path.Combine(dir, "finger.pgm"), 1);
+                manager.CaptureFingerprint(Path.Combine(dir, "first.fmr"), CaptureDevice.MorphoTrak, false, new[] { FingerType.RightIndex });
+                PlaceFinger(Path.Combine(dir, "finger.pgm"), 2);
+                manager.CaptureFingerprint(Path.Combine(dir, "second.fmr"), CaptureDevice.MorphoTrak, false, null);
+
+                byte[] template = File.ReadAllBytes(Path.Combine(dir, "first.fmr"));
+                Assert.Equal("FMR", System.Text.Encoding.ASCII.GetString(template, 0, 3));
+                int same = manager.MatchFingerprint(Path.Combine(dir, "first.fmr"), template);
+                Assert.True(same > manager.MatchFingerprint(Path.Combine(dir, "second.fmr"), template), "score " + same);
+            }
+            finally
+            {
+                AppFramework.Init(false).Configuration.SetCaptureDevice(null);
+                Environment.SetEnvironmentVariable("FINGERPRINT_SCANNER", null);
+                Directory.Delete(dir, true);
+            }
+        }
+
+        [Fact]
+        public void RegistrationIsRefusedWithoutTheOptionAndBehindItsCheckReachesThePacsService()
+        {
+            var listener = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            string dataDir = Path.Combine(Path.GetTempPath(), "pivcheckapi-pacs-" + Guid.NewGuid());
+            var server = new PacsServer(port, dataDir, null);
+            server.Start();
+            try
+            {
+                var manager = Manager<IRegistrationManager>("RegistrationManager", "127.0.0.1", port);
+                var credential = new CredentialData { CardID = "D4321A1F", Name = "Holder", Expiration = DateTime.Today.AddYears(1) };
+                Assert.Equal("Not licensed for Registration", Assert.Throws<LicenseException>(() => manager.TestConnection()).Message);
+                Assert.Throws<LicenseException>(() => manager.RegisterCredential(credential));
+
+                // behind the check, the calls the manager makes to the server it was given
+                var remote = AppFramework.Init().RemoteCommunications;
+                remote.PerformHandshake();
+                var converted = (ICardholderCredentials)manager.GetType().GetMethod("ConvertCredential", BindingFlags.Static | BindingFlags.NonPublic).Invoke(null, new object[] { credential });
+                remote.SubmitCredentials(converted);
+                remote.ValidateCredentials(converted);
+                Assert.Equal(Status.Active, remote.GetPACSCardStatus(PacsServer.DefaultPacs, "D4321A1F"));
+                remote.SuspendCredential("D4321A1F");
+                Assert.Equal(Status.Inactive, remote.GetPACSCardStatus(PacsServer.DefaultPacs, "D4321A1F"));
+            }
+            finally
+            {
+                server.Stop();
+                Directory.Delete(dataDir, true);
+            }
+        }
     }
 
     [Collection("PKI")]
@@ -203,6 +283,20 @@ namespace PIVCheckAPI.Tests
                 var manager = Manager();
                 manager.ValidateOCSP(good.GetEncoded(), new[] { responder.Url }, 5, CPVFlags.NoFlags, false);
                 Assert.Contains("revoked", Assert.Throws<PKIException>(() => manager.ValidateOCSP(revoked.GetEncoded(), new[] { responder.Url }, 5, CPVFlags.NoFlags, false)).Message);
+            }
+        }
+
+        [Fact]
+        public void ScvpPassesAGoodCertificateAndRefusesOneTheServerRevokes()
+        {
+            var good = _pki.CardCert(DateTime.UtcNow.AddYears(1));
+            var revoked = _pki.CardCert(DateTime.UtcNow.AddYears(1));
+            using (var server = new ScvpServer(_pki.Root))
+            {
+                server.Revoked.Add(revoked.SerialNumber);
+                var manager = Manager();
+                manager.ValidateSCVP(good.GetEncoded(), server.Url, 5, null);
+                Assert.Contains("Revoked", Assert.Throws<PKIException>(() => manager.ValidateSCVP(revoked.GetEncoded(), server.Url, 5, null)).Message);
             }
         }
     }
