@@ -1,6 +1,6 @@
 -- The Velocity database: the tables and columns that the cert-check parts read and write, in plain SQL
 -- (SQLite accepts it as it is; the SQL Server stand-in in stubs/SqlServer creates the database from it on first use).
-CREATE TABLE Users (HostUserId integer PRIMARY KEY, FirstName nvarchar(64), LastName nvarchar(64), PhotoID int, Affiliation nvarchar(64));
+CREATE TABLE Users (HostUserId integer PRIMARY KEY, FirstName nvarchar(64), LastName nvarchar(64), PhotoID int DEFAULT 1, Affiliation nvarchar(64));
 CREATE TABLE UserDefinedFields (UserID int NOT NULL, FieldNo int NOT NULL, Value nvarchar(255));
 CREATE TABLE UserDefinedFieldSetup (FieldNo int PRIMARY KEY, Caption nvarchar(64));
 CREATE TABLE UserImages (UserImageId integer PRIMARY KEY, Image image);

@@ -251,26 +251,26 @@ Class CDb
         End If
 
         If (Not fCertValidated) Then
-            'form query using '?' bound parameter contents - standard practice, xsite-compatible.
+            'form query with the @Certificate parameter - standard practice, xsite-compatible.
             If (fInsert) Then
-                strSql = "INSERT INTO " & m_strDbName & "..UserCertificates (HostUserId,CertificateType,Certificate,SHA256) VALUES (" & CStr(lngUserId) & "," & SqlForString(strCertType) & ",?," & SqlForString(strCertHash) & ")"
+                strSql = "INSERT INTO " & m_strDbName & "..UserCertificates (HostUserId,CertificateType,Certificate,SHA256) VALUES (" & CStr(lngUserId) & "," & SqlForString(strCertType) & ",@Certificate," & SqlForString(strCertHash) & ")"
             Else
                 ' Replacing an unchecked certificate clears CertStatus, LastCheckDate and
                 ' LastCheckStatus, so results for the previous certificate are not kept against
                 ' the new one.
-                strSql = "UPDATE " & m_strDbName & "..UserCertificates SET Certificate=?, SHA256=" & SqlForString(strCertHash) & ", CertStatus=NULL, LastCheckDate=NULL, " & "LastCheckStatus=NULL WHERE " & "HostUserId=" & lngUserId & " AND CertificateType=" & SqlForString(strCertType)
+                strSql = "UPDATE " & m_strDbName & "..UserCertificates SET Certificate=@Certificate, SHA256=" & SqlForString(strCertHash) & ", CertStatus=NULL, LastCheckDate=NULL, " & "LastCheckStatus=NULL WHERE " & "HostUserId=" & lngUserId & " AND CertificateType=" & SqlForString(strCertType)
             End If
         Else
-            'form query using '?' bound parameter contents - standard practice, xsite-compatible.
+            'form query with the @Certificate parameter - standard practice, xsite-compatible.
             Dim strCertStatusDbValue = GetCertStatusDbValue(eCertStatus)
             Dim strLastCheckStatusDbValue = GetLastCheckStatusDbValue(eCheckStatus)
 
             If (fInsert) Then
                 ' A validated save stamps LastCheckDate with the database server's GetDate(), not
                 ' this machine's clock.
-                strSql = "INSERT INTO " & m_strDbName & "..UserCertificates (HostUserId,CertificateType,Certificate,SHA256,CertStatus,LastCheckDate,LastCheckStatus) VALUES (" & CStr(lngUserId) & "," & SqlForString(strCertType) & ",?," & SqlForString(strCertHash) & "," & SqlForString(strCertStatusDbValue, True) & ",GetDate()," & SqlForString(strLastCheckStatusDbValue, True) & ")"
+                strSql = "INSERT INTO " & m_strDbName & "..UserCertificates (HostUserId,CertificateType,Certificate,SHA256,CertStatus,LastCheckDate,LastCheckStatus) VALUES (" & CStr(lngUserId) & "," & SqlForString(strCertType) & ",@Certificate," & SqlForString(strCertHash) & "," & SqlForString(strCertStatusDbValue, True) & ",GetDate()," & SqlForString(strLastCheckStatusDbValue, True) & ")"
             Else
-                strSql = "UPDATE " & m_strDbName & "..UserCertificates SET Certificate=?, SHA256=" & SqlForString(strCertHash) & ", CertStatus=" & SqlForString(strCertStatusDbValue, True) & ", LastCheckDate=GetDate(), LastCheckStatus=" & SqlForString(strLastCheckStatusDbValue, True) & " WHERE HostUserId=" & lngUserId & " AND CertificateType=" & SqlForString(strCertType)
+                strSql = "UPDATE " & m_strDbName & "..UserCertificates SET Certificate=@Certificate, SHA256=" & SqlForString(strCertHash) & ", CertStatus=" & SqlForString(strCertStatusDbValue, True) & ", LastCheckDate=GetDate(), LastCheckStatus=" & SqlForString(strLastCheckStatusDbValue, True) & " WHERE HostUserId=" & lngUserId & " AND CertificateType=" & SqlForString(strCertType)
             End If
         End If
 
@@ -279,9 +279,7 @@ Class CDb
             oleConn = New SqlConnection(m_strConn)
             oleConn.Open()
             Dim oleCmd As New SqlCommand(strSql, oleConn)
-            ' OLE DB binds ? placeholders by position, so the parameter name is not matched
-            ' against the SQL. This one parameter fills the single ? in each of the four
-            ' statements above.
+            ' This one parameter fills @Certificate in each of the four statements above.
             oleCmd.Parameters.Add("@Certificate", SqlDbType.Binary)
             oleCmd.Parameters("@Certificate").Value = bAuthCert
             ' Size is set to the full byte count so the whole certificate is sent.
@@ -454,11 +452,11 @@ Class CDb
                 End Try
             End If
         Else
-            'form query using '?' bound parameter contents - standard practice, xsite-compatible.
+            'form query with the @authCert parameter - standard practice, xsite-compatible.
             If (fInsert) Then
-                strSql = "INSERT INTO " & m_strDbName & "..PSGUserCredentialCertificates (HostUserId, AuthCert) VALUES (" & CStr(lngUserId) & ",?)"
+                strSql = "INSERT INTO " & m_strDbName & "..PSGUserCredentialCertificates (HostUserId, AuthCert) VALUES (" & CStr(lngUserId) & ",@authCert)"
             Else
-                strSql = "UPDATE " & m_strDbName & "..PSGUserCredentialCertificates SET AuthCert=? WHERE HostUserId=" & CStr(lngUserId)
+                strSql = "UPDATE " & m_strDbName & "..PSGUserCredentialCertificates SET AuthCert=@authCert WHERE HostUserId=" & CStr(lngUserId)
             End If
 
             Dim oleConn As SqlConnection
@@ -466,7 +464,6 @@ Class CDb
                 oleConn = New SqlConnection(m_strConn)
                 oleConn.Open()
                 Dim oleCmd As New SqlCommand(strSql, oleConn)
-                ' As above, the single ? is bound by position; the name is not used for matching.
                 oleCmd.Parameters.Add("@authCert", SqlDbType.Binary)
                 oleCmd.Parameters("@authCert").Value = bAuthCert
                 oleCmd.Parameters("@authCert").Size = bAuthCert.Length
@@ -522,7 +519,7 @@ Class CDb
 
             'get current PhotoID
             strSql = "SELECT PhotoID FROM " & m_strDbName & "..Users WHERE HostUserID=" & CStr(intUserId)
-            dtsAudits = GetOleDbDataSet(strSql, "", conTST, False)
+            dtsAudits = GetOleDbDataSet(strSql, "", conTST, False, True)
             ' No Users row for intUserId ends the call with an error before any image is written.
             If (GetFirstValue(dtsAudits, lngCurPhotoId) = False) Then
                 'user's "primary" photo record doesn't exist??  shouldn't happen
@@ -535,7 +532,7 @@ Class CDb
                     '1 and 2 are "known N/A values, and we do not overwrite these (just allow these UserImage records to exist without any user (e.g., "Noimage")
                     fNewUserImageSaved = True
                     'allocate a new UserImages record with the photo in it; then update users with a PhotoID to it.
-                    strSql = "INSERT INTO " & m_strDbName & "..UserImages (Image) VALUES (?) SELECT @@IDENTITY AS NewUserImageID"
+                    strSql = "INSERT INTO " & m_strDbName & "..UserImages (Image) VALUES (@image) SELECT @@IDENTITY AS NewUserImageID"
                     comTST = New SqlCommand(strSql, conTST)
                     comTST.Parameters.Add("@image", SqlDbType.Binary)
                     comTST.Parameters("@image").Value = bPhoto
@@ -555,7 +552,7 @@ Class CDb
                     comTST = Nothing
                 Else
                     'Normal Scenario.  A photo previous existed, and now we replace it.
-                    strSql = "UPDATE " & m_strDbName & "..UserImages SET Image=? WHERE UserImageId=" & lngCurPhotoId
+                    strSql = "UPDATE " & m_strDbName & "..UserImages SET Image=@image WHERE UserImageId=" & lngCurPhotoId
                     ' These outputs are set before the UPDATE runs. If it throws they stay set
                     ' while the call returns False, so read them only after a True return.
                     fPrevPhotoOverwritten = True

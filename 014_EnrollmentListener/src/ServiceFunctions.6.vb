@@ -258,38 +258,6 @@ Partial Friend Class ServiceFunctions
             If fFoundMatchingFascn Then
                 'log info at the thread and h-bridge level
                 sbThread.AppendLine("Velocity user with id '" & lngExistingUserId & "' has matching FASCN UDF values for the current PIV card.  No action will be taken since this user has already been registered; Matching FASCN users are found in velocity using the configured UDF values: " & GetFascnUdfsFieldNumbers(arrFascnUdfs) & vbCrLf & "The UDF values found for the current PIV Card are: " & strNewUserFascnUdfs)
-
-                'send an response to the client letting them know that no action was taken because this user has already been registered
-                strError = ""
-                Dim strMessageL As String = ""
-                If Not SendEnrollmentForUIResponse(intClientConnectionId, objPerson, statusPivCert, statusCardCert, fResponse, "ERROR, " & strError, strMessageL) Then
-                    strError = "SendEnrollmentForUIResponse failed with error: " & strMessageL
-                Else
-                    sbThread.AppendLine("SendEnrollmentForUIResponse completed successfully")
-                End If
-
-                'log this scenario in velocity
-                Dim objAlreadyRegisteredEvent As New CertSdk.CUIEnrollmentEvent.CProcessedAlreadyRegisteredUserEvent("EnrollmentListener", intClientConnectionId, lngExistingUserId)
-                Dim strErrorL As String = ""
-                If Not LogEnrollmentEventToVelocity(objDb, objAlreadyRegisteredEvent, strErrorL) Then
-                    strErrorL = "LogEnrollmentEventToVelocity failed for client " & strClientConnectionInfo & "; " & strErrorL
-                    If strError <> "" Then
-                        strError &= vbCrLf & strErrorL
-                    Else
-                        strError = strErrorL
-                    End If
-                End If
-
-                If strError <> "" Then
-                    WriteThreadError(sbThread, strError, strClientConnectionInfo)
-                Else
-                    WriteAllThreadInfo(sbThread)
-                End If
-
-                sbThread = Nothing
-
-                DecrementThreadCount()
-                Exit Sub
             End If
         Else
             'check the database for a user match
@@ -317,6 +285,40 @@ Partial Friend Class ServiceFunctions
                 'log info at the thread and h-bridge level
                 sbThread.AppendLine("Velocity user with id '" & lngExistingUserId & "' has matching UUID UDF value for the current PIV-I card.  No action will be taken since this user has already been registered; Matching UUID users are found in velocity using the configured UDF value: " & GetUuidUdfFieldNumber(objUuidUdf) & vbCrLf & "The UDF value found for the current PIV-I Card is: " & objUuidUdf.m_strValue)
             End If
+        End If
+
+        If fFoundMatchingFascn Then
+            'send an response to the client letting them know that no action was taken because this user has already been registered
+            strError = ""
+            Dim strMessageL As String = ""
+            If Not SendEnrollmentForUIResponse(intClientConnectionId, objPerson, statusPivCert, statusCardCert, fResponse, "ERROR, " & strError, strMessageL) Then
+                strError = "SendEnrollmentForUIResponse failed with error: " & strMessageL
+            Else
+                sbThread.AppendLine("SendEnrollmentForUIResponse completed successfully")
+            End If
+
+            'log this scenario in velocity
+            Dim objAlreadyRegisteredEvent As New CertSdk.CUIEnrollmentEvent.CProcessedAlreadyRegisteredUserEvent("EnrollmentListener", intClientConnectionId, lngExistingUserId)
+            Dim strErrorL As String = ""
+            If Not LogEnrollmentEventToVelocity(objDb, objAlreadyRegisteredEvent, strErrorL) Then
+                strErrorL = "LogEnrollmentEventToVelocity failed for client " & strClientConnectionInfo & "; " & strErrorL
+                If strError <> "" Then
+                    strError &= vbCrLf & strErrorL
+                Else
+                    strError = strErrorL
+                End If
+            End If
+
+            If strError <> "" Then
+                WriteThreadError(sbThread, strError, strClientConnectionInfo)
+            Else
+                WriteAllThreadInfo(sbThread)
+            End If
+
+            sbThread = Nothing
+
+            DecrementThreadCount()
+            Exit Sub
         End If
 
         If Not fIsPivIUser Then

@@ -525,11 +525,9 @@ Partial Friend Class ServiceFunctions
     ''' </summary>
     Private Function GetDbObject() As CDb
         Dim strConn As Object
-        strConn = "Provider=SQLOLEDB;Server=" & m_strSqlServer & ";Database=" & m_strDb & ";Trusted_Connection=yes"
-        ' -2 enables all OLE DB services except session pooling. Together with Pooling=False, each
-        ' CDb opens its own connection. Trusted_Connection uses Windows authentication and Connect
-        ' Timeout is in seconds.
-        strConn &= ";OLE DB Services= -2"
+        strConn = "Server=" & m_strSqlServer & ";Database=" & m_strDb & ";Trusted_Connection=yes"
+        ' With Pooling=False each CDb opens its own connection. Trusted_Connection uses Windows
+        ' authentication and Connect Timeout is in seconds.
         strConn &= ";Connect Timeout=15;Pooling=False"
         Return New CDb(strConn, m_strAppRole, m_strAppRolePassword, m_strDb, m_strSqlServer)
     End Function

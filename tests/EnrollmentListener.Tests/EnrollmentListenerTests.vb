@@ -1,3 +1,5 @@
+Imports System.Data
+Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Text
@@ -40,6 +42,8 @@ Public Class ListenerFixture
         m_objSql = New SqlServerStandIn.TdsServer(0, strDir, Path.Combine(strRepo, "008_CCServer", "schema"))
         m_objSql.Start()
 
+        RunOnDatabaseFile("INSERT INTO CredentialTemplates (CredentialTemplateId, HostDescription) VALUES (7, 'PIV badge')")
+
         Dim doc As New XmlDocument
         doc.LoadXml("<config><enrollmentListenerConfig><ip>127.0.0.1</ip><port>" & Port & "</port><certCheckPort>" & CertCheckPort & "</certCheckPort>" &
                     "<certValidatorPath>" & strBase & "</certValidatorPath><enrollmentCertCheck>true</enrollmentCertCheck></enrollmentListenerConfig>" &
@@ -60,10 +64,10 @@ Public Class ListenerFixture
     End Sub
 
     ''' <summary>A self-signed certificate with the given serial number, DER encoded.</summary>
-    Public Shared Function MakeCert(lngSerial As Long) As Byte()
+    Public Shared Function MakeCert(lngSerial As Long, Optional ByRef keys As Org.BouncyCastle.Crypto.AsymmetricCipherKeyPair = Nothing) As Byte()
         Dim gen As New RsaKeyPairGenerator()
         gen.Init(New Org.BouncyCastle.Crypto.KeyGenerationParameters(New SecureRandom(), 1024))
-        Dim keys = gen.GenerateKeyPair()
+        keys = gen.GenerateKeyPair()
         Dim certGen As New X509V3CertificateGenerator()
         Dim name As New X509Name("CN=Test " & lngSerial)
         certGen.SetSerialNumber(BigInteger.ValueOf(lngSerial))
@@ -84,6 +88,41 @@ Public Class ListenerFixture
             stream.Write(bOut, 0, bOut.Length)
             Return ReadMessage(stream, chEnd)
         End Using
+    End Function
+
+    ''' <summary>Runs SQL on the stand-in's Velocity database and returns the rows.</summary>
+    Public Function Query(strSql As String) As DataTable
+        Dim tbl As New DataTable
+        Using conn As New SqlConnection("Server=127.0.0.1," & m_objSql.Port & ";Database=Velocity;Trusted_Connection=yes;Pooling=False"), cmd As New SqlCommand(strSql, conn)
+            conn.Open()
+            tbl.Load(cmd.ExecuteReader())
+        End Using
+        Return tbl
+    End Function
+
+    ''' <summary>Runs SQLite statements on the stand-in's Velocity file, for what T-SQL batches can't carry.</summary>
+    ''' <summary>The FICAM validation log finds the server in the registry (Mono's registry is shared by the machine, so it is set just before use).</summary>
+    Public Sub SetVelocityRegistryKey()
+        Const KEY As String = "HKEY_LOCAL_MACHINE\SOFTWARE\Torvodor Electronics\Velocity\Database"
+        Microsoft.Win32.Registry.SetValue(KEY, "ServerName", "127.0.0.1," & m_objSql.Port)
+        Microsoft.Win32.Registry.SetValue(KEY, "Database", "Velocity")
+        Microsoft.Win32.Registry.SetValue(KEY, "SQLServerStartTimout", "15")
+    End Sub
+
+    Public Sub RunOnDatabaseFile(strSql As String)
+        SyncLock m_objSql.Dbs.Lock
+            Using cmd = m_objSql.Dbs.Get("Velocity").CreateCommand()
+                cmd.CommandText = strSql
+                cmd.ExecuteNonQuery()
+            End Using
+        End SyncLock
+    End Sub
+
+    ''' <summary>Sends one request to the enrolment port and parses the reply.</summary>
+    Public Shared Function Request(strXml As String) As XmlElement
+        Dim doc As New XmlDocument
+        doc.LoadXml(Exchange(Port, strXml, Chr(0)))
+        Return doc.DocumentElement
     End Function
 
     Public Shared Function ReadMessage(stream As Stream, chEnd As Char) As String
@@ -122,6 +161,135 @@ Public Class EnrollmentListenerTests
 
         Assert.Equal("csValid", ValidateCert(bGood)("PivCertStatus").InnerText)
         Assert.Equal("csInvalid", ValidateCert(bRevoked)("PivCertStatus").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub Enrollment_CreatesUserOnce_MatchedByFascnUdfs()
+        Dim bPiv = ListenerFixture.MakeCert(2001)
+        Dim bCard = ListenerFixture.MakeCert(2002)
+        Dim msPhoto As New MemoryStream
+        Using bmp As New Drawing.Bitmap(8, 8)
+            bmp.Save(msPhoto, Drawing.Imaging.ImageFormat.Jpeg)
+        End Using
+        Dim strRequest = "<Enrollment><FirstName>Eve</FirstName><LastName>Ray</LastName><Agency>1234</Agency><SystemCode>5678</SystemCode><CredentialNo>424242</CredentialNo>" &
+            "<Affiliation1 fieldNo=""5"">Staff</Affiliation1><PIVAuthCertificate>" & Convert.ToBase64String(bPiv) & "</PIVAuthCertificate><CardAuthCertificate>" & Convert.ToBase64String(bCard) &
+            "</CardAuthCertificate><PersonImage>" & Convert.ToBase64String(msPhoto.ToArray()) & "</PersonImage><ValidateCertificate>true</ValidateCertificate><CredentialTemplate>7</CredentialTemplate></Enrollment>"
+
+        Dim reply = ListenerFixture.Request(strRequest)
+        Assert.True(reply("Enrolled").InnerText = "true", reply("Message").InnerText)
+        Assert.Equal("Passed", reply("PivCertStatus").InnerText)
+        Assert.Equal("Passed", reply("CardCertStatus").InnerText)
+        Dim users = m_fx.Query("SELECT HostUserId, PhotoID FROM Users WHERE LastName='Ray'")
+        Assert.Equal(1, users.Rows.Count)
+        Dim strId As String = users.Rows(0)("HostUserId").ToString()
+        Assert.Equal("1234|5678|424242|Staff", String.Join("|", m_fx.Query("SELECT Value FROM UserDefinedFields WHERE UserID=" & strId & " ORDER BY FieldNo").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString())))
+        Assert.Equal(2, m_fx.Query("SELECT * FROM UserCertificates WHERE HostUserId=" & strId).Rows.Count)
+        Assert.Equal(1, m_fx.Query("SELECT * FROM UserImages WHERE UserImageId=" & users.Rows(0)("PhotoID").ToString()).Rows.Count)
+        Assert.Equal("PIV badge", m_fx.Query("SELECT HostDescription FROM UserCredentials WHERE HostUserId=" & strId).Rows(0)(0))
+        Assert.True(m_fx.Query("SELECT * FROM IntegratedEvents").Rows.Count > 0)
+
+        reply = ListenerFixture.Request(strRequest)
+        Assert.Equal("false", reply("Enrolled").InnerText)
+        Assert.Equal(1, m_fx.Query("SELECT * FROM Users WHERE LastName='Ray'").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub Enrollment_PivIUser_MatchedByUuidUdf()
+        Dim strRequest = "<Enrollment><FirstName>Ivo</FirstName><LastName>Piv</LastName><Agency>9999</Agency><SystemCode>9999</SystemCode><CredentialNo>999999</CredentialNo>" &
+            "<GUID>" & Convert.ToBase64String(New Byte() {&HA1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12, 13, 14, 15, 16}) & "</GUID><PIVAuthCertificate>" & Convert.ToBase64String(ListenerFixture.MakeCert(2101)) &
+            "</PIVAuthCertificate><PivICredentialTemplate>7</PivICredentialTemplate></Enrollment>"
+
+        Dim reply = ListenerFixture.Request(strRequest)
+        Assert.True(reply("Enrolled").InnerText = "true", reply("Message").InnerText)
+        Assert.Equal("a102030405060708090a0b0c0d0e0f10", m_fx.Query("SELECT Value FROM UserDefinedFields u JOIN Users s ON s.HostUserId = u.UserID WHERE s.LastName = 'Piv' AND u.FieldNo = 10").Rows(0)(0))
+
+        reply = ListenerFixture.Request(strRequest)
+        Assert.Equal("false", reply("Enrolled").InnerText)
+        Assert.Equal(1, m_fx.Query("SELECT * FROM Users WHERE LastName='Piv'").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub Enrollment_WithoutCertificate_IsRefusedAndCreatesNoUser()
+        Dim reply = ListenerFixture.Request("<Enrollment><FirstName>Nia</FirstName><LastName>Nocert</LastName><Agency>4444</Agency><SystemCode>5555</SystemCode><CredentialNo>666666</CredentialNo></Enrollment>")
+
+        Assert.Equal("false", reply("Enrolled").InnerText)
+        Assert.Contains("PIV cert data and Card cert data are both NULL", reply("Message").InnerText)
+        Assert.Equal(0, m_fx.Query("SELECT * FROM Users WHERE LastName='Nocert'").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub UpdateCerts_ReplacesTheUsersCertificateRows()
+        Dim strPerson = "<FirstName>Uma</FirstName><LastName>Upd</LastName><Agency>1111</Agency><SystemCode>2222</SystemCode><CredentialNo>333333</CredentialNo>"
+        Dim bNew = ListenerFixture.MakeCert(2202)
+        Assert.Equal("true", ListenerFixture.Request("<Enrollment>" & strPerson & "<PIVAuthCertificate>" & Convert.ToBase64String(ListenerFixture.MakeCert(2201)) & "</PIVAuthCertificate></Enrollment>")("Enrolled").InnerText)
+
+        Dim reply = ListenerFixture.Request("<UpdateCerts>" & strPerson & "<PIVAuthCertificate>" & Convert.ToBase64String(bNew) & "</PIVAuthCertificate></UpdateCerts>")
+        Assert.True(reply("PivCertUpdated").InnerText = "true", reply("Message").InnerText)
+        Assert.Equal("false", reply("UpdateError").InnerText)
+        Dim rows = m_fx.Query("SELECT c.Certificate FROM UserCertificates c JOIN Users u ON u.HostUserId = c.HostUserId WHERE u.LastName = 'Upd'")
+        Assert.Equal(1, rows.Rows.Count)
+        Assert.Equal(bNew, CType(rows.Rows(0)(0), Byte()))
+    End Sub
+
+    Private Shared Function Tlv(bTag As Byte, bValue As Byte()) As Byte()
+        Dim bHead = If(bValue.Length > 127, New Byte() {bTag, &H82, CByte(bValue.Length >> 8), CByte(bValue.Length And 255)}, New Byte() {bTag, CByte(bValue.Length)})
+        Return bHead.Concat(bValue).ToArray()
+    End Function
+
+    ''' <summary>A CHUID container (FASC-N, GUID, expiry, error detection) with a detached CMS issuer signature made by the signer; fTamper changes the GUID after signing.</summary>
+    Private Shared Function MakeChuid(strExpiry As String, fTamper As Boolean, bSignerCert As Byte(), keys As Org.BouncyCastle.Crypto.AsymmetricCipherKeyPair) As String
+        Dim bGuid = Enumerable.Range(1, 16).Select(Function(i) CByte(i)).ToArray()
+        Dim bSigned = Tlv(&H30, New Byte(24) {}).Concat(Tlv(&H34, bGuid)).Concat(Tlv(&H35, Encoding.ASCII.GetBytes(strExpiry))).Concat(New Byte() {&HFE, 0}).ToArray()
+        Dim bcCert = New X509CertificateParser().ReadCertificate(bSignerCert)
+        Dim gen As New Org.BouncyCastle.Cms.CmsSignedDataGenerator()
+        gen.AddSigner(keys.Private, bcCert, Org.BouncyCastle.Cms.CmsSignedDataGenerator.DigestSha256)
+        gen.AddCertificates(Org.BouncyCastle.X509.Store.X509StoreFactory.Create("Certificate/Collection", New Org.BouncyCastle.X509.Store.X509CollectionStoreParameters(New List(Of X509Certificate) From {bcCert})))
+        Dim bSignature = gen.Generate(New Org.BouncyCastle.Cms.CmsProcessableByteArray(bSigned), False).GetEncoded()
+        If fTamper Then bGuid(0) = &HFF
+        Dim bChuid = Tlv(&H30, New Byte(24) {}).Concat(Tlv(&H34, bGuid)).Concat(Tlv(&H35, Encoding.ASCII.GetBytes(strExpiry))).Concat(Tlv(&H3E, bSignature)).Concat(New Byte() {&HFE, 0}).ToArray()
+        Return Convert.ToBase64String(bChuid)
+    End Function
+
+    ''' <summary>Sends the card's containers for the FRTC checks and returns each check's result from ServerResponse and from FICAMValidationLog.</summary>
+    Private Function FrtcChecks(strRequestId As String, strChuid As String, strPak As String, ByRef strGeneral As String) As Dictionary(Of String, String)
+        Dim reply = ListenerFixture.Request("<FRTCChecks><RequestId>" & strRequestId & "</RequestId><PAK_Certificate>" & strPak & "</PAK_Certificate><CHUIDContainer_base64>" & strChuid & "</CHUIDContainer_base64></FRTCChecks>")
+        Dim doc As New XmlDocument
+        doc.LoadXml(reply("ServerResponse").InnerText)
+        strGeneral = doc.SelectSingleNode("/ServerResponse/General/Result").InnerText
+        Dim results As New Dictionary(Of String, String)
+        For Each nd As XmlNode In doc.SelectNodes("/ServerResponse/FRTC/*")
+            results(nd.Name) = nd("Result").InnerText
+        Next
+        For Each row As DataRow In m_fx.Query("SELECT ValidatorName, Result FROM FICAMValidationLog WHERE Uuid='" & strRequestId & "'").Rows
+            results("log:" & row(0).ToString()) = row(1).ToString()
+        Next
+        Return results
+    End Function
+
+    <Fact>
+    Public Sub FrtcChecks_GoodCard_BadChuidSignature_ExpiredCard()
+        m_fx.SetVelocityRegistryKey()
+        Dim keys As Org.BouncyCastle.Crypto.AsymmetricCipherKeyPair = Nothing
+        Dim bSigner = ListenerFixture.MakeCert(2301, keys)
+        Dim strPak = Convert.ToBase64String(bSigner)
+        Dim strFuture = DateTime.Today.AddYears(2).ToString("yyyyMMdd")
+        Dim strGeneral As String = ""
+
+        Dim good = FrtcChecks("card-good", MakeChuid(strFuture, False, bSigner, keys), strPak, strGeneral)
+        Assert.Equal("pass", good("ChuidSignatureInvalidValidator"))
+        Assert.Equal("pass", good("CHUIDExpiryValidator"))
+        Assert.Equal("pass", good("log:ChuidSignatureInvalid"))
+        Assert.Equal("Fail", strGeneral) ' no CAK, photo, fingerprints or security object on this card
+
+        Dim badSignature = FrtcChecks("card-badsig", MakeChuid(strFuture, True, bSigner, keys), strPak, strGeneral)
+        Assert.Equal("fail", badSignature("ChuidSignatureInvalidValidator"))
+        Assert.Equal("pass", badSignature("CHUIDExpiryValidator"))
+        Assert.Equal("fail", badSignature("log:ChuidSignatureInvalid"))
+
+        Dim expired = FrtcChecks("card-expired", MakeChuid(DateTime.Today.AddDays(-1).ToString("yyyyMMdd"), False, bSigner, keys), strPak, strGeneral)
+        Assert.Equal("pass", expired("ChuidSignatureInvalidValidator"))
+        Assert.Equal("fail", expired("CHUIDExpiryValidator"))
+        Assert.Equal("fail", expired("log:CHUIDExpiry"))
     End Sub
 
     <Fact>

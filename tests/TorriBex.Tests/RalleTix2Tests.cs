@@ -131,5 +131,44 @@ namespace TorriBex.Tests
                 server.Stop();
             }
         }
+
+        [Fact]
+        public void UdpClientMessageReachesTheUdpServer()
+        {
+            var udpPort = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0));
+            int port = ((IPEndPoint)udpPort.Client.LocalEndPoint).Port;
+            udpPort.Close();
+            var received = new System.Threading.ManualResetEventSlim();
+            byte[] certificate = null;
+            string from = null;
+            var server = new RalleTix2UdpServer
+            {
+                Port = port,
+                MessageReceived = (msg, ip, protocol, keepAlive) =>
+                {
+                    byte type;
+                    int timeout;
+                    string url;
+                    MessageBuilder.ParseBeginCertificateValidation(msg, out type, out certificate, out timeout, out url);
+                    from = ip + " " + protocol;
+                    received.Set();
+                    return null; // no reply: a reply is broadcast to the network
+                },
+            };
+            server.Start();
+            try
+            {
+                var client = new RalleTix2UdpClient { IPAddress = IPAddress.Loopback, Port = port };
+                client.ExchangeMessage(MessageBuilder.BeginCertificateValidation(1, new byte[] { 0x30, 0x03, 0x02, 0x01, 0x07 }, 20), new IPEndPoint(IPAddress.Loopback, port));
+
+                Assert.True(received.Wait(10000));
+                Assert.Equal(new byte[] { 0x30, 0x03, 0x02, 0x01, 0x07 }, certificate);
+                Assert.Equal("127.0.0.1 UDP", from);
+            }
+            finally
+            {
+                server.Stop();
+            }
+        }
     }
 }

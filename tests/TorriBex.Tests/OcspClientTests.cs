@@ -1,0 +1,91 @@
+using System;
+using System.IO;
+using System.Net;
+using System.Threading;
+using Org.BouncyCastle.Asn1.X509;
+using Org.BouncyCastle.Crypto;
+using Org.BouncyCastle.Crypto.Generators;
+using Org.BouncyCastle.Crypto.Operators;
+using Org.BouncyCastle.Math;
+using Org.BouncyCastle.Ocsp;
+using Org.BouncyCastle.Security;
+using Org.BouncyCastle.X509;
+using TorriBex.Data.Certificates;
+using TorriBex.Net.OCSP;
+using Xunit;
+using CrlReason = TorriBex.Data.Certificates.CrlReason;
+
+namespace TorriBex.Tests
+{
+    public class OcspClientTests
+    {
+        private static AsymmetricCipherKeyPair NewKey()
+        {
+            var generator = new RsaKeyPairGenerator();
+            generator.Init(new KeyGenerationParameters(new SecureRandom(), 1024));
+            return generator.GenerateKeyPair();
+        }
+
+        private static X509Certificate Issue(string subject, AsymmetricKeyParameter key, X509Name issuer, AsymmetricKeyParameter signer, long serial, string ocspUrl)
+        {
+            var generator = new X509V3CertificateGenerator();
+            generator.SetSerialNumber(BigInteger.ValueOf(serial));
+            generator.SetSubjectDN(new X509Name(subject));
+            generator.SetIssuerDN(issuer ?? new X509Name(subject));
+            generator.SetNotBefore(DateTime.UtcNow.AddDays(-1));
+            generator.SetNotAfter(DateTime.UtcNow.AddDays(30));
+            generator.SetPublicKey(key);
+            if (ocspUrl != null)
+                generator.AddExtension(X509Extensions.AuthorityInfoAccess, false,
+                    new AuthorityInformationAccess(AccessDescription.IdADOcsp, new GeneralName(GeneralName.UniformResourceIdentifier, ocspUrl)));
+            return generator.Generate(new Asn1SignatureFactory("SHA256WITHRSA", signer));
+        }
+
+        [Fact]
+        public void ResponderNamedInTheCertificatesAiaReportsItRevoked()
+        {
+            var caKey = NewKey();
+            var ca = Issue("CN=Test CA", caKey.Public, null, caKey.Private, 1, null);
+            var probe = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
+            probe.Start();
+            string url = "http://127.0.0.1:" + ((IPEndPoint)probe.LocalEndpoint).Port + "/";
+            probe.Stop();
+            var card = Issue("CN=Card", NewKey().Public, ca.SubjectDN, caKey.Private, 77, url);
+            BigInteger asked = null;
+
+            var listener = new HttpListener();
+            listener.Prefixes.Add(url);
+            listener.Start();
+            var responder = new Thread(() =>
+            {
+                var context = listener.GetContext();
+                var request = new OcspReq(new BinaryReader(context.Request.InputStream).ReadBytes((int)context.Request.ContentLength64));
+                var generator = new BasicOcspRespGenerator(caKey.Public);
+                foreach (Req one in request.GetRequestList())
+                {
+                    asked = one.GetCertID().SerialNumber;
+                    generator.AddResponse(one.GetCertID(), new RevokedStatus(DateTime.UtcNow.AddHours(-2), (int)CrlReason.KeyCompromise));
+                }
+                var basic = generator.Generate(new Asn1SignatureFactory("SHA256WITHRSA", caKey.Private), new[] { ca }, DateTime.UtcNow);
+                byte[] body = new OCSPRespGenerator().Generate(OCSPRespGenerator.Successful, basic).GetEncoded();
+                context.Response.OutputStream.Write(body, 0, body.Length);
+                context.Response.Close();
+            });
+            responder.Start();
+            try
+            {
+                OcspStatus status = OCSPClient.CheckOCSPFromCert(card.GetEncoded(), ca.GetEncoded(), 10, OCSPUrlType.HTTP);
+
+                Assert.Equal(BigInteger.ValueOf(77), asked);
+                Assert.Equal(OcspResponseStatus.Successful, status.ResponseStatus);
+                Assert.Equal(OcspCertificateStatus.Revoked, status.CertificateStatus);
+                Assert.Equal(CrlReason.KeyCompromise, status.RevocationReason);
+            }
+            finally
+            {
+                responder.Join(10000);
+                listener.Close();
+            }
+        }
+    }
+}
