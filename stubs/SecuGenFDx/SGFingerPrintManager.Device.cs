@@ -1,4 +1,4 @@
-// Stand-in for the SecuGen FDx SDK reader members: an FDU04 "plugged in" while $FINGERPRINT_SCANNER names an image file (binary PGM, 256x360); the file is the finger on the sensor.
+// Stand-in for the SecuGen FDx SDK reader members: an FDU04 "plugged in" while $FINGERPRINT_SCANNER names an image file (binary PGM, 258x336, the FDU04's image); the file is the finger on the sensor.
 using System;
 using System.IO;
 using System.Text;
@@ -23,7 +23,7 @@ namespace SecuGen.FDxSDKPro.Windows
 
     public partial class SGFingerPrintManager
     {
-        private const int SensorWidth = 256, SensorHeight = 360;
+        private const int SensorWidth = 258, SensorHeight = 336;
 
         private bool _open;
 

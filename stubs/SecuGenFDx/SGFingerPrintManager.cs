@@ -1,5 +1,6 @@
-// Stand-in for the SecuGen FDx SDK matcher: templates are ANSI 378 minutiae records, compared by minutiae position.
+// Stand-in for the SecuGen FDx SDK matcher: CreateTemplate makes an ANSI 378 record of the ridge endings and bifurcations of the thinned image; records are compared by minutiae position.
 using System;
+using System.Collections.Generic;
 
 namespace SecuGen.FDxSDKPro.Windows
 {
@@ -23,11 +24,19 @@ namespace SecuGen.FDxSDKPro.Windows
     {
         private const int MaxTemplateSize = 400 + 6 * 255;
 
+        private const int MaxMinutiae = 60;
+
         private SGFPMTemplateFormat _format = SGFPMTemplateFormat.SG400;
+
+        private int _width, _height;
 
         public int InitEx(int width, int height, int dpi)
         {
-            return width > 0 && height > 0 && dpi > 0 ? (int)SGFPMError.ERROR_NONE : (int)SGFPMError.ERROR_INVALID_PARAM;
+            if (width <= 0 || height <= 0 || dpi <= 0)
+                return (int)SGFPMError.ERROR_INVALID_PARAM;
+            _width = width;
+            _height = height;
+            return (int)SGFPMError.ERROR_NONE;
         }
 
         public int SetTemplateFormat(SGFPMTemplateFormat format)
@@ -43,16 +52,84 @@ namespace SecuGen.FDxSDKPro.Windows
         }
 
         /// <summary>
-        /// Copies a minutiae record given as the sample into template; a raw image can't be read
-        /// without the vendor's extractor and fails.
+        /// The sample is the raw image (one byte a pixel, InitEx's width and height): dark pixels are
+        /// ridges, thinned (Zhang-Suen); each ridge pixel with one or three neighbouring branches is
+        /// a minutia.
         /// </summary>
         public int CreateTemplate(byte[] sample, byte[] template)
         {
             if (_format != SGFPMTemplateFormat.ANSI378)
                 return (int)SGFPMError.ERROR_INVALID_TEMPLATE_TYPE;
-            if (sample == null || sample.Length < 26 || sample[0] != 'F' || sample[1] != 'M' || sample[2] != 'R' || sample.Length > template.Length)
+            int w = _width, h = _height;
+            if (sample == null || w == 0 || sample.Length != w * h)
+                return (int)SGFPMError.ERROR_WRONG_IMAGE;
+            int[] dx = { 0, 1, 1, 1, 0, -1, -1, -1 }, dy = { -1, -1, 0, 1, 1, 1, 0, -1 };
+            var ridge = new bool[w * h];
+            for (int k = 0; k < ridge.Length; k++)
+                ridge[k] = sample[k] < 128;
+            bool changed;
+            do
+            {
+                changed = false;
+                for (int pass = 0; pass < 2; pass++)
+                {
+                    var remove = new List<int>();
+                    for (int y = 1; y < h - 1; y++)
+                        for (int x = 1; x < w - 1; x++)
+                        {
+                            if (!ridge[y * w + x])
+                                continue;
+                            var v = new bool[8];
+                            int count = 0, transitions = 0;
+                            for (int k = 0; k < 8; k++)
+                                if (v[k] = ridge[(y + dy[k]) * w + x + dx[k]])
+                                    count++;
+                            for (int k = 0; k < 8; k++)
+                                if (!v[k] && v[(k + 1) % 8])
+                                    transitions++;
+                            if (count < 2 || count > 6 || transitions != 1)
+                                continue;
+                            if (pass == 0 ? (v[0] && v[2] && v[4]) || (v[2] && v[4] && v[6]) : (v[0] && v[2] && v[6]) || (v[0] && v[4] && v[6]))
+                                continue;
+                            remove.Add(y * w + x);
+                        }
+                    foreach (int k in remove)
+                        ridge[k] = false;
+                    changed |= remove.Count > 0;
+                }
+            } while (changed);
+            var minutiae = new List<byte>();
+            int n = 0;
+            for (int y = 8; y < h - 8 && n < MaxMinutiae; y++)
+                for (int x = 8; x < w - 8 && n < MaxMinutiae; x++)
+                {
+                    if (!ridge[y * w + x])
+                        continue;
+                    int crossings = 0, last = 0;
+                    for (int k = 0; k < 8; k++)
+                    {
+                        bool a = ridge[(y + dy[k]) * w + x + dx[k]];
+                        if (a != ridge[(y + dy[(k + 1) % 8]) * w + x + dx[(k + 1) % 8]])
+                            crossings++;
+                        if (a)
+                            last = k;
+                    }
+                    crossings /= 2;
+                    if (crossings != 1 && crossings != 3)
+                        continue;
+                    int type = crossings == 1 ? 1 : 2, angle = crossings == 1 ? (last + 4) % 8 * 45 : 0;
+                    minutiae.AddRange(new[] { (byte)(type << 6 | x >> 8), (byte)x, (byte)(y >> 8), (byte)y, (byte)(angle / 2), (byte)60 });
+                    n++;
+                }
+            int length = 30 + minutiae.Count + 2;
+            if (length > template.Length)
                 return (int)SGFPMError.ERROR_FUNCTION_FAILED;
-            Array.Copy(sample, template, sample.Length);
+            Array.Clear(template, 0, template.Length);
+            Array.Copy(new byte[] { (byte)'F', (byte)'M', (byte)'R', 0, (byte)' ', (byte)'2', (byte)'0', 0, (byte)(length >> 8), (byte)length }, template, 10);
+            template[16] = (byte)(w >> 8); template[17] = (byte)w; template[18] = (byte)(h >> 8); template[19] = (byte)h;
+            template[21] = 197; template[23] = 197;
+            template[24] = 1; template[28] = 60; template[29] = (byte)n;
+            minutiae.CopyTo(template, 30);
             return (int)SGFPMError.ERROR_NONE;
         }
 

@@ -33,7 +33,7 @@ namespace CapturePlugins.Tests
         }
 
         /// <summary>A synthetic finger: dark ridges, 5 pixels wide, at places drawn from the seed.</summary>
-        private byte[] PlaceFinger(int seed)
+        private byte[] PlaceFinger(int seed, int W = W, int H = H)
         {
             var random = new Random(seed);
             var pixels = Enumerable.Repeat((byte)230, W * H).ToArray();
@@ -49,6 +49,11 @@ namespace CapturePlugins.Tests
             File.WriteAllBytes(finger, Encoding.ASCII.GetBytes("P5\n" + W + " " + H + "\n255\n").Concat(pixels).ToArray());
             return pixels;
         }
+
+        /// <summary>The SecuGen FDU04 gives 258x336 images, the other scanners 256x360.</summary>
+        private static int Width(string plugin) => plugin[0] == 'S' ? 258 : W;
+
+        private static int Height(string plugin) => plugin[0] == 'S' ? 336 : H;
 
         private static IFingerprintScannerDevice Load(string plugin)
         {
@@ -68,10 +73,10 @@ namespace CapturePlugins.Tests
         public void SilentAcquireReturnsWhatTheScannerMadeOfTheFinger(string plugin)
         {
             var device = Load(plugin);
-            var pixels = PlaceFinger(1);
+            var pixels = PlaceFinger(1, Width(plugin), Height(plugin));
             var first = device.Acquire(Fingers, false);
             Assert.Equal(first, device.Acquire(Fingers, false));
-            PlaceFinger(2);
+            PlaceFinger(2, Width(plugin), Height(plugin));
             Assert.NotEqual(first, device.Acquire(Fingers, false));
             switch (plugin[0])
             {
@@ -238,31 +243,57 @@ namespace CapturePlugins.Tests
         public void SecuGenFormShowsThePreviewAndCloseCancels()
         {
             var previews = new List<Image>();
-            PlaceFinger(1);
+            PlaceFinger(1, 258, 336);
             var error = AcquireWithForm(Load("SecuGen Capture Plugin.dll"), previews,
                 Click(f => f.CloseButton, f => previews.Count >= 1));
             Assert.IsType<CaptureCancelledException>(error);
             Assert.False(previews[0].Size.IsEmpty);
         }
 
-        [Fact]
-        public void TheMorphoTrakMatcherAcceptsTheSameFingerAndRefusesAnother()
+        /// <summary>
+        /// The card's record of a finger: MorphoTrak's template is one; AuthenTec's BIR holds one
+        /// after its 16-byte header; SecuGen's image becomes one through the SDK.
+        /// </summary>
+        private static byte[] Enrol(string plugin, byte[] capture)
         {
-            var device = Load("MorphoTrak Capture Plugin.dll");
-            PlaceFinger(1);
-            var enrolled = device.Acquire(Fingers, false);
-            PlaceFinger(2);
-            var other = device.Acquire(Fingers, false);
-            PlaceFinger(1);
+            switch (plugin[0])
+            {
+                case 'A':
+                    return capture.Skip(16).ToArray();
+                case 'S':
+                    var sdk = new SecuGen.FDxSDKPro.Windows.SGFingerPrintManager();
+                    sdk.InitEx(258, 336, 500);
+                    sdk.SetTemplateFormat(SecuGen.FDxSDKPro.Windows.SGFPMTemplateFormat.ANSI378);
+                    var record = new byte[2000];
+                    Assert.Equal(0, sdk.CreateTemplate(capture, record));
+                    return record;
+                default:
+                    return capture;
+            }
+        }
+
+        [Theory]
+        [InlineData("MorphoTrak Capture Plugin.dll", "MorphoTrakVerificationController")]
+        [InlineData("AuthenTec Capture Plugin.dll", "AuthenTecVerificationController")]
+        [InlineData("SecuGen Capture Plugin.dll", "SecuGenVerificationController")]
+        public void TheScannersMatcherAcceptsTheSameFingerAndRefusesAnother(string plugin, string matcher)
+        {
+            var device = Load(plugin);
+            PlaceFinger(1, Width(plugin), Height(plugin));
+            var enrolled = Enrol(plugin, device.Acquire(Fingers, false));
+            PlaceFinger(2, Width(plugin), Height(plugin));
+            var other = Enrol(plugin, device.Acquire(Fingers, false));
+            PlaceFinger(1, Width(plugin), Height(plugin));
             var probe = device.Acquire(Fingers, false);
 
-            // 005's controller for this scanner, as its platform creates it
-            var type = typeof(DynamicLoader).Assembly.GetType("Evsator.Application.Framework.MorphoTrakVerificationController");
+            // 005's controller for this scanner (PC.VerificationController), as its platform creates it
+            var type = typeof(DynamicLoader).Assembly.GetType("Evsator.Application.Framework." + matcher);
             var controller = Activator.CreateInstance(type, System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Public, null, new object[] { null }, null);
             var match = type.GetMethod("PerformAuthentication", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic);
             int threshold = (int)type.GetProperty("DefaultThreshold").GetValue(controller);
-            Assert.True((float)match.Invoke(controller, new object[] { new List<byte[]> { enrolled }, probe }) >= threshold);
-            Assert.True((float)match.Invoke(controller, new object[] { new List<byte[]> { other }, probe }) < threshold);
+            float same = (float)match.Invoke(controller, new object[] { new List<byte[]> { enrolled }, probe });
+            float another = (float)match.Invoke(controller, new object[] { new List<byte[]> { other }, probe });
+            Assert.True(same >= threshold && another < threshold, same + " / " + another + " against " + threshold);
         }
     }
 }

@@ -4,8 +4,8 @@ using Evsator.Identity;
 namespace Evsator.Application.Framework
 {
     /// <summary>
-    /// Matcher used with the AuthenTec scanner: its templates are minutiae records, compared as the
-    /// default matcher does.
+    /// Matcher used with the AuthenTec scanner: its templates are ABS BIRs holding a minutiae
+    /// record, compared as the default matcher does.
     /// </summary>
     internal class AuthenTecVerificationController : BaseVerificationController
     {
@@ -23,7 +23,7 @@ namespace Evsator.Application.Framework
 
         protected override float PerformAuthentication(ICollection<byte[]> cbeffs, byte[] fingerprint)
         {
-            var probe = IdentixNecVerificationController.ReadMinutiae(fingerprint);
+            var probe = IdentixNecVerificationController.ReadMinutiae(GetFmrs(new[] { fingerprint }, false, false)[0]);
             float score = 0;
             foreach (var fmr in GetFmrs(cbeffs, false, true))
                 score = System.Math.Max(score, IdentixNecVerificationController.Compare(probe, IdentixNecVerificationController.ReadMinutiae(fmr)));

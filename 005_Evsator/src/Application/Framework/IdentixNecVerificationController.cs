@@ -28,6 +28,17 @@ namespace Evsator.Identity
             get { return (int)DefaultMatchThreshold; }
         }
 
+        /// <summary>The Identix engine takes a customer licence; none is loaded here, so none is valid.</summary>
+        public override bool NeedsLicense
+        {
+            get { return true; }
+        }
+
+        public override bool ValidLicense
+        {
+            get { return false; }
+        }
+
         protected override float PerformAuthentication(ICollection<byte[]> cbeffs, byte[] fingerprint)
         {
             var probe = ReadMinutiae(fingerprint);
