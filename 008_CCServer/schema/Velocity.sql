@@ -42,3 +42,5 @@ INSERT INTO StoredProcedures VALUES ('sp_InsertOperatorDetailLog', 'INSERT INTO 
 INSERT INTO StoredProcedures VALUES ('sp_GetCustomerNames', 'SELECT CustomerName, CrmUrl FROM Customers');
 INSERT INTO StoredProcedures VALUES ('sp_GetConfiguration', 'SELECT [Name], [Value] FROM MiscProperties');
 INSERT INTO StoredProcedures VALUES ('sp_FetchUser', 'SELECT HostUserId, FirstName, LastName FROM Users');
+-- The scheduler reads this setting at every start, in file mode too.
+INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value]) VALUES ('certCheckApi', 'OCSPfailover', 'False');

@@ -503,6 +503,7 @@ Friend Class ServiceFunctions
 
         Dim intReaderCount As Integer
         SendSetRealTimeClockCommand(objDb, , True, intReaderCount)
+        SendGetFirmwareVersionCommand(objDb)
 
         WriteDebugLine(objDb, Now.ToString & vbTab & "SendSetRealTimeClockOnInit has COMPLETED!", True)
 
@@ -1110,6 +1111,8 @@ Friend Class ServiceFunctions
         Dim strErrorMsg As String
         Dim objReader As CRUUFuncs.CReaderData
 
+        ' The init threads walk the reader list at the same time; one at a time keeps its enumeration whole.
+        SyncLock m_colReaderData
         For Each objReader In m_colReaderData
             Dim fSkipReader As Boolean = True
             'ST-331; add 'checkOcsp' flag to NORNETROReader XML file
@@ -1160,6 +1163,7 @@ Friend Class ServiceFunctions
                 Exit For
             End If
         Next
+        End SyncLock
 
         objReader = Nothing
     End Sub
@@ -1177,6 +1181,7 @@ Friend Class ServiceFunctions
         Dim intResponseMsgNumber As Integer
 
         intSentReaderCount = 0
+        SyncLock m_colReaderData
         For Each objReader As CRUUFuncs.CReaderData In m_colReaderData
 
             ' ST-945: only send the command to the reader with the given IP, if one is given
@@ -1226,6 +1231,7 @@ Friend Class ServiceFunctions
             'ST-92
             If (g_fShutdown) Then Return
         Next
+        End SyncLock
 
     End Sub
 
@@ -1237,6 +1243,7 @@ Friend Class ServiceFunctions
         Dim strFirmwareVersion As String = ""
         Dim strErrorMsg As String = ""
         Dim intMsgNumber As Integer
+        SyncLock m_colReaderData
         For Each objReader As CRUUFuncs.CReaderData In m_colReaderData
             Dim strReaderInfoString As String = "(IP=" & objReader.m_strIP & ", Port=" & CStr(objReader.m_intPort) & ")"
 
@@ -1255,6 +1262,7 @@ Friend Class ServiceFunctions
             'ST-92
             If (g_fShutdown) Then Return
         Next
+        End SyncLock
 
     End Sub
 

@@ -14,6 +14,7 @@ Public Class ViewerFixture
     Public ReadOnly Request As Byte() = {&HFF, &HFF, &HFF, &HFF, &HC6, &HB, 0, 0, 0, 0, 0, 0, &HFE, &HFF, &HFF, &HFF}
     Public ReadOnly Response As Byte() = {&HFF, &HFF, &HFF, &HFF, &HC7, &HB, 0, 0, 0, 0, 0, 0, &HFE, &HFF, &HFF, &HFF}
     Public ReadOnly Day As New DateTime(2024, 3, 7)
+    Public DayTransactionId As Long
 
     Public Sub New()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
@@ -35,12 +36,16 @@ Public Class ViewerFixture
                 cmd.Parameters.Add("@bMessage", SqlDbType.Binary).Value = Request
                 Dim lngMessageId As Long = CLng(cmd.ExecuteScalar())
                 Dim lngTransactionId As Long = CLng(New SqlCommand("INSERT INTO NORNETROListener..ReaderTransactions (MessageId) VALUES (" & lngMessageId & "); SELECT @@IDENTITY AS ReaderTransactionID", conn).ExecuteScalar())
+                If dt = Day.AddHours(10) Then DayTransactionId = lngTransactionId
                 cmd = New SqlCommand("UPDATE NORNETROListener..Messages SET ReaderTransactionId=" & lngTransactionId & ",ParsedData='<checkCertData><authCert>AAAA</authCert></checkCertData>',ResponseDescription='Sending 3015 reply message',BinaryResponse=@bResponse WHERE MessageID=" & lngMessageId, conn)
                 cmd.Parameters.Add("@bResponse", SqlDbType.Binary).Value = Response
                 cmd.ExecuteNonQuery()
                 Call New SqlCommand("INSERT INTO NORNETROListener..Log_ReaderThread (Message,[DateTime]) VALUES ('reader line " & dt.Day & "','" & dt.ToString() & "')", conn).ExecuteNonQuery()
                 Call New SqlCommand("INSERT INTO NORNETROListener..Log_OcspThread (Message,[DateTime]) VALUES ('ocsp line " & dt.Day & "','" & dt.ToString() & "')", conn).ExecuteNonQuery()
             Next
+            ' the 3020 poll of the first transaction, with the certificate check's result and an error
+            Call New SqlCommand("INSERT INTO NORNETROListener..Messages ([DateTime],ReaderIP,ReaderPort,MessageNumber,ReaderTransactionId,ResponseDescription,CertName,CertMsg,CertMsgType,MessageError) " &
+                                "VALUES('" & Day.AddHours(10).AddMinutes(1).ToString() & "','127.0.0.1',40002,3020," & DayTransactionId & ",'Sending Cert Valid 3021 message','CN=Good Reader','certificate is not revoked','valid','Error sending response')", conn).ExecuteNonQuery()
         End Using
     End Sub
 
@@ -75,13 +80,15 @@ Public Class DorveNixTests
         Return frm
     End Function
 
-    ''' <summary>Answers the dialogs a click opens: a file dialog gets strFile and Save, a message box its button.</summary>
-    Private Shared Sub ClickAnsweringDialogs(btn As Button, strFile As String)
+    ''' <summary>Answers the dialogs a click opens: a file dialog gets strFile and Save, a message box its button; returns their captions.</summary>
+    Private Shared Function ClickAnsweringDialogs(btn As Button, strFile As String) As List(Of String)
+        Dim captions As New List(Of String)
         Dim tmr As New Timer With {.Interval = 300}
         AddHandler tmr.Tick,
             Sub()
                 For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
                     If TypeOf f Is DorveNix.frmMain OrElse Not f.Visible Then Continue For
+                    If Not captions.Contains(f.Text) Then captions.Add(f.Text)
                     Dim ctls As List(Of Control) = AllControls(f)
                     Dim cmb = ctls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
                     If cmb IsNot Nothing Then
@@ -96,7 +103,8 @@ Public Class DorveNixTests
         tmr.Start()
         btn.PerformClick()
         tmr.Stop()
-    End Sub
+        Return captions
+    End Function
 
     Private Shared Function AllControls(c As Control) As List(Of Control)
         Dim l As New List(Of Control)
@@ -130,6 +138,45 @@ Public Class DorveNixTests
         ClickAnsweringDialogs(Ctl(Of Button)(frm, "btnBinaryResponse"), strResponse)
         Assert.Equal(m_fx.Request, File.ReadAllBytes(strRequest))
         Assert.Equal(m_fx.Response, File.ReadAllBytes(strResponse))
+        frm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub PickedTransactionAndMessageShowTheirFields()
+        Dim frm = OpenAndRefresh(m_fx.Day.AddDays(-4), m_fx.Day.AddHours(23))
+        Dim cmbTransactions = Ctl(Of ComboBox)(frm, "cmbTransactions")
+        Assert.Equal(2, cmbTransactions.Items.Count)
+        cmbTransactions.SelectedIndex = cmbTransactions.Items.IndexOf("Transcation ID: " & m_fx.DayTransactionId)
+        Assert.Equal("2 total messages", Ctl(Of Label)(frm, "lblMessages").Text)
+        Ctl(Of ComboBox)(frm, "cmbMessages").SelectedIndex = 1
+        Assert.Equal(m_fx.Day.AddHours(10).AddMinutes(1), CDate(Ctl(Of TextBox)(frm, "txtDateTime").Text))
+        Assert.Equal("3020", Ctl(Of TextBox)(frm, "txtMessageNumber").Text)
+        Assert.Equal("127.0.0.1", Ctl(Of TextBox)(frm, "txtReaderIP").Text)
+        Assert.Equal("40002", Ctl(Of TextBox)(frm, "txtReaderPort").Text)
+        Assert.Equal("Sending Cert Valid 3021 message", Ctl(Of TextBox)(frm, "txtResponseDescription").Text)
+        Assert.Equal("Error sending response", Ctl(Of TextBox)(frm, "txtMessageError").Text)
+        Assert.Equal("CN=Good Reader", Ctl(Of TextBox)(frm, "txtCertName").Text)
+        Assert.Equal("certificate is not revoked", Ctl(Of TextBox)(frm, "txtCertMessage").Text)
+        Assert.Equal("valid", Ctl(Of TextBox)(frm, "txtCertMessageType").Text)
+        Assert.False(Ctl(Of Button)(frm, "btnParsedData").Enabled)
+        frm.Close()
+    End Sub
+
+    ''' <summary>
+    ''' Under Mono, Process.Start of the saved file runs the file itself rather than asking a shell (it turns to
+    ''' xdg-open only for a file that isn't found): "Access denied", which the code shows as "File Open Error".
+    ''' </summary>
+    <Fact>
+    Public Sub ParsedDataWritesTheXmlFileAndAsksToOpenIt()
+        Dim frm = OpenAndRefresh(m_fx.Day, m_fx.Day.AddHours(23))
+        Ctl(Of TabControl)(frm, "tbLog").SelectedTab = Ctl(Of TabPage)(frm, "tbpMessageData")
+        Application.DoEvents()
+        Dim strFile As String = Path.Combine(m_fx.Dir, "parsed.xml")
+        Dim captions As List(Of String) = ClickAnsweringDialogs(Ctl(Of Button)(frm, "btnParsedData"), strFile)
+        Dim doc As New Xml.XmlDocument
+        doc.Load(strFile)
+        Assert.Equal("<checkCertData><authCert>AAAA</authCert></checkCertData>", doc.DocumentElement.OuterXml)
+        Assert.Equal({"Parsed Data", "File Open Error"}, captions.Skip(1))
         frm.Close()
     End Sub
 

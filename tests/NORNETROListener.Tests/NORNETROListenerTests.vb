@@ -2,10 +2,17 @@ Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports Org.BouncyCastle.Crypto
+Imports Org.BouncyCastle.Crypto.Generators
+Imports Org.BouncyCastle.Crypto.Operators
+Imports Org.BouncyCastle.Math
+Imports Org.BouncyCastle.Security
+Imports Org.BouncyCastle.X509
 
 ''' <summary>
 ''' Starts the SQL Server stand-in with the NORNETROListener schema, then NORNETROListener.CListener
-''' the way 008 starts it, on free ports of 127.0.0.1.
+''' the way 008 starts it, on free ports of 127.0.0.1, with the Corestreet check through CertValidator.dll
+''' and the PSGCorestreet stand-in, whose status file lists the revoked certificate.
 ''' </summary>
 Public Class ListenerFixture
     Implements IDisposable
@@ -17,20 +24,20 @@ Public Class ListenerFixture
     Public ReadOnly OcspPort As Integer = FreePort()
     Public ReadOnly ConnString As String
     Public ReadOnly Events As New Concurrent.BlockingCollection(Of String())
+    Public ReadOnly GoodCert As Byte() = MakeCert("CN=Good Reader", 1001)
+    Public ReadOnly RevokedCert As Byte() = MakeCert("CN=Revoked Reader", 1002)
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
-        Dim strRoot As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not Directory.Exists(Path.Combine(strRoot, "008_CCServer", "schema"))
-            strRoot = Path.GetDirectoryName(strRoot.TrimEnd("/"c))
-        End While
-        Server = New SqlServerStandIn.TdsServer(0, Path.Combine(Dir, "data"), Path.Combine(strRoot, "008_CCServer", "schema"))
-        Server.Start()
+        File.WriteAllText(Path.Combine(Dir, "revoked.txt"), New System.Security.Cryptography.X509Certificates.X509Certificate2(RevokedCert).Thumbprint & vbLf)
+        Environment.SetEnvironmentVariable("PSGCORESTREET_STATUS_FILE", Path.Combine(Dir, "revoked.txt"))
+        Server = StartSqlServer(Dir)
         ConnString = "Server=127.0.0.1," & Server.Port & ";Database=NORNETROListener;User Id=sa;Password=sa;Pooling=false"
 
         Dim doc As New XmlDocument
         doc.LoadXml("<config><nornetroListenerConfig><ip value='127.0.0.1'/><port value='" & Port & "'/><ocspPort value='" & OcspPort & "'/>" &
-                    "<connString value='" & ConnString & "'/><disableNornetroDb value='false'/></nornetroListenerConfig>" &
+                    "<connString value='" & ConnString & "'/><disableNornetroDb value='false'/>" &
+                    "<certValidatorPath>" & AppDomain.CurrentDomain.BaseDirectory & "</certValidatorPath></nornetroListenerConfig>" &
                     "<certCheckConfig><certCheckApi>corestreet</certCheckApi></certCheckConfig>" &
                     "<velocityConfig><sqlServer>127.0.0.1," & Server.Port & "</sqlServer><database>Velocity</database></velocityConfig></config>")
         AddHandler Listener.NORNETROMessage, Sub(ip, port, msg) Events.Add(New String() {ip, CStr(port), msg})
@@ -40,11 +47,45 @@ Public Class ListenerFixture
         Assert.True(fStarted, strError)
     End Sub
 
-    Private Shared Function FreePort() As Integer
+    ''' <summary>
+    ''' The SQL Server stand-in with 008's schema. The Velocity database registry key points at it: CDb's
+    ''' DB-mode check connects there with Windows auth (NTLM user file), and finds no DB mode.
+    ''' </summary>
+    Public Shared Function StartSqlServer(strDir As String) As SqlServerStandIn.TdsServer
+        Dim strRoot As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not Directory.Exists(Path.Combine(strRoot, "008_CCServer", "schema"))
+            strRoot = Path.GetDirectoryName(strRoot.TrimEnd("/"c))
+        End While
+        Dim objServer As New SqlServerStandIn.TdsServer(0, Path.Combine(strDir, "data"), Path.Combine(strRoot, "008_CCServer", "schema"))
+        objServer.Start()
+        File.WriteAllText(Path.Combine(strDir, "ntlm"), "DOMAIN:tester:secret" & vbLf)
+        Environment.SetEnvironmentVariable("NTLM_USER_FILE", Path.Combine(strDir, "ntlm"))
+        Const KEY As String = "HKEY_LOCAL_MACHINE\SOFTWARE\Torvodor Electronics\Velocity\Database"
+        Microsoft.Win32.Registry.SetValue(KEY, "ServerName", "127.0.0.1," & objServer.Port)
+        Microsoft.Win32.Registry.SetValue(KEY, "Database", "Velocity")
+        Return objServer
+    End Function
+
+    Public Shared Function FreePort() As Integer
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
         FreePort = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
+    End Function
+
+    ''' <summary>A self-signed certificate, DER: its SEQUENCE header (30 82, then the length) is the 4-byte header the parser reads.</summary>
+    Private Shared Function MakeCert(strSubject As String, lngSerial As Long) As Byte()
+        Dim gen As New RsaKeyPairGenerator
+        gen.Init(New KeyGenerationParameters(New SecureRandom, 1024))
+        Dim keys As AsymmetricCipherKeyPair = gen.GenerateKeyPair()
+        Dim certGen As New X509V3CertificateGenerator
+        certGen.SetSerialNumber(BigInteger.ValueOf(lngSerial))
+        certGen.SetIssuerDN(New Org.BouncyCastle.Asn1.X509.X509Name(strSubject))
+        certGen.SetSubjectDN(New Org.BouncyCastle.Asn1.X509.X509Name(strSubject))
+        certGen.SetNotBefore(DateTime.UtcNow.AddDays(-1))
+        certGen.SetNotAfter(DateTime.UtcNow.AddDays(30))
+        certGen.SetPublicKey(keys.Public)
+        Return certGen.Generate(New Asn1SignatureFactory("SHA256WITHRSA", keys.Private)).GetEncoded()
     End Function
 
     Public Function Query(strSql As String) As DataTable
@@ -57,14 +98,28 @@ Public Class ListenerFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Listener.Shutdown()
+        WaitForServiceEnd()
         Server.Stop()
+    End Sub
+
+    ''' <summary>
+    ''' Shutdown returns before the service thread ends and closes the listener's global mutexes; a next
+    ''' start in this process waits for that, or the old thread closes the new listener's mutexes.
+    ''' </summary>
+    Public Shared Sub WaitForServiceEnd()
+        For i As Integer = 1 To 100
+            If NORNETROListener.MyGlobals.g_mDbMutex Is Nothing Then Exit Sub
+            Threading.Thread.Sleep(100)
+        Next
     End Sub
 End Class
 
 ''' <summary>
 ''' A NORNETRO reader: sends one framed message (FF FF FF FF, message number, data length, data,
 ''' FE FF FF FF) per connection and reads the listener's reply until it closes the connection.
+''' The listener's state is global, so the classes that start one share a collection and run one after the other.
 ''' </summary>
+<Collection("NORNETRO listener")>
 Public Class NORNETROListenerTests
     Implements IClassFixture(Of ListenerFixture)
 
@@ -74,7 +129,7 @@ Public Class NORNETROListenerTests
         m_fx = fx
     End Sub
 
-    Private Shared Function Frame(intNumber As Integer, bData() As Byte, Optional intDeclaredLength As Integer = -1) As Byte()
+    Friend Shared Function Frame(intNumber As Integer, bData() As Byte, Optional intDeclaredLength As Integer = -1) As Byte()
         If intDeclaredLength = -1 Then intDeclaredLength = bData.Length
         Dim ms As New MemoryStream
         ms.Write(New Byte() {&HFF, &HFF, &HFF, &HFF}, 0, 4)
@@ -85,7 +140,7 @@ Public Class NORNETROListenerTests
         Return ms.ToArray()
     End Function
 
-    Private Shared Function Send(intPort As Integer, bMsg() As Byte, Optional ByRef intLocalPort As Integer = 0) As Byte()
+    Friend Shared Function Send(intPort As Integer, bMsg() As Byte, Optional ByRef intLocalPort As Integer = 0) As Byte()
         Using c As New TcpClient()
             c.Connect(IPAddress.Loopback, intPort)
             intLocalPort = CType(c.Client.LocalEndPoint, IPEndPoint).Port
@@ -103,7 +158,7 @@ Public Class NORNETROListenerTests
         End Using
     End Function
 
-    Private Shared Function ReplyNumber(bReply() As Byte) As Integer
+    Friend Shared Function ReplyNumber(bReply() As Byte) As Integer
         Return BitConverter.ToInt32(bReply, 4)
     End Function
 
@@ -134,17 +189,21 @@ Public Class NORNETROListenerTests
 
     Private Shared ReadOnly CertBytes As Byte() = Text.Encoding.ASCII.GetBytes("test certificate bytes")
 
-    <Fact>
-    Public Sub Transaction2010IsAckedRaisedWithParsedXmlAndLogged()
+    Friend Shared Function Data2010(bCert() As Byte) As Byte()
         Dim ms As New MemoryStream
         ms.Write(BitConverter.GetBytes(1), 0, 4)                                       'accessGranted
         ms.Write(Fascn("S1234F5678F123456F1F1F0000012345200011E0"), 0, 25)            'fascn
         ms.Write(Guid.NewGuid().ToByteArray(), 0, 16)                                   'guid
         ms.Write(New Byte() {0, 0, &H21, &H4A}, 0, 4)                                   'timestamp
-        Dim bCert() As Byte = AuthCert(CertBytes)
         ms.Write(bCert, 0, bCert.Length)                                                'cardAuthCert
+        Return ms.ToArray()
+    End Function
+
+    <Fact>
+    Public Sub Transaction2010IsAckedRaisedWithParsedXmlAndLogged()
+        Dim bCert() As Byte = AuthCert(CertBytes)
         Dim intLocalPort As Integer
-        Dim bReply() As Byte = Send(m_fx.Port, Frame(2010, ms.ToArray()), intLocalPort)
+        Dim bReply() As Byte = Send(m_fx.Port, Frame(2010, Data2010(bCert)), intLocalPort)
 
         Assert.Equal(16, bReply.Length)
         Assert.Equal(2001, ReplyNumber(bReply))
@@ -180,25 +239,155 @@ Public Class NORNETROListenerTests
 
         Dim dt As DataTable = m_fx.Query("SELECT m.ReaderTransactionId, m.BinaryMessage, m.ResponseDescription, m.ParsedData FROM NORNETROListener..Messages m " &
                                          "JOIN NORNETROListener..ReaderTransactions t ON t.ReaderTransactionID = m.ReaderTransactionId WHERE m.MessageNumber = 3014")
-        Assert.Equal(1, dt.Rows.Count)
-        Assert.Equal(bMsg, CType(dt.Rows(0)("BinaryMessage"), Byte()))
-        Assert.Equal("Sending 3015 reply message", CStr(dt.Rows(0)("ResponseDescription")))
-        Assert.Contains("<authCert", CStr(dt.Rows(0)("ParsedData")))
+        Dim row As DataRow = dt.Rows.Cast(Of DataRow).Single(Function(r) CType(r("BinaryMessage"), Byte()).SequenceEqual(bMsg))
+        Assert.Equal("Sending 3015 reply message", CStr(row("ResponseDescription")))
+        Assert.Contains("<authCert", CStr(row("ParsedData")))
 
-        ' No CertValidator.dll here: the Corestreet check ends in an error, which the reader hears as invalid (2).
-        Dim bStatus() As Byte = Nothing
+        ' The bytes are no certificate: the Corestreet check ends in an error, which the reader hears as invalid (2).
+        Assert.Equal(2, PollStatus())
+    End Sub
+
+    ''' <summary>Sends 3020 until the 3021 answer is no longer "processing" (0); returns 1 (valid) or 2 (invalid).</summary>
+    Private Function PollStatus() As Integer
         For i As Integer = 1 To 50
-            bStatus = Send(m_fx.OcspPort, Frame(3020, New Byte() {}))
+            Dim bStatus() As Byte = Send(m_fx.OcspPort, Frame(3020, New Byte() {}))
             Assert.Equal(3021, ReplyNumber(bStatus))
-            If bStatus(12) <> 0 Then Exit For
+            If bStatus(12) <> 0 Then Return bStatus(12)
             Threading.Thread.Sleep(200)
         Next
-        Assert.Equal(2, CInt(bStatus(12)))
+        Return 0
+    End Function
+
+    ''' <summary>The last 3020 row, once its response is saved (that happens after the reply is sent).</summary>
+    Private Function Last3020() As DataRow
+        For i As Integer = 1 To 50
+            Dim dt As DataTable = m_fx.Query("SELECT MessageId, CertName, CertMsgType, ResponseDescription FROM NORNETROListener..Messages WHERE MessageNumber = 3020 ORDER BY MessageId DESC")
+            If Not IsDBNull(dt.Rows(0)("ResponseDescription")) Then Return dt.Rows(0)
+            Threading.Thread.Sleep(100)
+        Next
+        Return Nothing
+    End Function
+
+    <Fact>
+    Public Sub CertCheckAnswersValidForAGoodAndInvalidForARevokedCertificate()
+        Assert.Equal(3015, ReplyNumber(Send(m_fx.OcspPort, Frame(3014, m_fx.GoodCert))))
+        Assert.Equal(1, PollStatus())
+        Dim row As DataRow = Last3020()
+        Assert.Equal("valid", CStr(row("CertMsgType")))
+        Assert.Equal("CN=Good Reader", CStr(row("CertName")))
+
+        Assert.Equal(3015, ReplyNumber(Send(m_fx.OcspPort, Frame(3014, m_fx.RevokedCert))))
+        Assert.Equal(2, PollStatus())
+        row = Last3020()
+        Assert.Equal("invalid", CStr(row("CertMsgType")))
+        Assert.Equal("Sending Cert INVALID 3021 message", CStr(row("ResponseDescription")))
     End Sub
 
     <Fact>
     Public Sub MalformedHeaderIsRefusedAndTheListenerGoesOn()
         Assert.Empty(Send(m_fx.Port, Frame(2010, New Byte() {1, 2, 3}, -5)))
         Assert.Equal(3009, ReplyNumber(Send(m_fx.Port, Frame(3008, New Byte() {}))))
+    End Sub
+End Class
+
+''' <summary>
+''' A second start of CListener with one configured reader (checkOcsp off, send1938 on) that forwards to an
+''' xmlServer, and with disableNornetroDb set: the test plays the reader, which answers each set-up command
+''' with the next message number, and the xmlServer, which reads the XML up to its Chr(1) terminator.
+''' </summary>
+<Collection("NORNETRO listener")>
+Public Class ReaderSetupTests
+
+    Private Shared Function ReadExact(ns As NetworkStream, intCount As Integer) As Byte()
+        Dim b(intCount - 1) As Byte
+        Dim intRead As Integer = 0
+        While intRead < intCount
+            Dim n As Integer = ns.Read(b, intRead, intCount - intRead)
+            If n = 0 Then Throw New IOException("connection closed")
+            intRead += n
+        End While
+        Return b
+    End Function
+
+    <Fact>
+    Public Sub AtStartTheReaderGets1938_1058_1024AndTransactionsAreRelayedWithTheDatabaseOff()
+        Dim reader As New TcpListener(IPAddress.Loopback, 0)
+        Dim xmlServer As New TcpListener(IPAddress.Loopback, 0)
+        reader.Start()
+        xmlServer.Start()
+        Dim commands As New Concurrent.BlockingCollection(Of Byte())
+        Dim xmls As New Concurrent.BlockingCollection(Of String)
+        Dim thReader As New Threading.Thread(
+            Sub()
+                Try
+                    Do
+                        Using c As TcpClient = reader.AcceptTcpClient()
+                            Dim ns As NetworkStream = c.GetStream()
+                            Dim bHeader() As Byte = ReadExact(ns, 12)
+                            Dim bRest() As Byte = ReadExact(ns, BitConverter.ToInt32(bHeader, 8) + 4)
+                            commands.Add(bHeader.Concat(bRest).ToArray())
+                            Dim bReply() As Byte = NORNETROListenerTests.Frame(BitConverter.ToInt32(bHeader, 4) + 1, Text.Encoding.ASCII.GetBytes("1.2.3"))
+                            ns.Write(bReply, 0, bReply.Length)
+                        End Using
+                    Loop
+                Catch ex As Exception
+                End Try
+            End Sub) With {.IsBackground = True}
+        Dim thXml As New Threading.Thread(
+            Sub()
+                Try
+                    Do
+                        Dim c As TcpClient = xmlServer.AcceptTcpClient()
+                        Dim ms As New MemoryStream
+                        Dim intByte As Integer = c.GetStream().ReadByte()
+                        While intByte > 1
+                            ms.WriteByte(CByte(intByte))
+                            intByte = c.GetStream().ReadByte()
+                        End While
+                        xmls.Add(Text.Encoding.Default.GetString(ms.ToArray()))
+                        c.Close()
+                    Loop
+                Catch ex As Exception
+                End Try
+            End Sub) With {.IsBackground = True}
+        thReader.Start()
+        thXml.Start()
+
+        Dim strDir As String = Path.Combine(Path.GetTempPath(), "NornetroTests_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(strDir)
+        Dim server As SqlServerStandIn.TdsServer = ListenerFixture.StartSqlServer(strDir)
+        Dim intPort As Integer = ListenerFixture.FreePort()
+        Dim doc As New XmlDocument
+        doc.LoadXml("<config><nornetroListenerConfig><ip value='127.0.0.1'/><port value='" & intPort & "'/><ocspPort value='" & ListenerFixture.FreePort() & "'/>" &
+                    "<disableNornetroDb value='true'/><nornetroReader ip='127.0.0.1' port='" & CType(reader.LocalEndpoint, IPEndPoint).Port & "' checkOcsp='false' send1938='true'>" &
+                    "<xmlServer ip='127.0.0.1' port='" & CType(xmlServer.LocalEndpoint, IPEndPoint).Port & "'/></nornetroReader></nornetroListenerConfig>" &
+                    "<certCheckConfig><certCheckApi>corestreet</certCheckApi></certCheckConfig><velocityConfig><sqlServer>127.0.0.1</sqlServer></velocityConfig></config>")
+        Dim listener As New NORNETROListener.CListener
+        Dim strError As String = ""
+        Try
+            Assert.True(listener.Start(VelConfig.CConfig.enCCServerMode.smDEFAULT, doc.SelectSingleNode("config/nornetroListenerConfig"),
+                                       doc.SelectSingleNode("config/certCheckConfig"), doc.SelectSingleNode("config/velocityConfig"), strError), strError)
+            Dim received As New Dictionary(Of Integer, Byte())
+            Dim bCommand() As Byte = Nothing
+            While received.Count < 3 AndAlso commands.TryTake(bCommand, 15000)
+                received(BitConverter.ToInt32(bCommand, 4)) = bCommand
+            End While
+            Assert.Equal({1024, 1058, 1938}, received.Keys.OrderBy(Function(k) k))
+            Assert.Equal(&H694, BitConverter.ToInt32(received(1938), 12))        'printed info, images, decoded CHUID, extended fields
+            Assert.Equal(6, BitConverter.ToInt32(received(1058), 8))              'year-2000, month, day, hour, minute, second
+
+            Assert.Equal(2001, NORNETROListenerTests.ReplyNumber(NORNETROListenerTests.Send(intPort, NORNETROListenerTests.Frame(2010, NORNETROListenerTests.Data2010(New Byte() {&H70, 0, 0, 1, 0})))))
+            Dim strXml As String = Nothing
+            Assert.True(xmls.TryTake(strXml, 10000))
+            Dim docXml As New XmlDocument
+            docXml.LoadXml(strXml)
+            Assert.Equal("2010", docXml.SelectSingleNode("nornetro/messageNumber").InnerText)
+        Finally
+            listener.Shutdown()
+            ListenerFixture.WaitForServiceEnd()
+            reader.Stop()
+            xmlServer.Stop()
+            server.Stop()
+        End Try
     End Sub
 End Class

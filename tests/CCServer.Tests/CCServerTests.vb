@@ -1,0 +1,306 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports Microsoft.Win32
+
+''' <summary>
+''' One run of the built CCServer.exe under mono-service, as the README starts it: a copy of its
+''' build folder with the test's config.xml, the SQL Server stand-in on a free port, and a registry
+''' of this test process alone (MONO_REGISTRY_PATH), so other tests' Velocity keys don't meet it.
+''' </summary>
+Public Class ServiceRun
+    Implements IDisposable
+
+    Private Const KEY As String = "SOFTWARE\Torvodor Electronics\Velocity\Database"
+    Private Shared ReadOnly s_strRegistry As String = SetRegistryPath()
+    Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "CCServerTests_" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly RunDir As String = Path.Combine(Dir, "run")
+    Public ReadOnly Server As SqlServerStandIn.TdsServer
+    Public ReadOnly Config As New XmlDocument
+    Public ReadOnly NornetroPort, TouchSecurePort, EnrollmentPort As Integer
+    Private m_objProcess As Process
+
+    Private Shared Function SetRegistryPath() As String
+        SetRegistryPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "registry")
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", SetRegistryPath)
+    End Function
+
+    Public Sub New()
+        Dim strRepo As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not Directory.Exists(Path.Combine(strRepo, "008_CCServer"))
+            strRepo = Path.GetDirectoryName(strRepo.TrimEnd(Path.DirectorySeparatorChar))
+        End While
+        Dim strBin As String = Path.Combine(strRepo, "008_CCServer", "src", "bin", "Debug")
+        For Each strFile As String In Directory.GetFiles(strBin, "*", SearchOption.AllDirectories)
+            If strFile.EndsWith(".txt") Then Continue For
+            Dim strTarget As String = RunDir & strFile.Substring(strBin.Length)
+            Directory.CreateDirectory(Path.GetDirectoryName(strTarget))
+            File.Copy(strFile, strTarget)
+        Next
+        File.WriteAllText(Path.Combine(Dir, "ntlm"), "WORKGROUP:tester:secret" & vbLf)
+        Server = New SqlServerStandIn.TdsServer(0, Path.Combine(Dir, "data"), Path.Combine(strRepo, "008_CCServer", "schema"))
+        Server.Start()
+
+        Config.Load(Path.Combine(strRepo, "008_CCServer", "config.xml"))
+        NornetroPort = FreePortInto("nornetroListenerConfig/port")
+        FreePortInto("nornetroListenerConfig/ocspPort")
+        FreePortInto("braveVanConfig/port")
+        FreePortInto("braveVanConfig/certCheckPort")
+        TouchSecurePort = FreePortInto("touchSecureListenerConfig/port")
+        EnrollmentPort = FreePortInto("enrollmentListenerConfig/port")
+        Config.SelectSingleNode("config/velocityConfig/sqlServer").InnerText = "127.0.0.1," & Server.Port
+    End Sub
+
+    Private Function FreePortInto(strPath As String) As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        FreePortInto = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Dim el As XmlElement = CType(Config.SelectSingleNode("config/" & strPath), XmlElement)
+        If el.HasAttribute("value") Then el.SetAttribute("value", CStr(FreePortInto)) Else el.InnerText = CStr(FreePortInto)
+    End Function
+
+    ''' <summary>Turns on the named components of config.xml and every other one off.</summary>
+    Public Sub Enable(ParamArray strNames() As String)
+        For Each strFlag As String In {"nornetroListener", "braveVan", "touchSecureListener", "certScheduler", "alveZa", "enrollmentListener"}
+            Config.DocumentElement(strFlag).InnerText = If(strNames.Contains(strFlag), "true", "false")
+        Next
+    End Sub
+
+    Public Sub Exec(strSql As String)
+        Using conn As New SqlConnection("Server=127.0.0.1," & Server.Port & ";Database=Velocity;User Id=sa;Password=sa;Pooling=false"), cmd As New SqlCommand(strSql, conn)
+            conn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>DB mode: the service's VelocityServices row, and its one enabled component in PIVCertCheckingServiceConfig.</summary>
+    Public Sub InstallInDb(strEnabled As String)
+        Exec("INSERT INTO VelocityServices (ServiceName, Installed) VALUES ('Velocity Cert Check Service', 1)")
+        For Each strApp As String In {"nornetroListener", "braveVan", "touchSecureListener", "certScheduler", "UnattendedAlveZa", "enrollmentListener"}
+            Exec("INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value]) VALUES ('" & strApp & "', 'enabled', '" & (strApp = strEnabled).ToString() & "')")
+        Next
+    End Sub
+
+    ''' <summary>Writes config.xml (or the given text in its place) and starts the service.</summary>
+    Public Sub Start(Optional strConfigText As String = Nothing)
+        If strConfigText Is Nothing Then Config.Save(Path.Combine(RunDir, "config.xml")) Else File.WriteAllText(Path.Combine(RunDir, "config.xml"), strConfigText)
+        Using k As RegistryKey = Registry.LocalMachine.CreateSubKey(KEY)
+            k.SetValue("ServerName", "127.0.0.1," & Server.Port)
+            k.SetValue("Database", "Velocity")
+            k.Flush()
+        End Using
+        Dim psi As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(Dir, "lock") & " -d:" & RunDir & " CCServer.exe")
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        psi.RedirectStandardError = True
+        psi.EnvironmentVariables("MONO_REGISTRY_PATH") = s_strRegistry
+        psi.EnvironmentVariables("NTLM_USER_FILE") = Path.Combine(Dir, "ntlm")
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        psi.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Path.Combine(Dir, "events")
+        m_objProcess = Process.Start(psi)
+        m_objProcess.BeginOutputReadLine()
+        m_objProcess.BeginErrorReadLine()
+    End Sub
+
+    Public ReadOnly Property ExitCode As Integer
+        Get
+            Assert.True(m_objProcess.WaitForExit(90000), "the service did not end")
+            Return m_objProcess.ExitCode
+        End Get
+    End Property
+
+    ''' <summary>Asks the service to stop as the SCM does (kill of its pid) and waits for it to end.</summary>
+    Public Function StopService() As Integer
+        Process.Start("kill", CStr(m_objProcess.Id)).WaitForExit()
+        Return ExitCode
+    End Function
+
+    Public Function ReadLog(Optional strName As String = "CCServer.txt") As String
+        Dim strFile As String = Path.Combine(RunDir, strName)
+        If Not File.Exists(strFile) Then Return ""
+        Using sr As New StreamReader(New FileStream(strFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete))
+            Return sr.ReadToEnd()
+        End Using
+    End Function
+
+    ''' <summary>Waits until CCServer.txt holds the text or the service has ended.</summary>
+    Public Function WaitForLog(strText As String) As String
+        For i As Integer = 1 To 180
+            If ReadLog().Contains(strText) OrElse m_objProcess.HasExited Then Exit For
+            Threading.Thread.Sleep(500)
+        Next
+        Return ReadLog()
+    End Function
+
+    Public Function EventLog() As String
+        Dim strDir As String = Path.Combine(Dir, "events")
+        If Not Directory.Exists(strDir) Then Return ""
+        Return String.Join(vbLf, Directory.GetFiles(strDir, "*.log", SearchOption.AllDirectories).Select(Function(f) File.ReadAllText(f)))
+    End Function
+
+    Public Shared Function CanConnect(intPort As Integer) As Boolean
+        Try
+            Using c As New TcpClient()
+                c.Connect(IPAddress.Loopback, intPort)
+                Return True
+            End Using
+        Catch ex As SocketException
+            Return False
+        End Try
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If m_objProcess IsNot Nothing AndAlso Not m_objProcess.HasExited Then
+            Process.Start("kill", CStr(m_objProcess.Id)).WaitForExit()
+            If Not m_objProcess.WaitForExit(30000) Then m_objProcess.Kill()
+        End If
+        Server.Stop()
+        Try
+            Directory.Delete(Dir, True)
+        Catch ex As IOException
+        End Try
+    End Sub
+End Class
+
+''' <summary>The service's jobs, each through CCServer.exe started under mono-service.</summary>
+Public Class CCServerTests
+    Private Const STARTED As String = "Velocity Cert Check Service has started successfully"
+
+    <Fact>
+    Public Sub ConfiguredComponentsStartAndTheLogsSaySo()
+        Using run As New ServiceRun
+            run.Enable("braveVan", "touchSecureListener", "enrollmentListener")
+            run.Start()
+            Dim strLog As String = run.WaitForLog(STARTED)
+            Assert.Contains("BraveVan successfully started", strLog)
+            Assert.Contains("TouchSecure Listener successfully started", strLog)
+            Assert.Contains("Enrollment Listener successfully started", strLog)
+            Assert.Contains("NORNETRO Listener is NOT configured to run", strLog)
+            Assert.Contains(STARTED, run.EventLog())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DbModeTakesTheComponentsFromPIVCertCheckingServiceConfig()
+        Using run As New ServiceRun
+            run.Enable("braveVan")
+            run.InstallInDb("touchSecureListener")
+            run.Start()
+            Dim strLog As String = run.WaitForLog(STARTED)
+            Assert.Contains("Read settings from Velocity db=True", strLog)
+            Assert.Contains("TouchSecure Listener successfully started", strLog)
+            Assert.Contains("BraveVan is NOT configured to run", strLog)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FicamModeWithoutALicenceStopsTheService()
+        Using run As New ServiceRun
+            run.Enable("touchSecureListener")
+            run.Exec("INSERT INTO MiscProperties ([Name], [Value]) VALUES ('FICAMEnabled', '1')")
+            File.WriteAllText(Path.Combine(run.RunDir, "license.txt"), "not a licence")
+            run.Start()
+            Assert.NotEqual(0, run.ExitCode)
+            Dim strLog As String = run.ReadLog()
+            Assert.Contains("FICAM Mode enabled=True", strLog)
+            Assert.Contains("CheckLicense failed with error: Unable to decrypt license", strLog)
+            Assert.Contains("CheckLicense failed with error: Unable to decrypt license", run.EventLog())
+            Assert.DoesNotContain("successfully started", strLog)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FicamDbModeWithoutALicenceStopsTheService()
+        Using run As New ServiceRun
+            run.InstallInDb("touchSecureListener")
+            run.Exec("INSERT INTO MiscProperties ([Name], [Value]) VALUES ('FICAMEnabled', '1')")
+            run.Start()
+            Assert.NotEqual(0, run.ExitCode)
+            Dim strLog As String = run.ReadLog()
+            Assert.Contains("CheckLicense failed with error: CheckLicense failed: Velocity Certificate Checking Service license not found", strLog)
+            Assert.DoesNotContain("successfully started", strLog)
+        End Using
+    End Sub
+
+    ''' <summary>The FASC-N as 40 five-bit characters (four data bits then odd parity), packed high bit first.</summary>
+    Private Shared Function Fascn(strChars As String) As Byte()
+        Dim codes As String = "0000110000010001100100100101010110111100000101001111010101101111111"
+        Dim keys As String = "0123456789SFE"
+        Dim bits As New Text.StringBuilder
+        For Each ch As Char In strChars
+            bits.Append(codes.Substring(keys.IndexOf(ch) * 5, 5))
+        Next
+        Dim b(24) As Byte
+        For i As Integer = 0 To 199
+            If bits(i) = "1"c Then b(i \ 8) = CByte(b(i \ 8) Or (&H80 >> (i Mod 8)))
+        Next
+        Return b
+    End Function
+
+    <Fact>
+    Public Sub NornetroTransactionIsRelayedToTheEnrollmentClients()
+        Using run As New ServiceRun
+            run.Enable("nornetroListener", "enrollmentListener")
+            run.Start()
+            Assert.Contains(STARTED, run.WaitForLog(STARTED))
+
+            Using station As New TcpClient("127.0.0.1", run.EnrollmentPort)
+                station.ReceiveTimeout = 30000
+                Threading.Thread.Sleep(500)
+                ' A 2010 transaction: accessGranted, FASC-N, GUID, time stamp, card authentication certificate.
+                Dim ms As New MemoryStream
+                ms.Write(BitConverter.GetBytes(1), 0, 4)
+                ms.Write(Fascn("S1234F5678F123456F1F1F0000012345200011E0"), 0, 25)
+                ms.Write(Guid.NewGuid().ToByteArray(), 0, 16)
+                ms.Write(New Byte() {0, 0, &H21, &H4A, &H70, 0, 0, 4, 1, 2, 3, 4}, 0, 12)
+                Dim data() As Byte = ms.ToArray()
+                Using reader As New TcpClient("127.0.0.1", run.NornetroPort)
+                    Dim frame As New MemoryStream
+                    frame.Write(New Byte() {&HFF, &HFF, &HFF, &HFF}, 0, 4)
+                    frame.Write(BitConverter.GetBytes(2010), 0, 4)
+                    frame.Write(BitConverter.GetBytes(data.Length), 0, 4)
+                    frame.Write(data, 0, data.Length)
+                    frame.Write(New Byte() {&HFE, &HFF, &HFF, &HFF}, 0, 4)
+                    reader.GetStream().Write(frame.ToArray(), 0, CInt(frame.Length))
+                    reader.GetStream().Read(New Byte(15) {}, 0, 16)
+                End Using
+
+                Dim msg As New MemoryStream
+                Dim b As Integer = station.GetStream().ReadByte()
+                While b > 0
+                    msg.WriteByte(CByte(b))
+                    b = station.GetStream().ReadByte()
+                End While
+                Dim doc As New XmlDocument
+                doc.LoadXml(Text.Encoding.UTF8.GetString(msg.ToArray()))
+                Assert.Equal("NornetroTransaction", doc.DocumentElement.Name)
+                Assert.Contains("<messageNumber>2010</messageNumber>", doc.DocumentElement.InnerText)
+            End Using
+            Assert.Contains("EnrollmentListener.SendTransaction called successfully", run.WaitForLog("EnrollmentListener.SendTransaction called successfully"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StopShutsTheComponentsDown()
+        Using run As New ServiceRun
+            run.Enable("touchSecureListener", "enrollmentListener")
+            run.Start()
+            Assert.Contains(STARTED, run.WaitForLog(STARTED))
+            Assert.Equal(0, run.StopService())
+            Assert.Contains("Time to shutdown from SCM!", run.ReadLog())
+            Assert.Contains("Service is shutting down...", run.ReadLog("TouchSecureListenerLog.txt"))
+            Assert.False(ServiceRun.CanConnect(run.TouchSecurePort) Or ServiceRun.CanConnect(run.EnrollmentPort))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MalformedConfigFailsTheStart()
+        Using run As New ServiceRun
+            run.Start("<config><nornetroListener>true</nornetroListener>")
+            Assert.NotEqual(0, run.ExitCode)
+            Assert.Matches("DoInit failed with error: Unable to load config data from file '.*config.xml'", run.ReadLog())
+        End Using
+    End Sub
+End Class
