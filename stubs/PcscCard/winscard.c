@@ -3,7 +3,8 @@
    32-bit DWORDs, pointer-sized handles, ANSI strings as Mono marshals CharSet.Auto here.
    Card files: atr; select_<AID> (answer to SELECT); do_<TAG> (GET DATA answer, pindo_<TAG> when
    the PIN guards it); pin and tries (PIN and retries left); key_<REF>.pem (GENERAL AUTHENTICATE,
-   9A and 9C need the PIN); desfire_<AID>/<NN> (DESFire application files). */
+   9A and 9C need the PIN); desfire_<AID>/<NN> (DESFire application files); tbuffer_<AID> and
+   vbuffer_<AID> (the tag and value buffers that GSC-IS VM READ BUFFER reads from the selected applet). */
 #include <stdio.h>
 #include <stdint.h>
 #include <stdlib.h>
@@ -34,6 +35,7 @@ static volatile int cancelled[256];
 static HANDLE next_context = 1;
 static int pin_ok, chain_len, pending_len, pending_pos;
 static unsigned char chain[4096], pending[8192], selected_desfire[8];
+static char selected_aid[40];
 
 static const char *path(const char *name) {
     static char buf[1024];
@@ -177,7 +179,16 @@ static int apdu(const unsigned char *cmd, int len, unsigned char *out) {
     case 0xA4: { /* SELECT by AID */
         hex(data, lc, h); snprintf(name, sizeof name, "select_%s", h);
         int n = read_file(name, buf, sizeof buf);
-        return n < 0 ? status(out, 0x6A82) : respond(buf, n, out, 0x9000);
+        if (n < 0) return status(out, 0x6A82);
+        strcpy(selected_aid, h);
+        return respond(buf, n, out, 0x9000);
+    }
+    case 0x52: { /* GSC-IS READ BUFFER: P1 P2 offset, data: 01 tag / 02 value buffer, byte count */
+        snprintf(name, sizeof name, "%cbuffer_%s", data[0] == 1 ? 't' : 'v', selected_aid);
+        int n = read_file(name, buf, sizeof buf), offset = cmd[2] << 8 | p2;
+        if (n < 0) return status(out, 0x6A82);
+        int count = offset >= n ? 0 : n - offset < data[1] ? n - offset : data[1];
+        return respond(buf + offset, count, out, 0x9000);
     }
     case 0xC0: { /* GET RESPONSE */
         int left = pending_len - pending_pos;

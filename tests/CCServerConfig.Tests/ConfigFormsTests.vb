@@ -146,4 +146,39 @@ Public Class ConfigFormsTests
             server.Stop()
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Get License loads CertValidator\CertValidator.dll beside the program and asks the licence server with
+    ''' this machine's system id; the stand-in refuses, and the form says so and keeps no licence.
+    ''' </summary>
+    <Fact>
+    Public Sub EvsatorLicenseTab_AsksWithTheSystemId_AndShowsTheRefusal()
+        D.WriteConfig()
+        Dim server As LicenseServerStandIn.LicenseServer = New LicenseServerStandIn.LicenseServer(0).Start()
+        Dim proxy As Net.IWebProxy = Net.WebRequest.DefaultWebProxy
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & server.Port)
+        D.MessageTitles.Clear()
+        D.MessageTexts.Clear()
+        D.Answer(Of Form)(Sub(f) Return) ' starts the timer that closes the message box
+        Try
+            Using frm As New frmConfig
+                frm.Show()
+                D.Click(D.Find(Of Button)(frm, "btnEvsatorLicense"))
+                Assert.Equal("", D.Find(Of TextBox)(frm, "txtEvsatorLicense").Text)
+                Assert.True(D.Find(Of Button)(frm, "btnEvsatorLicense").Enabled)
+            End Using
+        Finally
+            Net.WebRequest.DefaultWebProxy = proxy
+            server.Stop()
+        End Try
+
+        Assert.Equal({"License Error"}, D.MessageTitles)
+        Assert.StartsWith("Error getting license: GetTempLicense failed with error: Exception: ", D.MessageTexts(0))
+        Assert.Contains("403", D.MessageTexts(0))
+        Dim validator As Object = Activator.CreateInstance(Reflection.Assembly.LoadFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CertValidator", "CertValidator.dll")).GetType("CertValidator.CEvsatorValidator"), "", Nothing, "", "")
+        Dim strId As String = "", strError As String = ""
+        Assert.True(validator.GetApiSystemId(strId, strError), strError)
+        Assert.NotEqual("", strId)
+        Assert.Contains("systemid=" & strId & "&", server.LastRequest)
+    End Sub
 End Class

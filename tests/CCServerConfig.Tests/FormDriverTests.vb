@@ -13,6 +13,8 @@ Friend Class FormDriverTests
     Public Shared ReadOnly RepoDir As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
     ''' <summary>Titles of the message boxes closed so far.</summary>
     Public Shared ReadOnly MessageTitles As New List(Of String)
+    ''' <summary>Texts of the message boxes closed so far.</summary>
+    Public Shared ReadOnly MessageTexts As New List(Of String)
     Private Shared ReadOnly s_pending As New List(Of Func(Of Form, Boolean))
     Private Shared s_timer As Timer
 
@@ -54,6 +56,7 @@ Friend Class FormDriverTests
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
             If f.GetType().Name.Contains("MessageBox") Then
                 MessageTitles.Add(f.Text)
+                MessageTexts.Add(CStr(f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f)))
                 f.Close()
                 Continue For
             End If

@@ -133,5 +133,25 @@ namespace Evsator.Tests
                 return report.Name + ": " + report.Query;
             }));
         }
+
+        [Fact]
+        public void ACorruptSettingsFileLetsInitRunAndFailsTheFirstRead()
+        {
+            Program.Run(fw => fw.Configuration.ServerUrl);
+            var settings = Path.Combine(AppDir, "config", "settings.bin");
+            var bytes = File.ReadAllBytes(settings);
+            for (int i = 16; i < bytes.Length; i++)
+                bytes[i] ^= 0x5A;
+            File.WriteAllBytes(settings, bytes);
+
+            // Init() does not open settings.bin; the first read of the configuration fails, as the
+            // container's secret key can't be unwrapped, and the file is left as it is.
+            Assert.Equal("started CryptographicException", Program.Run(fw =>
+            {
+                try { return "started " + fw.Configuration.ServerUrl; }
+                catch (Exception e) { return "started " + e.GetType().Name; }
+            }));
+            Assert.Equal(bytes, File.ReadAllBytes(settings));
+        }
     }
 }

@@ -68,6 +68,23 @@ namespace EvsatorCommonsSmartCards.Tests
         }
 
         [Fact]
+        public void AcquireReturnsThePhotoAndFingerprintsOfTheSignedBiometricContainers()
+        {
+            var card = new TestCard();
+            card.WritePiv();
+            card.Insert();
+            using (var reader = Load(card))
+            {
+                var session = new Session();
+                var credentials = reader.Acquire(TestCard.Pin, true, false, session, new Progress());
+
+                Assert.Equal(new System.Drawing.Size(8, 6), credentials.Photo.Size);
+                Assert.StartsWith("FMR", System.Text.Encoding.ASCII.GetString(credentials.FingerprintTemplates.Single(), 88, 3));
+                Assert.Equal(ChuidResults.None, session.ValidChuid);
+            }
+        }
+
+        [Fact]
         public void AWrongPinRaisesInvalidPinExceptionWithTheTriesLeft()
         {
             var card = new TestCard();
@@ -83,13 +100,14 @@ namespace EvsatorCommonsSmartCards.Tests
         }
 
         [Theory]
-        [InlineData(true, false, false, "CHUID Signature")]
-        [InlineData(false, true, false, "Unable to verify response data")]
-        [InlineData(false, false, true, "Security object hash of container 3000")]
-        public void ACardThatFailsAnAuthenticityCheckIsNotAuthentic(bool badChuid, bool wrongKey, bool badSecurityObject, string reason)
+        [InlineData(true, false, 0, "CHUID Signature")]
+        [InlineData(false, true, 0, "Unable to verify response data")]
+        [InlineData(false, false, 0x3000, "Security object hash of container 3000")]
+        [InlineData(false, false, 0x6030, "Security object hash of container 6030")]
+        public void ACardThatFailsAnAuthenticityCheckIsNotAuthentic(bool badChuid, bool wrongKey, int badHashOfContainer, string reason)
         {
             var card = new TestCard();
-            card.WritePiv(badChuid, wrongKey, badSecurityObject);
+            card.WritePiv(badChuid, wrongKey, badHashOfContainer);
             card.Insert();
             using (var reader = Load(card))
             {
@@ -97,6 +115,26 @@ namespace EvsatorCommonsSmartCards.Tests
                 Assert.ThrowsAny<Exception>(() => reader.Acquire(TestCard.Pin, true, false, session, new Progress()));
                 Assert.StartsWith("Non-authentic card: ", session.Description);
                 Assert.Contains(reason, session.Description);
+            }
+        }
+
+        [Fact]
+        public void AcquireReadsACacCardThroughTheGscisVmDataModel()
+        {
+            var card = new TestCard();
+            card.WriteCac();
+            card.Insert();
+            using (var reader = Load(card))
+            {
+                var session = new Session();
+                var credentials = reader.Acquire(TestCard.Pin, true, false, session, new Progress());
+
+                // the credentials' type is derived from the ID, a DoD EDI number here
+                Assert.Equal(CardType.PROX, credentials.CardType);
+                Assert.Equal("1234567890", credentials.Get<string>("Person Instance.DoD EDI Person Identifier"));
+                Assert.Equal("JOHN SMITH", credentials.CardholderName);
+                Assert.Equal("1234567890", session.Fascn);
+                Assert.Equal(new DateTime(2030, 12, 31), credentials.ExpirationDate);
             }
         }
 

@@ -156,6 +156,121 @@ Public Class FrmConfigTests
         Assert.Equal("127.0.0.1", m_fx.Setting("braveVan", "ip"))
         frm.Close()
     End Sub
+
+    <Fact>
+    Public Sub CertCheckApiTabShowsItsRowsAndSavesTheCheckTypeAndTimeout()
+        m_fx.Exec("DELETE FROM PIVCertCheckingServiceConfig WHERE Application='certCheckApi';" &
+                  "INSERT INTO PIVCertCheckingServiceConfig (Application, Property, Value) VALUES ('certCheckApi','certCheckApi','1')," &
+                  "('certCheckApi','evsatorLicense','stored licence text'),('certCheckApi','certCheckType','0'),('certCheckApi','certCheckTimeout','30')," &
+                  "('certCheckApi','evsatorScvpUrl','http://127.0.0.1:9/scvp'),('certCheckApi','evsatorOcspUrls','http://127.0.0.1:9/a|http://127.0.0.1:9/b')")
+        Dim frm = OpenForm()
+        Assert.Equal(1, Ctl(Of ComboBox)(frm, "cmbCertApi").SelectedIndex)
+        Assert.Equal("stored licence text", Ctl(Of TextBox)(frm, "txtEvsatorLicense").Text)
+        Assert.Equal({"http://127.0.0.1:9/a", "http://127.0.0.1:9/b"}, Ctl(Of ListBox)(frm, "lstOcspUrls").Items.Cast(Of String)())
+
+        Ctl(Of ComboBox)(frm, "cmbCertCheckType").SelectedIndex = 1
+        Ctl(Of MaskedTextBox)(frm, "txtCertCheckTimeout").Text = "45"
+        Assert.Null(ClickOk(frm))
+
+        Assert.Equal("1", m_fx.Setting("certCheckApi", "certCheckType"))
+        Assert.Equal("45", m_fx.Setting("certCheckApi", "certCheckTimeout"))
+        Assert.Equal("stored licence text", m_fx.Setting("certCheckApi", "evsatorLicense"))
+        Dim frmAgain = OpenForm()
+        Assert.Equal(1, Ctl(Of ComboBox)(frmAgain, "cmbCertCheckType").SelectedIndex)
+        frmAgain.Close()
+    End Sub
+
+    <Fact>
+    Public Sub OcspUrlAddedThroughItsDialogIsSaved()
+        Dim frm = OpenForm()
+        Ctl(Of ComboBox)(frm, "cmbCertApi").SelectedIndex = 1
+        Dim tmr As New Timer With {.Interval = 200}
+        AddHandler tmr.Tick,
+            Sub()
+                Dim dlg = Application.OpenForms.OfType(Of PIVCertConfig.frmAddUrl)().FirstOrDefault()
+                If dlg Is Nothing Then Return
+                tmr.Stop()
+                dlg.Controls.OfType(Of TextBox)().Single().Text = " http://127.0.0.1:9/added "
+                dlg.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
+            End Sub
+        tmr.Start()
+        Ctl(Of Button)(frm, "btnAddUrl").PerformClick()
+        tmr.Stop()
+        Assert.Contains("http://127.0.0.1:9/added", Ctl(Of ListBox)(frm, "lstOcspUrls").Items.Cast(Of String)())
+
+        Assert.Null(ClickOk(frm))
+
+        Assert.EndsWith("http://127.0.0.1:9/added", m_fx.Setting("certCheckApi", "evsatorOcspUrls"))
+    End Sub
+
+    <Fact>
+    Public Sub EnrollmentTabShowsItsRowsAndSavesPortCertCheckAndFascnUdf()
+        m_fx.Exec("DELETE FROM PIVCertCheckingServiceConfig WHERE Application IN ('enrollmentListener','FASCNUdfConfig');" &
+                  "INSERT INTO PIVCertCheckingServiceConfig (Application, Property, Value) VALUES ('enrollmentListener','enabled','True')," &
+                  "('enrollmentListener','ip','127.0.0.1'),('enrollmentListener','port','5001'),('enrollmentListener','certCheckPort','5002')," &
+                  "('enrollmentListener','enrollmentCertCheck','True'),('FASCNUdfConfig','agencyCode','3'),('FASCNUdfConfig','personId','7')")
+        Dim frm = OpenForm()
+        Assert.Equal("5001", Ctl(Of MaskedTextBox)(frm, "txtEnrollPort").Text)
+        Assert.True(Ctl(Of CheckBox)(frm, "chkCheckCerts").Checked)
+        Assert.Equal(3D, Ctl(Of NumericUpDown)(frm, "cmbAgencyCode").Value)
+
+        Ctl(Of MaskedTextBox)(frm, "txtEnrollPort").Text = "5101"
+        Ctl(Of CheckBox)(frm, "chkCheckCerts").Checked = False
+        Ctl(Of NumericUpDown)(frm, "cmbPersonId").Value = 9
+        Assert.Null(ClickOk(frm))
+
+        Assert.Equal("5101", m_fx.Setting("enrollmentListener", "port"))
+        Assert.Equal("False", m_fx.Setting("enrollmentListener", "enrollmentCertCheck"))
+        Assert.Equal("9", m_fx.Setting("FASCNUdfConfig", "personId"))
+        Assert.Equal("3", m_fx.Setting("FASCNUdfConfig", "agencyCode"))
+        Dim frmAgain = OpenForm()
+        Assert.Equal(9D, Ctl(Of NumericUpDown)(frmAgain, "cmbPersonId").Value)
+        frmAgain.Close()
+    End Sub
+
+    <Fact>
+    Public Sub TouchSecureTabShowsItsRowsAndSavesEnabledAndPort()
+        m_fx.Exec("DELETE FROM PIVCertCheckingServiceConfig WHERE Application='touchSecureListener';" &
+                  "INSERT INTO PIVCertCheckingServiceConfig (Application, Property, Value) VALUES ('touchSecureListener','enabled','False')," &
+                  "('touchSecureListener','ip','127.0.0.1'),('touchSecureListener','port','6001')")
+        Dim frm = OpenForm()
+        Assert.False(Ctl(Of CheckBox)(frm, "chkTouchSecureListener").Checked)
+        Assert.Equal("6001", Ctl(Of MaskedTextBox)(frm, "txtTouchPort").Text)
+
+        Ctl(Of CheckBox)(frm, "chkTouchSecureListener").Checked = True
+        Ctl(Of MaskedTextBox)(frm, "txtTouchPort").Text = "6101"
+        Assert.Null(ClickOk(frm))
+
+        Assert.Equal("True", m_fx.Setting("touchSecureListener", "enabled"))
+        Assert.Equal("6101", m_fx.Setting("touchSecureListener", "port"))
+        Dim frmAgain = OpenForm()
+        Assert.Equal("6101", Ctl(Of MaskedTextBox)(frmAgain, "txtTouchPort").Text)
+        frmAgain.Close()
+    End Sub
+
+    ''' <summary>The tab edits the default rows (CardProfileID 0); a card profile's own row neither shows nor is lost.</summary>
+    <Fact>
+    Public Sub FicamTabSavesTheDefaultValidationOptionsAndKeepsACardProfilesOwnRow()
+        m_fx.Exec("DELETE FROM PIVCertCheckingServiceConfig WHERE Application='FRTCValidationOptions';" &
+                  "INSERT INTO PIVCertCheckingServiceConfig (Application, Property, Value) VALUES ('FRTCValidationOptions','UseStrictNameChaining','True')," &
+                  "('FRTCValidationOptions','UseStrictAKIDSKIDChaining','False'),('FRTCValidationOptions','CPVFlags','5'),('FRTCValidationOptions','LogLevel','2');" &
+                  "INSERT INTO PIVCertCheckingServiceConfig (Application, Property, Value, CardProfileID) VALUES ('FRTCValidationOptions','UseStrictNameChaining','False',3)")
+        Dim frm = OpenForm()
+        Assert.True(Ctl(Of CheckBox)(frm, "CheckBox15").Checked)
+        Assert.True(Ctl(Of CheckBox)(frm, "chk509Flags3").Checked)
+        Assert.Equal(2, Ctl(Of ComboBox)(frm, "cmbLogLevel").SelectedIndex)
+
+        Ctl(Of CheckBox)(frm, "CheckBox14").Checked = True
+        Ctl(Of CheckBox)(frm, "chk509Flags3").Checked = False
+        Assert.Null(ClickOk(frm))
+
+        Dim rows As DataTable = m_fx.Exec("SELECT CardProfileID, Value FROM PIVCertCheckingServiceConfig WHERE Application='FRTCValidationOptions' AND Property IN ('UseStrictAKIDSKIDChaining','CPVFlags','UseStrictNameChaining') ORDER BY Property, CardProfileID")
+        Assert.Equal({"0:1", "0:True", "0:True", "3:False"}, rows.Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString() & ":" & r(1).ToString()))
+        Dim frmAgain = OpenForm()
+        Assert.True(Ctl(Of CheckBox)(frmAgain, "CheckBox14").Checked)
+        Assert.False(Ctl(Of CheckBox)(frmAgain, "chk509Flags3").Checked)
+        frmAgain.Close()
+    End Sub
 End Class
 
 <Collection("Velocity")>

@@ -3,15 +3,15 @@ Imports DalbeTia.Common.Database
 Namespace CConfigData
 
     ''' <summary>
-    ''' Reads and replaces the Property/Value rows of one Application in
-    ''' pivcertcheckingserviceconfig, for the singletons below.
+    ''' Reads and replaces the default (CardProfileID 0) Property/Value rows of one Application in
+    ''' pivcertcheckingserviceconfig, for the singletons below; a card profile's own rows stay.
     ''' </summary>
     Friend Class ConfigRows
 
         Public Shared Function Load(ByVal strApplication As String) As DataTable
             Using Ops As New SqlServerDatabaseOperation
                 Ops.CommandType = CommandType.Text
-                Ops.CommandText = "SELECT * FROM pivcertcheckingserviceconfig WHERE Application=@Application"
+                Ops.CommandText = "SELECT * FROM pivcertcheckingserviceconfig WHERE Application=@Application AND CardProfileID=0"
                 Ops.Parameters.AddWithValue("@Application", strApplication)
                 Return Ops.ExecuteDataTable()
             End Using
@@ -24,7 +24,7 @@ Namespace CConfigData
         Public Shared Sub Save(ByVal strApplication As String, ByVal ParamArray values() As Object)
             Using Ops As New SqlServerDatabaseOperation
                 Ops.CommandType = CommandType.Text
-                Ops.CommandText = "DELETE FROM pivcertcheckingserviceconfig WHERE Application=@Application"
+                Ops.CommandText = "DELETE FROM pivcertcheckingserviceconfig WHERE Application=@Application AND CardProfileID=0"
                 Ops.Parameters.AddWithValue("@Application", strApplication)
                 If Not Ops.ExecuteNonQuery() Then
                     DalbeTia.Common.Log.Logger.Instance.WriteLog("Error deleting " & strApplication & " Configuration")
