@@ -125,7 +125,7 @@ namespace SqlServer.Tests
                     cmd.Parameters.AddWithValue("@CardProfileID", 0);
                     cmd.ExecuteNonQuery();
                 }
-                Assert.Equal("id0", Scalar(conn, "SELECT [Value] FROM PIVCertCheckingServiceConfig"));
+                Assert.Equal("id0", Scalar(conn, "SELECT [Value] FROM PIVCertCheckingServiceConfig WHERE [Property] = 'EvsaTorSystemID'"));
 
                 var script = "DECLARE @intLoop int\r\nSELECT @intLoop = 1\r\nWHILE @intLoop <= 2\r\nBEGIN\r\n SELECT @strField = CASE @intLoop WHEN 1 THEN 'SHA256' WHEN 2 THEN 'Extra' END\r\n" +
                     " SELECT @strSql = CASE @intLoop WHEN 1 THEN 'ALTER TABLE UserCertificates ADD SHA256 nvarchar(64)' WHEN 2 THEN 'ALTER TABLE UserCertificates ADD Extra nvarchar(1)' END\r\nEND";
