@@ -153,6 +153,15 @@ Public Class EnrollerTests
     End Sub
 
     <Fact>
+    Public Sub TransactionWithoutFascnEnrolsNobody()
+        Dim strError As String = ""
+        Dim strXml As String = "<nornetro><messageNumber>2006</messageNumber><readerIP>127.0.0.1</readerIP><printedInfo><name>Nora Nofascn</name></printedInfo><authCert>" & EnrollerFixture.CERT & "</authCert></nornetro>"
+        Assert.True(m_fx.Enroller.ProcessTransaction(New AlveZa.CEnroller.CNornetroTransactionData("127.0.0.1", 4001, strXml), strError), strError)
+        Threading.Thread.Sleep(2000)
+        Assert.Equal(0, CInt(m_fx.Scalar("SELECT COUNT(*) FROM Users WHERE LastName='Nofascn'")))
+    End Sub
+
+    <Fact>
     Public Sub VelocitySectionRoundTripsWithTheAppRolePasswordEncrypted()
         Dim doc As New XmlDocument
         doc.LoadXml("<velocity/>")
