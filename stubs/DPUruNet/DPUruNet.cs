@@ -1,7 +1,10 @@
 // Stand-in for the DigitalPersona U.are.U SDK (DPUruNet): only the members that 029's
-// UareUFingerprintScanner calls. No fingerprint reader is attached, so GetReaders lists none.
+// UareUFingerprintScanner calls. A reader is plugged in while $FINGERPRINT_SCANNER names a file,
+// and a finger lies on it while that file holds a binary PGM (P5) image, whose pixels it captures.
 using System;
 using System.Collections.Generic;
+using System.IO;
+using System.Text;
 
 namespace DPUruNet
 {
@@ -62,31 +65,117 @@ namespace DPUruNet
     }
 
     /// <summary>
-    /// A fingerprint reader. None exists here, so no instance is ever handed out.
+    /// The fingerprint reader: the image file that $FINGERPRINT_SCANNER names is the finger on its sensor.
     /// </summary>
-    public abstract class Reader : IDisposable
+    public class Reader : IDisposable
     {
-        public abstract ReaderStatus Status { get; }
-        public abstract ReaderDescription Description { get; }
-        public abstract ReaderCapabilities Capabilities { get; }
-        public abstract Constants.ResultCode Open(Constants.CapturePriority priority);
-        public abstract Constants.ResultCode GetStatus();
-        public abstract Constants.ResultCode Calibrate();
-        public abstract Constants.ResultCode Reset();
-        public abstract Constants.ResultCode StartStreaming();
-        public abstract Constants.ResultCode StopStreaming();
-        public abstract CaptureResult GetStreamImage(Constants.Formats.Fid format, Constants.CaptureProcessing processing, int resolution);
-        public abstract void Dispose();
+        const int Resolution = 500;
+        readonly string imageFile;
+        bool open, streaming;
+
+        internal Reader(string imageFile)
+        {
+            this.imageFile = imageFile;
+            Status = new ReaderStatus { Status = Constants.ReaderStatuses.DP_STATUS_NONE };
+            Description = new ReaderDescription { SerialNumber = "Stand-in " + imageFile };
+            Capabilities = new ReaderCapabilities { Resolutions = new[] { Resolution } };
+        }
+
+        public ReaderStatus Status { get; private set; }
+        public ReaderDescription Description { get; private set; }
+        public ReaderCapabilities Capabilities { get; private set; }
+
+        public Constants.ResultCode Open(Constants.CapturePriority priority)
+        {
+            open = true;
+            Status.Status = Constants.ReaderStatuses.DP_STATUS_READY;
+            return Constants.ResultCode.DP_SUCCESS;
+        }
+
+        /// <summary>Refreshes Status: a finger is detected while the file holds an image.</summary>
+        public Constants.ResultCode GetStatus()
+        {
+            if (!open)
+                return Constants.ResultCode.DP_DEVICE_FAILURE;
+            Status.FingerDetected = ReadImage() != null ? Constants.Capture.FingerState.TRUE : Constants.Capture.FingerState.FALSE;
+            return Constants.ResultCode.DP_SUCCESS;
+        }
+
+        public Constants.ResultCode Calibrate() { return open ? Constants.ResultCode.DP_SUCCESS : Constants.ResultCode.DP_DEVICE_FAILURE; }
+        public Constants.ResultCode Reset() { return Calibrate(); }
+
+        public Constants.ResultCode StartStreaming()
+        {
+            streaming = open;
+            return Calibrate();
+        }
+
+        public Constants.ResultCode StopStreaming()
+        {
+            streaming = false;
+            return Calibrate();
+        }
+
+        /// <summary>The image on the sensor as one view of 8-bit grey pixels, or no finger.</summary>
+        public CaptureResult GetStreamImage(Constants.Formats.Fid format, Constants.CaptureProcessing processing, int resolution)
+        {
+            Fiv view = streaming ? ReadImage() : null;
+            if (view == null)
+                return new CaptureResult { Quality = Constants.CaptureQuality.DP_QUALITY_NO_FINGER };
+            return new CaptureResult { Quality = Constants.CaptureQuality.DP_QUALITY_GOOD, Data = new Fid { Resolution = resolution, Views = new List<Fiv> { view } } };
+        }
+
+        public void Dispose()
+        {
+            open = streaming = false;
+        }
+
+        /// <summary>Reads a binary PGM: "P5", width, height and maximum value, one white space, then the pixels.</summary>
+        Fiv ReadImage()
+        {
+            byte[] file;
+            try
+            {
+                file = File.ReadAllBytes(imageFile);
+            }
+            catch (IOException)
+            {
+                return null;
+            }
+            var fields = new int[3];
+            int pos = 2;
+            if (file.Length < 2 || file[0] != 'P' || file[1] != '5')
+                return null;
+            for (int i = 0; i < 3; i++)
+            {
+                while (pos < file.Length && char.IsWhiteSpace((char)file[pos])) pos++;
+                int start = pos;
+                while (pos < file.Length && char.IsDigit((char)file[pos])) pos++;
+                if (start == pos || !int.TryParse(Encoding.ASCII.GetString(file, start, pos - start), out fields[i]))
+                    return null;
+            }
+            pos++;
+            int size = fields[0] * fields[1];
+            if (fields[2] > 255 || size <= 0 || file.Length - pos < size)
+                return null;
+            var pixels = new byte[size];
+            Array.Copy(file, pos, pixels, 0, size);
+            return new Fiv { Width = fields[0], Height = fields[1], RawImage = pixels };
+        }
     }
 
     /// <summary>
-    /// The attached readers: always empty here.
+    /// The attached readers: one while $FINGERPRINT_SCANNER names an image file, none otherwise.
     /// </summary>
     public class ReaderCollection : List<Reader>
     {
         public static ReaderCollection GetReaders()
         {
-            return new ReaderCollection();
+            var readers = new ReaderCollection();
+            string imageFile = Environment.GetEnvironmentVariable("FINGERPRINT_SCANNER");
+            if (!string.IsNullOrEmpty(imageFile))
+                readers.Add(new Reader(imageFile));
+            return readers;
         }
     }
 }

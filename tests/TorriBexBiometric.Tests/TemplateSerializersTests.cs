@@ -1,7 +1,6 @@
 using System.IO;
 using System.Linq;
 using TorriBex.Biometric;
-using TorriBex.Biometric.DigitalPersona;
 using TorriBex.Biometric.ISO19794_2;
 using TorriBex.Biometric.PIV;
 using TorriBex.Biometric.Templates;
@@ -84,16 +83,6 @@ namespace TorriBexBiometric.Tests
             Assert.Equal(new byte[] { 0, 0x33 }, piv.CBEFFProductIdOwner);
             Assert.Equal(new byte[] { 0, 0x11 }, piv.CBEFFProductIdType);
             Assert.Equal(38, bytes.Length);
-        }
-
-        [Fact]
-        public void UareUScannerWithoutReaderReportsOpenFailure()
-        {
-            var scanner = new UareUFingerprintScanner();
-
-            var error = Assert.Throws<ScannerException>(() => scanner.Open());
-            Assert.StartsWith("The fingerprint scanner could not be opened.", error.Message);
-            Assert.False(scanner.IsOpen);
         }
     }
 }

@@ -88,8 +88,9 @@ namespace TorriBex.SmartCard.Reader.PCSC
         #region Native
         const uint SCARD_SCOPE_USER = 0;
         const uint SCARD_SHARE_SHARED = 2;
+        const uint SCARD_ATTR_ATR_STRING = 0x00090303;
 
-        [StructLayout(LayoutKind.Sequential, CharSet = CharSet.Unicode)]
+        [StructLayout(LayoutKind.Sequential, CharSet = CharSet.Auto)]
         struct SCARD_READERSTATE
         {
             public string szReader;
@@ -114,15 +115,15 @@ namespace TorriBex.SmartCard.Reader.PCSC
         static extern uint SCardReleaseContext(IntPtr hContext);
         [DllImport("winscard.dll", CharSet = CharSet.Unicode)]
         static extern uint SCardListReaders(IntPtr hContext, string mszGroups, char[] mszReaders, ref uint pcchReaders);
-        [DllImport("winscard.dll", CharSet = CharSet.Unicode)]
+        [DllImport("winscard.dll", CharSet = CharSet.Auto)]
         static extern uint SCardConnect(IntPtr hContext, string szReader, uint dwShareMode, uint dwPreferredProtocols, out IntPtr phCard, out uint pdwActiveProtocol);
         [DllImport("winscard.dll")]
         static extern uint SCardDisconnect(IntPtr hCard, ScardCardDisposition dwDisposition);
-        [DllImport("winscard.dll", CharSet = CharSet.Unicode)]
-        static extern uint SCardStatus(IntPtr hCard, char[] szReaderName, ref uint pcchReaderLen, out uint pdwState, out uint pdwProtocol, byte[] pbAtr, ref uint pcbAtrLen);
+        [DllImport("winscard.dll")]
+        static extern uint SCardGetAttrib(IntPtr hCard, uint dwAttrId, byte[] pbAttr, ref uint pcbAttrLen);
         [DllImport("winscard.dll")]
         static extern uint SCardTransmit(IntPtr hCard, ref SCARD_IO_REQUEST pioSendPci, byte[] pbSendBuffer, uint cbSendLength, IntPtr pioRecvPci, byte[] pbRecvBuffer, ref uint pcbRecvLength);
-        [DllImport("winscard.dll", CharSet = CharSet.Unicode)]
+        [DllImport("winscard.dll", CharSet = CharSet.Auto)]
         static extern uint SCardGetStatusChange(IntPtr hContext, uint dwTimeout, [In, Out] SCARD_READERSTATE[] rgReaderStates, uint cReaders);
         [DllImport("winscard.dll")]
         static extern uint SCardCancel(IntPtr hContext);
@@ -271,9 +272,9 @@ namespace TorriBex.SmartCard.Reader.PCSC
             CardHandle = card;
             Protocol = (ScardProtocol)protocol;
 
-            uint nameLength = 256, state, activeProtocol, atrLength = 36;
+            uint atrLength = 36;
             byte[] atr = new byte[atrLength];
-            result = (ScardError)SCardStatus(CardHandle, new char[nameLength], ref nameLength, out state, out activeProtocol, atr, ref atrLength);
+            result = (ScardError)SCardGetAttrib(CardHandle, SCARD_ATTR_ATR_STRING, atr, ref atrLength);
             if (result != ScardError.SCARD_S_SUCCESS)
                 throw new PCSCException(Resource.SCardConnectException, result);
             Array.Resize(ref atr, (int)atrLength);
