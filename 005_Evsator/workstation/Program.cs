@@ -79,6 +79,13 @@ namespace Evsator.Applications.Verification.Workstation
 			{
 				Steps.Items.Add(line);
 				Steps.TopIndex = Steps.Items.Count - 1;
+				// A failed certificate check waits for the operator: Abort stops the session, Retry
+				// checks again, Ignore goes on with the checks postponed.
+				if (args.CurrentState == FrameworkState.CertificatesNotValidated)
+				{
+					DialogResult answer = MessageBox.Show(this, args.Message, Text, MessageBoxButtons.AbortRetryIgnore, MessageBoxIcon.Warning);
+					args.PromptResult = answer == DialogResult.Abort ? PromptResult.Stop : answer == DialogResult.Retry ? PromptResult.Retry : PromptResult.Continue;
+				}
 				// The door that gets the Wiegand message, picked by the operator.
 				if (args.CurrentState == FrameworkState.SendingDoorControlMessage)
 				{

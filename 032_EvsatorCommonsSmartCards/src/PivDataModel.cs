@@ -854,6 +854,8 @@ namespace Evsator.Commons.SmartCards
                         logger.DebugFormat("Decrypted : {0}", Utilities.ToHexString(decrypted));
                     }
 
+                    // RsaEngine drops every leading zero byte; the challenge keeps the first one only.
+                    decrypted = Org.BouncyCastle.Utilities.BigIntegers.AsUnsignedByteArray(challengeBytes.Length - 1, new Org.BouncyCastle.Math.BigInteger(1, decrypted));
                     if (challengeBytes.Length != decrypted.Length + 1)
                     {
                         throw new Exception("The decrypted response does not match the challenge size.");

@@ -11,11 +11,16 @@ using System.Windows.Forms;
 using Evsator.Application.Framework;
 using Evsator.Applications.Verification;
 using Evsator.Applications.Verification.Workstation;
+using Evsator.PivCheck.Blacklists.Plugins;
+using Evsator.PivCheck.Fingerprints;
 using EvsatorCommonsSmartCards.Tests;
 using Org.BouncyCastle.Asn1;
 using Org.BouncyCastle.Asn1.Nist;
 using Org.BouncyCastle.Asn1.X509;
+using Org.BouncyCastle.Crypto;
+using Org.BouncyCastle.Crypto.Operators;
 using Org.BouncyCastle.Security;
+using Org.BouncyCastle.X509;
 using PacsServiceStandIn;
 using Xunit;
 
@@ -34,12 +39,28 @@ namespace Workstation.Tests
         private readonly TestCard card = new TestCard();
         private MainForm main;
 
+        public WorkstationTests()
+        {
+            Reset();
+        }
+
         public void Dispose()
         {
             if (main != null)
                 main.Close();
             // the reader's polling thread would keep the test host running
             Framework.Configuration.SetSmartcardDevice(null);
+            Reset();
+        }
+
+        /// <summary>No certificate or fingerprint checks, also in the stored settings.</summary>
+        private static void Reset()
+        {
+            Framework.Configuration.EnableCertificateHandling = false;
+            Framework.Configuration.VerifyFingerprintImage = false;
+            Framework.Configuration.SetBlacklistPlugins(new List<IBlacklistPluginConfiguration>());
+            Framework.Configuration.SetCaptureDevice(null);
+            Framework.Configuration.Save();
         }
 
         /// <summary>Inserts the card and types the PIN on each keypad shown; returns the window's lines.</summary>
@@ -57,6 +78,11 @@ namespace Workstation.Tests
                     Field<TextBox>(keypad, "_pinBox").Text = pin;
                     Field<Button>(keypad, "_okButton").PerformClick();
                 }
+                // the finger is taken once the scanner has shown it; a failed certificate check is stopped
+                foreach (var capture in Application.OpenForms.OfType<FingerprintCaptureForm>().Where(f => f.Visible && f.OkButton.Enabled).ToList())
+                    capture.OkButton.PerformClick();
+                foreach (var question in Application.OpenForms.Cast<Form>().Where(f => f.Visible && f.GetType().Name == "MessageBoxForm").ToList())
+                    question.DialogResult = DialogResult.Abort;
             };
             keypadAnswer.Start();
             var end = DateTime.Now.AddSeconds(60);
@@ -115,13 +141,121 @@ namespace Workstation.Tests
         [Fact]
         public void AnExpiredCardIsDenied()
         {
-            card.WritePiv();
-            Expire(card);
+            Rewrite(card, TestCard.Fascn, DateTime.Today.AddDays(-1));
 
             var lines = Session(TestCard.Pin);
 
             // the card library refuses the expired CHUID before the session's own expiry check
             Assert.Equal(new[] { "NonAuthenticCard: CHUID is expired", "CardInfoRetrievalFailed", "UserNotAuthenticated" }, lines.Skip(lines.Count - 3));
+        }
+
+        /// <summary>The PKI plug-in checks the card's certificates against a CRL that lists its PIV Authentication certificate.</summary>
+        [Fact]
+        public void ACardWithARevokedCertificateIsDenied()
+        {
+            var pivAuth = Rewrite(card, TestCard.Fascn, DateTime.Today.AddYears(2));
+            var signer = (AsymmetricCipherKeyPair)typeof(TestCard).GetField("signer", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
+            var root = new System.Security.Cryptography.X509Certificates.X509Certificate2(((X509Certificate)typeof(TestCard).GetField("signerCert", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null)).GetEncoded());
+            var crl = new X509V2CrlGenerator();
+            crl.SetIssuerDN(pivAuth.IssuerDN);
+            crl.SetThisUpdate(DateTime.UtcNow.AddHours(-1));
+            crl.SetNextUpdate(DateTime.UtcNow.AddDays(7));
+            crl.AddCrlEntry(pivAuth.SerialNumber, DateTime.UtcNow.AddHours(-1), CrlReason.KeyCompromise);
+            // the plug-in keeps its CRLs under the data directory the configuration names
+            string dataDir = Framework.Configuration.DataDirectory, pkiDir = Path.Combine(Path.GetTempPath(), "workstation-pki-" + Guid.NewGuid());
+            Framework.Configuration.DataDirectory = pkiDir;
+            Framework.Configuration.Save();
+            Directory.CreateDirectory(Path.Combine(pkiDir, "crls"));
+            File.WriteAllBytes(Path.Combine(pkiDir, "crls", "signer.crl"), crl.Generate(new Asn1SignatureFactory("SHA256WITHRSA", signer.Private)).GetEncoded());
+            var store = new System.Security.Cryptography.X509Certificates.X509Store(System.Security.Cryptography.X509Certificates.StoreName.Root, System.Security.Cryptography.X509Certificates.StoreLocation.CurrentUser);
+            store.Open(System.Security.Cryptography.X509Certificates.OpenFlags.ReadWrite);
+            store.Add(root);
+            try
+            {
+                Framework.Configuration.Set(PkiPlugin.PkiConfigKey, new PKIConfigInfo { PkiModel = PKIModels.CpvOnly });
+                Framework.Configuration.SetBlacklistPlugins(Framework.Configuration.BlacklistPlugins.Where(p => p.Name == "PKI Plugin").ToList());
+                Framework.Configuration.EnableCertificateHandling = true;
+
+                var lines = Session(TestCard.Pin);
+
+                Assert.Contains(lines, l => l.StartsWith("CertificatesNotValidated: [X.509 Certificate for PIV Authentication]") && l.EndsWith("The certificate is revoked (CN=PIV Auth)."));
+                Assert.Equal("UserNotAuthenticated", lines.Last());
+            }
+            finally
+            {
+                store.Remove(root);
+                store.Close();
+                Framework.Configuration.DataDirectory = dataDir;
+                Framework.Configuration.Save();
+                Directory.Delete(pkiDir, true);
+            }
+        }
+
+        /// <summary>A TWIC card (FASC-N 7099...) whose FASC-N the TWIC CCL plug-in finds on the cancelled card list.</summary>
+        [Fact]
+        public void ATwicCardOnTheCclIsDenied()
+        {
+            const string twic = "70999999000001111234567890123451";
+            Rewrite(card, twic, DateTime.Today.AddYears(2));
+            string ccl = Path.Combine(card.Dir, "CCL.CSV");
+            File.WriteAllText(ccl, string.Concat(new FascnParser().ConvertToBytes(twic).Select(b => b.ToString("X2"))) + ",20240101,CANCELLED\r\n");
+            TWICCCLPlugin.CacheCcl(new Uri(ccl).AbsoluteUri, null);
+            Framework.Configuration.Set(TWICCCLPlugin.CONFIG_KEY, new TWICCCLPlugin.TwicCclConfigData { url = new Uri(ccl).AbsoluteUri, warnHours = 24, autoDownload = true });
+            Framework.Configuration.SetBlacklistPlugins(Framework.Configuration.BlacklistPlugins.Where(p => p.Name == "TWIC CCL Plugin").ToList());
+            Framework.Configuration.EnableCertificateHandling = true;
+
+            var lines = Session(TestCard.Pin);
+
+            Assert.Contains("CertificatesNotValidated: FASC-N is on the CCL.", lines);
+            Assert.Equal("UserNotAuthenticated", lines.Last());
+        }
+
+        /// <summary>The card holds the MorphoTrak template of one finger; the scanner stand-in is shown that finger, then another.</summary>
+        [Theory]
+        [InlineData(1, "FingerPrintMatched: The fingerprint template was matched", "UserAuthenticated: JANE Q DOE " + TestCard.Fascn)]
+        [InlineData(2, "FingerPrintDidNotMatch: The fingerprint did not match the card.", "UserNotAuthenticated")]
+        public void TheCardsFingerprintIsMatchedAgainstTheScannersCapture(int fingerOnScanner, string match, string result)
+        {
+            string finger = Path.Combine(card.Dir, "finger.pgm");
+            Environment.SetEnvironmentVariable("FINGERPRINT_SCANNER", finger);
+            PlaceFinger(finger, 1);
+            Rewrite(card, TestCard.Fascn, DateTime.Today.AddYears(2), DynamicLoader.Load<IFingerprintScannerDevice>("MorphoTrak Capture Plugin.dll").Acquire(new[] { FingerTypes.RightIndexFinger }, false));
+            PlaceFinger(finger, fingerOnScanner);
+            Framework.Configuration.SetCaptureDevice(Framework.Configuration.CaptureDevices.Single(d => d.Name == "MorphoTrak Capture Device"));
+            Framework.Configuration.VerifyFingerprintImage = true;
+            // the stored threshold is on the default matcher's scale; the MorphoTrak matcher's own is set
+            float threshold = Framework.Configuration.FingerprintMatchThreshold;
+            Framework.Configuration.FingerprintMatchThreshold = Framework.VerificationController.DefaultThreshold;
+            try
+            {
+                var lines = Session(TestCard.Pin);
+
+                Assert.Contains("FingerprintCaptured", lines);
+                Assert.Contains(match, lines);
+                Assert.Equal(result, lines.Last());
+            }
+            finally
+            {
+                Framework.Configuration.FingerprintMatchThreshold = threshold;
+            }
+        }
+
+        /// <summary>A synthetic finger as the scanner stand-in reads it: dark ridges at places drawn from the seed.</summary>
+        private static void PlaceFinger(string file, int seed)
+        {
+            const int W = 256, H = 360;
+            var random = new Random(seed);
+            var pixels = Enumerable.Repeat((byte)230, W * H).ToArray();
+            for (int r = 0; r < 14; r++)
+            {
+                int x0 = random.Next(30, W - 30), y0 = random.Next(30, H - 30);
+                double angle = random.NextDouble() * Math.PI;
+                for (int t = -20; t <= 20; t++)
+                    for (int dx = -2; dx <= 2; dx++)
+                        for (int dy = -2; dy <= 2; dy++)
+                            pixels[(int)(y0 + t * Math.Sin(angle) + dy) * W + (int)(x0 + t * Math.Cos(angle) + dx)] = 20;
+            }
+            File.WriteAllBytes(file, Encoding.ASCII.GetBytes("P5\n" + W + " " + H + "\n255\n").Concat(pixels).ToArray());
         }
 
         [Fact]
@@ -229,21 +363,38 @@ namespace Workstation.Tests
             return port;
         }
 
-        /// <summary>Writes the CHUID and security object again, as TestCard.WritePiv does, with an expiry date that has passed.</summary>
-        private static void Expire(TestCard card)
+        /// <summary>
+        /// Writes the CHUID, the two certificates, the biometric CBEFFs and the security object again,
+        /// as TestCard.WritePiv does, with another FASC-N, expiry date or minutiae record; returns the
+        /// PIV Authentication certificate.
+        /// </summary>
+        private static X509Certificate Rewrite(TestCard card, string fascnText, DateTime expiry, byte[] fmr = null)
         {
-            Func<string, object[], byte[]> call = (name, args) => (byte[])typeof(TestCard).GetMethod(name, BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, args);
+            card.WritePiv();
+            Func<string, object[], object> call = (name, args) => typeof(TestCard).GetMethod(name, BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, args);
+            Func<int, byte[], byte[]> tlv = (tag, value) => (byte[])call("Tlv", new object[] { tag, value });
             Func<byte[][], byte[]> concat = parts => parts.SelectMany(p => p).ToArray();
-            byte[] fascn = new FascnParser().ConvertToBytes(TestCard.Fascn);
-            var unsigned = concat(new[] { call("Tlv", new object[] { 0x30, fascn }), call("Tlv", new object[] { 0x34, TestCard.Guid }),
-                call("Tlv", new object[] { 0x35, Encoding.ASCII.GetBytes(DateTime.Today.AddDays(-1).ToString("yyyyMMdd")) }) });
+            Func<string, object> key = name => typeof(TestCard).GetField(name, BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
+            byte[] fascn = new FascnParser().ConvertToBytes(fascnText);
             byte[] end = { 0xFE, 0x00 };
-            var chuid = concat(new[] { unsigned, call("Tlv", new object[] { 0x3E, call("Sign", new object[] { concat(new[] { unsigned, end }), false, null }) }), end });
-            var lds = new DerSequence(new DerInteger(0), new AlgorithmIdentifier(NistObjectIdentifiers.IdSha256),
-                new DerSequence(new DerSequence(new DerInteger(1), new DerOctetString(DigestUtilities.CalculateDigest("SHA-256", chuid))))).GetEncoded();
-            card.Write("do_5FC102", call("Tlv", new object[] { 0x53, chuid }));
-            card.Write("pindo_5FC106", call("Tlv", new object[] { 0x53, concat(new[] { call("Tlv", new object[] { 0xBA, new byte[] { 0x01, 0x30, 0x00 } }),
-                call("Tlv", new object[] { 0xBB, call("Sign", new object[] { lds, true, null }) }), end }) }));
+            var unsigned = concat(new[] { tlv(0x30, fascn), tlv(0x34, TestCard.Guid), tlv(0x35, Encoding.ASCII.GetBytes(expiry.ToString("yyyyMMdd"))) });
+            var chuid = concat(new[] { unsigned, tlv(0x3E, (byte[])call("Sign", new object[] { concat(new[] { unsigned, end }), false, null })), end });
+            var fingerprints = concat(new[] { tlv(0xBC, (byte[])call("Cbeff", new object[] { fascn, 0x0201, 0x08, fmr ?? Encoding.ASCII.GetBytes("FMR\0 020\0 minutiae") })), end });
+            var jpeg = new MemoryStream();
+            new System.Drawing.Bitmap(8, 6).Save(jpeg, System.Drawing.Imaging.ImageFormat.Jpeg);
+            var facialImage = concat(new[] { tlv(0xBC, (byte[])call("Cbeff", new object[] { fascn, 0x0501, 0x02, call("FacialImage", new object[] { jpeg.ToArray() }) })), end });
+            var pivAuth = (X509Certificate)call("Cert", new[] { "PIV Auth", key("pivAuth"), fascn, TestCard.Guid });
+            var cardAuth = (X509Certificate)call("Cert", new[] { "Card Auth", key("cardAuth"), fascn, TestCard.Guid });
+            Func<int, byte[], DerSequence> hash = (number, container) => new DerSequence(new DerInteger(number), new DerOctetString(DigestUtilities.CalculateDigest("SHA-256", container)));
+            var lds = new DerSequence(new DerInteger(0), new AlgorithmIdentifier(NistObjectIdentifiers.IdSha256), new DerSequence(hash(1, chuid), hash(2, fingerprints))).GetEncoded();
+            card.Write("do_5FC102", tlv(0x53, chuid));
+            card.Write("do_5FC105", tlv(0x53, concat(new[] { tlv(0x70, pivAuth.GetEncoded()), tlv(0x71, new byte[1]), end })));
+            card.Write("do_5FC101", tlv(0x53, concat(new[] { tlv(0x70, cardAuth.GetEncoded()), tlv(0x71, new byte[1]), end })));
+            card.Write("pindo_5FC103", tlv(0x53, fingerprints));
+            card.Write("pindo_5FC108", tlv(0x53, facialImage));
+            card.Write("pindo_5FC106", tlv(0x53, concat(new[] { tlv(0xBA, new byte[] { 0x01, 0x30, 0x00, 0x02, 0x60, 0x10 }),
+                tlv(0xBB, (byte[])call("Sign", new object[] { lds, true, null })), end })));
+            return pivAuth;
         }
     }
 }
