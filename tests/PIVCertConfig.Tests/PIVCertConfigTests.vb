@@ -16,6 +16,11 @@ Public Class VelocityFixture
     Public ReadOnly ConnString As String
 
     Public Sub New()
+        Me.New(True)
+    End Sub
+
+    ''' <param name="bSettingsRows">False: the database as a new install leaves it, with no listener rows.</param>
+    Friend Sub New(bSettingsRows As Boolean)
         Dim strDir As String = Path.Combine(Path.GetTempPath(), "PIVCertConfigTests_" & Guid.NewGuid().ToString("N"))
         Dim strRoot As String = AppDomain.CurrentDomain.BaseDirectory
         While Not Directory.Exists(Path.Combine(strRoot, "008_CCServer", "schema"))
@@ -24,7 +29,7 @@ Public Class VelocityFixture
         Server = New SqlServerStandIn.TdsServer(0, Path.Combine(strDir, "data"), Path.Combine(strRoot, "008_CCServer", "schema"))
         Server.Start()
         ConnString = "Server=127.0.0.1," & Server.Port & ";Database=Velocity;User Id=sa;Password=sa;Pooling=false"
-        Exec("INSERT INTO PIVCertCheckingServiceConfig (Application, Property, Value) VALUES " &
+        If bSettingsRows Then Exec("INSERT INTO PIVCertCheckingServiceConfig (Application, Property, Value) VALUES " &
              "('nornetroListener','enabled','True'),('nornetroListener','ip','127.0.0.1'),('nornetroListener','port','7001')," &
              "('nornetroListener','nornetroReader','127.0.0.2,8001,5|127.0.0.3,8002,5')," &
              "('certScheduler','enabled','True'),('certScheduler','checkIntervalHours','6'),('certScheduler','invalidCertAction','0')," &
@@ -147,7 +152,9 @@ Public Class FrmConfigTests
     <Fact>
     Public Sub OkRefusesAnEmptyBraveVanAddressAndSavesNothing()
         Dim frm = OpenForm()
-        Ctl(Of Control)(frm, "txtMiYIP").Text = ""
+        For Each txtField As TextBox In Ctl(Of Control)(frm, "txtMiYIP").Controls.OfType(Of TextBox)()
+            txtField.Text = ""
+        Next
         Ctl(Of MaskedTextBox)(frm, "txtDalriVexPort").Text = "7301"
 
         Assert.Equal("Data Invalid", ClickOk(frm))
@@ -155,6 +162,27 @@ Public Class FrmConfigTests
         Assert.True(frm.Visible)
         Assert.Equal("127.0.0.1", m_fx.Setting("braveVan", "ip"))
         frm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub OnANewDatabaseTheAddressBoxesShowTheLocalAddressAndOkSavesEveryTab()
+        Using fxNew As New VelocityFixture(False)
+            Try
+                Dim frm = OpenForm()
+                Dim strLocal As String = Ctl(Of Control)(frm, "txtIP").Text
+                Assert.Matches("^\d+\.\d+\.\d+\.\d+$", strLocal)
+                Assert.Equal({strLocal, strLocal, strLocal}, {"txtMiYIP", "txtEnrollIP", "txtTouchIP"}.Select(Function(s) Ctl(Of Control)(frm, s).Text))
+
+                Assert.Null(ClickOk(frm))
+
+                Dim rows As DataTable = fxNew.Exec("SELECT Application, Value FROM PIVCertCheckingServiceConfig WHERE Property = 'ip' ORDER BY Application")
+                Assert.Equal({"braveVan", "enrollmentListener", "nornetroListener", "touchSecureListener"}.Select(Function(s) s & ":" & strLocal),
+                             rows.Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString() & ":" & r(1).ToString()))
+                Assert.Equal(8, fxNew.Exec("SELECT DISTINCT Application FROM PIVCertCheckingServiceConfig").Rows.Count)
+            Finally
+                GlobalResource.Instance.ConnectionString = m_fx.ConnString
+            End Try
+        End Using
     End Sub
 
     <Fact>
