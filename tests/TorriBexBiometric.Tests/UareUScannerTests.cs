@@ -11,12 +11,23 @@ namespace TorriBexBiometric.Tests
     // The DPUruNet stand-in has a reader while $FINGERPRINT_SCANNER names a file, and a finger while that file holds a binary PGM.
     public class UareUScannerTests
     {
+        // A finger: 40x36 grey ridges at the given angle.
+        static byte[] Ridges(double angle)
+        {
+            return Enumerable.Range(0, 40 * 36).Select(i => (byte)(128 + 100 * Math.Sin((i % 40 * Math.Cos(angle) + i / 40 * Math.Sin(angle)) * 2 * Math.PI / 7))).ToArray();
+        }
+
+        static void PutFinger(string file, byte[] pixels)
+        {
+            File.WriteAllBytes(file, Encoding.ASCII.GetBytes("P5\n40 36\n255\n").Concat(pixels).ToArray());
+        }
+
         [Fact]
-        public void UareUScannerCapturesTheImageOnTheReader()
+        public void UareUScannerCapturesEachNewImageOnTheReader()
         {
             string file = Path.GetTempFileName();
-            byte[] pixels = Enumerable.Range(0, 12 * 10).Select(i => (byte)(i * 2)).ToArray();
-            File.WriteAllBytes(file, Encoding.ASCII.GetBytes("P5\n12 10\n255\n").Concat(pixels).ToArray());
+            byte[] first = Ridges(0.3), second = Ridges(1.6);
+            PutFinger(file, first);
             Environment.SetEnvironmentVariable("FINGERPRINT_SCANNER", file);
             var scanner = new UareUFingerprintScanner();
             try
@@ -27,14 +38,22 @@ namespace TorriBexBiometric.Tests
 
                 scanner.Capture(out raw, null, null);
 
-                Assert.Equal(pixels, raw);
-                Assert.Equal(new[] { 12, 10, 500 }, new[] { scanner.ScannerInfo.RawImageWidth, scanner.ScannerInfo.RawImageHeight, scanner.ScannerInfo.RawImageResolution });
+                Assert.Equal(first, raw);
+                Assert.Equal(new[] { 40, 36, 500 }, new[] { scanner.ScannerInfo.RawImageWidth, scanner.ScannerInfo.RawImageHeight, scanner.ScannerInfo.RawImageResolution });
                 Assert.Equal(FingerprintScannerType.DigitalPersona_UareU, scanner.ScannerInfo.ScannerType);
 
-                // With the finger lifted (no image in the file) the capture gives up at its timeout.
+                // Another finger on the same scanner: its image is compared with the last one (PACSBio's check2Images) and taken.
+                PutFinger(file, second);
+                scanner.Capture(out raw, null, null);
+                Assert.Equal(second, raw);
+
+                // While that image still lies on the reader the capture keeps scanning until its timeout.
+                scanner.CaptureTimeout = 1;
+                Assert.Throws<TimeoutException>(() => scanner.Capture(out raw, null, null));
+
+                // With the finger lifted (no image in the file) the capture gives up at its timeout too.
                 File.Delete(file);
                 Assert.False(scanner.IsFingerPresent());
-                scanner.CaptureTimeout = 1;
                 Assert.Throws<TimeoutException>(() => scanner.Capture(out raw, null, null));
             }
             finally
