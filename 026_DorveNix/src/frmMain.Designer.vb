@@ -268,6 +268,7 @@ Partial Class frmMain
         '
         'cmbMessages
         '
+        Me.cmbMessages.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.cmbMessages.FormattingEnabled = True
         Me.cmbMessages.Location = New System.Drawing.Point(229, 35)
         Me.cmbMessages.Name = "cmbMessages"
@@ -460,6 +461,7 @@ Partial Class frmMain
         '
         'cmbTransactions
         '
+        Me.cmbTransactions.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.cmbTransactions.FormattingEnabled = True
         Me.cmbTransactions.Location = New System.Drawing.Point(21, 34)
         Me.cmbTransactions.Name = "cmbTransactions"

@@ -141,14 +141,24 @@ Public Class DorveNixTests
         frm.Close()
     End Sub
 
+    ''' <summary>Delivers a key to the control as the keyboard does: key down, its character (Return), key up.</summary>
+    Private Shared Sub PressKey(c As Control, key As Keys)
+        Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.Instance Or BindingFlags.NonPublic)
+        For Each intMsg As Integer In If(key = Keys.Enter, {&H100, &H102, &H101}, {&H100, &H101})
+            wndProc.Invoke(c, New Object() {Message.Create(c.Handle, intMsg, New IntPtr(key), IntPtr.Zero)})
+        Next
+    End Sub
+
+    ''' <summary>Picked from the keyboard, as a user does: the transaction stays picked after Return.</summary>
     <Fact>
     Public Sub PickedTransactionAndMessageShowTheirFields()
         Dim frm = OpenAndRefresh(m_fx.Day.AddDays(-4), m_fx.Day.AddHours(23))
         Dim cmbTransactions = Ctl(Of ComboBox)(frm, "cmbTransactions")
         Assert.Equal(2, cmbTransactions.Items.Count)
-        cmbTransactions.SelectedIndex = cmbTransactions.Items.IndexOf("Transcation ID: " & m_fx.DayTransactionId)
+        PressKey(cmbTransactions, If(cmbTransactions.Items.IndexOf("Transcation ID: " & m_fx.DayTransactionId) = 0, Keys.Up, Keys.Down))
+        PressKey(cmbTransactions, Keys.Enter)
         Assert.Equal("2 total messages", Ctl(Of Label)(frm, "lblMessages").Text)
-        Ctl(Of ComboBox)(frm, "cmbMessages").SelectedIndex = 1
+        PressKey(Ctl(Of ComboBox)(frm, "cmbMessages"), Keys.Down)
         Assert.Equal(m_fx.Day.AddHours(10).AddMinutes(1), CDate(Ctl(Of TextBox)(frm, "txtDateTime").Text))
         Assert.Equal("3020", Ctl(Of TextBox)(frm, "txtMessageNumber").Text)
         Assert.Equal("127.0.0.1", Ctl(Of TextBox)(frm, "txtReaderIP").Text)
