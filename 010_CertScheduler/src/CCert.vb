@@ -1954,7 +1954,7 @@ checkOcsp:
 			For Each datarow In pColl
 				'display values for each column
 				Dim strCertType As String = LCase(MyData.GetDBValue(datarow, "CertificateType"))
-				Dim strFICAMState As String = LCase(MyData.GetDBValue(datarow, "FICAMState"))
+				Dim strFICAMState As String = ""
 				Dim eCertType As enAuthCertType = CCert.enAuthCertType.ctUNDEFINED
 				Dim eState As enFICAMState
 				Select Case (strCertType)
@@ -1968,16 +1968,20 @@ checkOcsp:
 
 				' The state text is matched case-insensitively. Any other value becomes eUNDEFINED
 				' and is logged.
-				Select Case (LCase(strFICAMState))
-					Case LCase("disabled") : eState = CCert.enFICAMState.eDisabled
-					Case LCase("suspended") : eState = CCert.enFICAMState.eSuspended
-					Case LCase("revoked") : eState = CCert.enFICAMState.eRevoked
-					Case LCase("invalid") : eState = CCert.enFICAMState.eInvalid
-					Case LCase("valid") : eState = CCert.enFICAMState.eValid
-					Case Else
-						eState = CCert.enFICAMState.eUNDEFINED
-						LogError("GetVelocityUserCredentialCertificates: unexpected FICAMState: " & strFICAMState & " for userID: " & intHostUserID.ToString(), True, False)
-				End Select
+				' Only the FICAM mode query returns FICAMState; outside FICAM mode the state stays eUNDEFINED.
+				If (g_VelocityFICAMMode) Then
+					strFICAMState = LCase(MyData.GetDBValue(datarow, "FICAMState"))
+					Select Case (LCase(strFICAMState))
+						Case LCase("disabled") : eState = CCert.enFICAMState.eDisabled
+						Case LCase("suspended") : eState = CCert.enFICAMState.eSuspended
+						Case LCase("revoked") : eState = CCert.enFICAMState.eRevoked
+						Case LCase("invalid") : eState = CCert.enFICAMState.eInvalid
+						Case LCase("valid") : eState = CCert.enFICAMState.eValid
+						Case Else
+							eState = CCert.enFICAMState.eUNDEFINED
+							LogError("GetVelocityUserCredentialCertificates: unexpected FICAMState: " & strFICAMState & " for userID: " & intHostUserID.ToString(), True, False)
+					End Select
+				End If
 
 				If (MyData.GetIntDBValue(datarow, "HostUserId", intHostUserID)) Then
 					Dim bytCertificate() As Byte = MyData.GetBinaryDBValue(datarow, "AuthCert")

@@ -133,6 +133,23 @@ Public Class SchedulerTests
     End Sub
 
     <Fact>
+    Public Sub PassOutsideFicamModeActsOnTheCredentialsAndWritesNoFicamState()
+        Exec("DELETE FROM MiscProperties WHERE [Name]='FICAMEnabled'")
+        Dim strError As String = ""
+        Assert.True(StartScheduler("corestreet", 1, strError), strError)
+        Assert.Equal(1, WaitForCount(FINISHED_EVENTS, 1))
+
+        Assert.Equal({False, True, False}, {CBool(Scalar("SELECT fDeactivated FROM UserCredentials WHERE CredentialId=11")),
+                                            CBool(Scalar("SELECT fDeactivated FROM UserCredentials WHERE CredentialId=21")),
+                                            CBool(Scalar("SELECT fDeactivated FROM UserCredentials WHERE CredentialId=31"))})
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM UserCertificates WHERE FICAMState <> ''")))
+        Assert.Equal({"valid", "invalid"}, {CStr(Scalar("SELECT CertMsgType FROM PSGUserCredentialCertificateLog WHERE HostUserId=1")),
+                                            CStr(Scalar("SELECT CertMsgType FROM PSGUserCredentialCertificateLog WHERE HostUserId=2"))})
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM FICAMValidationLog WHERE Uuid='uuid-3' AND Result='fail'")))
+        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM IntegratedEvents WHERE EventID IN (52513, 52514)")))
+    End Sub
+
+    <Fact>
     Public Sub EvsatorWithoutLicenceFailsEachCheckAndChangesNoCredential()
         Dim strError As String = ""
         Assert.True(StartScheduler("evsator", 1, strError), strError)
