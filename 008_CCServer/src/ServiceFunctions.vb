@@ -608,6 +608,10 @@ Module ServiceFunctions
 
         WriteToLog("Velocity Cert Check Service is starting...", True, True)
 
+        ' 037's settings are read through 015, which connects with GlobalResource: it points at the
+        ' Velocity database as in 021's start, before any component reads them.
+        PIVCertConfig.CConfigData.VelocityDatabase.SetGlobalResource()
+
         ' GetServerMode also sets g_VelocityDBConfigMode and g_FICAMMode, which DoXmlInit reads,
         ' so it must run first. A non-empty strError here is logged but does not stop startup.
         g_eCCServerMode = GetServerMode(strError)

@@ -52,11 +52,15 @@ Public Class ServiceRun
         Config.SelectSingleNode("config/velocityConfig/sqlServer").InnerText = "127.0.0.1," & Server.Port
     End Sub
 
-    Private Function FreePortInto(strPath As String) As Integer
+    Public Shared Function FreePort() As Integer
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
-        FreePortInto = CType(l.LocalEndpoint, IPEndPoint).Port
+        FreePort = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
+    End Function
+
+    Private Function FreePortInto(strPath As String) As Integer
+        FreePortInto = FreePort()
         Dim el As XmlElement = CType(Config.SelectSingleNode("config/" & strPath), XmlElement)
         If el.HasAttribute("value") Then el.SetAttribute("value", CStr(FreePortInto)) Else el.InnerText = CStr(FreePortInto)
     End Function
@@ -88,6 +92,12 @@ Public Class ServiceRun
         If strConfigText Is Nothing Then Config.Save(Path.Combine(RunDir, "config.xml")) Else File.WriteAllText(Path.Combine(RunDir, "config.xml"), strConfigText)
         Using k As RegistryKey = Registry.LocalMachine.CreateSubKey(KEY)
             k.SetValue("ServerName", "127.0.0.1," & Server.Port)
+            k.SetValue("Database", "Velocity")
+            k.Flush()
+        End Using
+        ' The Velocity client's own key, which 037 reads in DB mode for the components' velocityConfig.
+        Using k As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\Torvodor Electronics\Velocity\Client")
+            k.SetValue("SQL Server", "127.0.0.1," & Server.Port)
             k.SetValue("Database", "Velocity")
             k.Flush()
         End Using
@@ -192,6 +202,21 @@ Public Class CCServerTests
             Assert.Contains("Read settings from Velocity db=True", strLog)
             Assert.Contains("TouchSecure Listener successfully started", strLog)
             Assert.Contains("BraveVan is NOT configured to run", strLog)
+        End Using
+    End Sub
+
+    ''' <summary>The listener's settings come through 037 and 015, which connect with what the service's start put in GlobalResource.</summary>
+    <Fact>
+    Public Sub DbModeEnrollmentListenerListensOnThePortStoredInTheDatabase()
+        Using run As New ServiceRun
+            run.InstallInDb("enrollmentListener")
+            Dim intPort As Integer = ServiceRun.FreePort()
+            run.Exec("INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value]) VALUES ('enrollmentListener', 'ip', '127.0.0.1'), ('enrollmentListener', 'port', '" & intPort & "')")
+            run.Start()
+            Assert.Contains("Enrollment Listener successfully started", run.WaitForLog(STARTED))
+            Assert.Contains("<port>" & intPort & "</port>", run.ReadLog())
+            Assert.True(ServiceRun.CanConnect(intPort))
+            Assert.Equal(0, run.StopService())
         End Using
     End Sub
 

@@ -47,6 +47,27 @@ Namespace CConfigData
     End Class
 
     ''' <summary>
+    ''' Points 015's GlobalResource, which every SqlServerDatabaseOperation connects through, at the
+    ''' Velocity database named in the registry, with its application-role password when one is
+    ''' set. This program's start and the service's (008) call it before any settings are read.
+    ''' </summary>
+    Public NotInheritable Class VelocityDatabase
+        Public Shared Sub SetGlobalResource()
+            Const strDbKey As String = "HKEY_LOCAL_MACHINE\SOFTWARE\Torvodor Electronics\Velocity\Database"
+            Const strClientKey As String = "HKEY_LOCAL_MACHINE\SOFTWARE\Torvodor Electronics\Velocity\Client"
+
+            With DalbeTia.Common.GlobalResource.Instance
+                .ConnectionString = "Server=" & CStr(Microsoft.Win32.Registry.GetValue(strDbKey, "ServerName", "")) &
+                    ";Database=" & CStr(Microsoft.Win32.Registry.GetValue(strDbKey, "Database", "")) & ";Trusted_Connection=yes"
+                Dim strRole As String = CStr(Microsoft.Win32.Registry.GetValue(strClientKey, "ApplicationRole", ""))
+                If strRole <> "" Then
+                    .ApplicationRole = New CommonVMO.Velocity().DecryptApplicationRole(strRole)
+                End If
+            End With
+        End Sub
+    End Class
+
+    ''' <summary>
     ''' TouchSecure listener settings (application 'touchSecureListener'), one shared instance.
     ''' </summary>
     Public NotInheritable Class TouchSecureConfig

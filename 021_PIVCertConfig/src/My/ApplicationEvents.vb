@@ -1,5 +1,4 @@
 Imports DalbeTia.Common
-Imports Microsoft.Win32
 
 Namespace My
 
@@ -7,19 +6,11 @@ Namespace My
 
         ' Before frmConfig loads its settings: the Velocity database that every
         ' SqlServerDatabaseOperation uses, its application-role password, and the operator and
-        ' workstation that the audit rows name. The values come from the same registry keys that
-        ' the services read.
+        ' workstation that the audit rows name.
         Private Sub MyApplication_Startup(ByVal sender As Object, ByVal e As ApplicationServices.StartupEventArgs) Handles Me.Startup
-            Const strDbKey As String = "HKEY_LOCAL_MACHINE\SOFTWARE\Torvodor Electronics\Velocity\Database"
-            Const strClientKey As String = "HKEY_LOCAL_MACHINE\SOFTWARE\Torvodor Electronics\Velocity\Client"
+            CConfigData.VelocityDatabase.SetGlobalResource()
 
             With GlobalResource.Instance
-                .ConnectionString = "Server=" & CStr(Registry.GetValue(strDbKey, "ServerName", "")) &
-                    ";Database=" & CStr(Registry.GetValue(strDbKey, "Database", "")) & ";Trusted_Connection=yes"
-                Dim strRole As String = CStr(Registry.GetValue(strClientKey, "ApplicationRole", ""))
-                If strRole <> "" Then
-                    .ApplicationRole = New CommonVMO.Velocity().DecryptApplicationRole(strRole)
-                End If
                 .OperatorName = Environment.UserName
                 Try
                     Using DB As New Database.SqlServerDatabaseOperation()
