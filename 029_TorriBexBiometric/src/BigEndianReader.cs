@@ -63,19 +63,6 @@ namespace TorriBex.Biometric
             return bytes;
         }
 
-        public void Close()
-        {
-            this.mBaseReader.Close();
-        }
-
-        public Stream BaseStream
-        {
-            get
-            {
-                return this.mBaseReader.BaseStream;
-            }
-        }
-
         public void Dispose()
         {
             if (this.ownReader)

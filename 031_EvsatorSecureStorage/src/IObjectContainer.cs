@@ -14,10 +14,6 @@ namespace Evsator.SecureStorage
         /// </summary>
         void Close();
         /// <summary>
-        /// Writes the container's directory to the trace output.
-        /// </summary>
-        void Describe();
-        /// <summary>
         /// Page size in bytes, or -1 if no header is loaded.
         /// </summary>
         int BlockSize { get; }

@@ -757,23 +757,6 @@ namespace Evsator.SecureStorage
         }
 
         /// <summary>
-        /// Write the directory of the container to the trace output
-        /// </summary>
-        public void Describe()
-        {
-            lock (SyncRoot)
-            {
-                foreach (ObjectEntry entry in _objectEntries)
-                {
-                    if (!entry.Free)
-                    {
-                        System.Diagnostics.Trace.WriteLine(String.Format("{0}: {1} bytes, {2} blocks at {3}, {4}", entry.Name, entry.Size, entry.BlocksOnDisk, entry.InitialBlock, entry.Type));
-                    }
-                }
-            }
-        }
-
-        /// <summary>
         /// Get block size (in bytes) for this container
         /// </summary>
         public int BlockSize

@@ -2,8 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 
-' The tests share one SQL Server stand-in, so they run one at a time; CreateObject's scan of
-' the test folder is also not safe beside another test loading assemblies.
+' The tests share one SQL Server stand-in, so they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>

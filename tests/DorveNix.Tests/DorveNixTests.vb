@@ -32,22 +32,29 @@ Public Class ViewerFixture
             conn.Open()
             ' the inserts of 025's CDb: Messages, then ReaderTransactions, then the link, then the response; and the two logs
             For Each dt As DateTime In {Day.AddHours(10), Day.AddDays(-3)}
-                Dim cmd As New SqlCommand("INSERT INTO NORNETROListener..Messages ([DateTime],ReaderIP,ReaderPort,BinaryMessage,MessageNumber) VALUES('" & dt.ToString() & "','127.0.0.1',40001,@bMessage,3014); SELECT @@IDENTITY AS MessageID", conn)
-                cmd.Parameters.Add("@bMessage", SqlDbType.Binary).Value = Request
-                Dim lngMessageId As Long = CLng(cmd.ExecuteScalar())
-                Dim lngTransactionId As Long = CLng(New SqlCommand("INSERT INTO NORNETROListener..ReaderTransactions (MessageId) VALUES (" & lngMessageId & "); SELECT @@IDENTITY AS ReaderTransactionID", conn).ExecuteScalar())
+                Dim lngMessageId As Long = CLng(Exec(conn, "INSERT INTO NORNETROListener..Messages ([DateTime],ReaderIP,ReaderPort,BinaryMessage,MessageNumber) VALUES(@p0,'127.0.0.1',40001,@p1,3014); SELECT @@IDENTITY AS MessageID", dt, Request))
+                Dim lngTransactionId As Long = CLng(Exec(conn, "INSERT INTO NORNETROListener..ReaderTransactions (MessageId) VALUES (@p0); SELECT @@IDENTITY AS ReaderTransactionID", lngMessageId))
                 If dt = Day.AddHours(10) Then DayTransactionId = lngTransactionId
-                cmd = New SqlCommand("UPDATE NORNETROListener..Messages SET ReaderTransactionId=" & lngTransactionId & ",ParsedData='<checkCertData><authCert>AAAA</authCert></checkCertData>',ResponseDescription='Sending 3015 reply message',BinaryResponse=@bResponse WHERE MessageID=" & lngMessageId, conn)
-                cmd.Parameters.Add("@bResponse", SqlDbType.Binary).Value = Response
-                cmd.ExecuteNonQuery()
-                Call New SqlCommand("INSERT INTO NORNETROListener..Log_ReaderThread (Message,[DateTime]) VALUES ('reader line " & dt.Day & "','" & dt.ToString() & "')", conn).ExecuteNonQuery()
-                Call New SqlCommand("INSERT INTO NORNETROListener..Log_OcspThread (Message,[DateTime]) VALUES ('ocsp line " & dt.Day & "','" & dt.ToString() & "')", conn).ExecuteNonQuery()
+                Exec(conn, "UPDATE NORNETROListener..Messages SET ReaderTransactionId=@p0,ParsedData='<checkCertData><authCert>AAAA</authCert></checkCertData>',ResponseDescription='Sending 3015 reply message',BinaryResponse=@p1 WHERE MessageID=@p2", lngTransactionId, Response, lngMessageId)
+                Exec(conn, "INSERT INTO NORNETROListener..Log_ReaderThread (Message,[DateTime]) VALUES (@p0,@p1)", "reader line " & dt.Day, dt)
+                Exec(conn, "INSERT INTO NORNETROListener..Log_OcspThread (Message,[DateTime]) VALUES (@p0,@p1)", "ocsp line " & dt.Day, dt)
             Next
             ' the 3020 poll of the first transaction, with the certificate check's result and an error
-            Call New SqlCommand("INSERT INTO NORNETROListener..Messages ([DateTime],ReaderIP,ReaderPort,MessageNumber,ReaderTransactionId,ResponseDescription,CertName,CertMsg,CertMsgType,MessageError) " &
-                                "VALUES('" & Day.AddHours(10).AddMinutes(1).ToString() & "','127.0.0.1',40002,3020," & DayTransactionId & ",'Sending Cert Valid 3021 message','CN=Good Reader','certificate is not revoked','valid','Error sending response')", conn).ExecuteNonQuery()
+            Exec(conn, "INSERT INTO NORNETROListener..Messages ([DateTime],ReaderIP,ReaderPort,MessageNumber,ReaderTransactionId,ResponseDescription,CertName,CertMsg,CertMsgType,MessageError) " &
+                       "VALUES(@p0,'127.0.0.1',40002,3020,@p1,'Sending Cert Valid 3021 message','CN=Good Reader','certificate is not revoked','valid','Error sending response')",
+                 Day.AddHours(10).AddMinutes(1), DayTransactionId)
         End Using
     End Sub
+
+    ''' <summary>Runs the SQL with the values as its parameters @p0, @p1, ...</summary>
+    Private Shared Function Exec(conn As SqlConnection, strSql As String, ParamArray arrValues() As Object) As Object
+        Using cmd As New SqlCommand(strSql, conn)
+            For i As Integer = 0 To UBound(arrValues)
+                cmd.Parameters.AddWithValue("@p" & i, arrValues(i))
+            Next
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Server.Stop()

@@ -90,10 +90,13 @@ Public Class ListenerFixture
         End Using
     End Function
 
-    ''' <summary>Runs SQL on the stand-in's Velocity database and returns the rows.</summary>
-    Public Function Query(strSql As String) As DataTable
+    ''' <summary>Runs SQL on the stand-in's Velocity database, with the values as its parameters @p0, @p1, ..., and returns the rows.</summary>
+    Public Function Query(strSql As String, ParamArray arrValues() As Object) As DataTable
         Dim tbl As New DataTable
         Using conn As New SqlConnection("Server=127.0.0.1," & m_objSql.Port & ";Database=Velocity;Trusted_Connection=yes;Pooling=False"), cmd As New SqlCommand(strSql, conn)
+            For i As Integer = 0 To UBound(arrValues)
+                cmd.Parameters.AddWithValue("@p" & i, arrValues(i))
+            Next
             conn.Open()
             tbl.Load(cmd.ExecuteReader())
         End Using
@@ -181,11 +184,11 @@ Public Class EnrollmentListenerTests
         Assert.Equal("Passed", reply("CardCertStatus").InnerText)
         Dim users = m_fx.Query("SELECT HostUserId, PhotoID FROM Users WHERE LastName='Ray'")
         Assert.Equal(1, users.Rows.Count)
-        Dim strId As String = users.Rows(0)("HostUserId").ToString()
-        Assert.Equal("1234|5678|424242|Staff", String.Join("|", m_fx.Query("SELECT Value FROM UserDefinedFields WHERE UserID=" & strId & " ORDER BY FieldNo").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString())))
-        Assert.Equal(2, m_fx.Query("SELECT * FROM UserCertificates WHERE HostUserId=" & strId).Rows.Count)
-        Assert.Equal(1, m_fx.Query("SELECT * FROM UserImages WHERE UserImageId=" & users.Rows(0)("PhotoID").ToString()).Rows.Count)
-        Assert.Equal("PIV badge", m_fx.Query("SELECT HostDescription FROM UserCredentials WHERE HostUserId=" & strId).Rows(0)(0))
+        Dim objId As Object = users.Rows(0)("HostUserId")
+        Assert.Equal("1234|5678|424242|Staff", String.Join("|", m_fx.Query("SELECT Value FROM UserDefinedFields WHERE UserID=@p0 ORDER BY FieldNo", objId).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString())))
+        Assert.Equal(2, m_fx.Query("SELECT * FROM UserCertificates WHERE HostUserId=@p0", objId).Rows.Count)
+        Assert.Equal(1, m_fx.Query("SELECT * FROM UserImages WHERE UserImageId=@p0", users.Rows(0)("PhotoID")).Rows.Count)
+        Assert.Equal("PIV badge", m_fx.Query("SELECT HostDescription FROM UserCredentials WHERE HostUserId=@p0", objId).Rows(0)(0))
         Assert.True(m_fx.Query("SELECT * FROM IntegratedEvents").Rows.Count > 0)
 
         reply = ListenerFixture.Request(strRequest)
@@ -260,7 +263,7 @@ Public Class EnrollmentListenerTests
         For Each nd As XmlNode In doc.SelectNodes("/ServerResponse/FRTC/*")
             results(nd.Name) = nd("Result").InnerText
         Next
-        For Each row As DataRow In m_fx.Query("SELECT ValidatorName, Result FROM FICAMValidationLog WHERE Uuid='" & strRequestId & "'").Rows
+        For Each row As DataRow In m_fx.Query("SELECT ValidatorName, Result FROM FICAMValidationLog WHERE Uuid=@p0", strRequestId).Rows
             results("log:" & row(0).ToString()) = row(1).ToString()
         Next
         Return results

@@ -36,18 +36,22 @@ Public Class VelocityFixture
              "('braveVan','ip','127.0.0.1');" &
              "INSERT INTO MiscProperties VALUES ('EnableDetailedLogging','1');" &
              "INSERT INTO Sites VALUES (1,'Main site');" &
-             "INSERT INTO Workstations VALUES (3,'" & Environment.MachineName & "',1)")
+             "INSERT INTO Workstations VALUES (3,@p0,1)", Environment.MachineName)
         GlobalResource.Instance.ConnectionString = ConnString
         GlobalResource.Instance.ApplicationRole = "rolepassword"
         GlobalResource.Instance.OperatorName = "tester"
         GlobalResource.Instance.WorkstationID = 3
     End Sub
 
-    Public Function Exec(strSql As String) As DataTable
-        Using conn As New SqlConnection(ConnString)
+    ''' <summary>Runs the SQL with the values as its parameters @p0, @p1, ...</summary>
+    Public Function Exec(strSql As String, ParamArray arrValues() As Object) As DataTable
+        Using conn As New SqlConnection(ConnString), cmd As New SqlCommand(strSql, conn)
+            For i As Integer = 0 To UBound(arrValues)
+                cmd.Parameters.AddWithValue("@p" & i, arrValues(i))
+            Next
             conn.Open()
             Dim dt As New DataTable
-            Using rdr = New SqlCommand(strSql, conn).ExecuteReader()
+            Using rdr = cmd.ExecuteReader()
                 dt.Load(rdr)
             End Using
             Return dt
@@ -55,7 +59,7 @@ Public Class VelocityFixture
     End Function
 
     Public Function Setting(strApp As String, strProperty As String) As String
-        Return Convert.ToString(Exec("SELECT Value FROM PIVCertCheckingServiceConfig WHERE Application='" & strApp & "' AND Property='" & strProperty & "'").Rows(0)(0))
+        Return Convert.ToString(Exec("SELECT Value FROM PIVCertCheckingServiceConfig WHERE Application=@p0 AND Property=@p1", strApp, strProperty).Rows(0)(0))
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

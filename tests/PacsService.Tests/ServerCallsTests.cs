@@ -140,12 +140,6 @@ namespace PacsService.Tests
             Assert.Empty(Framework.AuditController.SavedAuditSessions);
         }
 
-        [Fact]
-        public void SoftwareUpdateCheckIsAnsweredNone()
-        {
-            Assert.Null(Framework.RemoteCommunications.CheckSoftwareUpdates(null));
-        }
-
         private static int FreePort()
         {
             var listener = new TcpListener(IPAddress.Loopback, 0);

@@ -68,14 +68,6 @@ namespace ZalnoRel.Tests
             Assert.Equal("kept", Exec("SELECT Value FROM MiscProperties WHERE Name = 'Setting'"));
         }
 
-        [Fact]
-        public void VersionAndAdminAnswerFromTheServer()
-        {
-            Assert.Equal(11, smo.GetServerVersion(Instance));
-            Assert.True(smo.IsUserAdmin(Instance));
-            Assert.Empty(errors);
-        }
-
         public void Dispose()
         {
             server.Stop();

@@ -56,7 +56,6 @@ Namespace CConfigData
         Public Property Enabled As Boolean
         Public Property IP As String
         Public Property Port As String
-        Public Property DataLoaded As Boolean
 
         Private Const CONFIG_NODE As String = "touchSecureListener"
 
@@ -78,7 +77,6 @@ Namespace CConfigData
 
         Private Sub GetConfigData()
             Using dt As DataTable = ConfigRows.Load(CONFIG_NODE)
-                DataLoaded = dt.Rows.Count > 0
                 For Each row As DataRow In dt.Rows
                     Dim strValue As String = row("Value").ToString()
                     Select Case row("Property").ToString()
@@ -115,7 +113,6 @@ Namespace CConfigData
         Public Property IncludeCreds As enIncludeCreds
         Public Property IgnoreCreds As String
         Public Property TextLog As Boolean
-        Public Property DataLoaded As Boolean
 
         Private Const CONFIG_NODE As String = "certScheduler"
 
@@ -136,7 +133,6 @@ Namespace CConfigData
 
         Private Sub GetConfigData()
             Using dt As DataTable = ConfigRows.Load(CONFIG_NODE)
-                DataLoaded = dt.Rows.Count > 0
                 For Each row As DataRow In dt.Rows
                     Dim strValue As String = row("Value").ToString()
                     If strValue = "" Then Continue For
@@ -196,7 +192,6 @@ Namespace CConfigData
         Public Property FASCN_OrgCategory As Integer
         Public Property FASCN_OrgID As Integer
         Public Property FASCN_PersonOrgAssoc As Integer
-        Public Property DataLoaded As Boolean
 
         Private Const CONFIG_NODE As String = "enrollmentListener"
         Private Const FASCN_NODE As String = "FASCNUdfConfig"
@@ -219,7 +214,6 @@ Namespace CConfigData
 
         Private Sub GetConfigData()
             Using dt As DataTable = ConfigRows.Load(CONFIG_NODE)
-                DataLoaded = dt.Rows.Count > 0
                 For Each row As DataRow In dt.Rows
                     Dim strValue As String = row("Value").ToString()
                     Select Case row("Property").ToString()
@@ -295,7 +289,6 @@ Namespace CConfigData
         Public Property UseStrictNameChaining As Boolean
         Public Property LogLevel As Integer
         Public Property X509Flags As Integer
-        Public Property DataLoaded As Boolean
 
         Private Const CONFIG_NODE As String = "FRTCValidationOptions"
         Private Shared ReadOnly BoolNames() As String = {"RequiredDataValidator_PIV", "RequiredDataValidator_CAC",
@@ -320,7 +313,6 @@ Namespace CConfigData
 
         Private Sub GetConfigData()
             Using dt As DataTable = ConfigRows.Load(CONFIG_NODE)
-                DataLoaded = dt.Rows.Count > 0
                 For Each row As DataRow In dt.Rows
                     Dim strProperty As String = row("Property").ToString()
                     Dim strValue As String = row("Value").ToString().Trim()

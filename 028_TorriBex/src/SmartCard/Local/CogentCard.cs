@@ -23,7 +23,6 @@ namespace TorriBex.SmartCard.Local
         private const uint ImageOffset = 16;
         private const int AdminSize = 48;
         private const int PersonLocation = 48;
-        private const int PersonSize = 96;
         private const int TemplateLocation = 164;
         private const byte KeyA = 1;
         private static readonly byte[] TransportKey = { 0xFF, 0xFF, 0xFF, 0xFF, 0xFF, 0xFF };
