@@ -37,8 +37,9 @@ static int pin_ok, chain_len, pending_len, pending_pos;
 static unsigned char chain[4096], pending[8192], selected_desfire[8];
 static char selected_aid[40];
 
+/* Each thread builds its file names in its own buffer: the monitor thread polls the card while another transmits. */
 static const char *path(const char *name) {
-    static char buf[1024];
+    static __thread char buf[1024];
     const char *dir = getenv("PCSC_STANDIN_DIR");
     snprintf(buf, sizeof buf, "%s/card/%s", dir ? dir : ".", name);
     return buf;
@@ -74,7 +75,8 @@ DWORD SCardGetStatusChange(HANDLE ctx, DWORD timeout, READERSTATE *states, DWORD
             DWORD now = strcmp(states[i].reader, READER) ? 0x4 : present() ? 0x20 : 0x10;
             if ((states[i].current & 0x3c) != now) {
                 states[i].event = now | 0x2;
-                states[i].cbAtr = now == 0x20 ? (DWORD)read_file("atr", states[i].atr, 36) : 0;
+                int n = now == 0x20 ? read_file("atr", states[i].atr, 36) : 0;
+                states[i].cbAtr = n < 0 ? 0 : (DWORD)n;
                 changed = 1;
             } else states[i].event = states[i].current & ~0x2u;
         }
@@ -204,7 +206,8 @@ static int apdu(const unsigned char *cmd, int len, unsigned char *out) {
             if (!exists(name)) return status(out, 0x6A82);
             if (!pin_ok) return status(out, 0x6982);
         }
-        return respond(buf, read_file(name, buf, sizeof buf), out, 0x9000);
+        int n = read_file(name, buf, sizeof buf);
+        return n < 0 ? status(out, 0x6A82) : respond(buf, n, out, 0x9000);
     }
     case 0x20: { /* VERIFY */
         int tries = tries_left();
