@@ -183,7 +183,9 @@ namespace Evsator.Commons.SmartCards {
                     if (names[i] != string.Empty) {
                         readerNames.Add(names[i]);
                         // Every reader seen gets an entry that starts as "no card", so the indexer
-                        // lookups in PollOnce never miss.
+                        // lookups in PollOnce never miss. The monitor thread and a caller of Readers
+                        // both come here, so the entry is added under a lock.
+                        lock (this.cardPresent) {
                         if (!this.cardPresent.ContainsKey(names[i])) {
                             try {
                                 this.cardPresent[names[i]] = false;
@@ -193,6 +195,7 @@ namespace Evsator.Commons.SmartCards {
                                 System.Threading.Thread.Sleep(50);
                                 this.cardPresent[names[i]] = false;
                             }
+                        }
                         }
                     }
                 }
