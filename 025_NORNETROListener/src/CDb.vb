@@ -109,7 +109,7 @@ Friend Class CDb
         'First insert the Message record and get its id
         sql = "INSERT INTO " & m_strDbName & "..Messages " &
                 "([DateTime],ReaderIP,ReaderPort,BinaryMessage,MessageNumber)" &
-                " VALUES(" & MyData.SqlForString(dtDateTime.ToString, False) & "," & MyData.SqlForString(strReaderIP, False) & "," & lngReaderPort & ",?," & lngMessageNumber & ")" &
+                " VALUES(" & MyData.SqlForString(dtDateTime.ToString, False) & "," & MyData.SqlForString(strReaderIP, False) & "," & lngReaderPort & ",@bMessage," & lngMessageNumber & ")" &
                 "; SELECT @@IDENTITY AS MessageID"
 
         Dim strOleDb As String = m_strConnString
@@ -119,7 +119,6 @@ Friend Class CDb
             cn = New SqlConnection(strOleDb)
             cn.Open()
             cmd = New SqlCommand(sql, cn)
-            ' This one parameter fills the single "?" in the VALUES list whatever its name.
             cmd.Parameters.Add("@bMessage", SqlDbType.Binary)
             cmd.Parameters("@bMessage").Value = bReaderMessage
             cmd.Parameters("@bMessage").Size = bReaderMessage.Length
@@ -252,7 +251,7 @@ Friend Class CDb
         'First insert the Message record and get its id
         sql = "INSERT INTO " & m_strDbName & "..Messages " &
                 "([DateTime],ReaderIP,ReaderPort,BinaryMessage,MessageNumber,ReaderTransactionId)" &
-                " VALUES(" & MyData.SqlForString(dtDateTime.ToString, False) & "," & MyData.SqlForString(strReaderIP, False) & "," & lngReaderPort & ",?," &
+                " VALUES(" & MyData.SqlForString(dtDateTime.ToString, False) & "," & MyData.SqlForString(strReaderIP, False) & "," & lngReaderPort & ",@bMessage," &
                 lngMessageNumber & "," & lngReaderTransactionId & ")" &
                 "; SELECT @@IDENTITY AS MessageID"
 
@@ -315,7 +314,7 @@ Friend Class CDb
     Public Function SaveMessageResponse(ByVal lngMessageId As Long, ByVal lngTransactionId As Long, ByVal docParsedData As XmlDocument, ByVal strResponseDescription As String, ByVal bResponse() As Byte, ByVal strMessageError As String, ByVal strCertName As String, ByVal strCertMsg As String, ByVal strCertMsgType As String, ByRef strDbError As String) As Boolean
         ' Fills the columns left empty at insert time. Without a binary response, only the text
         ' columns are updated, through the SqlClient helper. With one, the statement gains
-        ' BinaryResponse=? and runs through its own command so the bytes can go in as a parameter.
+        ' BinaryResponse=@bResponse and runs through its own command so the bytes can go in as a parameter.
         Dim sql As String
         Dim cn As SqlConnection
         Dim cmd As SqlCommand
@@ -349,9 +348,9 @@ Friend Class CDb
         End If
 
 
-        ' BinaryResponse is appended last in the SET list, before WHERE, so "?" is the only
-        ' placeholder and matches the one parameter below.
-        sql = sql & ",BinaryResponse=? WHERE MessageID=" & lngMessageId
+        ' BinaryResponse is appended last in the SET list, before WHERE, and takes the
+        ' @bResponse parameter below.
+        sql = sql & ",BinaryResponse=@bResponse WHERE MessageID=" & lngMessageId
 
         strOleDb = m_strConnString
 

@@ -142,13 +142,9 @@ namespace SqlServerStandIn
                 case "sp_executesql":
                     {
                         var prms = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
-                        var positional = new List<object>();
                         for (int i = 2; i < values.Count; i++)
-                        {
                             if (names[i].Length > 1) prms[names[i].StartsWith("@") ? names[i] : "@" + names[i]] = values[i];
-                            positional.Add(values[i]);
-                        }
-                        return Batch(Convert.ToString(values[0]), prms, positional);
+                        return Batch(Convert.ToString(values[0]), prms);
                     }
                 case "sp_setapprole":
                     AppRole = values.Count > 0 ? Convert.ToString(values[0]) : "";
@@ -179,19 +175,25 @@ namespace SqlServerStandIn
             foreach (Match p in Regex.Matches(body, @"@\w+")) args[p.Value] = DBNull.Value;
             for (int i = 0; i < values.Count; i++)
                 if (names[i].Length > 0) args[names[i].StartsWith("@") ? names[i] : "@" + names[i]] = values[i];
-            return Batch(body, args, null);
+            return Batch(body, args);
         }
 
         // ---- batches ----
 
         public List<StatementResult> ExecuteBatch(string sql, Dictionary<string, object> prms)
         {
-            lock (dbs.Lock) return Batch(sql, prms ?? new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase), null);
+            lock (dbs.Lock) return Batch(sql, prms ?? new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase));
         }
 
-        List<StatementResult> Batch(string sql, Dictionary<string, object> prms, List<object> positional)
+        List<StatementResult> Batch(string sql, Dictionary<string, object> prms)
         {
             var results = new List<StatementResult>();
+            // like SQL Server, a "?" outside literals and comments is a syntax error: parameters go by name
+            if (HasQuestionMark(sql))
+            {
+                results.Add(new StatementResult { Error = "Incorrect syntax near '?'." });
+                return results;
+            }
             if (Regex.IsMatch(sql, @"^\s*DECLARE\b[\s\S]*\bWHILE\b", RegexOptions.IgnoreCase))
             {
                 AddColumnsScript(sql, results);
@@ -199,7 +201,7 @@ namespace SqlServerStandIn
             }
             foreach (string stmt in Split(sql))
             {
-                try { Statement(stmt, prms, positional, results); }
+                try { Statement(stmt, prms, results); }
                 catch (Exception ex) when (ex is SqliteException || ex is FormatException || ex is InvalidCastException)
                 {
                     results.Add(new StatementResult { Error = ex.Message.Replace("\r", " ").Replace("\n", " ") });
@@ -209,7 +211,7 @@ namespace SqlServerStandIn
             return results;
         }
 
-        void Statement(string stmt, Dictionary<string, object> prms, List<object> positional, List<StatementResult> results)
+        void Statement(string stmt, Dictionary<string, object> prms, List<StatementResult> results)
         {
             // comment lines before a statement are dropped
             string s = Regex.Replace(stmt, @"^\s*(--[^\n]*(\n|$)\s*)*", "").Trim();
@@ -228,8 +230,8 @@ namespace SqlServerStandIn
                         int body = BodyStart(s);
                         if (body < 0) throw new FormatException("IF form not supported by the stand-in: " + s);
                         var probe = new List<StatementResult>();
-                        Run("SELECT CASE WHEN " + s.Substring(2, body - 2) + " THEN 1 ELSE 0 END", prms, positional, probe);
-                        if (Convert.ToInt64(probe[0].Rows[0][0]) != 0) Statement(s.Substring(body), prms, positional, results);
+                        Run("SELECT CASE WHEN " + s.Substring(2, body - 2) + " THEN 1 ELSE 0 END", prms, probe);
+                        if (Convert.ToInt64(probe[0].Rows[0][0]) != 0) Statement(s.Substring(body), prms, results);
                         return;
                     }
             }
@@ -257,7 +259,7 @@ namespace SqlServerStandIn
                 results.AddRange(Procedure(m.Groups[1].Value, names, values));
                 return;
             }
-            Run(first == "CREATE" || first == "ALTER" ? Databases.CaseInsensitive(s) : s, prms, positional, results);
+            Run(first == "CREATE" || first == "ALTER" ? Databases.CaseInsensitive(s) : s, prms, results);
             if (first == "INSERT")
             {
                 using (var cmd = dbs.Get(Database).CreateCommand())
@@ -353,7 +355,7 @@ namespace SqlServerStandIn
             return -1;
         }
 
-        void Run(string tsql, Dictionary<string, object> prms, List<object> positional, List<StatementResult> results)
+        void Run(string tsql, Dictionary<string, object> prms, List<StatementResult> results)
         {
             var conn = dbs.Get(Database);
             string sql = Rewrite(tsql, conn, prms);
@@ -363,8 +365,6 @@ namespace SqlServerStandIn
                 foreach (var kv in prms)
                     if (Regex.IsMatch(sql, Regex.Escape(kv.Key) + @"(?!\w)"))
                         cmd.Parameters.Add(new SqliteParameter(kv.Key, kv.Value ?? DBNull.Value));
-                if (positional != null && HasQuestionMark(sql))
-                    foreach (var v in positional) cmd.Parameters.Add(new SqliteParameter { Value = v ?? DBNull.Value });
                 using (var r = cmd.ExecuteReader())
                 {
                     do
@@ -397,7 +397,7 @@ namespace SqlServerStandIn
 
         static bool HasQuestionMark(string sql)
         {
-            return Regex.Replace(sql, @"'(?:[^']|'')*'", "").Contains("?");
+            return Regex.Replace(sql, @"'(?:[^']|'')*'|--[^\n]*|/\*[\s\S]*?\*/", "").Contains("?");
         }
 
         // ---- splitting and rewriting ----
@@ -538,7 +538,7 @@ namespace SqlServerStandIn
                     cmd.Parameters.Add(new SqliteParameter("@f", field));
                     exists = Convert.ToInt64(cmd.ExecuteScalar()) > 0;
                 }
-                if (!exists) Run(Regex.Replace(alter, @"\bADD\s+(?!COLUMN)", "ADD COLUMN ", RegexOptions.IgnoreCase), new Dictionary<string, object>(), null, new List<StatementResult>());
+                if (!exists) Run(Regex.Replace(alter, @"\bADD\s+(?!COLUMN)", "ADD COLUMN ", RegexOptions.IgnoreCase), new Dictionary<string, object>(), new List<StatementResult>());
                 results.Add(new StatementResult { Names = new[] { "" }, DeclaredTypes = new[] { "nvarchar" }, Rows = new List<object[]> { new object[] { field + (exists ? " already exists" : " successfully added") } } });
             }
         }

@@ -227,6 +227,24 @@ Public Class NORNETROListenerTests
     End Sub
 
     <Fact>
+    Public Sub CardDump2006CarriesTheCertificatesUnderTheNamesTheirReadersRead()
+        ' accessGranted, FASC-N, GUID, expiry date, PIV and card authentication certificates, then neither printed info nor image
+        Dim bData(3439) As Byte
+        Fascn("S1234F5678F123456F1F1F0000012345200011E0").CopyTo(bData, 4)
+        m_fx.GoodCert.CopyTo(bData, 53)
+        m_fx.RevokedCert.CopyTo(bData, 1653)
+        Assert.Equal(2001, ReplyNumber(Send(m_fx.Port, Frame(2006, bData))))
+
+        Dim ev As String() = Nothing
+        Assert.True(m_fx.Events.TryTake(ev, 10000))
+        Dim doc As New XmlDocument
+        doc.LoadXml(ev(2))
+        Assert.Equal("2006", doc.SelectSingleNode("nornetro/messageNumber").InnerText)
+        Assert.Equal(Convert.ToBase64String(m_fx.GoodCert), doc.SelectSingleNode("nornetro/authCert").InnerText)
+        Assert.Equal(Convert.ToBase64String(m_fx.RevokedCert), doc.SelectSingleNode("nornetro/cardAuthCert").InnerText)
+    End Sub
+
+    <Fact>
     Public Sub HeartbeatGets3009AndTimeRequestGets3023()
         Assert.Equal(3009, ReplyNumber(Send(m_fx.Port, Frame(3008, New Byte() {}))))
         Assert.Equal(3023, ReplyNumber(Send(m_fx.Port, Frame(3022, New Byte() {}))))
@@ -235,12 +253,20 @@ Public Class NORNETROListenerTests
     <Fact>
     Public Sub CertCheck3014IsStoredAnd3020PollsUntilTheCheckEnds()
         Dim bMsg() As Byte = Frame(3014, AuthCert(CertBytes))
-        Assert.Equal(3015, ReplyNumber(Send(m_fx.OcspPort, bMsg)))
+        Dim bReply() As Byte = Send(m_fx.OcspPort, bMsg)
+        Assert.Equal(3015, ReplyNumber(bReply))
 
-        Dim dt As DataTable = m_fx.Query("SELECT m.ReaderTransactionId, m.BinaryMessage, m.ResponseDescription, m.ParsedData FROM NORNETROListener..Messages m " &
-                                         "JOIN NORNETROListener..ReaderTransactions t ON t.ReaderTransactionID = m.ReaderTransactionId WHERE m.MessageNumber = 3014")
-        Dim row As DataRow = dt.Rows.Cast(Of DataRow).Single(Function(r) CType(r("BinaryMessage"), Byte()).SequenceEqual(bMsg))
+        ' The response is saved after the listener closes the connection.
+        Dim row As DataRow = Nothing
+        For i As Integer = 1 To 50
+            Dim dt As DataTable = m_fx.Query("SELECT m.ReaderTransactionId, m.BinaryMessage, m.BinaryResponse, m.ResponseDescription, m.ParsedData FROM NORNETROListener..Messages m " &
+                                             "JOIN NORNETROListener..ReaderTransactions t ON t.ReaderTransactionID = m.ReaderTransactionId WHERE m.MessageNumber = 3014")
+            row = dt.Rows.Cast(Of DataRow).Single(Function(r) CType(r("BinaryMessage"), Byte()).SequenceEqual(bMsg))
+            If Not IsDBNull(row("ResponseDescription")) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
         Assert.Equal("Sending 3015 reply message", CStr(row("ResponseDescription")))
+        Assert.Equal(bReply, CType(row("BinaryResponse"), Byte()))
         Assert.Contains("<authCert", CStr(row("ParsedData")))
 
         ' The bytes are no certificate: the Corestreet check ends in an error, which the reader hears as invalid (2).

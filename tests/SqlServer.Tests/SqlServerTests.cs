@@ -72,8 +72,7 @@ namespace SqlServer.Tests
             {
                 foreach (var image in new[] { small, large })
                 {
-                    // the code's form: a "?" placeholder (kept from OleDb) with one binary parameter
-                    var cmd = new SqlCommand("INSERT INTO Velocity..UserImages (Image) VALUES (?) SELECT @@IDENTITY AS NewUserImageID", conn);
+                    var cmd = new SqlCommand("INSERT INTO Velocity..UserImages (Image) VALUES (@image) SELECT @@IDENTITY AS NewUserImageID", conn);
                     cmd.Parameters.Add("@image", SqlDbType.Binary).Value = image;
                     cmd.Parameters["@image"].Size = image.Length;
                     object id = cmd.ExecuteScalar();
