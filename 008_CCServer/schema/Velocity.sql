@@ -44,3 +44,7 @@ INSERT INTO StoredProcedures VALUES ('sp_GetConfiguration', 'SELECT [Name], [Val
 INSERT INTO StoredProcedures VALUES ('sp_FetchUser', 'SELECT HostUserId, FirstName, LastName FROM Users');
 -- The scheduler reads this setting at every start, in file mode too.
 INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value]) VALUES ('certCheckApi', 'OCSPfailover', 'False');
+-- The FICAM validation options that the scheduler reads at start (DB mode) and for every certificate it checks.
+INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value]) VALUES ('FRTCValidationOptions', 'CAKCertCheck', 'False'),
+  ('FRTCValidationOptions', 'CPVFlags', '0'), ('FRTCValidationOptions', 'UseStrictAKIDSKIDChaining', 'False'),
+  ('FRTCValidationOptions', 'UseStrictNameChaining', 'False'), ('FRTCValidationOptions', 'LogSuccessfulValidations', 'False');

@@ -33,6 +33,7 @@ namespace SqlServerStandIn
         {
             this.dataDir = dataDir;
             this.schemaDir = schemaDir;
+            SqliteFunction.RegisterFunction(typeof(SqlServerCollation));
             Directory.CreateDirectory(dataDir);
         }
 
@@ -82,10 +83,19 @@ namespace SqlServerStandIn
             return conn;
         }
 
-        /// <summary>Text columns compare without regard to case, as under SQL Server's default collation.</summary>
+        /// <summary>Text columns compare without regard to case or trailing blanks, as under SQL Server's default collation.</summary>
         public static string CaseInsensitive(string ddl)
         {
-            return Regex.Replace(ddl, @"\b((?:n?var)?n?char\s*\(\s*(?:\d+|max)\s*\)|n?text)(?=[\s,)])(?!\s+COLLATE)", "$1 COLLATE NOCASE", RegexOptions.IgnoreCase);
+            return Regex.Replace(ddl, @"\b((?:n?var)?n?char\s*\(\s*(?:\d+|max)\s*\)|n?text)(?=[\s,)])(?!\s+COLLATE)", "$1 COLLATE SQLSERVER", RegexOptions.IgnoreCase);
+        }
+
+        [SqliteFunction(Name = "SQLSERVER", FuncType = FunctionType.Collation)]
+        class SqlServerCollation : SqliteFunction
+        {
+            public override int Compare(string x, string y)
+            {
+                return string.Compare(x.TrimEnd(' '), y.TrimEnd(' '), StringComparison.OrdinalIgnoreCase);
+            }
         }
 
         /// <summary>Makes another database reachable as "name".table from conn.</summary>

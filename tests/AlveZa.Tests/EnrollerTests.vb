@@ -46,8 +46,11 @@ Public Class EnrollerFixture
         End Using
     End Sub
 
-    Public Function Scalar(strSql As String) As Object
+    Public Function Scalar(strSql As String, ParamArray arrValues() As Object) As Object
         Using conn As New SqlConnection(ConnectionString), cmd As New SqlCommand(strSql, conn)
+            For i As Integer = 0 To UBound(arrValues)
+                cmd.Parameters.AddWithValue("@p" & i, arrValues(i))
+            Next
             conn.Open()
             Return cmd.ExecuteScalar()
         End Using
@@ -83,10 +86,10 @@ Public Class EnrollerFixture
     End Function
 
     ''' <summary>Waits for the enroller's worker thread to write what the query counts.</summary>
-    Public Function WaitForCount(strSql As String, intExpected As Integer) As Integer
+    Public Function WaitForCount(strSql As String, intExpected As Integer, ParamArray arrValues() As Object) As Integer
         Dim intCount As Integer
         For i As Integer = 1 To 60
-            intCount = CInt(Scalar(strSql))
+            intCount = CInt(Scalar(strSql, arrValues))
             If intCount >= intExpected Then Exit For
             Threading.Thread.Sleep(250)
         Next
@@ -117,8 +120,8 @@ Public Class EnrollerTests
 
         Assert.Equal(1, m_fx.WaitForCount("SELECT COUNT(*) FROM Users u JOIN UserCredentials c ON c.HostUserId=u.HostUserId WHERE u.LastName='Doe' AND c.HostDescription='PIV badge'", 1))
         Dim intUser As Integer = CInt(m_fx.Scalar("SELECT HostUserId FROM Users WHERE LastName='Doe'"))
-        Assert.Equal("123456", m_fx.Scalar("SELECT Value FROM UserDefinedFields WHERE FieldNo=3 AND UserID=" & intUser))
-        Assert.Equal(1, m_fx.WaitForCount("SELECT COUNT(*) FROM UserCertificates WHERE HostUserId=" & intUser, 1))
+        Assert.Equal("123456", m_fx.Scalar("SELECT Value FROM UserDefinedFields WHERE FieldNo=3 AND UserID=@p0", intUser))
+        Assert.Equal(1, m_fx.WaitForCount("SELECT COUNT(*) FROM UserCertificates WHERE HostUserId=@p0", 1, intUser))
     End Sub
 
     <Fact>

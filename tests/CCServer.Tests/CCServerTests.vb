@@ -72,8 +72,11 @@ Public Class ServiceRun
         Next
     End Sub
 
-    Public Sub Exec(strSql As String)
+    Public Sub Exec(strSql As String, ParamArray arrValues() As Object)
         Using conn As New SqlConnection("Server=127.0.0.1," & Server.Port & ";Database=Velocity;User Id=sa;Password=sa;Pooling=false"), cmd As New SqlCommand(strSql, conn)
+            For i As Integer = 0 To UBound(arrValues)
+                cmd.Parameters.AddWithValue("@p" & i, arrValues(i))
+            Next
             conn.Open()
             cmd.ExecuteNonQuery()
         End Using
@@ -83,7 +86,7 @@ Public Class ServiceRun
     Public Sub InstallInDb(strEnabled As String)
         Exec("INSERT INTO VelocityServices (ServiceName, Installed) VALUES ('Velocity Cert Check Service', 1)")
         For Each strApp As String In {"nornetroListener", "braveVan", "touchSecureListener", "certScheduler", "UnattendedAlveZa", "enrollmentListener"}
-            Exec("INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value]) VALUES ('" & strApp & "', 'enabled', '" & (strApp = strEnabled).ToString() & "')")
+            Exec("INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value]) VALUES (@p0, 'enabled', @p1)", strApp, (strApp = strEnabled).ToString())
         Next
     End Sub
 
@@ -109,6 +112,8 @@ Public Class ServiceRun
         psi.EnvironmentVariables("NTLM_USER_FILE") = Path.Combine(Dir, "ntlm")
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         psi.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Path.Combine(Dir, "events")
+        ' The Application log, which Windows always has: two components creating it at once in an empty store makes Mono throw.
+        Directory.CreateDirectory(Path.Combine(Dir, "events", "Application"))
         m_objProcess = Process.Start(psi)
         m_objProcess.BeginOutputReadLine()
         m_objProcess.BeginErrorReadLine()
@@ -211,7 +216,7 @@ Public Class CCServerTests
         Using run As New ServiceRun
             run.InstallInDb("enrollmentListener")
             Dim intPort As Integer = ServiceRun.FreePort()
-            run.Exec("INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value]) VALUES ('enrollmentListener', 'ip', '127.0.0.1'), ('enrollmentListener', 'port', '" & intPort & "')")
+            run.Exec("INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value]) VALUES ('enrollmentListener', 'ip', '127.0.0.1'), ('enrollmentListener', 'port', @p0)", intPort.ToString())
             run.Start()
             Assert.Contains("Enrollment Listener successfully started", run.WaitForLog(STARTED))
             Assert.Contains("<port>" & intPort & "</port>", run.ReadLog())

@@ -34,10 +34,8 @@ Public Class SchedulerTests
         Registry.SetValue(KEY & "Client", "ApplicationRole", New CommonVMO.Velocity().EncryptApplicationRole("secret"))
 
         Exec("INSERT INTO MiscProperties ([Name], [Value]) VALUES ('FICAMEnabled', '1')")
-        For Each arrRow As String() In {({"certCheckApi", "OCSPfailover", "False"}), ({"FRTCValidationOptions", "PAKCertCheck", "1"}),
-                                        ({"FRTCValidationOptions ", "CAKCertCheck", "1"}), ({"FRTCValidationOptions ", "CPVFlags", "0"})}
-            Exec("INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value]) VALUES (@p0, @p1, @p2)", arrRow)
-        Next
+        Exec("INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value]) VALUES ('FRTCValidationOptions', 'PAKCertCheck', '1')")
+        Exec("UPDATE PIVCertCheckingServiceConfig SET [Value] = '1' WHERE [Application] = 'FRTCValidationOptions' AND [Property] = 'CAKCertCheck'")
         ' user 1 holds a valid certificate and a disabled credential, user 2 a revoked certificate
         ' and an active credential, user 3 bytes that are no certificate and an active credential
         AddUser(1, "Valerie", Convert.FromBase64String(GOOD_CERT), 1)

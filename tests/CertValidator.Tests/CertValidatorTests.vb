@@ -174,6 +174,7 @@ Public Class CertValidatorTests
         Dim server As New SqlServerStandIn.TdsServer(0, Path.Combine(dir, "data"), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "008_CCServer", "schema"))
         server.Start()
         Try
+            Exec(server.Port, "DELETE FROM PIVCertCheckingServiceConfig WHERE [Application] = 'FRTCValidationOptions'")
             Exec(server.Port, "INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value], CardProfileID) VALUES ('FRTCValidationOptions', 'CPVFlags', '3840', 0), ('FRTCValidationOptions', 'CPVFlags', '16', 7), ('FRTCValidationOptions', 'UseStrictNameChaining', 'True', 0)")
             Dim db As Object = CDb(server.Port)
             Dim err As String = ""

@@ -18,20 +18,15 @@ Namespace CConfigData
         End Function
 
         ''' <summary>
-        ''' Deletes the application's rows, then inserts one row per pair (name, value, name,
-        ''' value...). The first failure is logged and ends the save.
+        ''' Replaces the application's row of each pair (name, value, name, value...); rows of other
+        ''' properties, such as the service's own settings, stay. The first failure is logged and
+        ''' ends the save.
         ''' </summary>
         Public Shared Sub Save(ByVal strApplication As String, ByVal ParamArray values() As Object)
             Using Ops As New SqlServerDatabaseOperation
                 Ops.CommandType = CommandType.Text
-                Ops.CommandText = "DELETE FROM pivcertcheckingserviceconfig WHERE Application=@Application AND CardProfileID=0"
-                Ops.Parameters.AddWithValue("@Application", strApplication)
-                If Not Ops.ExecuteNonQuery() Then
-                    DalbeTia.Common.Log.Logger.Instance.WriteLog("Error deleting " & strApplication & " Configuration")
-                    Exit Sub
-                End If
-
-                Ops.CommandText = "INSERT INTO pivcertcheckingserviceconfig (Application, Property, Value) Values(@Application, @Property, @Value)"
+                Ops.CommandText = "DELETE FROM pivcertcheckingserviceconfig WHERE Application=@Application AND Property=@Property AND CardProfileID=0;" &
+                    "INSERT INTO pivcertcheckingserviceconfig (Application, Property, Value) Values(@Application, @Property, @Value)"
                 For i As Integer = 0 To values.Length - 2 Step 2
                     Ops.Parameters.Clear()
                     Ops.Parameters.AddWithValue("@Application", strApplication)
