@@ -4,6 +4,7 @@ using System.Reflection;
 using System.Windows.Forms;
 using Evsator.Application.Framework;
 using Evsator.Applications.Verification;
+using Evsator.Applications.Verification.Config_controls;
 
 [assembly: AssemblyTitle("Verification Workstation")]
 [assembly: AssemblyProduct("Verification Workstation")]
@@ -46,22 +47,70 @@ namespace Evsator.Applications.Verification.Workstation
 			ClientSize = new Size(480, 360);
 			StartPosition = FormStartPosition.CenterScreen;
 			Controls.Add(Steps);
-			Shown += (s, e) =>
-			{
-				// The session falls back to the first reader only once a card event came; the events
-				// need a reader, so the same fallback is taken here when none is configured.
-				if (_framework.Configuration.SmartcardReader == null)
-				{
-					foreach (var reader in _framework.Configuration.CardReaderDevices)
-					{
-						_framework.Configuration.SetSmartcardDevice(reader);
-						break;
-					}
-				}
-				Steps.Items.Add(_framework.Configuration.SmartcardReader == null ? "No smart card reader" : "Insert a card in " + _framework.Configuration.SmartcardReader.Name);
-				_controller.Start(this, false, this);
-			};
+			// 036's configuration forms; the session starts again on the settings they saved.
+			var settings = new ToolStripMenuItem("Settings");
+			settings.DropDownItems.Add("Server configuration...", null, (s, e) => Configure(new ServerConfiguration(_framework, false)));
+			settings.DropDownItems.Add("Devices...", null, (s, e) => Configure(Devices()));
+			Controls.Add(MainMenuStrip = new MenuStrip { Items = { settings } });
+			Shown += (s, e) => StartSession();
 			FormClosed += (s, e) => _controller.Stop();
+		}
+
+		private void StartSession()
+		{
+			// The session falls back to the first reader only once a card event came; the events
+			// need a reader, so the same fallback is taken here when none is configured.
+			if (_framework.Configuration.SmartcardReader == null)
+			{
+				foreach (var reader in _framework.Configuration.CardReaderDevices)
+				{
+					_framework.Configuration.SetSmartcardDevice(reader);
+					break;
+				}
+			}
+			Steps.Items.Add(_framework.Configuration.SmartcardReader == null ? "No smart card reader" : "Insert a card in " + _framework.Configuration.SmartcardReader.Name);
+			_controller.Start(this, false, this);
+		}
+
+		/// <summary>Shows the dialog; on OK the configuration is read again from what it saved, as the service does when its settings file changes.</summary>
+		private void Configure(Form dialog)
+		{
+			using (dialog)
+			{
+				if (dialog.ShowDialog(this) != DialogResult.OK)
+					return;
+			}
+			_controller.Stop();
+			_framework.ResetConfiguration();
+			StartSession();
+		}
+
+		/// <summary>036's DeviceConfig on a plain dialog: the reader, the fingerprint scanner and its matching settings.</summary>
+		private Form Devices()
+		{
+			IApplicationConfiguration config = _framework.Configuration;
+			var devices = new DeviceConfig { ApplicationFramework = _framework, EnableInteractions = true, Dock = DockStyle.Fill };
+			devices.ConfiguredReader = config.ConfiguredCardReader;
+			devices.ConfiguredScanner = config.ConfiguredCaptureDevice;
+			devices.EnableFingerprintVerification = config.VerifyFingerprintImage;
+			devices.FingerprintMatchThreshold = config.FingerprintMatchThreshold;
+			devices.LimitFingerprintMatchRetries = config.LimitFingerprintMatchRetries;
+			devices.FingerprintMatchRetries = config.FingerprintMatchRetries;
+			var ok = new Button { Text = "OK", DialogResult = DialogResult.OK, Dock = DockStyle.Bottom };
+			ok.Click += (s, e) =>
+			{
+				config.SetSmartcardDevice(devices.ConfiguredReader);
+				config.SetCaptureDevice(devices.ConfiguredScanner);
+				config.VerifyFingerprintImage = devices.EnableFingerprintVerification;
+				config.FingerprintMatchThreshold = devices.FingerprintMatchThreshold;
+				config.LimitFingerprintMatchRetries = devices.LimitFingerprintMatchRetries;
+				config.FingerprintMatchRetries = devices.FingerprintMatchRetries;
+				config.Save();
+			};
+			var dialog = new Form { Text = "Devices", ClientSize = new Size(480, 240), StartPosition = FormStartPosition.CenterParent, AcceptButton = ok };
+			dialog.Controls.Add(devices);
+			dialog.Controls.Add(ok);
+			return dialog;
 		}
 
 		public FrameworkProgressArgs Progress(FrameworkProgressArgs args)

@@ -16,8 +16,21 @@ namespace Evsator.Application.Framework
         /// <summary>Raised when a download started by the control has ended.</summary>
         public event EventHandler DownloadCompleted;
 
-        /// <summary>Whether the blacklist is in use; the form writes the settings only when it is.</summary>
-        public virtual bool BlacklistEnabled { get; set; }
+        private readonly CheckBox enabledCheckBox = new CheckBox { Text = "Enabled", Dock = DockStyle.Top };
+
+        protected BlacklistControlBase()
+        {
+            Controls.Add(enabledCheckBox);
+            // laid out before the panel's own controls, above them
+            Load += (s, e) => enabledCheckBox.SendToBack();
+        }
+
+        /// <summary>Whether the blacklist is in use, as the operator ticks it; the form writes the settings only when it is.</summary>
+        public virtual bool BlacklistEnabled
+        {
+            get { return enabledCheckBox.Checked; }
+            set { enabledCheckBox.Checked = value; }
+        }
 
         /// <summary>Shows the plug-in's stored settings.</summary>
         public abstract void ReadBlacklistConfig(IConfigurationSerializer configurationSerializer);

@@ -28,7 +28,8 @@ namespace Evsator.PivCheck.Blacklists.Plugins
 			buttonDownload.Text = "Download now";
 			buttonDownload.Click += buttonDownload_Click;
 
-			int y = 10;
+			// below the Enabled box of BlacklistControlBase
+			int y = 35;
 			AddRow("CCL URL:", textBoxUrl, ref y);
 			AddRow("MD5 URL:", textBoxMd5, ref y);
 			AddRow("Warn after (hours):", numericWarnHours, ref y);
