@@ -242,6 +242,8 @@ namespace Evsator.Applications.Verification
 						 {
 							  log.ErrorFormat("Error stopping fingerprint capture: {0}", ex.Message);
 						 }
+						 // The capture loop may be waiting in SetStatusText's Invoke on this thread.
+						 System.Windows.Forms.Application.DoEvents();
 					} while (!mre.WaitOne(500, false));
 
 					CurrentPlatform.Platform.SelectSmartCard();

@@ -52,7 +52,6 @@ namespace ApplicationsVerification.Tests
 				var session = framework.AuditController.Create();
 				session.Fascn = "4321";
 				framework.RemoteCommunications.UploadAuditSessions(new System.Collections.Generic.List<IAuditSession> { session }, null);
-				Directory.CreateDirectory(AppFramework.ReportsDirectory);
 				File.WriteAllText(Path.Combine(AppFramework.ReportsDirectory, "Fascns.sql"), "SELECT Fascn FROM AuditLogs");
 				framework.ReportController.ReloadReports();
 				var csv = Path.Combine(data, "report.csv");
@@ -82,6 +81,21 @@ namespace ApplicationsVerification.Tests
 				server.WaitForExit();
 				Directory.Delete(data, true);
 			}
+		}
+
+		/// <summary>File > New... > OK saves the report in the reports folder shipped beside the program.</summary>
+		[Fact]
+		public void ANewReportIsSavedInTheShippedReportsFolder()
+		{
+			var form = new ReportsForm(Framework);
+			form.Show();
+			var messages = Answering(() => Click(form, "newToolStripMenuItem_Click"));
+			form.Dispose();
+
+			string saved = Path.Combine(AppFramework.ReportsDirectory, "New Report.sql");
+			Assert.Empty(messages);
+			Assert.Equal("SELECT * FROM AuditLogs;", File.ReadAllText(saved));
+			File.Delete(saved);
 		}
 
 		[Fact]

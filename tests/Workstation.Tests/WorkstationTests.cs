@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -208,6 +209,36 @@ namespace Workstation.Tests
 
             Assert.Contains("CertificatesNotValidated: FASC-N is on the CCL.", lines);
             Assert.Equal("UserNotAuthenticated", lines.Last());
+        }
+
+        /// <summary>The blacklist updater beside the workstation runs the configured TWIC CCL plug-in's Update: the CCL is downloaded into the cache.</summary>
+        [Fact]
+        public void TheBlacklistUpdaterDownloadsTheConfiguredPluginsLists()
+        {
+            string ccl = Path.Combine(card.Dir, "CCL.CSV"), cache = Path.Combine(Directories.DataDir, "cache");
+            File.WriteAllText(ccl, string.Concat(new FascnParser().ConvertToBytes("70999999000001111234567890123451").Select(b => b.ToString("X2"))) + ",20240101,CANCELLED\r\n");
+            if (Directory.Exists(cache))
+                Directory.Delete(cache, true);
+            Framework.Configuration.Set(TWICCCLPlugin.CONFIG_KEY, new TWICCCLPlugin.TwicCclConfigData { url = new Uri(ccl).AbsoluteUri, autoDownload = true });
+            Framework.Configuration.SetBlacklistPlugins(Framework.Configuration.BlacklistPlugins.Where(p => p.Name == "TWIC CCL Plugin").ToList());
+            Framework.Configuration.RunBlacklistUpdater = true;
+            Framework.Configuration.Save();
+
+            var updater = Process.Start(new ProcessStartInfo("mono", "BlacklistUpdater.exe") { WorkingDirectory = AppFramework.ApplicationDirectory, UseShellExecute = false, RedirectStandardOutput = true });
+            var lines = new List<string>();
+            try
+            {
+                for (string line; (line = updater.StandardOutput.ReadLine()) != null && !line.StartsWith("Next update");)
+                    lines.Add(line);
+            }
+            finally
+            {
+                updater.Kill();
+                updater.WaitForExit();
+            }
+
+            Assert.Equal("Updating TWIC CCL Plugin", lines.First());
+            Assert.True(File.Exists(Path.Combine(cache, "ccl.db")));
         }
 
         /// <summary>The card holds the MorphoTrak template of one finger; the scanner stand-in is shown that finger, then another.</summary>
