@@ -89,13 +89,19 @@ namespace ApplicationsVerification.Tests
 		{
 			var form = new ReportsForm(Framework);
 			form.Show();
-			var messages = Answering(() => Click(form, "newToolStripMenuItem_Click"));
-			form.Dispose();
-
 			string saved = Path.Combine(AppFramework.ReportsDirectory, "New Report.sql");
-			Assert.Empty(messages);
-			Assert.Equal("SELECT * FROM AuditLogs;", File.ReadAllText(saved));
-			File.Delete(saved);
+			try
+			{
+				var messages = Answering(() => Click(form, "newToolStripMenuItem_Click"));
+				form.Dispose();
+
+				Assert.Equal(new[] { "Report Editor" }, messages.Select(m => m.Split(':')[0]));
+				Assert.Equal("SELECT * FROM AuditLogs;", File.ReadAllText(saved));
+			}
+			finally
+			{
+				File.Delete(saved);
+			}
 		}
 
 		[Fact]

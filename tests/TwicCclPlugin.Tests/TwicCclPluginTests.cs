@@ -162,7 +162,7 @@ namespace TwicCclPlugin.Tests
             control.ReadBlacklistConfig(Framework.Configuration);
             control.Controls.OfType<TextBox>().First().Text = "file:///tmp/other.csv";
             control.Controls.OfType<NumericUpDown>().Last().Value = 5;
-            control.Controls.OfType<CheckBox>().Single().Checked = false;
+            control.Controls.OfType<CheckBox>().Last().Checked = false;
             control.WriteBlacklistConfig(Framework.Configuration);
 
             var saved = (TWICCCLPlugin.TwicCclConfigData)((ConfigurationSerializer)Framework.ConfigSerializer).GetNoCache(TWICCCLPlugin.CONFIG_KEY);

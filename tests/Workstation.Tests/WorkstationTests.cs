@@ -211,6 +211,29 @@ namespace Workstation.Tests
             Assert.Equal("UserNotAuthenticated", lines.Last());
         }
 
+        /// <summary>Settings > Server configuration... on the main window: the operator ticks the TWIC CCL panel's Enabled box, and the session's configuration has the plug-in and the certificate checks on.</summary>
+        [Fact]
+        public void TheServerConfigurationOfTheSettingsMenuTurnsABlacklistPluginOn()
+        {
+            main = new MainForm(Framework);
+            main.Show();
+            var answer = new Timer { Interval = 200 };
+            answer.Tick += (s, e) =>
+            {
+                foreach (var form in Application.OpenForms.OfType<ServerConfiguration>().Where(f => f.Visible).ToList())
+                {
+                    form.TwicCclBlacklistControl.Controls.OfType<CheckBox>().First(c => c.Text == "Enabled").Checked = true;
+                    Field<Button>(form, "buttonOk").PerformClick();
+                }
+            };
+            answer.Start();
+            ((ToolStripMenuItem)main.MainMenuStrip.Items[0]).DropDownItems[0].PerformClick();
+            answer.Dispose();
+
+            Assert.True(Framework.Configuration.EnableCertificateHandling);
+            Assert.Equal(new[] { "TWIC CCL Plugin" }, Framework.Configuration.ConfiguredBlacklistPlugins.Select(p => p.Name));
+        }
+
         /// <summary>The blacklist updater beside the workstation runs the configured TWIC CCL plug-in's Update: the CCL is downloaded into the cache.</summary>
         [Fact]
         public void TheBlacklistUpdaterDownloadsTheConfiguredPluginsLists()
