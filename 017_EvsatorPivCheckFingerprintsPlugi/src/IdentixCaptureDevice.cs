@@ -43,6 +43,7 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                 _templateData = null;
                 liveCaptureThread = null;
                 exception = null;
+                Image shownImage = null;
 
                 if ( showUI )
                 {
@@ -123,6 +124,8 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
 
                         form.CalibrateButton.Visible = true;
                         form.ShowDialog();
+                        // Kept before the form is disposed: Mono's PictureBox lets go of its image then.
+                        shownImage = form.Picture.Image;
                     }
                 }
                 else
@@ -140,11 +143,11 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                 byte[] imageBytes = null;
                 // In dialog mode the image in the picture box is the result, so after OK it is the
                 // last non-empty frame that was shown.
-                if ( form != null && form.Picture.Image != null )
+                if ( shownImage != null )
                 {
                     using ( MemoryStream stream = new MemoryStream() )
                     {
-                        form.Picture.Image.Save( stream, ImageFormat.Bmp );
+                        shownImage.Save( stream, ImageFormat.Bmp );
                         imageBytes = stream.ToArray();
 
                     }

@@ -78,9 +78,15 @@ namespace Workstation.Tests
                     Field<TextBox>(keypad, "_pinBox").Text = pin;
                     Field<Button>(keypad, "_okButton").PerformClick();
                 }
-                // the finger is taken once the scanner has shown it; a failed certificate check is stopped
-                foreach (var capture in Application.OpenForms.OfType<FingerprintCaptureForm>().Where(f => f.Visible && f.OkButton.Enabled).ToList())
-                    capture.OkButton.PerformClick();
+                // the finger is taken once the scanner has shown it (Capture, where the form offers it,
+                // then OK a tick later, once the preview has stopped); a failed certificate check is stopped
+                foreach (var capture in Application.OpenForms.OfType<FingerprintCaptureForm>().Where(f => f.Visible).ToList())
+                {
+                    if (capture.CaptureButton.Visible && capture.CaptureButton.Enabled && capture.Picture.Image != null)
+                        capture.CaptureButton.PerformClick();
+                    else if (capture.OkButton.Enabled)
+                        capture.OkButton.PerformClick();
+                }
                 foreach (var question in Application.OpenForms.Cast<Form>().Where(f => f.Visible && f.GetType().Name == "MessageBoxForm").ToList())
                     question.DialogResult = DialogResult.Abort;
             };
@@ -238,6 +244,26 @@ namespace Workstation.Tests
             {
                 Framework.Configuration.FingerprintMatchThreshold = threshold;
             }
+        }
+
+        /// <summary>The Identix scanner and its matcher, the default one: the BioEngine refuses the licence that the licence form set.</summary>
+        [Fact]
+        public void TheIdentixMatchStopsAtTheEnginesLicenceRefusal()
+        {
+            string finger = Path.Combine(card.Dir, "finger.pgm");
+            Environment.SetEnvironmentVariable("FINGERPRINT_SCANNER", finger);
+            PlaceFinger(finger, 1);
+            // the card holds the finger's minutiae record, as the MorphoTrak scanner makes it
+            Rewrite(card, TestCard.Fascn, DateTime.Today.AddYears(2), DynamicLoader.Load<IFingerprintScannerDevice>("MorphoTrak Capture Plugin.dll").Acquire(new[] { FingerTypes.RightIndexFinger }, false));
+            Framework.Configuration.SetCaptureDevice(Framework.Configuration.CaptureDevices.Single(d => d.Name == "Identix Capture Device"));
+            Framework.Configuration.VerifyFingerprintImage = true;
+            Framework.VerificationController.CustomerID = "Customer";
+            Framework.VerificationController.LicenseString = "Licence";
+
+            var lines = Session(TestCard.Pin);
+
+            Assert.Contains("FingerprintCaptured", lines);
+            Assert.Equal(new[] { "FingerPrintDidNotMatch: The Identix BioEngine license is not valid.", "UserNotAuthenticated" }, lines.Skip(lines.Count - 2));
         }
 
         /// <summary>A synthetic finger as the scanner stand-in reads it: dark ridges at places drawn from the seed.</summary>

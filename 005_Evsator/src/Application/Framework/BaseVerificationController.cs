@@ -68,9 +68,21 @@ namespace Evsator.Application.Framework
             get { return Framework.LicenseController.SystemID; }
         }
 
-        public string CustomerID { get; set; }
+        /// <summary>
+        /// The matcher's customer ID and licence string are kept in the settings file, so every
+        /// controller the platform builds has those that the licence form set.
+        /// </summary>
+        public string CustomerID
+        {
+            get { return Settings.Default.GetString("verification.customerid"); }
+            set { Settings.Default["verification.customerid"] = value; }
+        }
 
-        public string LicenseString { get; set; }
+        public string LicenseString
+        {
+            get { return Settings.Default.GetString("verification.licensestring"); }
+            set { Settings.Default["verification.licensestring"] = value; }
+        }
 
         public virtual bool ValidLicense
         {

@@ -1,20 +1,25 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using Evsator.Application.Framework;
+using Evsator.Application.Framework.IdxBioEngine6;
+using Evsator.Application.Framework.IdxCommon;
+using Evsator.Application.Framework.IdxMedia;
+using BioEngine = Evsator.Application.Framework.IdxBioEngine6.IdxBioEngine6;
+using Media = Evsator.Application.Framework.IdxMedia.IdxMedia;
 
 namespace Evsator.Identity
 {
     /// <summary>
-    /// The default matcher: compares the minutiae of the captured template with each finger view
-    /// of the card's records. The score (0-100) grows with the share of minutiae that line up after
-    /// the best rotation and shift.
+    /// The default matcher: the Identix BioEngine, under the customer ID and licence string set on
+    /// the controller, compares the captured image (the Identix plug-in's BMP) with each finger
+    /// view of the card's records.
     /// </summary>
     internal class IdentixNecVerificationController : BaseVerificationController
     {
         public const float DefaultMatchThreshold = 30;
 
-        private const int DistanceTolerance = 12;
-        private const int AngleTolerance = 20;
+        private const int DotsPerInch = 500;
 
         public IdentixNecVerificationController(IApplicationFramework framework) : base(framework) { }
 
@@ -28,78 +33,66 @@ namespace Evsator.Identity
             get { return (int)DefaultMatchThreshold; }
         }
 
-        /// <summary>The Identix engine takes a customer licence; none is loaded here, so none is valid.</summary>
         public override bool NeedsLicense
         {
             get { return true; }
         }
 
+        /// <summary>Whether the engine accepts the licence; without the engine there is none.</summary>
         public override bool ValidLicense
         {
-            get { return false; }
+            get
+            {
+                try
+                {
+                    BioEngine.SetBioEngineLicense(CustomerID, LicenseString);
+                    return true;
+                }
+                catch (IdxException)
+                {
+                    return false;
+                }
+                catch (DllNotFoundException)
+                {
+                    return false;
+                }
+            }
         }
 
         protected override float PerformAuthentication(ICollection<byte[]> cbeffs, byte[] fingerprint)
         {
-            var probe = ReadMinutiae(fingerprint);
-            float score = 0;
-            foreach (var fmr in GetFmrs(cbeffs, false, true))
-                score = Math.Max(score, Compare(probe, ReadMinutiae(fmr)));
-            return score;
-        }
-
-        /// <summary>
-        /// The minutiae (x, y, angle in degrees) of every view of an ANSI INCITS 378 record.
-        /// </summary>
-        internal static List<int[]> ReadMinutiae(byte[] record)
-        {
-            if (record == null || record.Length < 26 || record[0] != 'F' || record[1] != 'M' || record[2] != 'R' || record[3] != 0)
-                throw new ArgumentException("The fingerprint is not a minutiae record.");
-            int pos = (record[8] == 0 && record[9] == 0) ? 30 : 26;
-            int views = record[pos - 2];
-            var minutiae = new List<int[]>();
-            for (int v = 0; v < views && pos + 4 <= record.Length; v++)
+            BioEngine.SetBioEngineLicense(CustomerID, LicenseString);
+            IdxFingerVerifyHandle verifyHandle;
+            BioEngine.CreateFingerVerifyHandle(out verifyHandle, 1);
+            // The image library reads the image from a file.
+            string imageFile = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".bmp");
+            try
             {
-                int count = record[pos + 3];
-                pos += 4;
-                for (int i = 0; i < count && pos + 6 <= record.Length; i++, pos += 6)
-                    minutiae.Add(new[] { ((record[pos] & 0x3F) << 8) | record[pos + 1], ((record[pos + 2] & 0x3F) << 8) | record[pos + 3], record[pos + 4] * 2 });
-                if (pos + 2 <= record.Length)
-                    pos += 2 + ((record[pos] << 8) | record[pos + 1]);
-            }
-            return minutiae;
-        }
-
-        internal static float Compare(List<int[]> a, List<int[]> b)
-        {
-            if (a.Count == 0 || b.Count == 0)
-                return 0;
-            int best = 0;
-            foreach (var anchorA in a)
-            {
-                foreach (var anchorB in b)
+                File.WriteAllBytes(imageFile, fingerprint);
+                IdxImageHandle imageHandle;
+                Media.CreateImageHandle(out imageHandle);
+                try
                 {
-                    int turn = anchorB[2] - anchorA[2];
-                    double cos = Math.Cos(turn * Math.PI / 180), sin = Math.Sin(turn * Math.PI / 180);
-                    int matched = 0;
-                    foreach (var m in a)
+                    Media.ReadImageFile(imageHandle, imageFile);
+                    float score = 0;
+                    foreach (var fmr in GetFmrs(cbeffs, false, true))
                     {
-                        double dx = m[0] - anchorA[0], dy = m[1] - anchorA[1];
-                        double x = anchorB[0] + dx * cos - dy * sin, y = anchorB[1] + dx * sin + dy * cos;
-                        foreach (var n in b)
-                        {
-                            int angle = Math.Abs((m[2] + turn - n[2]) % 360 + 360) % 360;
-                            if (Math.Abs(n[0] - x) <= DistanceTolerance && Math.Abs(n[1] - y) <= DistanceTolerance && Math.Min(angle, 360 - angle) <= AngleTolerance)
-                            {
-                                matched++;
-                                break;
-                            }
-                        }
+                        float fmrScore;
+                        BioEngine.VerifyFinger(verifyHandle, IdxTemplateType.AnsiIncits378, fmr, imageHandle, DotsPerInch, IdxFingerPosition.Unknown, IdxFingerImpression.LivePlain, out fmrScore);
+                        score = Math.Max(score, fmrScore);
                     }
-                    best = Math.Max(best, matched);
+                    return score;
+                }
+                finally
+                {
+                    Media.DestroyImageHandle(imageHandle);
                 }
             }
-            return 100f * best * best / (a.Count * b.Count);
+            finally
+            {
+                File.Delete(imageFile);
+                BioEngine.DestroyFingerVerifyHandle(verifyHandle);
+            }
         }
     }
 }
