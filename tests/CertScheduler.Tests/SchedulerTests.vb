@@ -77,8 +77,11 @@ Public Class SchedulerTests
         End Using
     End Sub
 
-    Private Function Scalar(strSql As String) As Object
+    Private Function Scalar(strSql As String, ParamArray arrValues() As Object) As Object
         Using conn As New SqlConnection(ConnectionString), cmd As New SqlCommand(strSql, conn)
+            For i As Integer = 0 To UBound(arrValues)
+                cmd.Parameters.AddWithValue("@p" & i, arrValues(i))
+            Next
             conn.Open()
             Return cmd.ExecuteScalar()
         End Using
@@ -101,6 +104,11 @@ Public Class SchedulerTests
         Return intCount
     End Function
 
+    ''' <summary>Whether credentials 11, 21 and 31 (users 1, 2, 3) are deactivated.</summary>
+    Private Function Deactivated() As Boolean()
+        Return {11, 21, 31}.Select(Function(id) CBool(Scalar("SELECT fDeactivated FROM UserCredentials WHERE CredentialId=@p0", id))).ToArray()
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         m_objScheduler.Shutdown()
         m_objServer.Stop()
@@ -112,9 +120,7 @@ Public Class SchedulerTests
         Assert.True(StartScheduler("corestreet", 1, strError), strError)
         Assert.Equal(1, WaitForCount(FINISHED_EVENTS, 1))
 
-        Assert.Equal({False, True, False}, {CBool(Scalar("SELECT fDeactivated FROM UserCredentials WHERE CredentialId=11")),
-                                            CBool(Scalar("SELECT fDeactivated FROM UserCredentials WHERE CredentialId=21")),
-                                            CBool(Scalar("SELECT fDeactivated FROM UserCredentials WHERE CredentialId=31"))})
+        Assert.Equal({False, True, False}, Deactivated())
         Assert.Equal({"valid", "disabled"}, {CStr(Scalar("SELECT FICAMState FROM UserCertificates WHERE HostUserId=1")),
                                              CStr(Scalar("SELECT FICAMState FROM UserCertificates WHERE HostUserId=2"))})
         Dim S = Function(e As VelocityCertCheck.CertCheck.enCertStatus) VelocityCertCheck.CertCheck.GetCertStatusDbValue(e)
@@ -137,9 +143,7 @@ Public Class SchedulerTests
         Assert.True(StartScheduler("corestreet", 1, strError), strError)
         Assert.Equal(1, WaitForCount(FINISHED_EVENTS, 1))
 
-        Assert.Equal({False, True, False}, {CBool(Scalar("SELECT fDeactivated FROM UserCredentials WHERE CredentialId=11")),
-                                            CBool(Scalar("SELECT fDeactivated FROM UserCredentials WHERE CredentialId=21")),
-                                            CBool(Scalar("SELECT fDeactivated FROM UserCredentials WHERE CredentialId=31"))})
+        Assert.Equal({False, True, False}, Deactivated())
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM UserCertificates WHERE FICAMState <> ''")))
         Assert.Equal({"valid", "invalid"}, {CStr(Scalar("SELECT CertMsgType FROM PSGUserCredentialCertificateLog WHERE HostUserId=1")),
                                             CStr(Scalar("SELECT CertMsgType FROM PSGUserCredentialCertificateLog WHERE HostUserId=2"))})
