@@ -75,7 +75,7 @@ namespace SqlServerStandIn
             if (created && File.Exists(SchemaPath(name)))
                 using (var cmd = conn.CreateCommand())
                 {
-                    cmd.CommandText = CaseInsensitive(File.ReadAllText(SchemaPath(name)));
+                    cmd.CommandText = DefaultCollation(File.ReadAllText(SchemaPath(name)));
                     cmd.ExecuteNonQuery();
                 }
             open[name] = conn;
@@ -84,7 +84,7 @@ namespace SqlServerStandIn
         }
 
         /// <summary>Text columns compare without regard to case or trailing blanks, as under SQL Server's default collation.</summary>
-        public static string CaseInsensitive(string ddl)
+        public static string DefaultCollation(string ddl)
         {
             return Regex.Replace(ddl, @"\b((?:n?var)?n?char\s*\(\s*(?:\d+|max)\s*\)|n?text)(?=[\s,)])(?!\s+COLLATE)", "$1 COLLATE SQLSERVER", RegexOptions.IgnoreCase);
         }
@@ -269,7 +269,7 @@ namespace SqlServerStandIn
                 results.AddRange(Procedure(m.Groups[1].Value, names, values));
                 return;
             }
-            Run(first == "CREATE" || first == "ALTER" ? Databases.CaseInsensitive(s) : s, prms, results);
+            Run(first == "CREATE" || first == "ALTER" ? Databases.DefaultCollation(s) : s, prms, results);
             if (first == "INSERT")
             {
                 using (var cmd = dbs.Get(Database).CreateCommand())
