@@ -51,6 +51,7 @@ namespace Evsator.Applications.Verification.Workstation
 			var settings = new ToolStripMenuItem("Settings");
 			settings.DropDownItems.Add("Server configuration...", null, (s, e) => Configure(new ServerConfiguration(_framework, false)));
 			settings.DropDownItems.Add("Devices...", null, (s, e) => Configure(Devices()));
+			settings.DropDownItems.Add("License...", null, (s, e) => Configure(new LicenseForm(_framework, false)));
 			Controls.Add(MainMenuStrip = new MenuStrip { Items = { settings } });
 			Shown += (s, e) => StartSession();
 			FormClosed += (s, e) => _controller.Stop();

@@ -320,6 +320,34 @@ namespace Workstation.Tests
             Assert.Equal(new[] { "FingerPrintDidNotMatch: The Identix BioEngine license is not valid.", "UserNotAuthenticated" }, lines.Skip(lines.Count - 2));
         }
 
+        /// <summary>Settings > License... with the Identix scanner selected: the Identix box shows the computer ID of the engine's common library, not the product's system ID.</summary>
+        [Fact]
+        public void TheLicenceFormsIdentixBoxShowsTheEnginesComputerId()
+        {
+            Framework.Configuration.SetCaptureDevice(Framework.Configuration.CaptureDevices.Single(d => d.Name == "Identix Capture Device"));
+            main = new MainForm(Framework);
+            main.Show();
+            string shown = null;
+            bool boxShown = false;
+            var answer = new Timer { Interval = 200 };
+            answer.Tick += (s, e) =>
+            {
+                foreach (var form in Application.OpenForms.OfType<LicenseForm>().Where(f => f.Visible).ToList())
+                {
+                    boxShown = Field<GroupBox>(form, "identixLicenseGroupBox").Visible;
+                    shown = Field<TextBox>(form, "identixComputerIdTextBox").Text;
+                    Field<Button>(form, "cancelButton").PerformClick();
+                }
+            };
+            answer.Start();
+            ((ToolStripMenuItem)main.MainMenuStrip.Items[0]).DropDownItems[2].PerformClick();
+            answer.Dispose();
+
+            Assert.True(boxShown);
+            Assert.Equal(Evsator.Application.Framework.IdxCommon.IdxCommon.GetComputerID(), shown);
+            Assert.NotEqual(Framework.LicenseController.SystemID, shown);
+        }
+
         /// <summary>A synthetic finger as the scanner stand-in reads it: dark ridges at places drawn from the seed.</summary>
         private static void PlaceFinger(string file, int seed)
         {

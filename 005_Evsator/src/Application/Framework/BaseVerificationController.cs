@@ -63,7 +63,8 @@ namespace Evsator.Application.Framework
             }
         }
 
-        public string ComputerID
+        /// <summary>The product's system ID; the Identix matcher gives the engine's own computer ID.</summary>
+        public virtual string ComputerID
         {
             get { return Framework.LicenseController.SystemID; }
         }

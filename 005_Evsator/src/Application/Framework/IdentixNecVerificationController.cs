@@ -33,6 +33,12 @@ namespace Evsator.Identity
             get { return (int)DefaultMatchThreshold; }
         }
 
+        /// <summary>The computer ID that IdxCommon.dll works out, to which the customer ID and licence string are tied.</summary>
+        public override string ComputerID
+        {
+            get { return IdxCommon.GetComputerID(); }
+        }
+
         public override bool NeedsLicense
         {
             get { return true; }
