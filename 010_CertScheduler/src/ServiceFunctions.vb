@@ -192,7 +192,7 @@ Module ServiceFunctions
 
             strVar = ""
             ' OCSPfailover is always read from the database, whichever config mode is in use.
-            g_bOCSPFailOver = CBool(objTempDb.GetVelocityDBSetting("certCheckApi", "OCSPfailover", 0))
+            g_bOCSPFailOver = Convert.ToBoolean(objTempDb.GetVelocityDBSetting("certCheckApi", "OCSPfailover", 0))
             If strVar <> "" Then
                 LogError(strVar, True, False, False)
             End If

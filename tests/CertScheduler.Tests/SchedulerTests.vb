@@ -178,6 +178,14 @@ Public Class SchedulerTests
     End Sub
 
     <Fact>
+    Public Sub StartReadsAMissingOCSPfailoverRowAsFalse()
+        ' 021's save writes back only its own certCheckApi rows, so OCSPfailover may be gone
+        Exec("DELETE FROM PIVCertCheckingServiceConfig WHERE [Application]='certCheckApi' AND [Property]='OCSPfailover'")
+        Dim strError As String = ""
+        Assert.True(StartScheduler("corestreet", 0, strError), strError)
+    End Sub
+
+    <Fact>
     Public Sub ShutdownStopsTheWorkerAndLogsStopped()
         Dim strError As String = ""
         Assert.True(StartScheduler("corestreet", 0, strError), strError)
