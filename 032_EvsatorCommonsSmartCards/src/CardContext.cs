@@ -186,16 +186,16 @@ namespace Evsator.Commons.SmartCards {
                         // lookups in PollOnce never miss. The monitor thread and a caller of Readers
                         // both come here, so the entry is added under a lock.
                         lock (this.cardPresent) {
-                        if (!this.cardPresent.ContainsKey(names[i])) {
-                            try {
-                                this.cardPresent[names[i]] = false;
+                            if (!this.cardPresent.ContainsKey(names[i])) {
+                                try {
+                                    this.cardPresent[names[i]] = false;
+                                }
+                                catch (NullReferenceException) {
+                                    // Retries once after a short pause.
+                                    System.Threading.Thread.Sleep(50);
+                                    this.cardPresent[names[i]] = false;
+                                }
                             }
-                            catch (NullReferenceException) {
-                                // Retries once after a short pause.
-                                System.Threading.Thread.Sleep(50);
-                                this.cardPresent[names[i]] = false;
-                            }
-                        }
                         }
                     }
                 }

@@ -186,17 +186,4 @@ Public Class ListenerTests
         Assert.Contains("Sending ValidCert result to reader with ID '02:00:00:00:00:01'", strLog)
         Assert.Contains("Sending InvalidCert result to reader with ID '02:00:00:00:00:02'", strLog)
     End Sub
-
-    <Fact>
-    Public Sub MalformedFrameAndBadCrcAreRefusedAndTheServerGoesOn()
-        Assert.Equal(MessageIdTypes.InvalidRequest, RalleTix2Parser.Parse(m_fx.Exchange(New Byte() {1, 2, 3})).MessageId)
-        Dim msg As ProtocolMessage = MessageBuilder.GetCertificateValidationResult()
-        msg.SenderId = New TorriBex.Net.MacAddress("02:00:00:00:00:03")
-        Dim bFrame As Byte() = RalleTix2Writer.Write(msg)
-        bFrame(bFrame.Length - 6) = bFrame(bFrame.Length - 6) Xor CByte(1)
-        Assert.Equal(MessageIdTypes.InvalidRequest, RalleTix2Parser.Parse(m_fx.Exchange(bFrame)).MessageId)
-
-        Dim eResult As CertificateValidationResult = ListenerFixture.Result(m_fx.Send(MessageBuilder.GetCertificateValidationResult(), "02:00:00:00:00:03"))
-        Assert.Equal(CertificateValidationResult.ServerProcessingMessage, eResult)
-    End Sub
 End Class

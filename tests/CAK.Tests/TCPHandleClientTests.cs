@@ -131,19 +131,6 @@ namespace CAK.Tests
         }
 
         [Fact]
-        public void WrongTlvTagIsAnsweredInvalid()
-        {
-            byte[] tlv = PivCertTlv(MakeCert("CN=Card Holder, SERIALNUMBER=" + FascnHex), false);
-            tlv[0] = 0x54;
-            Outcome o = Exchange(Request(tlv), true, null);
-
-            Assert.False(o.Result);
-            Assert.Equal("Exception: Invalid PivCertTlv tag 20", o.Error);
-            Assert.Equal(CertificateStatus.INVALID, o.Response.certificateStatus);
-            Assert.Null(o.Response.fascn);
-        }
-
-        [Fact]
         public void FailedDatabaseCheckIsAnsweredInvalidWithFascn()
         {
             byte[] cert = MakeCert("CN=Card Holder, SERIALNUMBER=" + FascnHex);

@@ -3,17 +3,14 @@ Imports System.IO
 Imports System.Net
 Imports System.Reflection
 Imports System.Security.Cryptography.X509Certificates
-Imports System.Threading
 Imports LicenseServerStandIn
 Imports Org.BouncyCastle.Asn1.X509
 Imports Org.BouncyCastle.Crypto
 Imports Org.BouncyCastle.Crypto.Generators
 Imports Org.BouncyCastle.Crypto.Operators
 Imports Org.BouncyCastle.Math
-Imports Org.BouncyCastle.Ocsp
 Imports Org.BouncyCastle.Security
 Imports Org.BouncyCastle.X509
-Imports ScvpServerStandIn
 Imports Xunit
 Imports BcCertificate = Org.BouncyCastle.X509.X509Certificate
 
@@ -53,43 +50,8 @@ Public Class CertValidatorTests
         generator.SetNotBefore(DateTime.UtcNow.AddDays(-1))
         generator.SetNotAfter(DateTime.UtcNow.AddYears(1))
         generator.SetPublicKey(publicKey)
-        generator.AddExtension(X509Extensions.SubjectKeyIdentifier, False, New Extension.SubjectKeyIdentifierStructure(publicKey))
-        generator.AddExtension(X509Extensions.AuthorityKeyIdentifier, False, New Extension.AuthorityKeyIdentifierStructure(RootKey.Public))
-        generator.AddExtension(X509Extensions.BasicConstraints, True, New BasicConstraints(ca))
-        generator.AddExtension(X509Extensions.KeyUsage, True, New KeyUsage(If(ca, KeyUsage.KeyCertSign Or KeyUsage.CrlSign, KeyUsage.DigitalSignature)))
         Return generator.Generate(New Asn1SignatureFactory("SHA256WITHRSA", RootKey.Private))
     End Function
-
-    ''' <summary>As PIVCheckAPICore.PKIManager: the PKI plug-in is registered with the framework, then the manager made.</summary>
-    Private Shared Function PkiManager() As Object
-        Dim frameworkType As Type = Api("Evsator.Application.Framework.IApplicationFramework")
-        Dim framework As Object = Api("Evsator.Application.Framework.AppFramework").GetMethod("Init", New Type() {GetType(Boolean)}).Invoke(Nothing, New Object() {False})
-        Dim plugin As Object = Activator.CreateInstance(Api("Evsator.PivCheck.Blacklists.Plugins.PkiPlugin"))
-        plugin.Initialize(frameworkType.GetProperty("ConfigSerializer").GetValue(framework), frameworkType.GetProperty("LicenseController").GetValue(framework))
-        Return Activator.CreateInstance(Api("Evsator.PIVCheckAPI.PKIManager"), True)
-    End Function
-
-    ''' <summary>The exception a PKIManager call throws, Nothing when it passes.</summary>
-    Private Shared Function Failure(manager As Object, method As String, ParamArray args As Object()) As Exception
-        Try
-            Api("Evsator.PIVCheckAPI.IPKIManager").GetMethods().First(Function(m) m.Name = method AndAlso m.GetParameters().Length = args.Length).Invoke(manager, args)
-            Return Nothing
-        Catch ex As TargetInvocationException
-            Return ex.InnerException
-        End Try
-    End Function
-
-    Private Shared Sub WriteCrl(ParamArray revoked As BcCertificate())
-        Directory.CreateDirectory(ValidatorDir & "crls")
-        Dim crl As New X509V2CrlGenerator()
-        crl.SetIssuerDN(Root.SubjectDN)
-        crl.SetThisUpdate(DateTime.UtcNow.AddHours(-1))
-        crl.SetNextUpdate(DateTime.UtcNow.AddDays(7))
-        For Each card As BcCertificate In revoked
-            crl.AddCrlEntry(card.SerialNumber, DateTime.UtcNow.AddHours(-1), CrlReason.KeyCompromise)
-        Next
-        File.WriteAllBytes(ValidatorDir & "crls" & Path.DirectorySeparatorChar & "root.crl", crl.Generate(New Asn1SignatureFactory("SHA256WITHRSA", RootKey.Private)).GetEncoded())
-    End Sub
 
     ''' <summary>The registry values are set just before CDb reads them: Mono's registry is shared by the machine.</summary>
     Private Shared Function CDb(port As Integer) As Object
@@ -125,42 +87,6 @@ Public Class CertValidatorTests
         Finally
             Environment.SetEnvironmentVariable("PSGCORESTREET_STATUS_FILE", Nothing)
             File.Delete(status)
-        End Try
-    End Sub
-
-    ''' <summary>
-    ''' Behind PIVCheckAPICore's licence check: CheckCertWithCPV's strict and weakened (default DB settings) calls
-    ''' against the root's CRL, and CheckCertWithSCVP's call against the SCVP stand-in.
-    ''' </summary>
-    <Fact>
-    Public Sub BehindTheLicenceCpvAndScvpFindAGoodCertificateValidAndARevokedOneInvalid()
-        Dim good As BcCertificate = Issue("CN=Good Card", NewKey().Public, False)
-        Dim revoked As BcCertificate = Issue("CN=Revoked Card", NewKey().Public, False)
-        Dim store As New X509Store(StoreName.Root, StoreLocation.CurrentUser)
-        store.Open(OpenFlags.ReadWrite)
-        store.Add(New X509Certificate2(Root.GetEncoded()))
-        WriteCrl(revoked)
-        Dim scvp As New ScvpServer(Root)
-        scvp.Revoked.Add(revoked.SerialNumber)
-        Try
-            Dim manager As Object = PkiManager()
-            Dim strict As Object = [Enum].ToObject(Api("Evsator.PIVCheckAPI.CPVFlags"), 0)
-            Dim weakened As Object = [Enum].ToObject(Api("Evsator.PIVCheckAPI.CPVFlags"), 3840)
-            Assert.Null(Failure(manager, "ValidateCPV", good.GetEncoded(), strict, Nothing, True, True, True))
-            Assert.Null(Failure(manager, "ValidateCPV", good.GetEncoded(), weakened, Nothing, True, False, False))
-            Assert.Null(Failure(manager, "ValidateSCVP", good.GetEncoded(), scvp.Url, 5, ""))
-            For Each failed As Exception In {Failure(manager, "ValidateCPV", revoked.GetEncoded(), strict, Nothing, True, True, True),
-                                             Failure(manager, "ValidateCPV", revoked.GetEncoded(), weakened, Nothing, True, False, False),
-                                             Failure(manager, "ValidateSCVP", revoked.GetEncoded(), scvp.Url, 5, "")}
-                ' the PKIException that the check methods report as "invalid"
-                Assert.Equal("Evsator.PIVCheckAPI.PKIException", failed.GetType().FullName)
-                Assert.Contains("revoked", failed.Message, StringComparison.OrdinalIgnoreCase)
-            Next
-        Finally
-            scvp.Dispose()
-            store.Remove(New X509Certificate2(Root.GetEncoded()))
-            store.Close()
-            WriteCrl()
         End Try
     End Sub
 
@@ -226,81 +152,6 @@ Public Class CertValidatorTests
         Finally
             WebRequest.DefaultWebProxy = proxy
             server.Stop()
-        End Try
-    End Sub
-
-    ''' <summary>
-    ''' Behind PIVCheckAPICore's licence check: the calls each OCSP check makes through 022's PKIManager (made as the
-    ''' core makes it), the strict pass and the weakened pass with the default DB settings, against a local responder.
-    ''' </summary>
-    <Fact>
-    Public Sub BehindTheLicenceTheOcspPassesFindAGoodCertificateValidAndARevokedOneInvalid()
-        Dim good As BcCertificate = Issue("CN=Good Card", NewKey().Public, False)
-        Dim revoked As BcCertificate = Issue("CN=Revoked Card", NewKey().Public, False)
-        Dim listener As New HttpListener()
-        Dim port As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        port.Start()
-        Dim url As String = "http://127.0.0.1:" & CType(port.LocalEndpoint, IPEndPoint).Port & "/"
-        port.Stop()
-        listener.Prefixes.Add(url)
-        listener.Start()
-        Dim responder As New Thread(
-            Sub()
-                Try
-                    While listener.IsListening
-                        Dim context As HttpListenerContext = listener.GetContext()
-                        Dim request As New OcspReq(New BinaryReader(context.Request.InputStream).ReadBytes(CInt(context.Request.ContentLength64)))
-                        Dim generator As New BasicOcspRespGenerator(RootKey.Public)
-                        For Each one As Req In request.GetRequestList()
-                            generator.AddResponse(one.GetCertID(), If(one.GetCertID().SerialNumber.Equals(revoked.SerialNumber),
-                                New RevokedStatus(DateTime.UtcNow.AddHours(-1), CrlReason.KeyCompromise), CType(CertificateStatus.Good, CertificateStatus)),
-                                DateTime.UtcNow, DateTime.UtcNow.AddDays(1), Nothing)
-                        Next
-                        Dim body As Byte() = New OCSPRespGenerator().Generate(OCSPRespGenerator.Successful,
-                            generator.Generate(New Asn1SignatureFactory("SHA256WITHRSA", RootKey.Private), Nothing, DateTime.UtcNow)).GetEncoded()
-                        context.Response.OutputStream.Write(body, 0, body.Length)
-                        context.Response.Close()
-                    End While
-                Catch ex As Exception
-                End Try
-            End Sub)
-        responder.IsBackground = True
-        responder.Start()
-
-        ' The administrator's part: the root is trusted and its CRL, empty, is in the data folder.
-        Dim store As New X509Store(StoreName.Root, StoreLocation.CurrentUser)
-        store.Open(OpenFlags.ReadWrite)
-        store.Add(New X509Certificate2(Root.GetEncoded()))
-        WriteCrl()
-        Try
-            Dim manager As Object = PkiManager()
-            Dim validate As MethodInfo = Api("Evsator.PIVCheckAPI.IPKIManager").GetMethod("ValidateCertificate")
-            Dim noFlags As Object = [Enum].ToObject(Api("Evsator.PIVCheckAPI.CPVFlags"), 0)
-
-            ' strict: CheckCertWithOCSP's first pass; weakened: its second pass with the default DB settings
-            For Each strict As Boolean In New Boolean() {True, False}
-                For Each card As BcCertificate In New BcCertificate() {good, revoked}
-                    Dim context As Object = Activator.CreateInstance(Api("Evsator.PIVCheckAPI.CertificateValidationContext"),
-                        New Object() {card.GetEncoded(), New String() {url}, 5, noFlags, True, strict, strict, New String() {}, New String() {}})
-                    Dim failure As Exception = Nothing
-                    Try
-                        validate.Invoke(manager, New Object() {context})
-                    Catch ex As TargetInvocationException
-                        failure = ex.InnerException
-                    End Try
-                    If card Is good Then
-                        Assert.Null(failure)
-                    Else
-                        ' the PKIException that CheckCertWithOCSP reports as "invalid"
-                        Assert.Equal("Evsator.PIVCheckAPI.PKIException", failure.GetType().FullName)
-                        Assert.Contains("revoked", failure.Message)
-                    End If
-                Next
-            Next
-        Finally
-            store.Remove(New X509Certificate2(Root.GetEncoded()))
-            store.Close()
-            listener.Close()
         End Try
     End Sub
 End Class

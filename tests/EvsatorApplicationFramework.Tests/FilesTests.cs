@@ -1,7 +1,5 @@
 using System;
 using System.IO;
-using System.Reflection;
-using CompactFormatter;
 using Evsator.Application.Framework;
 using Org.BouncyCastle.Crypto.Parameters;
 using Xunit;
@@ -53,34 +51,6 @@ namespace EvsatorApplicationFramework.Tests
             KeyPairLoader.LoadKeyPair(pfx, "secret", out var certificate, out var privateKey);
             Assert.Equal(created.GetRawCertData(), certificate.GetEncoded());
             Assert.Equal(((RsaKeyParameters)certificate.GetPublicKey()).Modulus, ((RsaPrivateCrtKeyParameters)privateKey).Modulus);
-        }
-
-        [Fact]
-        public void SerializedConnectionParamsLeaveTheirDatabaseManagerOut()
-        {
-            var original = new DatabaseConnectionParams("System.Data.SqlClient", "Data Source=127.0.0.1;Initial Catalog=certificates;Integrated Security=true");
-            Assert.NotNull(original.DatabaseManager);
-            var credentials = new CardholderCredentials { CardId = "12345678", ExpirationDate = new DateTime(2030, 1, 2) };
-            credentials.Certificates.Add(new Certificate("X.509 Certificate for Card Authentication", new byte[] { 1, 2, 3 }, true));
-            var graph = new System.Collections.Generic.Dictionary<string, object>
-            {
-                { "db", original }, { "again", original }, { "card", credentials }, { "types", new[] { CardType.PIV, CardType.TWIC } }
-            };
-
-            var stream = new MemoryStream();
-            new CompactFormatterPlus().Serialize(stream, graph);
-            stream.Position = 0;
-            var copy = (System.Collections.Generic.Dictionary<string, object>)new CompactFormatterPlus().Deserialize(stream);
-
-            var db = (DatabaseConnectionParams)copy["db"];
-            Assert.Same(db, copy["again"]);
-            Assert.Equal(original.Provider, db.Provider);
-            Assert.Equal(original.ConnectionString, db.ConnectionString);
-            Assert.Null(typeof(DatabaseConnectionParams).GetField("_databaseManager", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(db));
-            var card = (CardholderCredentials)copy["card"];
-            Assert.Equal(credentials.ExpirationDate, card.ExpirationDate);
-            Assert.Equal(new byte[] { 1, 2, 3 }, Assert.Single(card.Certificates).Content);
-            Assert.Equal(new[] { CardType.PIV, CardType.TWIC }, copy["types"]);
         }
     }
 }

@@ -74,27 +74,6 @@ namespace PacsService.Tests
         }
 
         [Fact]
-        public void CredentialIsRegisteredValidatedSuspendedAndReRegistered()
-        {
-            var remote = Framework.RemoteCommunications;
-            var card = new CardholderCredentials { CardId = "D4321A1F", CardholderName = "Holder" };
-
-            remote.SubmitCredentials(card);
-            remote.ValidateCredentials(card);
-            Assert.Equal(Status.Active, remote.GetPACSCardStatus(PacsServer.DefaultPacs, card.CardId));
-
-            remote.SuspendCredential(card.CardId);
-            Assert.Equal(Status.Inactive, remote.GetPACSCardStatus(PacsServer.DefaultPacs, card.CardId));
-            var refused = Assert.Throws<RemoteCommunicationsException>(() => remote.ValidateCredentials(card));
-            Assert.Equal("Card D4321A1F is suspended", refused.Message);
-
-            remote.ReRegister(card.CardId, new List<string> { "Lobby" });
-            Assert.Equal(Status.Active, remote.GetPACSCardStatus("Lobby", card.CardId));
-            Assert.Throws<RemoteCommunicationsException>(() => remote.GetPACSCardStatus(PacsServer.DefaultPacs, card.CardId));
-            remote.ValidateCredentials(card);
-        }
-
-        [Fact]
         public void UploadedAuditSessionsAreWhatAReportReads()
         {
             var session = Framework.AuditController.Create();

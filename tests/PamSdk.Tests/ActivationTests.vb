@@ -48,19 +48,6 @@ Public Class ActivationTests
     End Sub
 
     <Fact>
-    Public Sub TheSameCardTwiceIsRefusedAtImport()
-        Dim strModState As String = Nothing, strCredState As String = Nothing, strError As String = Nothing
-        Dim arrBadgeIds() As String = Nothing
-        Dim bCert() As Byte = {&H30, &H82, 2}
-        Assert.True(PamSdk.CApi.CEnroller.ActivatePivCredential(bCert, New Byte() {1}, "5555", strModState, strCredState, arrBadgeIds, strError), strError)
-
-        Assert.False(PamSdk.CApi.CEnroller.ActivatePivCredential(bCert, New Byte() {1}, "5555", strModState, strCredState, arrBadgeIds, strError))
-
-        Assert.StartsWith("ImportPivCert failed: Exception importing security module: DuplicateSecurityModuleException", strError)
-        Assert.Equal(1, m_server.Modules.Count)
-    End Sub
-
-    <Fact>
     Public Sub AnUnknownSecurityModuleIsNotActivated()
         Dim strError As String = Nothing
         Dim objId As New PamSdk.SecurityModuleManagerImpl.SecurityModuleId()

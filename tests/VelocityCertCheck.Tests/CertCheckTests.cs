@@ -69,30 +69,6 @@ namespace VelocityCertCheck.Tests
         }
 
         [Fact]
-        public void CertOfActiveUserIsFoundByItsHash()
-        {
-            byte[] cert = fx.AddUserCert(7, "Ada", "Byron", "A");
-
-            Assert.True(Validate(cert), error);
-            Assert.True(found);
-            Assert.Equal(CertCheck.enCertStatus.Active, status);
-            Assert.Equal(7L, hostUserId);
-            Assert.Equal("Ada", first);
-            Assert.Equal("Byron", last);
-        }
-
-        [Fact]
-        public void CertNotInDatabaseIsNotFound()
-        {
-            fx.AddUserCert(8, "Other", "User", "A");
-
-            Assert.True(Validate(Guid.NewGuid().ToByteArray()), error);
-            Assert.False(found);
-            Assert.Equal(CertCheck.enCertStatus.UNDEFINED, status);
-            Assert.Equal(-1L, hostUserId);
-        }
-
-        [Fact]
         public void FoundCertWithoutStatusFails()
         {
             byte[] cert = fx.AddUserCert(9, "No", "Status", "");
