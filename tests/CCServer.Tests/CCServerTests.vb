@@ -72,15 +72,16 @@ Public Class ServiceRun
         Next
     End Sub
 
-    Public Sub Exec(strSql As String, ParamArray arrValues() As Object)
+    ''' <summary>Runs SQL on the Velocity database, with the values as @p0, @p1, ...; returns the first column of its first row.</summary>
+    Public Function Exec(strSql As String, ParamArray arrValues() As Object) As Object
         Using conn As New SqlConnection("Server=127.0.0.1," & Server.Port & ";Database=Velocity;User Id=sa;Password=sa;Pooling=false"), cmd As New SqlCommand(strSql, conn)
             For i As Integer = 0 To UBound(arrValues)
                 cmd.Parameters.AddWithValue("@p" & i, arrValues(i))
             Next
             conn.Open()
-            cmd.ExecuteNonQuery()
+            Return cmd.ExecuteScalar()
         End Using
-    End Sub
+    End Function
 
     ''' <summary>DB mode: the service's VelocityServices row, and its one enabled component in PIVCertCheckingServiceConfig.</summary>
     Public Sub InstallInDb(strEnabled As String)
@@ -140,13 +141,13 @@ Public Class ServiceRun
         End Using
     End Function
 
-    ''' <summary>Waits until CCServer.txt holds the text or the service has ended.</summary>
-    Public Function WaitForLog(strText As String) As String
+    ''' <summary>Waits until the log (CCServer.txt unless named) holds the text or the service has ended.</summary>
+    Public Function WaitForLog(strText As String, Optional strName As String = "CCServer.txt") As String
         For i As Integer = 1 To 180
-            If ReadLog().Contains(strText) OrElse m_objProcess.HasExited Then Exit For
+            If ReadLog(strName).Contains(strText) OrElse m_objProcess.HasExited Then Exit For
             Threading.Thread.Sleep(500)
         Next
-        Return ReadLog()
+        Return ReadLog(strName)
     End Function
 
     Public Function EventLog() As String
@@ -269,6 +270,49 @@ Public Class CCServerTests
         Return b
     End Function
 
+    ''' <summary>Plays a NORNETRO reader: one framed message (FF FF FF FF, number, length, data, FE FF FF FF), then reads the listener's reply.</summary>
+    Private Shared Sub SendFrame(intPort As Integer, intNumber As Integer, data() As Byte)
+        Using reader As New TcpClient("127.0.0.1", intPort)
+            Dim frame As New MemoryStream
+            frame.Write(New Byte() {&HFF, &HFF, &HFF, &HFF}, 0, 4)
+            frame.Write(BitConverter.GetBytes(intNumber), 0, 4)
+            frame.Write(BitConverter.GetBytes(data.Length), 0, 4)
+            frame.Write(data, 0, data.Length)
+            frame.Write(New Byte() {&HFE, &HFF, &HFF, &HFF}, 0, 4)
+            reader.GetStream().Write(frame.ToArray(), 0, CInt(frame.Length))
+            reader.GetStream().Read(New Byte(15) {}, 0, 16)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' AlveZa, with the shipped config.xml's UDFs, writes the PIV certificate's expiry into UDF 1 (its default outside DB mode):
+    ''' the card's holder is found again when no FASC-N field shares that UDF.
+    ''' </summary>
+    <Fact>
+    Public Sub SameCardReadTwiceEnrolsOneUser()
+        Using run As New ServiceRun
+            run.Enable("nornetroListener", "alveZa")
+            run.Config.SelectSingleNode("config/alveZaConfig/checkPivCert").InnerText = "false"
+            run.Exec("INSERT INTO CredentialTemplates (CredentialTemplateId, HostDescription) VALUES (1, 'PIV badge')")
+            run.Start()
+            Assert.Contains(STARTED, run.WaitForLog(STARTED))
+
+            ' A 2006 card dump: accessGranted, FASC-N, GUID, expiry date, PIV authentication certificate (self-signed, DER), card
+            ' authentication certificate, printed information (fields each opened by its tag and a length byte, closed by 254), time stamp.
+            Dim data(3567) As Byte
+            Fascn("S1234F5678F123456F1F1F0000012345200011E0").CopyTo(data, 4)
+            Dim strPrinted As String = Chr(1) & " Doe, Jane Q" & Chr(2) & " Employee" & Chr(4) & " 2030DEC31" & Chr(5) & " 0001" & Chr(6) & " ISS1"
+            Text.Encoding.ASCII.GetBytes(strPrinted).CopyTo(data, 3436)
+            data(3436 + strPrinted.Length) = 254
+            Convert.FromBase64String("MIIBezCCASGgAwIBAgIUTMwv1tC/z9aAszzdiKjN8lnk50owCgYIKoZIzj0EAwIwEzERMA8GA1UEAwwISmFuZSBEb2UwHhcNMjYxMjE1MDYyNDAzWhcNMzYxMjEyMDYyNDAzWjATMREwDwYDVQQDDAhKYW5lIERvZTBZMBMGByqGSM49AgEGCCqGSM49AwEHA0IABEFAAxX1ontj+5Rz+yPj9+hftCKJeJ2nASWnxafqMJNimpAoRr/5C8+WAY0hOoA3Usre4274neZFsuOIsKvvlSujUzBRMB0GA1UdDgQWBBRQqZR8f6AKGINXuUKxaPi9cr9ujjAfBgNVHSMEGDAWgBRQqZR8f6AKGINXuUKxaPi9cr9ujjAPBgNVHRMBAf8EBTADAQH/MAoGCCqGSM49BAMCA0gAMEUCIQDJlNVjTgKfoeG3nLfZAh8stv4Kx8SG8j/5DGIYjIgQ1AIgVZDOGJVHYcxdUpAIcizqQF9im0aWCR6ZIRtXDjRjecw=").CopyTo(data, 53)
+            SendFrame(run.NornetroPort, 2006, data)
+            Assert.Contains("Velocity user successfully processed with host user id '1'", run.WaitForLog("successfully processed", "AlveZaLog.txt"))
+            SendFrame(run.NornetroPort, 2006, data)
+            Assert.Contains("Velocity user with id '1' has matching FASCN UDF values", run.WaitForLog("has matching FASCN UDF values", "AlveZaLog.txt"))
+            Assert.Equal(1, CInt(run.Exec("SELECT COUNT(*) FROM Users")))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub NornetroTransactionIsRelayedToTheEnrollmentClients()
         Using run As New ServiceRun
@@ -285,17 +329,7 @@ Public Class CCServerTests
                 ms.Write(Fascn("S1234F5678F123456F1F1F0000012345200011E0"), 0, 25)
                 ms.Write(Guid.NewGuid().ToByteArray(), 0, 16)
                 ms.Write(New Byte() {0, 0, &H21, &H4A, &H70, 0, 0, 4, 1, 2, 3, 4}, 0, 12)
-                Dim data() As Byte = ms.ToArray()
-                Using reader As New TcpClient("127.0.0.1", run.NornetroPort)
-                    Dim frame As New MemoryStream
-                    frame.Write(New Byte() {&HFF, &HFF, &HFF, &HFF}, 0, 4)
-                    frame.Write(BitConverter.GetBytes(2010), 0, 4)
-                    frame.Write(BitConverter.GetBytes(data.Length), 0, 4)
-                    frame.Write(data, 0, data.Length)
-                    frame.Write(New Byte() {&HFE, &HFF, &HFF, &HFF}, 0, 4)
-                    reader.GetStream().Write(frame.ToArray(), 0, CInt(frame.Length))
-                    reader.GetStream().Read(New Byte(15) {}, 0, 16)
-                End Using
+                SendFrame(run.NornetroPort, 2010, ms.ToArray())
 
                 Dim msg As New MemoryStream
                 Dim b As Integer = station.GetStream().ReadByte()
