@@ -680,7 +680,7 @@ Partial Friend Class ServiceFunctions
             Dim strRight As String = Trim(Mid(strName, lngCommaIndex + 1))
             Dim lngSpaceIndex As Integer = InStr(strRight, " ")
             strLast = Left(strName, lngCommaIndex - 1)
-            strFirst = IIf(lngSpaceIndex > 0, Left(strRight, lngSpaceIndex - 1), strRight)
+            strFirst = If(lngSpaceIndex > 0, Left(strRight, lngSpaceIndex - 1), strRight)
             Exit Sub
         End If
 

@@ -115,10 +115,10 @@ Public Class EnrollerTests
     Public Sub NewCardHolderIsAddedWithUdfsCredentialAndCertificate()
         Assert.Equal("", m_fx.StartError)
         Dim strError As String = ""
-        Dim objTrans As New AlveZa.CEnroller.CNornetroTransactionData("127.0.0.1", 4001, EnrollerFixture.NornetroXml(2006, "1111", "0001", "123456", "Jane Doe"))
+        Dim objTrans As New AlveZa.CEnroller.CNornetroTransactionData("127.0.0.1", 4001, EnrollerFixture.NornetroXml(2006, "1111", "0001", "123456", "Doe, Jane"))
         Assert.True(m_fx.Enroller.ProcessTransaction(objTrans, strError), strError)
 
-        Assert.Equal(1, m_fx.WaitForCount("SELECT COUNT(*) FROM Users u JOIN UserCredentials c ON c.HostUserId=u.HostUserId WHERE u.LastName='Doe' AND c.HostDescription='PIV badge'", 1))
+        Assert.Equal(1, m_fx.WaitForCount("SELECT COUNT(*) FROM Users u JOIN UserCredentials c ON c.HostUserId=u.HostUserId WHERE u.LastName='Doe' AND u.FirstName='Jane' AND c.HostDescription='PIV badge'", 1))
         Dim intUser As Integer = CInt(m_fx.Scalar("SELECT HostUserId FROM Users WHERE LastName='Doe'"))
         Assert.Equal("123456", m_fx.Scalar("SELECT Value FROM UserDefinedFields WHERE FieldNo=3 AND UserID=@p0", intUser))
         Assert.Equal(1, m_fx.WaitForCount("SELECT COUNT(*) FROM UserCertificates WHERE HostUserId=@p0", 1, intUser))
