@@ -113,8 +113,10 @@ Public Class ServiceRun
         psi.EnvironmentVariables("NTLM_USER_FILE") = Path.Combine(Dir, "ntlm")
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         psi.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Path.Combine(Dir, "events")
-        ' The Application log, which Windows always has: two components creating it at once in an empty store makes Mono throw.
-        Directory.CreateDirectory(Path.Combine(Dir, "events", "Application"))
+        ' The Application log and the service's event sources, which Windows has once the service is installed: two threads creating one at once in an empty store makes Mono throw.
+        For Each strSource As String In {"Velocity Cert Check Service", "Torvodor NORNETROListener", "Torvodor BraveVan", "Torvodor TouchSecureListener", "Torvodor EnrollmentListener", "Torvodor CertValidator"}
+            Directory.CreateDirectory(Path.Combine(Dir, "events", "Application", strSource))
+        Next
         m_objProcess = Process.Start(psi)
         m_objProcess.BeginOutputReadLine()
         m_objProcess.BeginErrorReadLine()
