@@ -1,5 +1,5 @@
 /* Stand-in fingerprint sensor shared by the native scanner stand-ins (bsapi, itf32,
-   MorphoTrakFingerprint, TCI): the scanner is plugged in while $FINGERPRINT_SCANNER names a file,
+   MorphoTrakFingerprint, TCI, and ../Lumidigm's LumidigmScanner): the scanner is plugged in while $FINGERPRINT_SCANNER names a file,
    and a finger lies on it while that file holds a 256x360 binary PGM (P5) image. Templates are
    ANSI INCITS 378 records of the ridge endings and bifurcations of the thinned image. */
 #include <stdio.h>

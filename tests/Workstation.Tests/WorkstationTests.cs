@@ -270,20 +270,21 @@ namespace Workstation.Tests
             Assert.True(File.Exists(Path.Combine(cache, "ccl.db")));
         }
 
-        /// <summary>The card holds the MorphoTrak template of one finger; the scanner stand-in is shown that finger, then another.</summary>
+        /// <summary>The card holds the scanner's template of one finger; the scanner stand-in is shown that finger, then another.</summary>
         [Theory]
-        [InlineData(1, "FingerPrintMatched: The fingerprint template was matched", "UserAuthenticated: JANE Q DOE " + TestCard.Fascn)]
-        [InlineData(2, "FingerPrintDidNotMatch: The fingerprint did not match the card.", "UserNotAuthenticated")]
-        public void TheCardsFingerprintIsMatchedAgainstTheScannersCapture(int fingerOnScanner, string match, string result)
+        [InlineData("MorphoTrak", 1, "FingerPrintMatched: The fingerprint template was matched", "UserAuthenticated: JANE Q DOE " + TestCard.Fascn)]
+        [InlineData("MorphoTrak", 2, "FingerPrintDidNotMatch: The fingerprint did not match the card.", "UserNotAuthenticated")]
+        [InlineData("Lumidigm", 1, "FingerPrintMatched: The fingerprint template was matched", "UserAuthenticated: JANE Q DOE " + TestCard.Fascn)]
+        public void TheCardsFingerprintIsMatchedAgainstTheScannersCapture(string device, int fingerOnScanner, string match, string result)
         {
             string finger = Path.Combine(card.Dir, "finger.pgm");
             Environment.SetEnvironmentVariable("FINGERPRINT_SCANNER", finger);
             PlaceFinger(finger, 1);
-            Rewrite(card, TestCard.Fascn, DateTime.Today.AddYears(2), DynamicLoader.Load<IFingerprintScannerDevice>("MorphoTrak Capture Plugin.dll").Acquire(new[] { FingerTypes.RightIndexFinger }, false));
+            Rewrite(card, TestCard.Fascn, DateTime.Today.AddYears(2), DynamicLoader.Load<IFingerprintScannerDevice>(device + " Capture Plugin.dll").Acquire(new[] { FingerTypes.RightIndexFinger }, false));
             PlaceFinger(finger, fingerOnScanner);
-            Framework.Configuration.SetCaptureDevice(Framework.Configuration.CaptureDevices.Single(d => d.Name == "MorphoTrak Capture Device"));
+            Framework.Configuration.SetCaptureDevice(Framework.Configuration.CaptureDevices.Single(d => d.Name == device + " Capture Device"));
             Framework.Configuration.VerifyFingerprintImage = true;
-            // the stored threshold is on the default matcher's scale; the MorphoTrak matcher's own is set
+            // the stored threshold is on the default matcher's scale; the device's matcher's own is set
             float threshold = Framework.Configuration.FingerprintMatchThreshold;
             Framework.Configuration.FingerprintMatchThreshold = Framework.VerificationController.DefaultThreshold;
             try
