@@ -46,26 +46,32 @@ public class FastCRC : CRC
         {
             throw new ArgumentOutOfRangeException();
         }
-        if (tables.ContainsKey(key))
+        // Under the lock, and the table filled before it is added: threads that build their first
+        // RalleTix2 parser or writer at once must not both add the key, nor read a half-filled table.
+        lock (tables)
         {
-            return;
-        }
-
-        tables[key] = new ulong[256];
-
-        // compute 64 bit CRC for all 256 values for byte
-        for (int i = 0; i < 256; i++)
-        {
-            int bits = 8;
-            ulong crc = (ulong)i << (bits - 1) * 8;
-            for (int j = 0; j < bits; j++)
+            if (tables.ContainsKey(key))
             {
-                bool bit = ((crc & 0x8000000000000000) != 0);
-                crc <<= 1;
-                if (bit)
-                    crc ^= key;
+                return;
             }
-            tables[key][i] = crc;
+
+            var table = new ulong[256];
+
+            // compute 64 bit CRC for all 256 values for byte
+            for (int i = 0; i < 256; i++)
+            {
+                int bits = 8;
+                ulong crc = (ulong)i << (bits - 1) * 8;
+                for (int j = 0; j < bits; j++)
+                {
+                    bool bit = ((crc & 0x8000000000000000) != 0);
+                    crc <<= 1;
+                    if (bit)
+                        crc ^= key;
+                }
+                table[i] = crc;
+            }
+            tables[key] = table;
         }
     }
 }
