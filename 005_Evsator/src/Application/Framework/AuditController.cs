@@ -72,6 +72,7 @@ namespace Evsator.Application.Framework
          {
             log.Warn("Exception while saving session data: " + ex.Message);
             log.Warn("Renaming audit file and trying again.");
+            File.Delete(Path.ChangeExtension(file, "pafbackup"));
             File.Move(file, Path.ChangeExtension(file, "pafbackup"));
             var objCont = ObjectContainer.Create(file, AppFramework.MainKeyFile, 1000, false);
             objCont.Close();
