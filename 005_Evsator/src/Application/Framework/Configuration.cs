@@ -62,10 +62,9 @@ namespace Evsator.Application.Framework
                 {
                     if (name.StartsWith(prefix))
                     {
-                        // Replace removes every occurrence of the prefix, not only the leading
-                        // one; with prefix "a" the stored name "aba" comes back as "b", which Get
-                        // and Remove would then map to "ab".
-                        foundNames.Add(name.Replace(prefix, ""));
+                        // Only the leading prefix is removed, so Get and Remove map the returned
+                        // name back to the same stored key.
+                        foundNames.Add(name.Substring(prefix.Length));
                     }
                 }
                 return foundNames.ToArray();
