@@ -89,16 +89,16 @@ namespace Evsator.Application.Framework.Csv
                     {
                         inComment = false;
                         // A comment that fills a whole line is skipped completely. A comment after
-                        // some fields ends the line without returning it, so the next line's
-                        // fields are joined to the same record.
-                        continue;
+                        // some fields ends the record at the end of the line.
+                        if (sb.Length == 0 && csvRec.Count == 0)
+                            continue;
                     }
                     if (sb.Length == 0 && csvRec.Count == 0)
                     {
-                        // A newline at the start of a quoted field goes on to the next line. An
-                        // EOF there returns null, so an unclosed quote produces no error.
-                        if (inQuotes)
-                            if (i == '\n') continue;
+                        // A blank line is skipped, and a newline at the start of a quoted field goes
+                        // on to the next line. An EOF there returns null, so an unclosed quote
+                        // produces no error.
+                        if (i == '\n') continue;
                         return null;
                     }
                     // Any other unclosed quote at the end of a line throws. Quoted fields cannot
