@@ -147,14 +147,14 @@ namespace Evsator.Application.Framework
             String bits = (b1 + b2 + b3).PadLeft(248, '0');
 
             log.DebugFormat("Full bit string: {0}", bits);
-            // ToByteArray is two's complement and may add a leading zero byte when the top bit is
-            // set, or drop leading zero bytes.
-            byte[] bytes = new BigInteger(bits, 2).ToByteArray();
+            // ToByteArrayUnsigned adds no sign byte when the top bit is set, but may drop
+            // leading zero bytes.
+            byte[] bytes = new BigInteger(bits, 2).ToByteArrayUnsigned();
 
             using (MemoryStream ms = new MemoryStream())
             {
-                // Leading zero bytes are written so the result reaches 31 bytes (248 / 8); if
-                // ToByteArray returned 32 bytes none are added and the result stays 32 bytes long.
+                // Leading zero bytes are written so the result reaches 31 bytes (248 / 8); the
+                // unsigned conversion of a 248-bit value never exceeds 31 bytes.
                 for (int i = 0; i < 31 - bytes.Length; i++)
                     ms.WriteByte(0x00);
 
