@@ -513,7 +513,7 @@ namespace Evsator.Application.Framework
         private static byte[] SerializeBits(BitArray bitArray)
         {
             // all the SIO commands require full bytes
-            byte[] bytes = new byte[((31 + bitArray.Length) & ~(31)) / 8];
+            byte[] bytes = new byte[((7 + bitArray.Length) & ~(7)) / 8];
 
             //
             // These padding bits are irrelevant as long as they don't trip the
@@ -836,7 +836,7 @@ namespace Evsator.Application.Framework
             int o = po >= 0 ? po : parityMask.Length - 1;
             int iSite = bitFormat.IndexOf('S');
             int iCard = bitFormat.IndexOf('C');
-            Match maskMatch = Regex.Match(parityMask, @"^(?<even>E)?(?<odd>O)?$");
+            Match maskMatch = Regex.Match(parityMask, @"^[^EO]*(?<even>E+)?[^EO]*(?<odd>O+)?[^EO]*(?<even>E+)?[^EO]*$");
             var maskEven = maskMatch.Groups["even"].Value.ToCharArray();
             var maskOdd = maskMatch.Groups["odd"].Value.ToCharArray();
             int pEven = parityMask.IndexOf('E');
