@@ -63,9 +63,8 @@ namespace Evsator.Application.Framework
             // can get its key back.
             _secretKey = _crypto.EncryptedSecretKey;
             var data = _serial.Serialize(this);
-            // OpenWrite doesn't truncate, so writing over a longer file leaves its old trailing
-            // bytes.
-            using (var f = File.OpenWrite(filename))
+            // File.Create truncates an existing file, so none of its old trailing bytes remain.
+            using (var f = File.Create(filename))
             {
                 f.Write(data, 0, data.Length);
             }
