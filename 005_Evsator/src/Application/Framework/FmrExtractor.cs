@@ -161,11 +161,10 @@ namespace Evsator.Application.Framework
                             // The second record reuses the first record's 26-byte header, followed
                             // by the second view's own header and minutiae.
                             Buffer.BlockCopy(fingerprint, headerPos, fmr2, 0, 26);
-                            // This copies from the start of the second view's header. The copy is
-                            // 2 bytes short of the rest of the record, and those bytes are then
-                            // zeroed.
-                            EnsureAvailable(fingerprint, pos - 3, (numMinutae2 * 6) + 2);
-                            Buffer.BlockCopy(fingerprint, pos - 3, fmr2, 26, (numMinutae2 * 6) + 2);
+                            // This copies from the start of the second view's header: its 4 bytes
+                            // and the minutiae.
+                            EnsureAvailable(fingerprint, pos - 3, (numMinutae2 * 6) + 4);
+                            Buffer.BlockCopy(fingerprint, pos - 3, fmr2, 26, (numMinutae2 * 6) + 4);
                             fmr2[24] = 1;
                             fmr2[27] = 16;
                             if (fmr2.Length > 0xff)
