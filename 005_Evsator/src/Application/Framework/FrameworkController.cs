@@ -604,6 +604,9 @@ namespace Evsator.Application.Framework
                                 break;
                             }
 
+                            if (string.IsNullOrEmpty(pin) && !_config.SmartcardReader.ProvidesPin)
+                                isCanceled = true;
+
                             if (!_config.SmartcardReader.ProvidesPin)
                                 FireProgress(FrameworkState.PINEntered);
 
@@ -754,7 +757,7 @@ namespace Evsator.Application.Framework
 
                 // A template counts as non-empty only if one of bytes 2 to 5 is non-zero. Cards
                 // whose templates are all null, shorter than 6 bytes or zero there skip
-                // fingerprint matching, even when it is configured.
+                // fingerprint matching, even when it is configured, unless the PIN was skipped.
                 var emptyFingerprints = true;
 
                 foreach (var bytes in credentials.FingerprintTemplates)
@@ -768,7 +771,7 @@ namespace Evsator.Application.Framework
                     }
                 }
 
-                if (_config.VerifyFingerprintImage && !emptyFingerprints)
+                if (_config.VerifyFingerprintImage && (!emptyFingerprints || isCanceled))
                 {
                     var fingerprintsPresent = false;
                     foreach (var template in credentials.FingerprintTemplates)
@@ -848,7 +851,7 @@ namespace Evsator.Application.Framework
 
                             FireFingerprintDidNotMatchProgress(credentials, retries, failureMessage);
 
-                            if (!_args.OperationSuccessful)
+                            if (!_args.OperationSuccessful || retries == 0)
                             {
                                 exitNow = true;
                                 audit.Description = "Failed to match biometric";
