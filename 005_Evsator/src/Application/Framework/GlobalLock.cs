@@ -28,7 +28,14 @@ namespace Evsator.Application.Framework
             {
                 // Blocks with no timeout until the holder releases it. A holder that exits without
                 // releasing makes WaitOne throw AbandonedMutexException.
-                mutex.WaitOne();
+                try
+                {
+                    mutex.WaitOne();
+                }
+                catch (AbandonedMutexException)
+                {
+                    // The calling thread still acquires ownership in this case.
+                }
             }
         }
 
