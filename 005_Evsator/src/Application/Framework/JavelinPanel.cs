@@ -890,8 +890,8 @@ namespace Evsator.Application.Framework
                 hash = (hash * 4219) ^ pamTamperEnabled.GetHashCode();
                 hash = (hash * 4219) ^ pamTamperNormallyOpen.GetHashCode();
                 hash = (hash * 4219) ^ pingInterval;
-                // Uses the list object's own hash code, not the hash codes of its elements.
-                hash = (hash * 4219) ^ (readers != null ? readers.GetHashCode() : 0);
+                // Uses only the list's element count, not the hash codes of its elements.
+                hash = (hash * 4219) ^ (readers != null ? readers.Count : 0);
                 hash = (hash * 4219) ^ type.GetHashCode();
                 hash = (hash * 4219) ^ wiegandFormat.GetHashCode();
                 hash = (hash * 4219) ^ uuidGuidOutputFormat.GetHashCode();
