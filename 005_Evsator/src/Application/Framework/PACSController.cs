@@ -19,7 +19,7 @@ namespace Evsator.Application.Framework
 
         private readonly IApplicationFramework framework;
         private Dictionary<string, string> _assemblyMapping;
-        private Dictionary<string, IPACSPlugin> _configuredPlugins;
+        private volatile Dictionary<string, IPACSPlugin> _configuredPlugins;
         private List<IPACSPlugin> _allPlugins;
         private readonly object initializeLock = new object();
 
@@ -310,9 +310,9 @@ namespace Evsator.Application.Framework
             String pacsEventDescription = context.PacsEventDescription.ToLower();
             if (isMatch && context.PacsEvent == PACSEvents.EventLogMessage)
             {
-                // Case-insensitive substring match on the lowered text, so "Access Granted" and
-                // "unsuccessful" both count as success here.
-                if (pacsEventDescription.IndexOf("success") >= 0 || pacsEventDescription.IndexOf("granted") >= 0)
+                // Case-insensitive substring match on the lowered text, so "Access Granted" counts
+                // as success here while "unsuccessful" does not.
+                if ((pacsEventDescription.IndexOf("success") >= 0 && pacsEventDescription.IndexOf("unsuccess") < 0) || pacsEventDescription.IndexOf("granted") >= 0)
                 {
                     if (!framework.Configuration.PacsEvents.Contains(PACSEvents.EventLogNotificationSucces))
                     {
@@ -481,7 +481,8 @@ namespace Evsator.Application.Framework
 
         /// <summary>
         /// Built lazily once and afterwards served as a copy, so callers cannot change the internal
-        /// map. The null check happens outside the lock, so two threads may both rebuild it.
+        /// map. The null check is repeated inside the lock, and the map is published only once
+        /// filled.
         /// </summary>
         public Dictionary<string, IPACSPlugin> ConfiguredPlugins
         {
@@ -491,9 +492,11 @@ namespace Evsator.Application.Framework
                 {
                     lock (initializeLock)
                     {
+                        if (_configuredPlugins == null)
+                        {
                         List<IPACSPluginConfig> configured =
                             new List<IPACSPluginConfig>(framework.Configuration.PACSPlugins);
-                        _configuredPlugins = new Dictionary<string, IPACSPlugin>();
+                        Dictionary<string, IPACSPlugin> built = new Dictionary<string, IPACSPlugin>();
                         if (IsMultiPACS)
                         {
                             int count = 0;
@@ -549,7 +552,7 @@ namespace Evsator.Application.Framework
                                             }
                                         }
                                         plugin.Configuration = configuration;
-                                        _configuredPlugins[pluginConfig.GUID] = plugin;
+                                        built[pluginConfig.GUID] = plugin;
                                         log.DebugFormat(
                                             "PACS plug-in: {0}, {1}, {2}, {3}",
                                             plugin.DisplayName, plugin.InternalName,
@@ -563,7 +566,9 @@ namespace Evsator.Application.Framework
                         {
                             // The single-PACS plugin is stored unchecked. A null value is caught
                             // below on every access rather than at build time.
-                            _configuredPlugins[""] = framework.Configuration.PACSPlugin;
+                            built[""] = framework.Configuration.PACSPlugin;
+                        }
+                        _configuredPlugins = built;
                         }
                     }
                 }
