@@ -70,6 +70,9 @@ namespace Evsator.Application.Framework.Source
                 // A blank header gets a positional name, for example the third column becomes
                 // "Column 2", so that Columns.Add gets a name.
                 if (string.IsNullOrWhiteSpace(name)) name = "Column " + c;
+                // A name that is already taken gets a numeric suffix so that each column name is unique.
+                string baseName = name;
+                for (int k = 1; t.Columns.Contains(name); k++) name = baseName + " " + k;
                 DataColumn n = t.Columns.Add(name);
                 // The column takes the type of its first non-null value that is not a byte array
                 // or an Image. If there is no such value it keeps the default string type.
