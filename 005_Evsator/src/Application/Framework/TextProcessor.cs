@@ -97,6 +97,7 @@ namespace Evsator.Application.Framework {
               }
             }
           } else {
+            output.Append('$');
             output.Append(inputText[i]);
           }
         } else {
