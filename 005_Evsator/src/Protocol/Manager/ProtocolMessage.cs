@@ -187,7 +187,10 @@ namespace Evsator.Protocol.Manager
 
 				_members[fieldName] = buffer;
 
-				File.Delete(filename);
+				fieldFiles.Remove(fieldName);
+
+				if (filesToDelete.Contains(filename))
+					File.Delete(filename);
 
 				return buffer;
 			}
