@@ -195,7 +195,7 @@ namespace Evsator.Protocol.Manager
 						SslStream sslStream = new SslStream(stream, true);
 
 						// Authenticate as the server
-						sslStream.AuthenticateAsServer(_certificate, false, SslProtocols.Default, false);
+						sslStream.AuthenticateAsServer(_certificate, false, SslProtocols.Tls12, false);
 
 						stm = sslStream;
 					}
