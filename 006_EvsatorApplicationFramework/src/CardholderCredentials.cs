@@ -498,7 +498,7 @@ namespace Evsator.Application.Framework
 				// Feature points take 8 bytes each and are consumed so that the image-information
 				// fields start at the right offset.
 				fibFeatureBlock = new byte[FibNumFeaturePoints*8];
-				Blob.FromStream(stream, FibFeatureBlock.Length);
+				Blob.FromStream(stream, FibFeatureBlock.Length).Value.CopyTo(fibFeatureBlock, 0);
 			}
 
 			iibFacialImageType = SingleByteInteger.FromStream(stream).Value;
