@@ -192,11 +192,9 @@ namespace Evsator.Application.Framework
 
 			// An empty byte field reaches Image.FromStream here and throws, whereas the by-name
 			// overload returns null for it.
-			using (MemoryStream ms = new MemoryStream(GetByteArray(fieldNum)))
-			{
-				// The stream is disposed once FromStream returns.
-				return Image.FromStream(ms);
-			}
+			// The stream stays open, since the image reads from it for its whole lifetime.
+			MemoryStream ms = new MemoryStream(GetByteArray(fieldNum));
+			return Image.FromStream(ms);
 		}
 
 		public Image GetImage(string fieldName)
@@ -219,10 +217,8 @@ namespace Evsator.Application.Framework
 				return null;
 			}
 
-			using (MemoryStream ms = new MemoryStream(data))
-			{
-				return Image.FromStream(ms);
-			}
+			MemoryStream ms = new MemoryStream(data);
+			return Image.FromStream(ms);
 		}
 
 		public double GetDouble(int fieldNum)
