@@ -37,8 +37,10 @@ namespace Evsator.Application.Framework {
 			foreach ( ICustomField cf in credential.CustomFieldAssignments ) {
 				CustomFieldAssignments.Add( cf );
 			}
-			// The three privacy key fields are not copied, so a copy always starts with a null key
-			// and zero algorithm and index.
+			// The privacy key is copied into its own array, with its algorithm and index.
+			PrivacyKey = (byte[])credential.PrivacyKey?.Clone();
+			PrivacyKeyAlgorithmID = credential.PrivacyKeyAlgorithmID;
+			PrivacyKeyKeyIndex = credential.PrivacyKeyKeyIndex;
 			CardholderBirthDate = credential.CardholderBirthDate;
 			CardholderName = credential.CardholderName;
 			CardholderPhoto = credential.CardholderPhoto;
