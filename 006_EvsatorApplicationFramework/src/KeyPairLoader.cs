@@ -57,14 +57,15 @@ namespace Evsator.Application.Framework {
 
 		/// <summary>
 		/// Builds a certificate with its private key attached; a missing file is generated first. A
-		/// ".pfx" or ".p12" file is opened directly, and any other file is read as a certificate
-		/// whose private key is in a PEM file with the same name and a ".key" extension.
+		/// ".pfx" or ".p12" file, or one with no ".key" file beside it, is opened directly, and any
+		/// other file is read as a certificate whose private key is in a PEM file with the same
+		/// name and a ".key" extension.
 		/// </summary>
 		public static X509Certificate2 LoadCertificate( string filename, string password ) {
 			GenerateSslCert( filename, password );
 			// An empty password is passed as null so the platform opens a store that has no
 			// password.
-			if ( IsPkcs12File( filename ) ) return new X509Certificate2( filename, password == "" ? null : password, X509KeyStorageFlags.MachineKeySet | X509KeyStorageFlags.PersistKeySet );
+			if ( IsPkcs12File( filename ) || !File.Exists( Path.ChangeExtension( filename, "key" ) ) ) return new X509Certificate2( filename, password == "" ? null : password, X509KeyStorageFlags.MachineKeySet | X509KeyStorageFlags.PersistKeySet );
 
 			using ( var keyReader = new StreamReader( File.OpenRead( Path.ChangeExtension( filename, "key" ) ) ) ) {
 				var pemReader = new PemReader( keyReader, new PasswordFinder( password ) );
