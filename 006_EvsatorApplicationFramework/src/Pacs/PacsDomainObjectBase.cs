@@ -72,11 +72,11 @@ namespace Evsator.Application.Framework.Pacs
                 propType = Nullable.GetUnderlyingType(propType);
             }
 
-            if (pi.PropertyType.IsEnum)
+            if (propType.IsEnum)
             {
                 // Enum names are matched case-insensitively and numeric text also parses. Empty or
                 // unknown names throw, which PutProperty reports as a PacsException.
-                value = Enum.Parse(pi.PropertyType, strValue, true);
+                value = Enum.Parse(propType, strValue, true);
                 return true;
             }
 
