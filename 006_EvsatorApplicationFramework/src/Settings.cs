@@ -88,8 +88,8 @@ namespace Evsator.Application.Framework
                     {
                         return obj;
                     }
-                    // A missing key yields "" rather than null. So GetString returns "" and
-                    // GetBool returns false instead of their defaultValue, while GetInt,
+                    // A missing key yields "" rather than null. GetString and GetBool look up the
+                    // stored values directly so their defaultValue applies, while GetInt,
                     // GetDateTime and GetEnum fail to parse "" and fall back to their default.
                     return string.Empty;
                 }
@@ -128,7 +128,8 @@ namespace Evsator.Application.Framework
         /// <param name="defaultValue">The default value to return if the key is not found</param>
         public string GetString(string key, string defaultValue)
         {
-            object o = this[key];
+            object o;
+            lock (_filename) { _values.TryGetValue(key, out o); }
             if (o == null)
                 return defaultValue;
             return o.ToString();
@@ -150,7 +151,8 @@ namespace Evsator.Application.Framework
         /// <param name="defaultValue">The default value to return if the key is not found</param>
         public bool GetBool(string key, bool defaultValue)
         {
-            object o = this[key];
+            object o;
+            lock (_filename) { _values.TryGetValue(key, out o); }
             if (o != null)
             {
                 string strVal = o.ToString().ToLower();
@@ -256,7 +258,7 @@ namespace Evsator.Application.Framework
             lock (_filename)
             {
                 string dir = Path.GetDirectoryName(_filename);
-                if (!Directory.Exists(dir))
+                if (!string.IsNullOrEmpty(dir) && !Directory.Exists(dir))
                 {
                     Directory.CreateDirectory(dir);
                 }
