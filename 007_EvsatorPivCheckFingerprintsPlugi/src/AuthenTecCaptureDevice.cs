@@ -62,12 +62,13 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
         {
             if (!showUI)
             {
+                this.form = null;
                 this.PerformCapture();
             }
             else
             {
-                // The form is disposed on return, but the field keeps the reference, so a later
-                // silent Acquire would call PerformCapture with a non-null form.
+                // The form is disposed on return; the field keeps the reference until a silent
+                // Acquire clears it.
                 using (this.form = new FingerprintCaptureForm(fingerTypes))
                 {
                     this.form.CaptureButton.Visible = false;
@@ -318,7 +319,14 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                     {
                         // The callback runs on the capture thread, so the preview is set through
                         // Invoke on the UI thread.
-                        this.form.Invoke(new ThreadStart(() => this.form.Picture.Image = bmp));
+                        try
+                        {
+                            this.form.Invoke(new ThreadStart(() => this.form.Picture.Image = bmp));
+                        }
+                        catch (InvalidOperationException)
+                        {
+                            // the form may already be closed while the capture is still running
+                        }
                     }
                 }
 
