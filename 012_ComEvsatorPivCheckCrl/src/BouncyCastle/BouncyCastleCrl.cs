@@ -48,9 +48,9 @@ namespace Com.Evsator.PivCheck.Crl.BouncyCastle
 		{
 			get
 			{
-				// Throws when the list has no nextUpdate field, since the nullable value is read
-				// directly.
-				return bouncyCastleCrl.NextUpdate.Value;
+				// A list without nextUpdate gets one and a half days after thisUpdate, as
+				// SQLiteCrlStorage stores it.
+				return bouncyCastleCrl.NextUpdate != null ? bouncyCastleCrl.NextUpdate.Value : bouncyCastleCrl.ThisUpdate + new TimeSpan(1,12,0,0);
 			}
 		}
 	}
