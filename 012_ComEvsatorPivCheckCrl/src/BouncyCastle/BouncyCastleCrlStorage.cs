@@ -38,11 +38,11 @@ namespace Com.Evsator.PivCheck.Crl.BouncyCastle
 		{
 			IList<X509Crl> crls = new List<X509Crl>();
 			X509CrlParser parser = new X509CrlParser();
-			// Files are opened without sharing or caching, so every lookup pays the full parse
+			// Files are read without caching, so every lookup pays the full parse
 			// cost of all lists.
 			foreach (FileInfo fi in folder.GetFiles("*.crl"))
 			{
-				using (FileStream fs = fi.Open(FileMode.Open))
+				using (FileStream fs = fi.Open(FileMode.Open, FileAccess.Read, FileShare.Read))
 				{
 					foreach (X509Crl crl in parser.ReadCrls(fs))
 					{
