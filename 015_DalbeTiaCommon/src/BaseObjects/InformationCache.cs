@@ -72,9 +72,17 @@ namespace DalbeTia.Common.BaseObjects
         public List<T> GetList<T>()
         {
             List<T> list = new List<T>();
-            // Each value is cast to T, so a value of any other type throws InvalidCastException.
-            foreach (T obj in Cache.Values)
-                list.Add(obj);
+            PadLock.AcquireWriterLock(Timeout.Infinite);
+            try
+            {
+                // Each value is cast to T, so a value of any other type throws InvalidCastException.
+                foreach (T obj in Cache.Values)
+                    list.Add(obj);
+            }
+            finally
+            {
+                PadLock.ReleaseWriterLock();
+            }
 
             return list;
         }
@@ -96,10 +104,18 @@ namespace DalbeTia.Common.BaseObjects
 
         protected object GetVal(string key)
         {
-            if (!Cache.ContainsKey(key))
-                return null;
+            PadLock.AcquireWriterLock(Timeout.Infinite);
+            try
+            {
+                if (!Cache.ContainsKey(key))
+                    return null;
 
-            return Cache[key];
+                return Cache[key];
+            }
+            finally
+            {
+                PadLock.ReleaseWriterLock();
+            }
         }
 
         #region Data
