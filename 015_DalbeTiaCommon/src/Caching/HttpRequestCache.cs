@@ -18,10 +18,18 @@ namespace DalbeTia.Common.Caching
 
             // An unknown key gets a fresh entry stamped now, with zero failed attempts and empty
             // HTML, so the cast below always finds the key.
-            if (!Cache.ContainsKey(searchKey))
-                ReplaceValue(searchKey, new HttpRequestInfo(DateTime.Now, 0, string.Empty));
+            PadLock.AcquireWriterLock(Timeout.Infinite);
+            try
+            {
+                if (!Cache.ContainsKey(searchKey))
+                    ReplaceValue(searchKey, new HttpRequestInfo(DateTime.Now, 0, string.Empty));
 
-            return (HttpRequestInfo)Cache[searchKey];
+                return (HttpRequestInfo)Cache[searchKey];
+            }
+            finally
+            {
+                PadLock.ReleaseWriterLock();
+            }
         }
 
         protected override bool LoadCache()
