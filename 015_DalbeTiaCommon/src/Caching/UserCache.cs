@@ -86,8 +86,16 @@ namespace DalbeTia.Common.Caching
         public List<CachedUserInformation> GetList()
         {
             // OfType skips any value that is not CachedUserInformation instead of throwing.
-            List<CachedUserInformation> list = Cache.Values.OfType<CachedUserInformation>().ToList();
-            return list;
+            PadLock.AcquireWriterLock(Timeout.Infinite);
+            try
+            {
+                List<CachedUserInformation> list = Cache.Values.OfType<CachedUserInformation>().ToList();
+                return list;
+            }
+            finally
+            {
+                PadLock.ReleaseWriterLock();
+            }
         }
         #endregion
 
