@@ -121,9 +121,10 @@ namespace DalbeTia.Common.Database
 			{
 				if (!string.IsNullOrEmpty(connectionString))
 				{
-					// Ids start at 1 and follow _numConnectionsInPool. That counter also rises for
-					// connections that then fail to open.
-					dbConnNew = new DbConnection(connectionString, appRole, ++_numConnectionsInPool);
+					// Ids start at 1 and follow _nextPoolId, which never restarts. _numConnectionsInPool
+					// also rises for connections that then fail to open.
+					_numConnectionsInPool++;
+					dbConnNew = new DbConnection(connectionString, appRole, ++_nextPoolId);
 					dbConnNew.InUse = false;
 
 					dbConnNew.SqlCon.Open();	//the sqlcommand, whne ran opens the connection then
@@ -181,7 +182,7 @@ namespace DalbeTia.Common.Database
                 foreach (DbConnection dbConn in _pool)
                     dbConn.SqlCon.Close();
 
-                // Ids restart at 1 after the pool is rebuilt.
+                // The count restarts at 0 after the pool is rebuilt; ids keep rising.
                 _numConnectionsInPool = 0;
 
                 PadLock.ReleaseWriterLock();
@@ -206,8 +207,13 @@ namespace DalbeTia.Common.Database
 			DbConnection dbConn = null;
 			int sleepTryCount = 0;
 
+			if (string.IsNullOrEmpty(connectionString))
+				throw new ArgumentException("Connection string is empty.", "connectionString");
+
 			PadLock.AcquireWriterLock(Timeout.Infinite);
 
+			try
+			{
 			do
 			{
 				//if the string doesn't match spec, make new one
@@ -226,8 +232,8 @@ namespace DalbeTia.Common.Database
 				{
 					// Once more than 20 connections have been created, the pool stops growing and
 					// waits. Worked count: sleepTryCount goes 1 to 6 over six one-second sleeps,
-					// and the seventh pass rebuilds the pool. The lock is held the whole time, so
-					// every other caller waits, ReleaseConnection included.
+					// and the seventh pass rebuilds the pool. The lock is let go during each sleep,
+					// so ReleaseConnection can run meanwhile.
 					if (_numConnectionsInPool > 20)	//wait and try to find one, even if we have to close all connections
 					{
 						if (sleepTryCount > 5) //wait for 5 seconds, then try initializing again
@@ -242,7 +248,9 @@ namespace DalbeTia.Common.Database
 							sleepTryCount++;
 							Logger.Instance.WriteLog("Unable to obtain database connection from pool. Sleeping for 1 second and then trying again.  Attempt: " + sleepTryCount);
 
+							PadLock.ReleaseWriterLock();
 							Thread.Sleep(1000);
+							PadLock.AcquireWriterLock(Timeout.Infinite);
 						}
 					}
 					else if ((dbConn = AddConnectionToPool(connectionString, appRole)) != null)
@@ -250,8 +258,11 @@ namespace DalbeTia.Common.Database
 				}
 			}
 			while (dbConn == null);
-
-			PadLock.ReleaseWriterLock();
+			}
+			finally
+			{
+				PadLock.ReleaseWriterLock();
+			}
 
 			return dbConn;
 		}
@@ -278,6 +289,7 @@ namespace DalbeTia.Common.Database
         int _poolSize = 10;
 		List<DbConnection> _pool = null;
 		int _numConnectionsInPool;
+		int _nextPoolId;
 
         public int PoolSize
         {
@@ -289,7 +301,7 @@ namespace DalbeTia.Common.Database
             }
         }
 
-        static ConnectionPool _instance = null;
+        static ConnectionPool _instance = new ConnectionPool();
         protected ReaderWriterLock _padLock = new ReaderWriterLock();
 		#endregion
 	}
