@@ -48,6 +48,16 @@ namespace DalbeTia.Common.Permissions
             }
         }
 
+        private object GetCached(string key)
+        {
+            Dictionary<string, object> cache = this.Cache;
+            object value = null;
+            this._padLock.AcquireReaderLock(Timeout.Infinite);
+            try { cache.TryGetValue(key, out value); }
+            finally { this._padLock.ReleaseReaderLock(); }
+            return value;
+        }
+
         /// <summary>
         /// Gets the list of secured component permissions.  Checks if in the cache by operatorId and SecuredComponentId and returns that instead of hitting database
         /// </summary>
@@ -62,9 +72,10 @@ namespace DalbeTia.Common.Permissions
             {
                 // The key is "operator!component"; operator 5 and component 12 give "5!12".
                 string key = string.Format("{0}!{1}", operatorId.ToString(), securedComponentId.ToString());
-                if (this.EnableLazyCache && this.Cache.ContainsKey(key)) //check the cache if enabled and cache exists
+                object cached = this.EnableLazyCache ? this.GetCached(key) : null;
+                if (cached != null) //check the cache if enabled and cache exists
                 {
-                    secComp = (SecuredComponent)this.Cache[key];
+                    secComp = (SecuredComponent)cached;
                 }
                 else
                 {
@@ -75,7 +86,7 @@ namespace DalbeTia.Common.Permissions
                     {
                         this._padLock.AcquireWriterLock(Timeout.Infinite); //get lock to check/add another user/datetime user group
                         secComp.CacheDate = DateTime.Now;
-                        this.Cache.Add(key, secComp);
+                        this.Cache[key] = secComp;
                         this._padLock.ReleaseWriterLock(); //free lock  
                     }
                 }
@@ -107,9 +118,10 @@ namespace DalbeTia.Common.Permissions
                 // The key is "operator!type#identity"; operator 5, object type value 3 and
                 // identity 42 give "5!3#42".
                 string key = string.Format("{0}!{1}#{2}", operatorId.ToString(), ((int)objType).ToString(), identity.ToString());
-                if (this.EnableLazyCache && this.Cache.ContainsKey(key)) //check the cache if enabled and cache exists
+                object cached = this.EnableLazyCache ? this.GetCached(key) : null;
+                if (cached != null) //check the cache if enabled and cache exists
                 {
-                    perm = (PermissionGrantedObject)this.Cache[key];
+                    perm = (PermissionGrantedObject)cached;
                 }
                 else
                 {
@@ -120,7 +132,7 @@ namespace DalbeTia.Common.Permissions
                     {
                         this._padLock.AcquireWriterLock(Timeout.Infinite); //get lock to check/add another user/datetime user group
                         perm.CacheDate = DateTime.Now;
-                        this.Cache.Add(key, perm);
+                        this.Cache[key] = perm;
                         this._padLock.ReleaseWriterLock(); //free lock  
                     }
                 }
@@ -151,9 +163,10 @@ namespace DalbeTia.Common.Permissions
                 // The key uses the enum's ToString: the member name, or the number when the value
                 // is not a named member. Operator 5 gives "5!@" followed by that text.
                 string key = string.Format("{0}!@{1}", operatorId.ToString(), subItemId.ToString());
-                if (this.EnableLazyCache && this.Cache.ContainsKey(key)) //check the cache if enabled and cache exists
+                object cached = this.EnableLazyCache ? this.GetCached(key) : null;
+                if (cached != null) //check the cache if enabled and cache exists
                 {
-                    subItemPermission = (SubItemPermission)this.Cache[key];
+                    subItemPermission = (SubItemPermission)cached;
                 }
                 else
                 {
@@ -162,7 +175,7 @@ namespace DalbeTia.Common.Permissions
                     {
                         this._padLock.AcquireWriterLock(Timeout.Infinite); //get lock to check/add another user/datetime user group
                         subItemPermission.CacheDate = DateTime.Now;
-                        this.Cache.Add(key, subItemPermission);
+                        this.Cache[key] = subItemPermission;
                         this._padLock.ReleaseWriterLock(); //free lock  
                     }
                 }
@@ -365,6 +378,7 @@ namespace DalbeTia.Common.Permissions
             // Reads through the DAO directly, not through the Permission cache, and copies the
             // four flags from the result.
             secComp = PermissionsDAO.GetSecuredComponentPermissions(OperatorId, SecuredComponentId);
+            if (secComp == null) return;
             this.CanAddNew = secComp.CanAddNew;
             this.CanDelete = secComp.CanDelete;
             this.CanView = secComp.CanView;
