@@ -66,10 +66,10 @@ namespace Microsoft.SqlServer.Management.Smo
 
         public LoginCollection Logins { get { return new LoginCollection(this); } }
 
-        public void KillDatabase(string database)
+        public void KillAllProcesses(string database)
         {
             ConnectionContext.ExecuteScalar("ALTER DATABASE @p0 SET SINGLE_USER WITH ROLLBACK IMMEDIATE", database);
-            ConnectionContext.ExecuteScalar("DROP DATABASE @p0", database);
+            ConnectionContext.ExecuteScalar("ALTER DATABASE @p0 SET MULTI_USER", database);
         }
     }
 

@@ -165,20 +165,20 @@ namespace ZalnoRel
                 if (!File.Exists(dbBackupFileName))
                 {
                     OnError("Backup file not found: " + dbBackupFileName);
-                    // Returning here, before the drop below, leaves the existing database
-                    // untouched when the backup file is missing.
+                    // Returning here, before the connections are ended below, leaves the
+                    // existing database untouched when the backup file is missing.
                     return;
                 }
 
                 rs.Database = databaseName;
 
-                // Delete database if it exists
+                // End connections to the database if it exists
                 Database myDatabase = svr.Databases[databaseName];
                 if (myDatabase != null)
                 {
-                    // KillDatabase drops the database and ends its connections, so the restore
-                    // never meets users still attached to the old copy.
-                    svr.KillDatabase(databaseName);
+                    // KillAllProcesses ends its connections, so the restore never meets users
+                    // still attached to the old copy.
+                    svr.KillAllProcesses(databaseName);
                 }
 
                 rs.Action = RestoreActionType.Database;
