@@ -212,12 +212,13 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
 
                 try
                 {
-                    // Frame errors are swallowed, so the bitmap is saved as BMP whatever the
-                    // driver wrote into it.
+                    // Frame errors are recorded for the caller; the bitmap is still saved as BMP
+                    // whatever the driver wrote into it.
                     Itf32.CaptureFrame( data.Scan0, ItCaptureFrameOptions.EnableBlankCheck | ItCaptureFrameOptions.SelectBlankCheck );
                 }
-                catch ( ItfException )
+                catch ( ItfException ife )
                 {
+                    exception = ife;
                 }
                 finally
                 {
@@ -291,7 +292,10 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                         Size newSize = Itf32.GetImageDimensions();
                         if ( !size.Equals( newSize ) )
                         {
+                            size = newSize;
+                            rect = new Rectangle( 0, 0, size.Width, size.Height );
                             bitmap = new Bitmap( rect.Width, rect.Height, PixelFormat.Format8bppIndexed );
+                            bitmap.Palette = Pal;
                         }
                         BitmapData data = bitmap.LockBits( rect, ImageLockMode.ReadWrite, PixelFormat.Format8bppIndexed );
                         bool blankFrame = false;
