@@ -72,6 +72,7 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                     form.CaptureButton.Visible = false;
                     form.RedoButton.Click += (Object sender, EventArgs e) => { Start(); };
                     form.CloseButton.Click += (Object sender, EventArgs e) => { Stop(); };
+                    form.FormClosed += (sender, e) => { CancelCapture(); };
                     if (defaultSize.HasValue)
                         form.Size = defaultSize.Value;
                     // Capture starts on Load so the form handle exists before the worker thread
@@ -186,10 +187,11 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                             this.form.Width -= 160;
                             defaultSize = this.form.Size;
 
-                            // Centres over the owner; this needs the dialog to have an owner set.
-                            this.form.Location = new Point(
-                                this.form.Owner.Location.X + (this.form.Owner.Width - this.form.Width) / 2,
-                                this.form.Owner.Location.Y + (this.form.Owner.Height - this.form.Height) / 2);
+                            // Centres over the owner when the dialog has one.
+                            if (this.form.Owner != null)
+                                this.form.Location = new Point(
+                                    this.form.Owner.Location.X + (this.form.Owner.Width - this.form.Width) / 2,
+                                    this.form.Owner.Location.Y + (this.form.Owner.Height - this.form.Height) / 2);
                         }));
                     }
                     catch (InvalidOperationException e)
