@@ -34,7 +34,6 @@ namespace Evsator.PIVCheckAPI
 				TWICCCLPlugin.TwicCclConfigData data = new TWICCCLPlugin.TwicCclConfigData();
 				data.autoDownload = true;
 				data.downloadHours = cacheAge;
-				data.downloadHours = 0;
 				data.url = uri;
 				data.md5 = md5uri;
 				IConfigurationSerializer xmlWorker = new DictionaryConfigurationSerializer();
