@@ -35,7 +35,7 @@ namespace Evsator.PIVCheckAPI
 						(byte)Algorithms.RSA2048;
 					break;
 				case "1.2.840.10045.2.1": // ECC
-					challengeSize = ((ECPublicKeyParameters)asymmetricKeyParameter).Q.Curve.FieldSize;
+					challengeSize = ((ECPublicKeyParameters)asymmetricKeyParameter).Q.Curve.FieldSize / 8;
 					// ECC (CCM_AUTH_KEY_ALG_ECCP256_ID = 17, CCM_AUTH_KEY_ALG_ECCP384_ID = 20)
 					var intPubKeySizeBits = ((ECPublicKeyParameters)x509Cert.GetPublicKey()).Q.Curve.FieldSize;
 					algorithmID = intPubKeySizeBits == 256 ?
