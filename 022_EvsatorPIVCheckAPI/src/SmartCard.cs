@@ -352,6 +352,11 @@ namespace Evsator.PIVCheckAPI
                         {
                             pivDataModel.VerifyChuid();
                         }
+                        else
+                        {
+                            pivDataModel.AuthenticationCert = null;
+                            pivDataModel.Authenticate();
+                        }
                     }
                 }
                 else
@@ -423,7 +428,7 @@ namespace Evsator.PIVCheckAPI
                         keyIdentier = 0x9A;
                         break;
                     case KeyIdentifier.KeyManagement:
-                        keyIdentier = 0x9B;
+                        keyIdentier = 0x9D;
                         break;
                     case KeyIdentifier.DigitalSignature:
 			            keyIdentier = 0x9C;
