@@ -41,7 +41,7 @@ namespace Com.Evsator.PivCheck.Crl.BouncyCastle
 
 			foreach (var fi in folder.GetFiles("*.crl"))
 			{
-				using (Stream crlFile = fi.Open(FileMode.Open))
+				using (Stream crlFile = fi.Open(FileMode.Open, FileAccess.Read, FileShare.Read))
 				{
 					// A single file may contain several CRLs, and each one is tested against the
 					// issuer.
@@ -100,7 +100,7 @@ namespace Com.Evsator.PivCheck.Crl.BouncyCastle
 		{
 			var crls = GetCrls(issuer);
 			var result = RevocationStatus.OK;
-			var utcNow = DateTime.Now;
+			var utcNow = DateTime.UtcNow;
 
 			Logger.DebugFormat("BouncyCastleCrlStorage - Found {0} CRLs for issuer {1}.", crls.Count, issuer.ToString());
 			if (crls.Count == 0)
