@@ -206,7 +206,7 @@ namespace Com.Evsator.PivCheck.Crl.SQLite
 		{
 			var crls = GetCrls(issuer);
 			var result = RevocationStatus.OK;
-			var utcNow = DateTime.Now;
+			var utcNow = DateTime.UtcNow;
 
 			Logger.DebugFormat("SQLiteCrlStorage - Found {0} CRLs for issuer {1}.", crls.Count, issuer);
 			// With no stored CRL for the issuer, the status is CrlNotFound rather than OK.
