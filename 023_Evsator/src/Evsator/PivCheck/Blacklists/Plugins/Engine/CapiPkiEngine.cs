@@ -99,6 +99,7 @@ namespace Evsator.PivCheck.Blacklists.Plugins.Engine
                         var chainElementPtr = Marshal.ReadIntPtr(simpleChain.rgpElement, System.IntPtr.Size * elementIndex);
                         var chainElement = PtrToStructure<CERT_CHAIN_ELEMENT>(chainElementPtr);
                         var revocationInfoPtr = chainElement.pRevocationInfo;
+                        if (revocationInfoPtr == IntPtr.Zero) continue;
                         var revocationInfo = PtrToStructure<CERT_REVOCATION_INFO>(revocationInfoPtr);
 
                         if (revocationInfo.pCrlInfo != IntPtr.Zero)
@@ -289,10 +290,10 @@ namespace Evsator.PivCheck.Blacklists.Plugins.Engine
                     chainStatus |= element.Status;
                     chainStatusInformation += element.StatusInformation;
                 }
-                // XOR toggles the two revocation-unknown flags. When they were the only flags set,
+                // Masking clears the two revocation-unknown flags. When they were the only flags set,
                 // the result is zero and the inner exception reads "unknown revocation", which
                 // tells callers the failure was only an unresolved revocation check.
-                chainStatus = chainStatus ^ (X509ChainStatusFlags.RevocationStatusUnknown | X509ChainStatusFlags.OfflineRevocation);
+                chainStatus = chainStatus & ~(X509ChainStatusFlags.RevocationStatusUnknown | X509ChainStatusFlags.OfflineRevocation);
                 throw new Exception("Could not validate certificate:" + Environment.NewLine + chainStatusInformation, ((int)chainStatus) == 0 ? new Exception("unknown revocation") : null);
             }
 
@@ -319,6 +320,7 @@ namespace Evsator.PivCheck.Blacklists.Plugins.Engine
                             var chainElementPtr = Marshal.ReadIntPtr(simpleChain.rgpElement, System.IntPtr.Size * elementIndex);
                             var chainElement = PtrToStructure<CERT_CHAIN_ELEMENT>(chainElementPtr);
                             var revocationInfoPtr = chainElement.pRevocationInfo;
+                            if (revocationInfoPtr == IntPtr.Zero) continue;
                             var revocationInfo = PtrToStructure<CERT_REVOCATION_INFO>(revocationInfoPtr);
 
                             if (revocationInfo.pCrlInfo != IntPtr.Zero)
