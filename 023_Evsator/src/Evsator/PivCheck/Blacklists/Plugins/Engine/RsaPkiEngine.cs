@@ -121,13 +121,20 @@ namespace Evsator.PivCheck.Blacklists.Plugins.Engine
                 verifyFlags ^= VERIFY_EIT_LESS_THAN_OR_EQUAL_TO_BASIC_LENGTH;
             }
 
-            // Room for only one chain element is supplied. chainLen carries the capacity in and
+            // Room for one chain element is supplied first, and the call is repeated with room
+            // for the reported count if the chain is longer. chainLen carries the capacity in and
             // the returned count out, and the copy loop is clamped to the smaller of the two.
             var chain = new BlobData[1];
             var chainLen = chain.Length;
             var errorMessage = new Byte[255];
 
             bool result = ValidateCertChain(certificatesPath, cert, cert.Length, chain, ref chainLen, verifyFlags, errorMessage, errorMessage.Length);
+            if (result && chainLen > chain.Length)
+            {
+                for (Int32 i = 0; i < chain.Length; i++) Marshal.FreeCoTaskMem(chain[i].data);
+                chain = new BlobData[chainLen];
+                result = ValidateCertChain(certificatesPath, cert, cert.Length, chain, ref chainLen, verifyFlags, errorMessage, errorMessage.Length);
+            }
 
             if (Logger.IsDebugEnabled)
             {
