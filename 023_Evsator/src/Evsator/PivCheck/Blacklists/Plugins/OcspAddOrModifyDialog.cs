@@ -122,6 +122,8 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                     mbTitle = "OCSP Connectivity Error";
                     mbMessage = err.Message;
                 }
+                try
+                {
                 Invoke
                 (
                     new ThreadStart
@@ -133,6 +135,13 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                         }
                     )
                 );
+                }
+                catch (ObjectDisposedException)
+                {
+                }
+                catch (InvalidOperationException)
+                {
+                }
             }
             );
             thread.Start();
