@@ -95,12 +95,14 @@ namespace Evsator.PivCheck.Blacklists.Plugins
             if ((basicResponse != null) & validateSignature)
             {
                 Logger.DebugFormat("Validating OCSP signature.");
+                var signatureVerified = false;
                 foreach (X509Certificate responderCertificate in basicResponse.GetCerts())
                 {
                     if (!basicResponse.Verify(responderCertificate.GetPublicKey()))
                     {
-                        throw new BlacklistVerificationException("Signature data failed verification");
+                        continue;
                     }
+                    signatureVerified = true;
                     var noCheck = responderCertificate.GetExtensionValue(OcspObjectIdentifiers.PkixOcspNocheck);
                     try
                     {
@@ -122,6 +124,10 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                             throw new BlacklistVerificationException("OCSP response signature could not be validated: " + err.Message);
                         }
                     }
+                }
+                if (!signatureVerified && (basicResponse.GetCerts().Length > 0))
+                {
+                    throw new BlacklistVerificationException("Signature data failed verification");
                 }
                 Logger.Info("OCSP response signature verified.");
             }
