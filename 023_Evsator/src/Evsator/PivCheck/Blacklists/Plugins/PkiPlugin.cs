@@ -440,6 +440,9 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                         if (scvpConfig.Enabled)
                         {
                             triedScvpCount++;
+                            // The policy is set on the shared server entry, so it is held until the request is done.
+                            lock (scvpConfig)
+                            {
                             var pol = GetPolicy(_PkiConfigInfo.PolicyList, cardId, certificate.Name, false, cardType == CardType.PIVI);
                             // The same validation policy is computed for every server; only the
                             // first matching OID is sent, or null when none match.
@@ -476,6 +479,7 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                                 // This should possibly be a BlacklistVerificationException, but that could then show
                                 // "Invalid" instead of a better choice of words...
                                 throw new Exception(scvpResult.FullErrorMessage);
+                            }
                             }
                         }
                     }
