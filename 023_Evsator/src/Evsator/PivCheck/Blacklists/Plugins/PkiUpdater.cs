@@ -420,8 +420,8 @@ namespace Evsator.PivCheck.Blacklists.Plugins
 
                                         entry.Extract(crlFolder);
                                     }
-                                    File.Delete(tempFileName);
                                 }
+                                File.Delete(tempFileName);
                             }
                             else if (tempFileName.ToLower().EndsWith(".crl"))
                             {
@@ -710,7 +710,16 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                     parms.pwszFileName = crl;
                     var cp = new X509CrlParser();
                     var bytes = File.ReadAllBytes(crl);
-                    string[] issuer = cp.ReadCrl(bytes).IssuerDN.ToString().Split(',');
+                    string[] issuer;
+                    try
+                    {
+                        issuer = cp.ReadCrl(bytes).IssuerDN.ToString().Split(',');
+                    }
+                    catch (Exception ex)
+                    {
+                        FireProgressUpdate("Could not read " + crl + " as a CRL: " + ex.Message + Environment.NewLine);
+                        continue;
+                    }
                     Array.Reverse(issuer);
                     string issuerString = string.Join(",", issuer);
 
