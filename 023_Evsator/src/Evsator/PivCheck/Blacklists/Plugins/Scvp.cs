@@ -458,6 +458,7 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                         signerCerts.Add(c);
                     }
 
+                    var verified = false;
                     var certEnumerator = certMatches.GetEnumerator();
                     while (certEnumerator.MoveNext())
                     {
@@ -467,11 +468,15 @@ namespace Evsator.PivCheck.Blacklists.Plugins
 
                         if (signer.Verify(cert))
                         {
+                            verified = true;
                             break;
                         }
 
                         throw new Exception("Signature data failed verification");
                     }
+
+                    if (!verified && _scvpConfig.ValidateScvpSignature)
+                        throw new Exception("Signature data failed verification");
                 }
 
                 // Validate the certificate (and path) that was used to sign the
@@ -509,6 +514,9 @@ namespace Evsator.PivCheck.Blacklists.Plugins
             }
             else
             {
+                if (_scvpConfig.ValidateScvpSignature)
+                    throw new Exception("SCVP response is not signed.");
+
                 cvResponseAsn1 = ci.Content;
             }
 
