@@ -42,6 +42,7 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                     Sign = _SignScvpRequestCheckBox.Checked,
                     SigningCert = _SigningCertTextBox.Text,
                     SigningCertPassword = _SigningCertPasswordTextBox.Text,
+                    UseSslClientCert = _UseClientTlsCertCheckBox.Checked,
                     SslClientCert = _ClientTlsCertTextBox.Text,
                     SslClientCertPassword = _ClientTlsCertPasswordTextBox.Text,
                     ValidateScvpSignature = _ValidateResponseCheckBox.Checked,
@@ -62,6 +63,7 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                 _SigningCertPasswordTextBox.Text = value.SigningCertPassword;
                 _ClientTlsCertTextBox.Text = value.SslClientCert;
                 _ClientTlsCertPasswordTextBox.Text = value.SslClientCertPassword;
+                _UseClientTlsCertCheckBox.Checked = value.UseSslClientCert;
                 _ValidateResponseCheckBox.Checked = value.ValidateScvpSignature;
                 _RequestorTextTextBox.Text = value.RequestorText;
                 // SetBoundedValue is used instead of assigning Value, which would throw for a
@@ -231,11 +233,22 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                     }
                     // Control updates and the message box must happen on the UI thread, so the
                     // result is marshalled back with Invoke before re-enabling controls.
+                    try
+                    {
                     Invoke(new ThreadStart(() =>
                     {
                         ToggleSensitivity(true);
                         MessageBox.Show(mbMessage, mbTitle, MessageBoxButtons.OK, mbIcon, MessageBoxDefaultButton.Button1);
                     }));
+                    }
+                    catch (ObjectDisposedException)
+                    {
+                        // The dialog was closed while the test ran; there is nothing left to update.
+                    }
+                    catch (InvalidOperationException)
+                    {
+                        // The dialog's window handle is gone; there is nothing left to update.
+                    }
                 });
             bw.Start();
         }
