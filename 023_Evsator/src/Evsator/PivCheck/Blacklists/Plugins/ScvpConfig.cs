@@ -13,7 +13,7 @@ namespace Evsator.PivCheck.Blacklists.Plugins
     public class ScvpConfig
     {
         /// <summary>
-        /// The plugin is enabled by default, while every other flag here defaults to false.
+        /// The plugin and server HTTPS certificate validation are enabled by default, while every other flag here defaults to false.
         /// </summary>
         private bool _enabled = true;
         /// <summary>
@@ -37,10 +37,10 @@ namespace Evsator.PivCheck.Blacklists.Plugins
             set { _scvpServer = value; }
         }
 
-        private bool _validateSslCert;
+        private bool _validateSslCert = true;
         /// <summary>
         /// Gets or sets a value determining whether the SCVP connection requires the server HTTPS certificate to be valid.
-        /// <para>Default value is false.</para>
+        /// <para>Default value is true.</para>
         /// </summary>
         public bool ValidateSslCertificate
         {
