@@ -68,12 +68,12 @@ namespace Evsator.PivCheck.Blacklists.Plugins.scvp
                     case 5:
                         // Unlike the other list fields, each trust anchor entry is itself a tagged
                         // object and is handed to PkcReference whole.
-                        foreach (var i2 in (DerSequence)item.GetObject())
+                        foreach (var i2 in Asn1Sequence.GetInstance(item, false))
                             _trustAncors.Add(new PkcReference((DerTaggedObject)i2));
                         break;
                     case 6:
                         foreach (var x in Asn1Sequence.GetInstance(item, false))
-                            _keyUsages.Add((KeyUsage)x);
+                            _keyUsages.Add(KeyUsage.GetInstance(x));
                         break;
                     case 7:
                         foreach (var x in Asn1Sequence.GetInstance(item, false))
