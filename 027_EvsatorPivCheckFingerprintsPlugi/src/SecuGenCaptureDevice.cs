@@ -171,7 +171,7 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                                     // the picture is not updated after the dialog starts closing.
                                     if (_capturing)
                                     {
-                                        form.Invoke(new ThreadStart(delegate()
+                                        form.BeginInvoke(new ThreadStart(delegate()
                                         {
                                             form.Picture.Image = bmp;
                                             form.OkButton.Enabled = true;
