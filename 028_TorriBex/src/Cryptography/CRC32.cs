@@ -43,6 +43,11 @@ namespace TorriBex.Cryptography
         {
             get 
             {
+                if (this.HashValue != null)
+                {
+                    return (byte[])this.HashValue.Clone();
+                }
+
                 // On little-endian hardware the reversal puts the most significant byte first:
                 // "123456789" hashes to CB F4 39 26.
                 byte[] hash = BitConverter.GetBytes(~this.crc32Value);
@@ -75,6 +80,7 @@ namespace TorriBex.Cryptography
 
         protected override byte[] HashFinal()
         {
+            this.HashValue = null;
             return this.Hash;
         }
         #endregion
