@@ -548,7 +548,7 @@ namespace TorriBex.Cryptography
 			verifyPara.pfnGetSignerCertificate = IntPtr.Zero;
 			verifyPara.pvGetArg = IntPtr.Zero;
 
-			pvMsg = CryptMsgOpenToDecode(verifyPara.dwMsgAndCertEncodingType, MessageFlags.CMSG_BARE_CONTENT_FLAG, MessageType.CMSG_NONE, verifyPara.hCryptProv, IntPtr.Zero, IntPtr.Zero);
+			pvMsg = CryptMsgOpenToDecode(verifyPara.dwMsgAndCertEncodingType, 0, MessageType.CMSG_NONE, verifyPara.hCryptProv, IntPtr.Zero, IntPtr.Zero);
 			if (pvMsg != IntPtr.Zero)
 			{
 				try
