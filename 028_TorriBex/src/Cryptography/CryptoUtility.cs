@@ -258,7 +258,7 @@ namespace TorriBex.Cryptography
 
                     if (ctxLib != IntPtr.Zero)
                     {
-                        RsaNative.RSA_CR_free(ctxLib);
+                        RsaNative.RSA_CR_CTX_free(ctxLib);
                     }
                 }
             }
