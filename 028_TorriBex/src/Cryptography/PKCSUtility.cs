@@ -57,7 +57,7 @@ public class PKCSUtility
             Org.BouncyCastle.X509.Store.IX509Store x509s = sd.GetCertificates("Collection");
 
             System.Collections.ArrayList certificates = new System.Collections.ArrayList(
-                x509s.GetMatches(new Org.BouncyCastle.X509.Store.X509CertStoreSelector()));
+                x509s.GetMatches(signInfo.SignerID));
 
             if (certificates.Count <= 0)
             {
@@ -128,7 +128,7 @@ public class PKCSUtility
             Org.BouncyCastle.X509.Store.IX509Store x509s = sd.GetCertificates("Collection");
 
             System.Collections.ArrayList certificates = new System.Collections.ArrayList(
-                x509s.GetMatches(new Org.BouncyCastle.X509.Store.X509CertStoreSelector()));
+                x509s.GetMatches(signInfo.SignerID));
 
             if (certificates != null && certificates.Count > 0)
             {
