@@ -12,6 +12,7 @@ namespace TorriBex.Cryptography
         private CryptoStream outStream;
         private CryptoStream inStream;
         private Stream innerStream;
+        private bool written;
 
         public SymmetricEncryptionStream(Stream innerStream, byte[] key, byte[] iv) :
             this(innerStream, SymmetricAlgorithm.Create(), key, iv)
@@ -25,8 +26,8 @@ namespace TorriBex.Cryptography
             encryptionAlgorithm = algorithm;
             
             this.innerStream = innerStream;
-            outStream = new CryptoStream(this.innerStream, encryptionAlgorithm.CreateEncryptor(key, iv), CryptoStreamMode.Write);
-            inStream = new CryptoStream(this.innerStream, encryptionAlgorithm.CreateDecryptor(key, iv), CryptoStreamMode.Read);
+            outStream = this.innerStream.CanWrite ? new CryptoStream(this.innerStream, encryptionAlgorithm.CreateEncryptor(key, iv), CryptoStreamMode.Write) : null;
+            inStream = this.innerStream.CanRead ? new CryptoStream(this.innerStream, encryptionAlgorithm.CreateDecryptor(key, iv), CryptoStreamMode.Read) : null;
         }
 
         #region Inherited methods and properties
@@ -70,22 +71,27 @@ namespace TorriBex.Cryptography
 
         public override void Write(byte[] buffer, int offset, int count)
         {
+            written = true;
             outStream.Write(buffer, offset, count);
         }
 
         public override void Close()
         {
             Flush();
-            outStream.Close();
-            inStream.Close();
+            if (outStream != null && (written || inStream == null))
+                outStream.Close();
+            if (inStream != null)
+                inStream.Close();
             
             base.Close();
         }
 
         public override void Flush()
         {
-            inStream.Flush();
-            outStream.Flush();
+            if (inStream != null)
+                inStream.Flush();
+            if (outStream != null)
+                outStream.Flush();
             innerStream.Flush();
         }
 
