@@ -98,9 +98,11 @@ namespace TorriBex.Data
         /// <returns>String representation for this device property type</returns>
         public override string ToString()
         {
-            // The mime list is not written out, so parsing this string gives back an unrestricted
-            // type.
-            return "FilePath";
+            // The mime list is written in the same form that Parse reads, so parsing this string
+            // gives back the same restriction.
+            if (values.Length == 0)
+                return "FilePath";
+            return "FilePath(" + String.Join(",", values) + ")";
         }
 
     }
