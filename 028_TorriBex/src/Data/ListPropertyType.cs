@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
+using System.Globalization;
 using System.Linq;
 using System.Linq.Expressions;
 using System.Text;
@@ -67,7 +68,7 @@ namespace TorriBex.Data
                 foreach (string tok in toks)
                 {
                     // build the temp list of valid values
-                    values.Add(decimal.Parse(tok.Trim()));
+                    values.Add(decimal.Parse(tok.Trim(), CultureInfo.InvariantCulture));
                 }
 
                 // An empty list such as "List()" never gets here, because decimal.Parse fails on
@@ -100,7 +101,7 @@ namespace TorriBex.Data
                     typeString.Append(",");
                 }
 
-                typeString.Append(tok.ToString());
+                typeString.Append(tok.ToString(CultureInfo.InvariantCulture));
             }
 
             typeString.Append(")");
