@@ -92,7 +92,7 @@ namespace TorriBex.Data
         {
             // The file must already exist, because FileMode.Open throws otherwise. The stream is
             // disposed once reading ends.
-            using (var stream = new FileStream(path, FileMode.Open))
+            using (var stream = new FileStream(path, FileMode.Open, FileAccess.Read))
                 ReadNistData(stream);
         }
 
