@@ -32,7 +32,10 @@ namespace TorriBex.Messaging
                 long curPosition = Stream.Position;
 
                 Stream.Position = 0;
-                Stream.Read(bytes, 0, bytes.Length);
+                int offset = 0;
+                int read;
+                while (offset < bytes.Length && (read = Stream.Read(bytes, offset, bytes.Length - offset)) > 0)
+                    offset += read;
                 Stream.Position = curPosition;
                 
                 return bytes;
