@@ -17,6 +17,8 @@ namespace TorriBex.Messaging.RalleTix2 {
 
         private Object netLock = new object();
 
+        private int readerGeneration;
+
         private TcpClient tcp;
         private NetworkStream workStream;
         private MacAddress SenderId;
@@ -64,6 +66,7 @@ namespace TorriBex.Messaging.RalleTix2 {
                     this.workStream.Flush();
                 } catch (Exception e)  {
                     var message2 = e.Message;
+                    throw;
                 }
             }
         }
@@ -114,19 +117,24 @@ namespace TorriBex.Messaging.RalleTix2 {
                 return;
 
             MessageHandler = handler;
-            ThreadPool.QueueUserWorkItem(this.ReadFunc);            
+            ThreadPool.QueueUserWorkItem(this.ReadFunc, Interlocked.Increment(ref readerGeneration));
         }
 
         private void ReadFunc(Object state) {
             
-            while (true) {
+            while ((int)state == Interlocked.CompareExchange(ref readerGeneration, 0, 0)) {
                 try {
                     if (this.workStream != null && this.workStream.CanRead) {
                         if (this.workStream.DataAvailable) {
-                            var msg = RalleTix2Parser.Parse(this.workStream);
+                            ProtocolMessage msg;
+                            lock (netLock) {
+                                if (!this.workStream.DataAvailable)
+                                    continue;
+                                msg = RalleTix2Parser.Parse(this.workStream);
 
-                            while (this.workStream.DataAvailable) {
-                                this.workStream.ReadByte();
+                                while (this.workStream.DataAvailable) {
+                                    this.workStream.ReadByte();
+                                }
                             }
 
 
@@ -155,13 +163,10 @@ namespace TorriBex.Messaging.RalleTix2 {
             if (workMode == EmulatorTCPWorkMode.Passive)
                 return null;
 
-            lock (netLock) {
-                Write(message);
-            }
-
             ProtocolMessage msg;
 
             lock (netLock) {
+                Write(message);
                 msg = Read();
             }
 
@@ -172,8 +177,11 @@ namespace TorriBex.Messaging.RalleTix2 {
         /// Closes connection
         /// </summary>
         public void Close() {
-            workStream.Close();
-            tcp.Close();
+            Interlocked.Increment(ref readerGeneration);
+            if (workStream != null)
+                workStream.Close();
+            if (tcp != null)
+                tcp.Close();
         }
 
         public Boolean Connect(IPEndPoint addr) {
