@@ -279,7 +279,9 @@ namespace TorriBex.Messaging.RalleTix2
 
                             System.Threading.Thread.Sleep(2000);
 
-                            Start();
+                            this.listener = new TcpListener(LocalAddress, Port);
+                            this.listening = true;
+                            this.listener.Start();
                         }
                     } 
                 }     
