@@ -113,8 +113,9 @@ namespace TorriBex.Messaging.RalleTix2
 
         #region Private Functions
         /// <summary>
-        /// Loops until Stop clears listening. Parse failures skip the datagram, but any other
-        /// exception ends the thread by being rethrown unless the server is stopping.
+        /// Loops until Stop clears listening. Parse failures skip the datagram; a socket
+        /// exception ends the thread by being rethrown and any other exception is reported
+        /// through OnServerError, unless the server is stopping.
         /// </summary>
         private void RunListenerBroadcast()
         {
@@ -195,7 +196,7 @@ namespace TorriBex.Messaging.RalleTix2
                 {
                     if (!listening)
                         break;
-                    throw ex;
+                    RaiseOnServerError(ex);
                 }
             }
 
