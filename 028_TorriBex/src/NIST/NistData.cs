@@ -37,7 +37,7 @@ namespace TorriBex.NIST
         {
             // FileMode.Open throws if the file does not exist; the stream is closed even when
             // parsing throws.
-            using (Stream stream = new FileStream(path, FileMode.Open))
+            using (Stream stream = new FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read))
             {
                 Read(stream);
             }
