@@ -198,9 +198,9 @@ namespace TorriBex.NIST
                     // STX=[ID:3]=[BASE64]ETX
                     string dcs = Encoding.UTF8.GetString(data, startIndex + 2, 3);
                     int pos = startIndex + 5;
-                    // An optional 0x03 byte after the identifier is skipped before the Base64
+                    // An optional '=' separator after the identifier is skipped before the Base64
                     // text.
-                    if (data[startIndex + 5] == 0x03)
+                    if (data[startIndex + 5] == 0x3D)
                             pos = startIndex + 6;
                     string base64 = Encoding.UTF8.GetString(data, pos, length - (pos - startIndex) - 1);
                     byte[] imageData = Convert.FromBase64String(base64);
