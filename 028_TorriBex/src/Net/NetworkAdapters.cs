@@ -99,6 +99,7 @@ namespace TorriBex.Net
 
             // Get IP Address from each answer
             return from a in hostEntry.AddressList
+                   where a.AddressFamily == System.Net.Sockets.AddressFamily.InterNetwork
                    select FindMacAddress(a);
         }
 
