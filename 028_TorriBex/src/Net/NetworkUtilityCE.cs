@@ -627,8 +627,8 @@ namespace TorriBex.Net
 		{
 			AdapterInfo ai = new List<AdapterInfo>(from x in NetworkAdapters.GetAdapterInfo()
 							where x != null && x.Type == AdapterType.Ethernet
-									&& ((x.Name != null && x.Name.ToUpper(CultureInfo.InvariantCulture).Contains("USB CABLE") == false)
-											|| (x.Description != null && x.Description.ToUpper(CultureInfo.InvariantCulture).Contains("USB CABLE") == false)
+									&& ((x.Name == null || x.Name.ToUpper(CultureInfo.InvariantCulture).Contains("USB CABLE") == false)
+											&& (x.Description == null || x.Description.ToUpper(CultureInfo.InvariantCulture).Contains("USB CABLE") == false)
 										)
 							select x).FirstOrDefault();
 			if (ai == null)
