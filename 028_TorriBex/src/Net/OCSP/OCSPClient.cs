@@ -162,7 +162,7 @@ namespace TorriBex.Net.OCSP
                 status.CertificateStatus = OcspCertificateStatus.Unknown;
 
                 BasicOcspResp responseObj = (BasicOcspResp)response.GetResponseObject();
-                X509Certificate[] certs = responseObj.GetCerts();
+                X509Certificate[] certs = responseObj == null ? null : responseObj.GetCerts();
                 if (certs != null && certs.Length > 0
                     && !responseObj.Verify(certs[0].GetPublicKey()))
                 {
