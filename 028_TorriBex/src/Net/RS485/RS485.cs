@@ -228,7 +228,7 @@ namespace TorriBex.Net.RS485
                             currentAddress = new byte[payloadSize];
                             crc.PutByte((byte)octet);
                             payloadPosition = 0;
-                            state = 4;
+                            state = payloadSize > 0 ? 4 : 5;
                             break;
                         case 4: //address
                             currentAddress[payloadPosition++] = (byte)octet;
@@ -293,7 +293,7 @@ namespace TorriBex.Net.RS485
 
                             // Frames for other addresses get neither ACK nor NAK; the hunt
                             // restarts.
-                            if (address.SequenceEqual(currentAddress))
+                            if (currentAddress != null && address.SequenceEqual(currentAddress))
                             {
                                 ushort generated = crc.Done();
                                 if (checksum == generated)
@@ -382,7 +382,7 @@ namespace TorriBex.Net.RS485
                 {
                     if (payload)
                     {
-                        if (address.SequenceEqual(currentAddress))
+                        if (currentAddress != null && address.SequenceEqual(currentAddress))
                         {
                             SendNak();
                             state = 0;
