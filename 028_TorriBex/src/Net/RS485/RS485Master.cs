@@ -128,6 +128,7 @@ namespace TorriBex.Net.RS485
             List<DeviceInfo> devices;
             // The cache keeps every address ever seen on this port; entries are only added or
             // updated, never removed.
+            lock (portDevices)
             if (portDevices.ContainsKey(portname))
             {
                 devices = portDevices[portname];
