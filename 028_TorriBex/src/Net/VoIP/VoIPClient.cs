@@ -24,12 +24,19 @@ namespace TorriBex.Net.VoIP
         static UnsafeNativeMethods.CallEndedCallback callEnded;
 
         /// <summary>
+        /// The delegates last handed to native code, kept reachable until they are replaced by
+        /// the next registration.
+        /// </summary>
+        static UnsafeNativeMethods.IncomingCallCallback registeredIncomingCall;
+        static UnsafeNativeMethods.CallEndedCallback registeredCallEnded;
+
+        /// <summary>
         /// Initializes a new instance of the <see cref="VoIPClient"/> class
         /// </summary>
         public VoIPClient()
         {
 
-            // Each new client overwrites these shared delegates, so the native callbacks reach the
+            // Each new client overwrites these shared delegates, so the next Initialize registers the
             // instance created most recently.
             callEnded = CallEndedCallback;            
             incomingCall = IncomingCallCallback;
@@ -70,8 +77,10 @@ namespace TorriBex.Net.VoIP
             }
             // Callbacks are registered only after the engine initializes successfully; a failed
             // Initialize throws before any callback is registered.
-            UnsafeNativeMethods.SetCallEndedCallback(Marshal.GetFunctionPointerForDelegate(callEnded));
-            UnsafeNativeMethods.SetIncomingCallCallback(Marshal.GetFunctionPointerForDelegate(incomingCall));
+            registeredCallEnded = callEnded;
+            registeredIncomingCall = incomingCall;
+            UnsafeNativeMethods.SetCallEndedCallback(Marshal.GetFunctionPointerForDelegate(registeredCallEnded));
+            UnsafeNativeMethods.SetIncomingCallCallback(Marshal.GetFunctionPointerForDelegate(registeredIncomingCall));
 
         }
 
@@ -163,8 +172,14 @@ namespace TorriBex.Net.VoIP
                 }
             }
 
-            // If Hangup fails here, the VoIPException is thrown inside the native callback.
-            Hangup();
+            // If Hangup fails here, the VoIPException is caught so it does not leave the native callback.
+            try
+            {
+                Hangup();
+            }
+            catch (VoIPException)
+            {
+            }
         }
 
         private void CallEndedCallback(int handle, uint reason)
