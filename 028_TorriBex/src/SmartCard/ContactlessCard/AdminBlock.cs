@@ -218,7 +218,7 @@ namespace TorriBex.SmartCard.ContactlessCard
                 }
                 if (value != null)
                 {
-                    for (int i = 0; i < value.Length; i++)
+                    for (int i = 0; i < value.Length && i < 8; i++)
                     {
                         if (i % 2 == 0)
                             adminBlockData[12 + (i / 2)] |= (byte)((((byte)value[i] - 48) << 4) & 0xF0);
