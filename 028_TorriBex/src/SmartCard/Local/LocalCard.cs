@@ -866,12 +866,12 @@ namespace TorriBex.SmartCard.Local
 			personalData[63] = (byte)cardTypeId;
 
 			// Only the first ASCII byte of gender, hair colour and eye colour is stored.
-			personalData[64] = (byte)Encoding.ASCII.GetBytes(userData.Gender)[0];
+			personalData[64] = (byte)Encoding.ASCII.GetBytes(userData.Gender).FirstOrDefault();
 			// Height is truncated to a byte, so values above 255 wrap.
 			personalData[65] = (byte)userData.Height;
 
-			personalData[66] = (byte)Encoding.ASCII.GetBytes(userData.HairColor)[0];
-			personalData[67] = (byte)Encoding.ASCII.GetBytes(userData.EyeColor)[0];
+			personalData[66] = (byte)Encoding.ASCII.GetBytes(userData.HairColor).FirstOrDefault();
+			personalData[67] = (byte)Encoding.ASCII.GetBytes(userData.EyeColor).FirstOrDefault();
 			Buffer.BlockCopy(cardHolderStartDate, 0, personalData, 68, 8);
 			Buffer.BlockCopy(cardIssuerDate, 0, personalData, 76, 8);
 
