@@ -376,9 +376,18 @@ namespace TorriBex.Utility
         /// <param name="killAttempts">Number of attemps to kill the process.</param>
         private static void KillProcessById(int processId, int killAttempts, int killWaitTime)
         {
-            // GetProcessById throws if the process has already gone. That exception reaches the
-            // caller's catch and stops the rest of the walk.
-            using (Process process = Process.GetProcessById(processId))
+            // GetProcessById throws if the process has already gone. That process is skipped so
+            // the caller's walk goes on.
+            Process process;
+            try
+            {
+                process = Process.GetProcessById(processId);
+            }
+            catch (ArgumentException)
+            {
+                return;
+            }
+            using (process)
             {
                 // Every attempt is made even after the process has exited. The Refresh and
                 // HasExited check make the later attempts do nothing.
@@ -445,9 +454,8 @@ namespace TorriBex.Utility
                     {
                         directory = directory.Substring(8, directory.Length - 8);
                     }
-                    // The cut is made at the last backslash only. A CodeBase using forward slashes
-                    // is returned unchanged, still including the file name.
-                    int lastSlash = directory.LastIndexOf('\\');
+                    // The cut is made at the last backslash or forward slash.
+                    int lastSlash = directory.LastIndexOfAny(new char[] { '\\', '/' });
                     if (lastSlash >= 0)
                     {
                         directory = directory.Substring(0, lastSlash);
