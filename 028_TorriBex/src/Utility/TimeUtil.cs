@@ -219,8 +219,19 @@ namespace TorriBex.Utility
         [DllImport("Kernel32.dll")]
         private static extern void GetLocalTime(ref SYSTEMTIME localTime);
 
-        [DllImport("coredll.dll")]
-        public static extern uint GetTickCount();
+        [DllImport("coredll.dll", EntryPoint = "GetTickCount")]
+        private static extern uint GetTickCountCE();
+
+        [DllImport("Kernel32.dll", EntryPoint = "GetTickCount")]
+        private static extern uint GetTickCountDesktop();
+
+        public static uint GetTickCount()
+        {
+            // Platform specific: PocketPC
+            if (Environment.OSVersion.Platform == PlatformID.WinCE)
+                return GetTickCountCE();
+            return GetTickCountDesktop();
+        }
         #endregion
 
         #region API methods
@@ -389,13 +400,21 @@ namespace TorriBex.Utility
             return tz;
         }
 
+        private static string TimeZonesKeyPath()
+        {
+            // Platform specific: PocketPC
+            if (Environment.OSVersion.Platform == PlatformID.WinCE)
+                return "Time Zones";
+            return "SOFTWARE\\Microsoft\\Windows NT\\CurrentVersion\\Time Zones";
+        }
+
         /// <summary>
         /// Gets the TZI struct from the registry.
         /// </summary>
         private static TZI GetRegistryTZI(string timeZone)
         {
             TZI tzi = new TZI();
-            using (RegistryKey keys = Registry.LocalMachine.OpenSubKey("Time Zones\\" + timeZone))
+            using (RegistryKey keys = Registry.LocalMachine.OpenSubKey(TimeZonesKeyPath() + "\\" + timeZone))
             {
                 if (keys != null)
                 {
@@ -429,7 +448,7 @@ namespace TorriBex.Utility
         public static List<TIMEZONEINFORMATION_EXTENDED> GetTimeZones()
         {
             List<TIMEZONEINFORMATION_EXTENDED> times = new List<TIMEZONEINFORMATION_EXTENDED>();
-            using (RegistryKey key = Registry.LocalMachine.OpenSubKey("Time Zones"))
+            using (RegistryKey key = Registry.LocalMachine.OpenSubKey(TimeZonesKeyPath()))
             {
                 foreach (var subKey in key.GetSubKeyNames())
                 {
@@ -441,9 +460,8 @@ namespace TorriBex.Utility
                         time.DaylightName = std.GetValue("Dlt").ToString();
                         time.Display = std.GetValue("Display").ToString();
 
-                        // The TZI is looked up by the "Std" name, not by the subkey name. If they
-                        // differ, the zone gets zero biases and dates.
-                        TZI tzi = GetRegistryTZI(time.StandardName);
+                        // The TZI is looked up by the subkey name.
+                        TZI tzi = GetRegistryTZI(subKey);
 
                         time.Bias = tzi.Bias;
                         time.DaylightBias = tzi.DaylightBias;
