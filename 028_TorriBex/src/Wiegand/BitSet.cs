@@ -335,6 +335,11 @@ namespace TorriBex.Wiegand
             while (bitPosition < iterations)
             {
                 result.dataArray[newPosition] = this.dataArray[bitPosition];
+                if (bitPosition == iterations - 1 && this.count % BitsPerInt32 != 0)
+                {
+                    result.dataArray[newPosition] &= uint.MaxValue << (iterations * BitsPerInt32) - this.count;
+                }
+
                 newPosition++;
                 bitPosition++;
             }
@@ -607,6 +612,19 @@ namespace TorriBex.Wiegand
                 return;
             }
 
+            if (array is object[])
+            {
+                object[] objectArray = (object[])array;
+                int j = index;
+                foreach (Bit value in this)
+                {
+                    objectArray[j] = value;
+                    j++;
+                }
+
+                return;
+            }
+
             // For other array types count is passed to Buffer.BlockCopy, which reads it as a
             // number of bytes.
             Buffer.BlockCopy(dataArray, 0, array, index, count);
@@ -749,7 +767,16 @@ namespace TorriBex.Wiegand
 
         public override int GetHashCode()
         {
-            return this.dataArray.GetHashCode();
+            unchecked
+            {
+                int hash = this.count;
+                for (int i = 0; i < this.count; i++)
+                {
+                    hash = (hash * 31) + (ReferenceEquals(this.Get(i), Bit.One) ? 1 : 0);
+                }
+
+                return hash;
+            }
         }
     }
 }
