@@ -91,6 +91,7 @@ namespace TorriBex.Biometric
                     this.ParentWindow != IntPtr.Zero ? this.ParentWindow : new IntPtr(1),
                     ref dummyrect, 0))
             {
+                this.IsOpen = false;
                 throw new ScannerException(Resource.FingerprintScannerOpenException);
             }
             // ScannerInfo is non-null only from here until Close.
