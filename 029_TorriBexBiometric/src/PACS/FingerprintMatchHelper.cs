@@ -65,7 +65,7 @@ namespace TorriBex.Biometric.PACS
 					using (System.IO.TextReader t = new System.IO.StreamReader(new System.IO.FileStream("\\Storage Card\\Thresholds1to1.txt", System.IO.FileMode.Open)))
 					{
 						int med = System.Convert.ToInt32(t.ReadLine());
-						int medP = System.Convert.ToInt32(t.ReadLine());
+						int medP = int.Parse(t.ReadLine());
 
 						//Set up the value
 						Thresholds_1to1_MediumGood = med;
