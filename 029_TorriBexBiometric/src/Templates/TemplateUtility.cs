@@ -24,9 +24,9 @@ namespace TorriBex.Biometric.Templates
                         PrintSetTemplate template2 = TemplateSerializers.Deserialize(stream2);
                         PrintSetTemplate output = Merge(template1, template2);
                         TemplateSerializers.Serialize(output, outputStream);
-                        // GetBuffer returns the whole internal buffer, which can be longer than
-                        // what was written, so the tail may hold trailing zero bytes.
-                        return outputStream.GetBuffer();
+                        // ToArray copies only the bytes that were written, without the unused
+                        // tail of the internal buffer.
+                        return outputStream.ToArray();
                     }
                 }
             }
@@ -44,7 +44,7 @@ namespace TorriBex.Biometric.Templates
                         PrintSetTemplate template2 = TemplateSerializers.Deserialize(stream2);
                         PrintSetTemplate output = Merge(template1, template2);
                         TemplateSerializers.Serialize(output, outputStream);
-                        return outputStream.GetBuffer();
+                        return outputStream.ToArray();
                     }
                 }
             }
