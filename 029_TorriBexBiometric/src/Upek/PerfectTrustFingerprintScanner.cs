@@ -133,18 +133,21 @@ namespace TorriBex.Biometric.Upek
 
         public void Close()
         {
-            // Close does not take the capture lock, so it can run while a capture loop is still
-            // using the handle.
-            this.cancelCapture = false;
-            if (IsOpen)
+            // Close asks any running capture to stop, then takes the capture lock so the handle is
+            // not released while a capture loop on another thread is still using it.
+            this.cancelCapture = true;
+            lock (captureLock)
             {
-                PerfectTrustNative.PTClose(handle);
-                PerfectTrustNative.PTTerminate();
-                handle = 0;
-                IsOpen = false;
+                if (IsOpen)
+                {
+                    PerfectTrustNative.PTClose(handle);
+                    PerfectTrustNative.PTTerminate();
+                    handle = 0;
+                    IsOpen = false;
+                }
+                this.ScannerInfo = null;
+                this.ScannerState = ScannerStateEnum.Stopped;
             }
-            this.ScannerInfo = null;
-            this.ScannerState = ScannerStateEnum.Stopped;
         }
 
         public void Capture(out byte[] rawImage, FingerCaptureInfo captureInfo, CaptureStatusCallback statusCallback)
