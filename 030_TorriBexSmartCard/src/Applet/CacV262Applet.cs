@@ -47,8 +47,8 @@ namespace TorriBex.SmartCard.Applet
             var reply = reader.ExchangeAPDU(apdu);
             if (reply[0] == 0x63)
             {
-                // Unlike the other applets, the raw SW2 is passed on, with no C0 subtracted.
-                throw new PinException(reply[1]);
+                // The retries left are taken from the low nibble of SW2.
+                throw new PinException(reply[1] & 0x0F);
             }
             if (!(reply[0] == 0x90 || reply[0] == 0x61))
             {
@@ -83,11 +83,19 @@ namespace TorriBex.SmartCard.Applet
             }
             if (Valid)
             {
-                // The container select is sent once more here, and this time its status is read
-                // from the first reply byte.
+                // The container select is sent once more here, and its status is read from the
+                // status word at the end of the reply.
                 selectAppletCommand = new byte[] { 0x00, 0xA4, 0x02, 0x00, 0x02, 0x02, 0x00 };
-                var responseData = reader.ExchangeAPDU(selectAppletCommand);
-                if (responseData[0] != 0x90 && responseData[0] != 0x61)
+                try
+                {
+                    var responseData = reader.ExchangeAPDU(selectAppletCommand);
+                    if (responseData == null || responseData.Length < 2 ||
+                        (responseData[responseData.Length - 2] != 0x90 && responseData[responseData.Length - 2] != 0x61))
+                    {
+                        Valid = false;
+                    }
+                }
+                catch
                 {
                     Valid = false;
                 }
