@@ -85,9 +85,9 @@ namespace TorriBex.SmartCard.Container.CAC
 
         public override bool Validate(IReader reader)
         {
-            // Elements are cleared first, but the cbeff cache is not, so an image already parsed
-            // stays cached.
+            // Elements and the cbeff cache are cleared first, so the image is parsed again.
             Elements.Clear();
+            cbeff = null;
 
             byte[] apdu = { 0x00, 0xa4, 0x02, 0x00, 0x02, 0x60, 0x30 };
 
