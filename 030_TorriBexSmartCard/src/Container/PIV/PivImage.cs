@@ -14,8 +14,8 @@ namespace TorriBex.SmartCard.Container.PIV
     public class PivImage : TLVAbstractContainer
     {
         /// <summary>
-        /// The parsed CBEFF is cached after the first successful parse and is not cleared on Read
-        /// or Parse.
+        /// The parsed CBEFF is cached after the first successful parse and is cleared whenever a
+        /// tag is saved.
         /// </summary>
         private CBEFF cbeff;
 
@@ -131,6 +131,7 @@ namespace TorriBex.SmartCard.Container.PIV
         {
             // Only tag BC is renamed, to "Image", which the CBEFF property parses. Other tags keep
             // their hex text.
+            cbeff = null;
             string name = BitConverter.ToString(tag);
             switch (name)
             {
