@@ -489,7 +489,11 @@ namespace TorriBex.SmartCard.Reader
                     : PCSCReader.ScardApplicationState.SCARD_STATE_EMPTY;
                 PCSCReader pr = CardReader as PCSCReader;
 
-                threadRunning = true;
+                // Start has already set threadRunning; if Stop has cleared it since, end at once.
+                if (!threadRunning)
+                {
+                    return;
+                }
 
                 //start monitor thread
                 if (monitorCardPresentThread != null)
@@ -598,9 +602,10 @@ namespace TorriBex.SmartCard.Reader
                         catch (Exception exx)
                         {
                             // A status failure is reported with CardPresent unchanged, and the
-                            // loop continues.
+                            // loop continues after a 1 second pause.
                             ex = exx;
                             retValue = true;
+                            Thread.Sleep(1000);
                         }
                         // Skipped once Stop has cleared threadRunning, so no event follows Stop.
                         if (threadRunning)
