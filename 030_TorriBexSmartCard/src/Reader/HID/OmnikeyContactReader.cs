@@ -19,19 +19,19 @@ namespace TorriBex.SmartCard.Reader.HID
         [DllImport("scardsyn.dll")]
         private static extern OKERR SCardI2CInit(IntPtr cardHandle, IntPtr cardParameters, SCARD_I2C_TYPE cardType);
 
-        [DllImport("scsyce.dll")]
+        [DllImport("scsyce.dll", EntryPoint = "SCardI2CInit")]
         private static extern OKERR SCardI2CInitCE(IntPtr cardHandle, IntPtr cardParameters, SCARD_I2C_TYPE cardType);
 
         [DllImport("scardsyn.dll")]
         private static extern OKERR SCardI2CReadData(IntPtr cardHandle, byte[] readBuffer, uint readBufferSize, uint address, uint bytesToRead);
 
-        [DllImport("scsyce.dll")]
+        [DllImport("scsyce.dll", EntryPoint = "SCardI2CReadData")]
         private static extern OKERR SCardI2CReadDataCE(IntPtr cardHandle, byte[] readBuffer, uint readBufferSize, uint address, uint bytesToRead);
 
         [DllImport("scardsyn.dll")]
         private static extern OKERR SCardI2CWriteData(IntPtr cardHandle, byte[] writeBuffer, uint writeBufferSize, uint address, uint bytesToWrite);
 
-        [DllImport("scsyce.dll")]
+        [DllImport("scsyce.dll", EntryPoint = "SCardI2CWriteData")]
         private static extern OKERR SCardI2CWriteDataCE(IntPtr cardHandle, byte[] writeBuffer, uint writeBufferSize, uint address, uint bytesToWrite);
 
         /// <summary>
