@@ -274,7 +274,7 @@ namespace TorriBex.SmartCard.Reader.HID
 				// This counts the format byte T0 plus one byte for each interface byte whose
 				// presence bit (bits 4 to 7) is set. For a T0 of 0x78, which has 3 bits set, the
 				// count is 4, so the historical bytes start at ats[4].
-				var numOfHistChars = 1 +
+				var numOfHistChars = ats.Length == 0 ? 0 : 1 +
 				                     ((ats[0] >> 4) & 1) +
 				                     ((ats[0] >> 5) & 1) +
 				                     ((ats[0] >> 6) & 1) +
