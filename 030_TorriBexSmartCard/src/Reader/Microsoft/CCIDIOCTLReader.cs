@@ -92,7 +92,7 @@ namespace TorriBex.SmartCard.Reader.Microsoft
         }
 
         /// <summary>
-        /// Sends the key with P2 set to keyType. keyNumber is not put into the command. Lc is
+        /// Sends the key with P2 set to keyNumber. keyType is not put into the command. Lc is
         /// key.Length cast to a byte, so a key longer than 255 bytes gives a wrapped length.
         /// </summary>
         void IMifareStandardReader.LoadKey(byte keyNumber, byte keyType, byte[] key)
@@ -103,7 +103,7 @@ namespace TorriBex.SmartCard.Reader.Microsoft
             apdu.AddRange(new byte[]
             {
                 0xFF, 0x82, 0x00,                   // Standard Header
-                keyType                             // key type
+                keyNumber                           // key number
             });
 
             apdu.Add((byte)(key.Length));
