@@ -90,7 +90,7 @@ namespace TorriBex.SmartCard.Reader.Microsoft
         }
 
         /// <summary>
-        /// P2 carries keyType, and keyNumber is not sent. Lc is key.Length cast to a byte, so
+        /// P2 carries keyNumber, and keyType is not sent. Lc is key.Length cast to a byte, so
         /// lengths above 255 wrap.
         /// </summary>
         void IMifareStandardReader.LoadKey(byte keyNumber, byte keyType, byte[] key)
@@ -101,7 +101,7 @@ namespace TorriBex.SmartCard.Reader.Microsoft
             apdu.AddRange(new byte[]
             {
                 0xFF, 0x82, 0x00,                   // Standard Header
-                keyType                             // key type
+                keyNumber                           // key number
             });
 
             apdu.Add((byte)(key.Length));
