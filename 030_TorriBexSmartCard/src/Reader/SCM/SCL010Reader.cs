@@ -88,8 +88,8 @@ namespace TorriBex.SmartCard.Reader.SCM
         void IMifareStandardReader.LoadKey(byte keyNumber, byte keyType, byte[] key)
         {
             List<byte> command = new List<byte>();
-            // The key type goes into P2, and P1 stays 0x00.
-            command.AddRange(new byte[] { 0xFF, 0x82, 0x00, keyType });
+            // The key number goes into P2, and P1 stays 0x00.
+            command.AddRange(new byte[] { 0xFF, 0x82, 0x00, keyNumber });
             command.Add((byte)key.Length);
             command.AddRange(key);
 
