@@ -108,7 +108,7 @@ namespace TorriBex.SmartCard.Reader.SCM
         {
             //Construct the APDU to load key operation.
             List<byte> command = new List<byte>();
-            command.AddRange(new byte[] { 0xFF, 0x82, 0x00, keyType });
+            command.AddRange(new byte[] { 0xFF, 0x82, 0x00, keyNumber });
             // Lc is a byte cast of the key length.
             command.Add((byte)key.Length);
             command.AddRange(key);
