@@ -972,9 +972,14 @@ namespace Evsator.SecureStorage
                 int existingObjectPos = FindObject(currentName);
                 if (existingObjectPos >= 0)
                 {
+                    int newNamePos = FindObject(newName);
+                    if (newNamePos >= 0 && newNamePos != existingObjectPos)
+                    {
+                        return false;
+                    }
                     ObjectEntry entry = _objectEntries[existingObjectPos];
-                    // The new name is not checked against existing names, so a rename can leave
-                    // two entries that FindObject treats as the same name.
+                    // The new name must not belong to another entry, so no two entries share a
+                    // name that FindObject treats as the same.
                     entry.Name = newName;
                     UpdateContainer();
                     return true;
@@ -1085,7 +1090,7 @@ namespace Evsator.SecureStorage
                                 }
                                 break;
                             case PredicateOperation.NotEqual:
-                                if (!entry.Name.Equals(spec))
+                                if (!entry.Name.Equals(spec, StringComparison.CurrentCultureIgnoreCase))
                                 {
                                     objectsToDelete.Add(i);
                                 }
