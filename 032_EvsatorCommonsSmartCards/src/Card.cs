@@ -129,7 +129,7 @@ namespace Evsator.Commons.SmartCards
                 // Request the necessary parameters
                 if (shareType != CardShareTypes.Exclusive || protocol != default(CardProtocols)) 
                 {
-                    Reconnect(CardShareTypes.Direct, CardProtocols.Optimal);
+                    Reconnect(CardShareTypes.Direct, CardProtocols.Optimal, SCardInitializationTypes.SCARD_LEAVE_CARD);
                     restore = true;
                 }
 
@@ -196,7 +196,7 @@ namespace Evsator.Commons.SmartCards
                 {
                     // Restores the saved share type and requests the saved protocol. The protocol
                     // recorded afterwards is the one the reader actually grants.
-                    Reconnect(oldShareType, oldProtocol);
+                    Reconnect(oldShareType, oldProtocol, SCardInitializationTypes.SCARD_LEAVE_CARD);
                 }
 
                 return providesPinpad;
@@ -640,12 +640,20 @@ namespace Evsator.Commons.SmartCards
         /// </param>
         public void Reconnect(CardShareTypes newShareType, CardProtocols newProtocol)
         {
+            Reconnect(newShareType, newProtocol, SCardInitializationTypes.SCARD_UNPOWER_CARD);
+        }
+
+        /// <summary>
+        ///   Reestablishes the connection, applying the given initialization to the card.
+        /// </summary>
+        private void Reconnect(CardShareTypes newShareType, CardProtocols newProtocol, SCardInitializationTypes initialization)
+        {
             SCardProtocols activeProtocol;
-            // The card is always unpowered on reconnect, whatever share type is asked for.
+            // The card is handled as the initialization asks, whatever share type is asked for.
             SCardReturnCodes returnCode = SCardLibrary.SCardReconnect(cardHandle,
                                                       (SCardShareTypes) newShareType,
                                                       (SCardProtocols) newProtocol,
-                                                      SCardInitializationTypes.SCARD_UNPOWER_CARD,
+                                                      initialization,
                                                       out activeProtocol);
 
             if (Logger.IsDebugEnabled)
