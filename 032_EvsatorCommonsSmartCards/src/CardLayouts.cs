@@ -593,10 +593,10 @@ namespace Evsator.Commons.SmartCards
 			{
 				// Three layouts are accepted: digits only (yyyyMMdd), day-month-year with a month
 				// abbreviation, and year-month-day with a month abbreviation. The abbreviated
-				// forms are matched against the current culture's month names, so the same card
-				// bytes can parse on one machine and fail on another. Surrounding spaces or
+				// forms are matched against the invariant culture's month names, so the same card
+				// bytes parse the same way on every machine. Surrounding spaces or
 				// padding are not allowed under DateTimeStyles.None.
-				return DateTime.ParseExact(test, new[] { "yyyyMMdd", "ddMMMyyyy", "yyyyMMMdd" }, CultureInfo.CurrentCulture, DateTimeStyles.None);
+				return DateTime.ParseExact(test, new[] { "yyyyMMdd", "ddMMMyyyy", "yyyyMMMdd" }, CultureInfo.InvariantCulture, DateTimeStyles.None);
 			}
 			catch (FormatException)
 			{
