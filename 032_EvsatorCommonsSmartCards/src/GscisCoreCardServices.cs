@@ -103,9 +103,8 @@ namespace Evsator.Commons.SmartCards
 			command.P1 = 0;
 			command.P2 = 0;
 			command.Lc = 0;
-			// This variant still sends a single zero data byte while Lc is zero, so the header's
-			// Lc and the data disagree.
-			command.DataField = new byte[1];
+			// This variant sends no data bytes, so the header's Lc of zero and the data agree.
+			command.DataField = null;
 			command.Le = 0;
 			command.IncludeLe = false;
 
