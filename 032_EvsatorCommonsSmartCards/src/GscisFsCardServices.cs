@@ -186,9 +186,9 @@ namespace Evsator.Commons.SmartCards
             ApduCommand apdu = new ApduCommand();
             apdu.CLA = cla;
             apdu.INS = 0xA4;
-            // P1 0x03 selects the parent of the current DF, so the fid passed in is sent as data
-            // but does not by itself choose the root.
-            apdu.P1 = 0x03;
+            // P1 0x00 selects by file identifier, so the fid passed in is sent as data
+            // and by itself chooses the file to select.
+            apdu.P1 = 0x00;
             apdu.P2 = 0x0C;
             apdu.Lc = (byte)fid.Length;
             apdu.DataField = fid;
