@@ -15,9 +15,9 @@ namespace Evsator.Commons.SmartCards
 		public object Convert( byte[] data )
 		{
 			Array.Reverse( data );
-			// BigInteger(byte[]) is signed two's complement, so a set high bit in the original
-			// last byte gives a negative number.
-			return new BigInteger( data ).ToString( 10 );
+			// The data is read as an unsigned magnitude, so a set high bit in the original
+			// last byte still gives a non-negative number.
+			return new BigInteger( 1, data ).ToString( 10 );
 		}
 	}
 }
