@@ -509,8 +509,8 @@ namespace Evsator.Commons.SmartCards
 
             ECPublicKeyParameters kCard = (ECPublicKeyParameters)kp.Public;
 
-            byte[] X = kCard.Q.Normalize().XCoord.ToBigInteger().ToByteArrayUnsigned();
-            byte[] Y = kCard.Q.Normalize().YCoord.ToBigInteger().ToByteArrayUnsigned();
+            byte[] X = kCard.Q.Normalize().XCoord.GetEncoded();
+            byte[] Y = kCard.Q.Normalize().YCoord.GetEncoded();
 
             MemoryStream kCardStream = new MemoryStream();
             kCardStream.WriteByte(0x04);
@@ -641,7 +641,7 @@ namespace Evsator.Commons.SmartCards
             // Calculate common shared secret
             IBasicAgreement ecka = AgreementUtilities.GetBasicAgreement("ECDHC");
             ecka.Init(kp.Private);
-            byte[] KicKic = ecka.CalculateAgreement(cicc.GetPublicKeyParameters()).ToByteArrayUnsigned();
+            byte[] KicKic = Org.BouncyCastle.Utilities.BigIntegers.AsUnsignedByteArray(ecka.GetFieldSize(), ecka.CalculateAgreement(cicc.GetPublicKeyParameters()));
 
             MemoryStream KDFSharedInfo = new MemoryStream();
             KDFSharedInfo.WriteByte(0x04); // Key derivation mode
