@@ -705,7 +705,7 @@ namespace Evsator.Commons.SmartCards
 									// Grab the person's name
 									element = dataModel.Container.GetElementByName( "Person Middle Name" );
 
-									string middleName = dataModel.GetValue( element ).ToString();
+									string middleName = Convert.ToString( dataModel.GetValue( element ) );
 									chc.Set( dataModel.CardLayout.GetFullElementName( element ), middleName );
 
 									// Grab the person's name
