@@ -50,9 +50,9 @@ namespace Evsator.Commons.SmartCards
 
 			logger.DebugFormat( "vBuffLength: {0}, tBuffLength: {1}", vBuffLength, tBuffLength );
 
-			// The declared lengths may not exceed the bytes actually present after the 2-byte
-			// header.
-			if ( vBuffLength > vBuff.Length - 2 || tBuffLength > tBuff.Length - 2 )
+			// The declared lengths count the whole buffer, 2-byte header included, and may not
+			// exceed the bytes actually present.
+			if ( vBuffLength > vBuff.Length || tBuffLength > tBuff.Length )
 			{
 				throw new ArgumentException(
 					"The size defined in the headers exceeds the size of the buffers themselves." );
