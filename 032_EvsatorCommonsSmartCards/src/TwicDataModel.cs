@@ -207,7 +207,7 @@ namespace Evsator.Commons.SmartCards
                             ICryptoTransform decryptor = tDes.CreateDecryptor();
                             byte[] decrypted = decryptor.TransformFinalBlock(encryptedFingerprints, 0,
                                 encryptedFingerprints.Length);
-                            logger.DebugFormat("Decrypted fingerprint: {0}", Utilities.ToHexString(decrypted));
+                            logger.DebugFormat("Decrypted fingerprint: {0} bytes", decrypted.Length);
                             // Swapping in the plaintext TLV means later reads of this container
                             // see decrypted data.
                             SetTlvs(new List<Tlv> { new Tlv(Tlvs[0].Tag, decrypted) });
