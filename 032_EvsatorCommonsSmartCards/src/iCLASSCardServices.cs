@@ -20,8 +20,8 @@ namespace Evsator.Commons.SmartCards
 
 		internal ApduResponse CliccTransmit(byte[] apdu, int receiveLen)
 		{
-			// The whole buffer is parsed, so if the reader returns fewer than receiveLen bytes,
-			// the status is read from the unused zero tail rather than the actual reply.
+			// The buffer is trimmed to the length the reader actually returned,
+			// so the status is read from the end of the actual reply.
 			byte[] receiveBuffer = new byte[receiveLen];
 			uint len = (uint) receiveLen;
 			SCardReturnCodes retcode = SCardCLICCTransmit(card.Handle, apdu,
@@ -32,6 +32,7 @@ namespace Evsator.Commons.SmartCards
 			{
 				throw new CardException(retcode);
 			}
+			Array.Resize(ref receiveBuffer, (int) len);
 			ApduResponse response = new ApduResponse(receiveBuffer);
 			log.DebugFormat("iCLASS return code: {0}", response.ReturnCode);
 			return response;
