@@ -69,10 +69,14 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                         form.CaptureButton.Enabled = false;
                     });
 
-                    // Redo restarts a fresh worker thread; the previous one has already ended
-                    // because Capture cleared the flag.
+                    // Redo waits for the worker that Capture stopped to end, then starts a fresh
+                    // one.
                     form.RedoButton.Click += ((f, g) =>
                     {
+                        while (!_done)
+                        {
+                            Thread.Sleep(50);
+                        }
                         form.OkButton.Enabled = false;
                         form.CaptureButton.Enabled = true;
                         form.CloseButton.Enabled = true;
@@ -211,8 +215,24 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
             }
 
             // Display the finger image.
-            if (form != null)
-                form.Picture.Image = bmScaled;
+            FingerprintCaptureForm target = form;
+            if (target != null)
+            {
+                if (target.InvokeRequired)
+                {
+                    try
+                    {
+                        target.BeginInvoke(new ThreadStart(() => { target.Picture.Image = bmScaled; }));
+                    }
+                    catch (InvalidOperationException)
+                    {
+                    }
+                }
+                else
+                {
+                    target.Picture.Image = bmScaled;
+                }
+            }
 
             // Save the bitmap so it can be returned
             _capturedImage = bmScaled;
@@ -334,13 +354,13 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
             finally
             {
                 _capturing = false;
-                // Marks completion before the device is closed, so a Close click waiting on this
-                // flag can proceed while STClose is still running.
-                _done = true;
-
                 // Close the device
                 UPEKAPI.STClose();
                 UPEKAPI.STTerminate();
+
+                // Marks completion after the device is closed, so a Close or Redo click waiting on
+                // this flag proceeds only once STClose has run.
+                _done = true;
 
                 // On failure the dialog is closed from its own thread so that ShowDialog returns
                 // and Acquire can rethrow the error.
