@@ -423,7 +423,7 @@ namespace Evsator.Applications.Verification
                     // typing a PACS name lists all of that system's rights.
                     string timeGroupFilter = accessRightFilterTextBox.Text.Trim().ToUpperInvariant();
                     if (accessRight.Description.ToUpperInvariant().Contains(timeGroupFilter) ||
-                        pacsPluginName.ToUpperInvariant().Contains(timeGroupFilter))
+                        (pacsPluginName != null && pacsPluginName.ToUpperInvariant().Contains(timeGroupFilter)))
                     {
                         availableAccessRightsListBox.Items.Add(accessRight);
                     }
