@@ -67,7 +67,7 @@ namespace Evsator.Applications.Verification.Config_controls
                 visibleCheckBox.Checked = value != null && value.Visible;
                 // The editor keeps its own copy, so toggling features does not change the object
                 // held by the selected list item.
-                mAssuranceProfile = new AssuranceProfile(value);
+                mAssuranceProfile = value != null ? new AssuranceProfile(value) : null;
             }
         }
 
