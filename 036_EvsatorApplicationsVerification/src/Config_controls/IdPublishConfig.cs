@@ -7,6 +7,7 @@ using System.IO;
 using System.Resources;
 
 using Evsator.Application.Framework;
+using Evsator.Application.Framework.Csv;
 
 namespace Evsator.Applications.Verification.Config_controls
 {
@@ -383,13 +384,13 @@ namespace Evsator.Applications.Verification.Config_controls
                                 return; 
                             }
 
-                            string line; 
-                            while((line = reader.ReadLine()) != null)
+                            var csv = new SimpleCsvParser(reader);
+                            string[] glassFields;
+                            while((glassFields = csv.Read()) != null)
                             {
-                                // Lines are split on every comma, and quotes are then trimmed from
+                                // Lines are split on commas outside quotes, and quotes are then trimmed from
                                 // each end of each field. Lines with fewer than three fields are
                                 // skipped, and fields after the third are ignored.
-                                string[] glassFields = line.Split(',');
                                 if (glassFields.Length >= 3)
                                 {
                                     for (int i = 0; i < glassFields.Length; ++i)
