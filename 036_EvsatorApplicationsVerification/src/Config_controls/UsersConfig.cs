@@ -63,10 +63,14 @@ namespace Evsator.Applications.Verification.Config_controls
 					}
 					using( FileStream fileStream = new FileStream(saveFileDialog.FileName, FileMode.Create) ) {
 						using( StreamWriter streamWriter = new StreamWriter(fileStream) ) {
-							streamWriter.WriteLine("UserId,Name,Description,Password,Role,SSO,Workstation,Mobile");
+							streamWriter.Write("UserId,Name,Description,Password,Role,SSO,Workstation,Mobile");
+							for( int j = 1; j <= i; j++ ) {
+								streamWriter.Write(",Finger" + j);
+							}
+							streamWriter.WriteLine();
 							foreach( ListViewItem listViewItem in listViewUsers.Items ) {
 								IUser theUser = (IUser)listViewItem.Tag;
-								streamWriter.WriteLine("\"{0}\",\"{1}\",\"{2}\",\"{3}\",\"{4}\",\"{5}\",\"{6}\",\"{7}\"",
+								streamWriter.Write("\"{0}\",\"{1}\",\"{2}\",\"{3}\",\"{4}\",\"{5}\",\"{6}\",\"{7}\"",
 								                       (theUser.UserId??"").Trim().Replace("\"","\"\""),
 								                       (theUser.Name??"").Trim().Replace("\"","\"\""),
 								                       (theUser.Description??"").Trim().Replace("\"","\"\""),
@@ -75,6 +79,17 @@ namespace Evsator.Applications.Verification.Config_controls
 								                       theUser.IsSso,
 								                       theUser.PIVCheck,
 								                       theUser.OMNICheck);
+								int written = 0;
+								if( theUser.Fingerprints != null ) {
+									foreach( byte[] fingerprint in theUser.Fingerprints ) {
+										streamWriter.Write(",\"{0}\"", fingerprint != null ? Convert.ToBase64String(fingerprint) : "");
+										written++;
+									}
+								}
+								for( ; written < i; written++ ) {
+									streamWriter.Write(",\"\"");
+								}
+								streamWriter.WriteLine();
 							}
 						}
 					}
