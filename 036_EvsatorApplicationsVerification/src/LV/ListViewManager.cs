@@ -65,9 +65,9 @@ namespace Evsator.Applications.Verification.LV
 				}
 				// Updated
 				RefreshListViewItemsDoItemsUpdated();
-				// This holds the same list reference as ItemList. If a caller edits that list in
-				// place and calls again, both lists match and no rows are added or removed.
-				LastItemList = ItemList;
+				// This holds a copy of ItemList, so if a caller edits that list in place and calls
+				// again, the additions and removals are still found.
+				LastItemList = new List<object>(ItemList);
 			}
 			finally
 			{
