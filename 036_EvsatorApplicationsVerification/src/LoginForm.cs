@@ -397,7 +397,12 @@ namespace Evsator.Applications.Verification
 										 {
 											  mre.Set();
 											  SetStatusText(string.Format("Matched operator {0}, logging on", user.UserId));
-											  _framework.Login(user.UserId, user.Password, null);
+											  if (!_framework.Login(user.UserId, user.Password, null))
+											  {
+												   log.WarnFormat("Unable to login as user '{0}'.", user.UserId);
+												   mre.Reset();
+												   break;
+											  }
 											  Invoke(new ThreadStart(() => { ToggleControls(false); }));
 											  Thread.Sleep(500);
 											  Invoke(new ThreadStart(() =>
