@@ -16,6 +16,7 @@ namespace Evsator.Applications.Verification
         private bool _enableInteractions = true;
         private bool _enableIpConfig = true;
         private bool pacsServiceSslOptionsGroupBoxDisplayed = true;
+        private int _ipConfigHeightDelta;
 
         /// <summary>
         /// Initializes a new instance of the <see cref="PACSServiceConfig"/> class.
@@ -77,7 +78,9 @@ namespace Evsator.Applications.Verification
                 // This is the distance between the address row and the port row. With the designer
                 // positions (port at 29, address at 5) it is 24, the height the address row takes
                 // up.
-                int heightDelta = textBoxServerPort.Location.Y - textBoxServerIp.Location.Y;
+                int heightDelta = value
+                    ? _ipConfigHeightDelta
+                    : (_ipConfigHeightDelta = textBoxServerPort.Location.Y - textBoxServerIp.Location.Y);
 
                 // The parent is suspended before this control, and resumed after it below. This
                 // keeps either one from laying out a half-moved state.
@@ -173,7 +176,7 @@ namespace Evsator.Applications.Verification
         /// <value>
         /// <c>true</c> if [enable SSL config]; otherwise, <c>false</c>.
         /// </value>
-        [DefaultValue(false)]
+        [DefaultValue(true)]
         public bool EnableSslConfig
         {
             get { return pacsServiceTlsOptionsGroupBox.Visible; }
