@@ -61,9 +61,10 @@ namespace Evsator.Applications.Verification
 				// equal to Critical.
 				BatteryChargeStatus batteryStatus = powerStatus.BatteryChargeStatus &
 					~BatteryChargeStatus.Charging;
-				// Only Critical prompts the user; Low or a combination such as Low|Critical does
-				// not.
-				if (batteryStatus == BatteryChargeStatus.Critical)
+				// Low or Critical, alone or combined, prompts the user; Unknown, which sets every
+				// flag, does not.
+				if (powerStatus.BatteryChargeStatus != BatteryChargeStatus.Unknown &&
+					(batteryStatus & (BatteryChargeStatus.Low | BatteryChargeStatus.Critical)) != 0)
 				{
 					// The default button is No, so pressing Enter declines to continue.
 					proceed = MessageBox.Show("Your device's battery level is currently reported as " +
