@@ -32,7 +32,7 @@ namespace Evsator.Applications.Verification.PropertyGrid {
       if (Element.Optional)
         selections.Add(string.Empty);
       foreach (var selection in Element.Selections)
-        selections.Add(selection.Value);
+        selections.Add(selection.Name);
       return new StandardValuesCollection(selections);
     }
 
