@@ -290,6 +290,7 @@ namespace Evsator.Applications.Verification
                 // Only this item is patched, not the whole list rebuilt, so the selection and the
                 // item's place are kept.
                 selectedItem.Text = updatedReport.Name;
+                selectedItem.Name = updatedReport.Name;
                 selectedItem.Tag = updatedReport;
             }
 
@@ -564,6 +565,7 @@ namespace Evsator.Applications.Verification
             mApplicationFramework.ReportController.ReportList[e.Item] = updatedReport;
             mApplicationFramework.ReportController.SaveReports();
             item.Text = updatedReport.Name;
+            item.Name = updatedReport.Name;
             item.Tag = updatedReport;
         }
 
