@@ -103,7 +103,7 @@ namespace Evsator.Applications.Verification
 
 		private void timer_Tick(object sender, EventArgs e)
 		{
-			this.progressBar.Value += 5;
+			this.progressBar.Value = Math.Min(this.progressBar.Value + 5, this.progressBar.Maximum);
 
 			if (this.progressBar.Value >= this.progressBar.Maximum)
 			{
