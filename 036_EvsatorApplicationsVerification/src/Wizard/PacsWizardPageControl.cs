@@ -199,9 +199,9 @@ namespace Evsator.Applications.Verification.Wizard
             // 118.
             PropertyGridExt.SetPropertyGridSplitterPosition (pluginParametersPropertyGrid, pluginParametersPropertyGrid.Width * 30 / 100); // 30%
 
-            // Overwrites the grid with a fresh default configuration on load, discarding any
-            // values carried over by the PacsPluginType setter.
-            if (PacsPluginType != null)
+            // Fills the grid with a fresh default configuration on load only when none is set,
+            // keeping any values carried over by the PacsPluginType setter.
+            if (PacsPluginType != null && PacsPluginConfigData == null)
                 PacsPluginConfigData = PacsPluginType.ConfigurationMetaData.NewConfiguration ();
         }
 
