@@ -734,7 +734,7 @@ namespace Evsator.Commons.SmartCards
 					}
 					derEncodedCert = pivAuthCertBytes;
 					break;
-				case 0x9b:
+				case 0x9d:
 					if (keyManCertBytes == null)
 					{
 						Container = CardLayout.GetContainerByName("X.509 Certificate for Key Management");
