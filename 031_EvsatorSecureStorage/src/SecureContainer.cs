@@ -1034,8 +1034,7 @@ namespace Evsator.SecureStorage
                                 }
                                 break;
                             case PredicateOperation.NotEqual:
-                                // NotEqual compares case-sensitively, unlike the other operations.
-                                if (!entry.Name.Equals(spec))
+                                if (!entry.Name.Equals(spec, StringComparison.CurrentCultureIgnoreCase))
                                 {
                                     dict.Add(entry.Name, entry);
                                 }
