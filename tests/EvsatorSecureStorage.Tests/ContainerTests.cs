@@ -102,6 +102,8 @@ namespace EvsatorSecureStorage.Tests
                 }
                 Assert.True(c.RenameObject("config.x", "config.y"));
                 Assert.False(c.RenameObject("missing", "z"));
+                // a name that another object holds, in any case, is not taken over
+                Assert.False(c.RenameObject("audit.1", "AUDIT.2"));
                 Assert.Equal("config.x", c.RetrieveStringObject("config.y"));
                 Assert.Null(c.RetrieveStringObject("config.x"));
 
@@ -110,6 +112,10 @@ namespace EvsatorSecureStorage.Tests
                 Assert.Equal(3, c.GetContainerDirectory("audit", PredicateOperation.Has).Count);
                 Assert.Equal(3, c.GetContainerDirectory("config.y", PredicateOperation.NotEqual).Count);
                 c.RemoveObject("audit", PredicateOperation.Has);
+                Assert.Equal(new[] { "config.y" }, c.GetContainerDirectory().Keys);
+                // NotEqual, as every other lookup, ignores case
+                Assert.Empty(c.GetContainerDirectory("CONFIG.Y", PredicateOperation.NotEqual));
+                c.RemoveObject("CONFIG.Y", PredicateOperation.NotEqual);
                 Assert.Equal(new[] { "config.y" }, c.GetContainerDirectory().Keys);
             }
         }
