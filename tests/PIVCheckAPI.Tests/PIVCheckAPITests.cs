@@ -7,17 +7,24 @@ using Evsator.Application.Framework;
 using Evsator.PIVCheckAPI;
 using EvsatorCommonsSmartCards.Tests;
 using LicenseServerStandIn;
+using Org.BouncyCastle.Asn1.Sec;
 using Org.BouncyCastle.Asn1.X509;
+using Org.BouncyCastle.Crypto;
 using Org.BouncyCastle.Crypto.Engines;
+using Org.BouncyCastle.Crypto.Generators;
 using Org.BouncyCastle.Crypto.Operators;
+using Org.BouncyCastle.Crypto.Parameters;
 using Org.BouncyCastle.Math;
 using Org.BouncyCastle.Ocsp;
+using Org.BouncyCastle.OpenSsl;
+using Org.BouncyCastle.Security;
 using Org.BouncyCastle.X509;
 using PacsServiceStandIn;
 using PkiPlugin.Tests;
 using ScvpServerStandIn;
 using Xunit;
 using LicenseException = Evsator.PIVCheckAPI.LicenseException;
+using NonAuthenticCardException = Evsator.PIVCheckAPI.NonAuthenticCardException;
 
 namespace PIVCheckAPI.Tests
 {
@@ -101,6 +108,32 @@ namespace PIVCheckAPI.Tests
         }
 
         [Fact]
+        public void WithoutThePinVerifyFallsBackToTheCardAuthenticationKeyAndRefusesAWrongOne()
+        {
+            var card = new TestCard();
+            card.WritePiv();
+            var generator = new RsaKeyPairGenerator();
+            generator.Init(new KeyGenerationParameters(new SecureRandom(), 2048));
+            var pem = new StringWriter();
+            new PemWriter(pem).WriteObject(generator.GenerateKeyPair().Private);
+            card.Write("key_9E.pem", System.Text.Encoding.ASCII.GetBytes(pem.ToString()));
+            card.Insert();
+            var manager = Manager<ISmartCardManager>("SmartCardManager");
+            try
+            {
+                using (var smartCard = manager.Connect(Reader))
+                {
+                    // the PIV Authentication key needs the PIN, so the card is checked with its Card Authentication key
+                    Assert.Throws<NonAuthenticCardException>(() => smartCard.Verify());
+                }
+            }
+            finally
+            {
+                Dispose(manager);
+            }
+        }
+
+        [Fact]
         public void ChallengeVerifierAcceptsTheCardsSignedChallengeAndRefusesATamperedOne()
         {
             var card = new TestCard();
@@ -125,6 +158,20 @@ namespace PIVCheckAPI.Tests
             {
                 Dispose(manager);
             }
+
+            // an ECC P-256 key takes a challenge of its 32-byte field size
+            var generator = new ECKeyPairGenerator();
+            generator.Init(new ECKeyGenerationParameters(SecObjectIdentifiers.SecP256r1, new SecureRandom()));
+            var key = generator.GenerateKeyPair();
+            var certificate = new X509V3CertificateGenerator();
+            certificate.SetSerialNumber(BigInteger.One);
+            certificate.SetIssuerDN(new X509Name("CN=Card Auth"));
+            certificate.SetSubjectDN(new X509Name("CN=Card Auth"));
+            certificate.SetNotBefore(DateTime.UtcNow.AddDays(-1));
+            certificate.SetNotAfter(DateTime.UtcNow.AddYears(1));
+            certificate.SetPublicKey(key.Public);
+            byte[] ecc = certificate.Generate(new Asn1SignatureFactory("SHA256WITHECDSA", key.Private)).GetEncoded();
+            Assert.Equal(32, Manager<IChallengeVerifier>("ChallengeVerifier", ecc).ChallengeData.Length);
         }
 
         [Fact]
