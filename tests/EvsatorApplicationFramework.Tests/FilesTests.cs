@@ -33,6 +33,7 @@ namespace EvsatorApplicationFramework.Tests
             Assert.Equal(10100, reread.GetInt("Port", 0));
             Assert.Equal("/tmp/keys", reread.GetString("keyspath"));
             Assert.Equal(7, reread.GetInt("missing", 7));
+            Assert.True(reread.GetBool("missing", true));
         }
 
         [Fact]
