@@ -193,8 +193,7 @@ namespace Evsator.Application.Framework
 			// An empty byte field reaches Image.FromStream here and throws, whereas the by-name
 			// overload returns null for it.
 			// The stream stays open, since the image reads from it for its whole lifetime.
-			MemoryStream ms = new MemoryStream(GetByteArray(fieldNum));
-			return Image.FromStream(ms);
+			return Image.FromStream(new MemoryStream(GetByteArray(fieldNum)));
 		}
 
 		public Image GetImage(string fieldName)
@@ -217,8 +216,7 @@ namespace Evsator.Application.Framework
 				return null;
 			}
 
-			MemoryStream ms = new MemoryStream(data);
-			return Image.FromStream(ms);
+			return Image.FromStream(new MemoryStream(data));
 		}
 
 		public double GetDouble(int fieldNum)
