@@ -71,7 +71,7 @@ namespace Com.Evsator.PivCheck.Crl.BouncyCastle
 
 			// Returns every CRL in every file, regardless of issuer.
 			foreach (var fi in folder.GetFiles("*.crl"))
-				using (Stream crlFile = fi.Open(FileMode.Open))
+				using (Stream crlFile = fi.Open(FileMode.Open, FileAccess.Read, FileShare.Read))
 					foreach(X509Crl crl in x509Parser.ReadCrls(crlFile))
 						crls.Add(new BouncyCastleCrl(crl));
 
