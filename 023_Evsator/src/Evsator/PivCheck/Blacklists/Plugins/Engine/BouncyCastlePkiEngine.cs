@@ -71,10 +71,10 @@ namespace Evsator.PivCheck.Blacklists.Plugins.Engine
                 throw new Exception("Could not validate certificate:" + Environment.NewLine +
                                     "A certificate chain could not be built to a trusted root authority.");
 
-            var validationDate = DateTime.Now;
+            var validationDate = DateTime.UtcNow;
             foreach (var cert in chain)
             {
-                if (cert.IsValid(DateTime.Now))
+                if (cert.IsValid(DateTime.UtcNow))
                     continue;
                 if ((flags & PKIFlags.IgnoreNotTimeValid) == 0)
                     throw new Exception("Could not validate certificate:" + Environment.NewLine +
