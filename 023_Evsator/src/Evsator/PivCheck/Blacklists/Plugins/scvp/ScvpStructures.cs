@@ -11,8 +11,8 @@ namespace Evsator.PivCheck.Blacklists.Plugins.scvp
         readonly List<DerObjectIdentifier> _userPolicySet = new List<DerObjectIdentifier>();
         readonly List<PkcReference> _trustAncors = new List<PkcReference>();
         readonly List<KeyUsage> _keyUsages = new List<KeyUsage>();
-        readonly List<KeyPurposeID> _extendedKeyUsages = new List<KeyPurposeID>();
-        readonly List<KeyPurposeID> _specificKeyUsages = new List<KeyPurposeID>();
+        readonly List<DerObjectIdentifier> _extendedKeyUsages = new List<DerObjectIdentifier>();
+        readonly List<DerObjectIdentifier> _specificKeyUsages = new List<DerObjectIdentifier>();
         readonly private ValidationPolicyRef _policyRef;
         public ValidationPolicyRef PolicyRef { get { return _policyRef; } }
         private ValidationAlg _validationAlg;
@@ -26,8 +26,8 @@ namespace Evsator.PivCheck.Blacklists.Plugins.scvp
         public DerBoolean InhibitAnyPolicy { get { return _inhibitAnyPolicy; } set { _inhibitAnyPolicy = value; } }
         public List<PkcReference> TrustAncors { get { return _trustAncors; } }
         public List<KeyUsage> KeyUsages { get { return _keyUsages; } }
-        public List<KeyPurposeID> ExtendedKeyUsages { get { return _extendedKeyUsages; } }
-        public List<KeyPurposeID> SpecificKeyUsages { get { return _specificKeyUsages; } }
+        public List<DerObjectIdentifier> ExtendedKeyUsages { get { return _extendedKeyUsages; } }
+        public List<DerObjectIdentifier> SpecificKeyUsages { get { return _specificKeyUsages; } }
 
         public ValidationPolicy(ValidationPolicyRef policyRef)
         {
@@ -77,11 +77,11 @@ namespace Evsator.PivCheck.Blacklists.Plugins.scvp
                         break;
                     case 7:
                         foreach (var x in Asn1Sequence.GetInstance(item, false))
-                            _extendedKeyUsages.Add((KeyPurposeID)x);
+                            _extendedKeyUsages.Add((DerObjectIdentifier)x);
                         break;
                     case 8:
                         foreach (var x in Asn1Sequence.GetInstance(item, false))
-                            _specificKeyUsages.Add((KeyPurposeID)x);
+                            _specificKeyUsages.Add((DerObjectIdentifier)x);
                         break;
                     // Unknown tag numbers are ignored rather than rejected, so a policy carrying
                     // fields this class does not model still decodes.
