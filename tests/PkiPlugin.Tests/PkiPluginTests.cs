@@ -132,6 +132,30 @@ namespace PkiPlugin.Tests
         }
 
         [Fact]
+        public void OcspResponseThatEnclosesTheResponderAndItsIssuerPasses()
+        {
+            PublishCrl();
+            var card = _pki.CardCert(DateTime.UtcNow.AddYears(1));
+            var responderKey = TestPki.NewKey();
+            var responderCert = _pki.CardCert(DateTime.UtcNow.AddYears(1), null, responderKey);
+            using (var responder = new LocalHttpServer(request =>
+            {
+                var ocspRequest = new OcspReq(new BinaryReader(request.InputStream).ReadBytes((int)request.ContentLength64));
+                var generator = new BasicOcspRespGenerator(responderKey.Public);
+                foreach (var one in ocspRequest.GetRequestList())
+                    generator.AddResponse(one.GetCertID(), CertificateStatus.Good, DateTime.UtcNow, DateTime.UtcNow.AddDays(1), null);
+                var basic = generator.Generate(new Asn1SignatureFactory("SHA256WITHRSA", responderKey.Private), new[] { responderCert, _pki.Root }, DateTime.UtcNow);
+                return new OCSPRespGenerator().Generate(OCSPRespGenerator.Successful, basic).GetEncoded();
+            }))
+            {
+                _config.PkiModel = PKIModels.CpvPlusOcsp;
+                _config.OcspList = new[] { new OcspConfigInfo(responder.Url, true, true, true, false, 5) };
+                Verify(card);
+                Assert.Equal(PkiResults.Success, _session.PkiResult);
+            }
+        }
+
+        [Fact]
         public void UpdateFetchesPerPkiUpdaterXmlAndBuildsAQcrl()
         {
             var card = _pki.CardCert(DateTime.UtcNow.AddYears(1));

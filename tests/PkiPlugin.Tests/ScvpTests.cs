@@ -8,6 +8,7 @@ using Evsator.Applications.Verification;
 using Evsator.PivCheck.Blacklists.Plugins;
 using Org.BouncyCastle.Asn1;
 using Org.BouncyCastle.Asn1.Cms;
+using Org.BouncyCastle.Asn1.X509;
 using Org.BouncyCastle.Cms;
 using Org.BouncyCastle.X509;
 using ScvpServerStandIn;
@@ -140,6 +141,38 @@ namespace PkiPlugin.Tests
 
             Assert.Equal("[X.509 Certificate for PIV Authentication] SCVP response indicates non-valid certificate: certPathNotValid, NotValid, Revoked", error.Message);
             Assert.Equal(PkiResults.Revoked, _session.PkiResult);
+        }
+
+        [Fact]
+        public void UnsignedResponseIsRefusedWhenTheResponseSignatureIsValidated()
+        {
+            var card = _pki.CardCert(DateTime.UtcNow.AddYears(1));
+
+            var error = Assert.ThrowsAny<Exception>(() => Verify(card, new ScvpConfig { ScvpServer = _server.Url, ValidateScvpSignature = true }));
+
+            Assert.Contains("not signed", error.Message);
+            Assert.NotEqual(PkiResults.Success, _session.PkiResult);
+        }
+
+        [Fact]
+        public void ResponseThatEchoesAPolicyWithOneTrustAnchorAndAKeyUsageIsRead()
+        {
+            var policy = new DerSequence(new DerSequence(new DerObjectIdentifier("1.3.6.1.5.5.7.19.1")),
+                new DerTaggedObject(false, 5, new DerSequence(new DerTaggedObject(false, 0, _pki.Root.CertificateStructure))),
+                new DerTaggedObject(false, 6, new DerSequence(new KeyUsage(KeyUsage.DigitalSignature))));
+            // The stand-in's answer gets the policy as respValidationPolicy ([0], after responseStatus).
+            using (var front = new LocalHttpServer(request =>
+            {
+                var answer = ContentInfo.GetInstance(Asn1Object.FromByteArray(new WebClient().UploadData(_server.Url,
+                    new BinaryReader(request.InputStream).ReadBytes((int)request.ContentLength64))));
+                var fields = Asn1Sequence.GetInstance(answer.Content).Cast<Asn1Encodable>().ToList();
+                fields.Insert(4, new DerTaggedObject(false, 0, policy));
+                return new ContentInfo(answer.ContentType, new DerSequence(fields.ToArray())).GetDerEncoded();
+            }))
+            {
+                Verify(_pki.CardCert(DateTime.UtcNow.AddYears(1)), new ScvpConfig { ScvpServer = front.Url });
+            }
+            Assert.Equal(PkiResults.Success, _session.PkiResult);
         }
     }
 }

@@ -40,9 +40,9 @@ namespace PkiPlugin.Tests
             return generator.GenerateKeyPair();
         }
 
-        public X509Certificate CardCert(DateTime notAfter, string policy = PivAuthPolicy)
+        public X509Certificate CardCert(DateTime notAfter, string policy = PivAuthPolicy, AsymmetricCipherKeyPair key = null)
         {
-            return Issue(new X509Name("CN=Card " + _serial), NewKey().Public, Root.SubjectDN, RootKey, DateTime.UtcNow.AddDays(-5), notAfter, false, policy);
+            return Issue(new X509Name("CN=Card " + _serial), (key ?? NewKey()).Public, Root.SubjectDN, RootKey, DateTime.UtcNow.AddDays(-5), notAfter, false, policy);
         }
 
         private X509Certificate Issue(X509Name subject, AsymmetricKeyParameter publicKey, X509Name issuer, AsymmetricCipherKeyPair issuerKey,
