@@ -156,7 +156,7 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                             result = OcspReturnCodes.Revoked;
                         }
                     }
-                    if (result != 0)
+                    if (result != OcspReturnCodes.Unknown)
                     {
                         break;
                     }
