@@ -60,7 +60,7 @@ namespace Evsator.PivCheck.Blacklists.Plugins.scvp
             _producedAt = (DerGeneralizedTime)sequence[2];
             // The status is read as a sequence and passed on to ResponseStatus for further
             // parsing.
-            _responseStatus = new ResponseStatus((Asn1Sequence)(DerSequence)sequence[3]);
+            _responseStatus = new ResponseStatus((DerSequence)sequence[3]);
             // Every element after the fourth has to be a tagged object. A tag number outside 0 to
             // 8 matches no case and is skipped without an error.
             for (var i = 4; i < sequence.Count; i++)
