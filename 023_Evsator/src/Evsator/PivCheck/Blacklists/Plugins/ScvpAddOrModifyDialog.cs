@@ -34,7 +34,7 @@ namespace Evsator.PivCheck.Blacklists.Plugins
             {
                 // A new ScvpConfig is built on every read, so changes to the returned object do
                 // not reach the dialog; assign it back through the setter.
-                var scvp = new ScvpConfig
+                return new ScvpConfig
                 {
                     ScvpServer = _ScvpServerUrlTextBox.Text,
                     ValidateSslCertificate = _ValidateServerTlsCertCheckBox.Checked,
@@ -49,7 +49,6 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                     RequestorText = _RequestorTextTextBox.Text,
                     Timeout = Convert.ToInt32(_TimeoutNumericUpDown.Value)
                 };
-                return scvp;
             }
             set
             {                
