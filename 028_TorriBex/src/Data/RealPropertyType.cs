@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.Linq;
 using System.Linq.Expressions;
 
@@ -93,10 +94,10 @@ namespace TorriBex.Data
                 if (toks.Length > 2)
                     throw new FormatException();
 
-                // decimal.Parse uses the current culture, so the decimal separator the type string
-                // needs depends on the machine locale.
-                pType.Min = decimal.Parse(toks[0]);
-                pType.Max = decimal.Parse(toks[1]);
+                // The bounds use the invariant culture, so the decimal separator is always '.' and
+                // never the ',' that separates them.
+                pType.Min = decimal.Parse(toks[0], CultureInfo.InvariantCulture);
+                pType.Max = decimal.Parse(toks[1], CultureInfo.InvariantCulture);
 
                 if (pType.Min > pType.Max)
                     throw new FormatException();
@@ -113,9 +114,8 @@ namespace TorriBex.Data
         /// <returns>String representation for this device property type</returns>
         public override string ToString()
         {
-            // Min and Max print in the current culture, so whether the string parses back depends
-            // on the locale matching.
-            return "Real(" + Min.ToString() + "," + Max.ToString() + ")";
+            // Min and Max print in the invariant culture, the form Parse reads.
+            return "Real(" + Min.ToString(CultureInfo.InvariantCulture) + "," + Max.ToString(CultureInfo.InvariantCulture) + ")";
         }
 
         /// <summary>
