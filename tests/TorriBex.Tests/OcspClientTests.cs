@@ -87,5 +87,42 @@ namespace TorriBex.Tests
                 listener.Close();
             }
         }
+
+        [Fact]
+        public void BusyResponderGivesTryLaterWithNoCertificateStatus()
+        {
+            var caKey = NewKey();
+            var ca = Issue("CN=Test CA", caKey.Public, null, caKey.Private, 1, null);
+            var probe = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
+            probe.Start();
+            string url = "http://127.0.0.1:" + ((IPEndPoint)probe.LocalEndpoint).Port + "/";
+            probe.Stop();
+            var card = Issue("CN=Card", NewKey().Public, ca.SubjectDN, caKey.Private, 78, url);
+
+            var listener = new HttpListener();
+            listener.Prefixes.Add(url);
+            listener.Start();
+            var responder = new Thread(() =>
+            {
+                var context = listener.GetContext();
+                // A non-successful answer carries no response body.
+                byte[] body = new OCSPRespGenerator().Generate(OCSPRespGenerator.TryLater, null).GetEncoded();
+                context.Response.OutputStream.Write(body, 0, body.Length);
+                context.Response.Close();
+            });
+            responder.Start();
+            try
+            {
+                OcspStatus status = OCSPClient.CheckOCSPFromCert(card.GetEncoded(), ca.GetEncoded(), 10, OCSPUrlType.HTTP);
+
+                Assert.Equal(OcspResponseStatus.TryLater, status.ResponseStatus);
+                Assert.Equal(OcspCertificateStatus.Unknown, status.CertificateStatus);
+            }
+            finally
+            {
+                responder.Join(10000);
+                listener.Close();
+            }
+        }
     }
 }
