@@ -153,5 +153,14 @@ namespace TorriBex.Tests
                 File.Delete(file);
             }
         }
+
+        [Fact]
+        public void Base64TextFieldWithItsCharsetIdIsDecoded()
+        {
+            // STX '=' charset id '=' Base64 text ETX; charset 004 is UTF-8.
+            byte[] field = Ascii.GetBytes("\x02=004=" + Convert.ToBase64String(Encoding.UTF8.GetBytes("Zo\u00eb Ng")) + "\x03");
+
+            Assert.Equal("Zo\u00eb Ng", NistUtility.GetStringValue(field, 0, field.Length, Ascii));
+        }
     }
 }
