@@ -154,10 +154,10 @@ namespace TorriBex.Wiegand
                 throw new ArgumentNullException("bits");
             }
 
-            int foo = GetArrayLength(count, BitsPerInt32);
-            this.dataArray = new uint[foo];
+            int arrayLength = GetArrayLength(count, BitsPerInt32);
+            this.dataArray = new uint[arrayLength];
             this.count = count;
-            Array.Copy(bits.dataArray, this.dataArray, foo);
+            Array.Copy(bits.dataArray, this.dataArray, arrayLength);
             this.version = bits.version;
         }
 
@@ -228,9 +228,9 @@ namespace TorriBex.Wiegand
             }
 
             BitSet result = new BitSet(this.count);
-            int foo = GetArrayLength(this.count, BitsPerInt32);
+            int arrayLength = GetArrayLength(this.count, BitsPerInt32);
 
-            for (int i = 0; i < foo; i++)
+            for (int i = 0; i < arrayLength; i++)
             {
                 result.dataArray[i] = this.dataArray[i] & value.dataArray[i];
             }
@@ -259,9 +259,9 @@ namespace TorriBex.Wiegand
             }
 
             BitSet result = new BitSet(this.count);
-            int foo = GetArrayLength(this.count, BitsPerInt32);
+            int arrayLength = GetArrayLength(this.count, BitsPerInt32);
 
-            for (int i = 0; i < foo; i++)
+            for (int i = 0; i < arrayLength; i++)
             {
                 result.dataArray[i] = this.dataArray[i] | value.dataArray[i];
             }
@@ -289,9 +289,9 @@ namespace TorriBex.Wiegand
             }
 
             BitSet result = new BitSet(this.count);
-            int foo = GetArrayLength(this.count, BitsPerInt32);
+            int arrayLength = GetArrayLength(this.count, BitsPerInt32);
 
-            for (int i = 0; i < foo; i++)
+            for (int i = 0; i < arrayLength; i++)
             {
                 result.dataArray[i] = this.dataArray[i] ^ value.dataArray[i];
             }
@@ -307,9 +307,9 @@ namespace TorriBex.Wiegand
         public BitSet Not()
         {
             BitSet result = new BitSet(this.count);
-            int foo = GetArrayLength(this.count, BitsPerInt32);
+            int arrayLength = GetArrayLength(this.count, BitsPerInt32);
 
-            for (int i = 0; i < foo; i++)
+            for (int i = 0; i < arrayLength; i++)
             {
                 result.dataArray[i] = ~this.dataArray[i];
             }
