@@ -64,8 +64,7 @@ namespace TorriBex.Messaging.RalleTix2 {
 
                     this.workStream.Write(buff, 0, buff.Length);
                     this.workStream.Flush();
-                } catch (Exception e)  {
-                    var message2 = e.Message;
+                } catch (Exception)  {
                     throw;
                 }
             }
@@ -95,8 +94,7 @@ namespace TorriBex.Messaging.RalleTix2 {
                         } else {
                             System.Threading.Thread.Sleep(200);
                         }
-                    } catch (Exception e) {
-                        var message2 = e.Message;
+                    } catch (Exception) {
                     }
                 }
             }
@@ -145,8 +143,7 @@ namespace TorriBex.Messaging.RalleTix2 {
                         }
                     }
                 }
-                catch (Exception e) {
-                    var message2 = e.Message;
+                catch (Exception) {
                 }
             }
         }
