@@ -112,9 +112,9 @@ namespace TorriBex.SmartCard.Container.CAC
                 // transport failure counts as an absent group rather than propagating.
                 byte[] result = reader.ExchangeAPDU(apdu);
 
-                // Only the first response byte is tested: 0x90 (success) or 0x61 (more response
+                // Only SW1 is tested: 0x90 (success) or 0x61 (more response
                 // bytes available) marks the group as present.
-                if ((result[0] != 0x90) && (result[0] != 0x61))
+                if ((result[result.Length - 2] != 0x90) && (result[result.Length - 2] != 0x61))
                 {
                     Valid = false;
                 }

@@ -66,8 +66,8 @@ namespace TorriBex.SmartCard.Container.CAC
                 // A failed exchange throws into the catch below and leaves Valid false.
                 byte[] result = reader.ExchangeAPDU(apdu);
 
-                // Accepts a first response byte of 0x90 (success) or 0x61 (more bytes available).
-                if ((result[0] != 0x90) && (result[0] != 0x61))
+                // Accepts an SW1 of 0x90 (success) or 0x61 (more bytes available).
+                if ((result[result.Length - 2] != 0x90) && (result[result.Length - 2] != 0x61))
                 {
                     Valid = false;
                 }

@@ -176,9 +176,9 @@ namespace TorriBex.SmartCard.Container.CAC
                 // absent.
                 byte[] result = reader.ExchangeAPDU(apdu);
 
-                // A first response byte of 0x90 (success) or 0x61 (more data pending) counts as
+                // An SW1 of 0x90 (success) or 0x61 (more data pending) counts as
                 // present; anything else does not.
-                if ((result[0] != 0x90) && (result[0] != 0x61))
+                if ((result[result.Length - 2] != 0x90) && (result[result.Length - 2] != 0x61))
                 {
                     Valid = false;
                 }

@@ -109,8 +109,8 @@ namespace TorriBex.SmartCard.Container.CAC
                 // of failing the caller.
                 byte[] result = reader.ExchangeAPDU(apdu);
 
-                // Only the first response byte is tested; 0x90 or 0x61 means the select succeeded.
-                if ((result[0] != 0x90) && (result[0] != 0x61))
+                // Only SW1 is tested; 0x90 or 0x61 means the select succeeded.
+                if ((result[result.Length - 2] != 0x90) && (result[result.Length - 2] != 0x61))
                 {
                     Valid = false;
                 }

@@ -81,8 +81,8 @@ namespace TorriBex.SmartCard.Container.CAC
                 // Exceptions from the exchange are caught below and mark the file invalid.
                 byte[] result = reader.ExchangeAPDU(apdu);
 
-                // A first response byte of 0x90 or 0x61 counts as a successful select.
-                if ((result[0] != 0x90) && (result[0] != 0x61))
+                // An SW1 of 0x90 or 0x61 counts as a successful select.
+                if ((result[result.Length - 2] != 0x90) && (result[result.Length - 2] != 0x61))
                 {
                     Valid = false;
                 }

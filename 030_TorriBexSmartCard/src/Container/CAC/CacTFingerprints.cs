@@ -47,9 +47,9 @@ namespace TorriBex.SmartCard.Container.CAC
             {
                 byte[] result = reader.ExchangeAPDU(apdu);
 
-                // 0x90 or 0x61 as the first response byte counts as present. Exceptions are
+                // 0x90 or 0x61 as SW1 counts as present. Exceptions are
                 // treated as absent.
-                if ((result[0] != 0x90) && (result[0] != 0x61))
+                if ((result[result.Length - 2] != 0x90) && (result[result.Length - 2] != 0x61))
                 {
                     Valid = false;
                 }

@@ -95,9 +95,9 @@ namespace TorriBex.SmartCard.Container.CAC
             {
                 byte[] result = reader.ExchangeAPDU(apdu);
 
-                // A first response byte of 0x90 or 0x61 counts as present. Exceptions are treated
+                // An SW1 of 0x90 or 0x61 counts as present. Exceptions are treated
                 // as absent.
-                if ((result[0] != 0x90) && (result[0] != 0x61))
+                if ((result[result.Length - 2] != 0x90) && (result[result.Length - 2] != 0x61))
                 {
                     Valid = false;
                 }

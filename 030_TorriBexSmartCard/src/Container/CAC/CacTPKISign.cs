@@ -96,10 +96,8 @@ namespace TorriBex.SmartCard.Container.CAC
             try
             {
                 byte[] response = reader.ExchangeAPDU(selApplet);
-                // This checks the first response byte, whereas Read checks the second-to-last one.
-                // A select that returns data ahead of the status word can therefore be judged
-                // differently.
-                if (response[0] != 0x90 && response[0] != 0x61)
+                // As in Read, SW1 is the second-to-last response byte.
+                if (response[response.Length - 2] != 0x90 && response[response.Length - 2] != 0x61)
                 {
                     Valid = false;
                 }

@@ -65,9 +65,9 @@ namespace TorriBex.SmartCard.Container.CAC
             try
             {
                 byte[] response = reader.ExchangeAPDU(selFile);
-                // Only the first response byte is tested, against 0x90 (done) or 0x61 (more data
-                // available).
-                if (response[0] != 0x90 && response[0] != 0x61)
+                // Only SW1, the second-to-last response byte, is tested, against 0x90 (done) or 0x61
+                // (more data available).
+                if (response[response.Length - 2] != 0x90 && response[response.Length - 2] != 0x61)
                 {
                     Valid = false;
                 }

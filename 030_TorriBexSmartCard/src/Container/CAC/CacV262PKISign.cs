@@ -68,9 +68,9 @@ namespace TorriBex.SmartCard.Container.CAC
             try
             {
                 byte[] response = reader.ExchangeAPDU(selApplet);
-                // Only the first response byte is checked, and any exception makes the result
+                // Only SW1 is checked, and any exception makes the result
                 // false.
-                if (response[0] != 0x90 && response[0] != 0x61)
+                if (response[response.Length - 2] != 0x90 && response[response.Length - 2] != 0x61)
                 {
                     Valid = false;
                 }

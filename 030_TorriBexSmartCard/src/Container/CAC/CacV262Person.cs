@@ -112,10 +112,10 @@ namespace TorriBex.SmartCard.Container.CAC
             byte[] selFile = new byte[] { 0x00, 0xA4, 0x02, 0x00, 0x02, 0x02, 0x00 };
             try
             {
-                // Only the first response byte is checked. An empty response throws and is caught
+                // Only SW1 is checked. An empty response throws and is caught
                 // as invalid.
                 byte[] response = reader.ExchangeAPDU(selFile);
-                if (response[0] != 0x90 && response[0] != 0x61)
+                if (response[response.Length - 2] != 0x90 && response[response.Length - 2] != 0x61)
                 {
                     Valid = false;
                 }

@@ -86,8 +86,8 @@ namespace TorriBex.SmartCard.Container.CAC
             try
             {
                 byte[] response = reader.ExchangeAPDU(selFile);
-                // The first response byte decides validity, and any exception counts as invalid.
-                if (response[0] != 0x90 && response[0] != 0x61)
+                // SW1 decides validity, and any exception counts as invalid.
+                if (response[response.Length - 2] != 0x90 && response[response.Length - 2] != 0x61)
                 {
                     Valid = false;
                 }

@@ -69,9 +69,8 @@ namespace TorriBex.SmartCard.Container.PIV
             {
                 responseBuffer = reader.ExchangeAPDU(selectBuffer.ToArray());
 
-                // This checks the first two response bytes. It assumes the status word is at the
-                // start of the response, with no data ahead of it.
-                if (responseBuffer[0] == 0x90 || responseBuffer[0] == 0x61 || (responseBuffer[0] == 0x69 && responseBuffer[1] == 0x82))
+                // This checks the status word, the last two response bytes.
+                if (responseBuffer[responseBuffer.Length - 2] == 0x90 || responseBuffer[responseBuffer.Length - 2] == 0x61 || (responseBuffer[responseBuffer.Length - 2] == 0x69 && responseBuffer[responseBuffer.Length - 1] == 0x82))
                 {
                     Valid = true;
                 }
@@ -81,7 +80,7 @@ namespace TorriBex.SmartCard.Container.PIV
                 }
 
                 // On 0x61 the same GET DATA is sent again and its response is discarded.
-                if (responseBuffer[0] == 0x61)
+                if (responseBuffer[responseBuffer.Length - 2] == 0x61)
                 {
                     reader.ExchangeAPDU(selectBuffer.ToArray());
                 }      

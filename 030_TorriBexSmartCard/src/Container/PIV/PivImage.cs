@@ -103,7 +103,7 @@ namespace TorriBex.SmartCard.Container.PIV
                 responseBuffer = reader.ExchangeAPDU(selectBuffer.ToArray());
 
                 // Status 0x69 0x82 is also treated as valid, as in the discovery object.
-                if (responseBuffer[0] == 0x90 || responseBuffer[0] == 0x61 || (responseBuffer[0] == 0x69 && responseBuffer[1] == 0x82))
+                if (responseBuffer[responseBuffer.Length - 2] == 0x90 || responseBuffer[responseBuffer.Length - 2] == 0x61 || (responseBuffer[responseBuffer.Length - 2] == 0x69 && responseBuffer[responseBuffer.Length - 1] == 0x82))
                 {
                     Valid = true;
                 }
@@ -113,7 +113,7 @@ namespace TorriBex.SmartCard.Container.PIV
                 }
 
                 // On 0x61 the GET DATA is repeated and its result ignored.
-                if (responseBuffer[0] == 0x61)
+                if (responseBuffer[responseBuffer.Length - 2] == 0x61)
                 {
                     reader.ExchangeAPDU(selectBuffer.ToArray());
                 }      

@@ -153,15 +153,15 @@ namespace TorriBex.SmartCard.Container.PIV
 			{
 				//Sends the GET DATA command and check if the container is valid
 				buffer = reader.ExchangeAPDU(apdu.ToArray());
-				if(buffer[0] == 0x61 || buffer[0] == 0x90)
+				if(buffer[buffer.Length - 2] == 0x61 || buffer[buffer.Length - 2] == 0x90)
 					Valid = true;
-				else if(buffer[0] == 0x69 && buffer[1] == 0x82)
+				else if(buffer[buffer.Length - 2] == 0x69 && buffer[buffer.Length - 1] == 0x82)
 					Valid = true;
 				else
 					Valid = false;
 				
 				//Sends the command again if more data is available
-				if(buffer[0] == 0x61)
+				if(buffer[buffer.Length - 2] == 0x61)
 					reader.ExchangeAPDU(apdu.ToArray());
 			}
 			catch
