@@ -44,7 +44,7 @@ namespace TorriBex.Biometric.PACS
 					{
 					using (System.IO.TextReader t = new System.IO.StreamReader(new System.IO.FileStream("\\Storage Card\\Thresholds1toN.txt", System.IO.FileMode.Open)))
 						{
-						int med = System.Convert.ToInt32(t.ReadLine());
+						int med = int.Parse(t.ReadLine());
             System.Convert.ToInt32(t.ReadLine());
 
 						//Set up the value
