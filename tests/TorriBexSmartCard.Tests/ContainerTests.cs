@@ -45,6 +45,24 @@ namespace TorriBexSmartCard.Tests
         }
 
         [Fact]
+        public void FacialImageOfTheNextCardReplacesTheFirst()
+        {
+            var image = new PivImage();
+            byte[] signature = { 0x30, 0x03, 0x02, 0x01, 0x05 };
+            foreach (var photo in new[] { new byte[] { 0xFF, 0xD8, 0x01, 0xFF, 0xD9 }, new byte[] { 0xFF, 0xD8, 0x02, 0xFF, 0xD9 } })
+            {
+                var face = CbeffTests.FaceBlock(photo);
+                var cbeff = Concat(CbeffTests.Header(face, signature), face, signature);
+                var tlv = Concat(new byte[] { 0x53, 0x81, (byte)(cbeff.Length + 3), 0xBC, 0x81, (byte)cbeff.Length }, cbeff);
+                var card = new FakeCardTests(apdu => apdu.SequenceEqual(Hex("00CB3FFF055C035FC108")) ? Concat(tlv, new byte[] { 0x90, 0x00 }) : new byte[] { 0x6A, 0x82 });
+
+                image.Read(card);
+
+                Assert.Equal(photo, image.Image);
+            }
+        }
+
+        [Fact]
         public void GetDataErrorStatusThrowsSmartCardException()
         {
             var chuid = new PivChuid();

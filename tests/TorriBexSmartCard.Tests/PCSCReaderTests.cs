@@ -38,11 +38,11 @@ namespace TorriBexSmartCard.Tests
                     container.Selected = true;
                     container.Validate(reader);
                 }
+                // The applet's Validate found the optional card authentication certificate: the
+                // card answers its GET DATA with the data ahead of the status word.
+                applet.CertCardAuth.Selected = true;
 
                 applet.Read(reader);
-                // The optional certificates' Validate takes the first response byte for SW1 (a T=0
-                // answer), so on this T=1 card the card authentication certificate is read by itself.
-                applet.CertCardAuth.Read(reader);
 
                 Assert.Equal(TestCard.Guid, applet.CHUID.GUID);
                 Assert.Equal(DateTime.Today.AddYears(2), applet.CHUID.Expiration);
