@@ -71,6 +71,19 @@ namespace TorriBexBiometric.Tests
         }
 
         [Fact]
+        public void MergedTemplateHoldsBothViewsAndNoMoreBytesThanItsLength()
+        {
+            byte[] bytes;
+            RoundTrip(Fill(new ISOTemplate { Format = new byte[] { 0x46, 0x4D, 0x52, 0x00 } }, new ISOPrintView(), new ISOPrintMinutia()), out bytes);
+
+            var merged = TemplateUtility.Merge(bytes, bytes);
+
+            Assert.Equal(48, merged.Length);
+            Assert.Equal(new byte[] { 0, 0, 0, 48 }, merged.Skip(8).Take(4).ToArray());
+            Assert.Equal(2, TemplateSerializers.Deserialize(new MemoryStream(merged)).Count());
+        }
+
+        [Fact]
         public void PivTemplateRoundTripsAndIsDetectedAsPiv()
         {
             var template = Fill(new PiVTemplate { Format = new byte[] { 0x46, 0x4D, 0x52, 0x00 }, CBEFFProductIdOwner = new byte[] { 0, 0x33 }, CBEFFProductIdType = new byte[] { 0, 0x11 } },
