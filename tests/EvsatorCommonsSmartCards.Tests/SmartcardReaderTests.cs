@@ -85,6 +85,29 @@ namespace EvsatorCommonsSmartCards.Tests
         }
 
         [Fact]
+        public void TheExpirationDateIsReadAlikeInACultureWithAnotherCalendar()
+        {
+            var card = new TestCard();
+            card.WritePiv();
+            card.Insert();
+            var culture = Thread.CurrentThread.CurrentCulture;
+            Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("th-TH");
+            try
+            {
+                using (var reader = Load(card))
+                {
+                    var credentials = reader.Acquire(TestCard.Pin, true, false, new Session(), new Progress());
+
+                    Assert.Equal(DateTime.Today.AddYears(2), credentials.ExpirationDate);
+                }
+            }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = culture;
+            }
+        }
+
+        [Fact]
         public void AWrongPinRaisesInvalidPinExceptionWithTheTriesLeft()
         {
             var card = new TestCard();
