@@ -77,7 +77,7 @@ namespace Evsator.Commons.SmartCards
 
         /// <summary>
         /// Reads a whole tag or value buffer: its first two bytes give its length (little-endian,
-        /// header included), and the array handed to the parser is that length plus the header.
+        /// header included), and the array handed to the parser has that length.
         /// </summary>
         private byte[] ReadBuffer(bool tbuffer)
         {
@@ -105,7 +105,7 @@ namespace Evsator.Commons.SmartCards
                 offset += (ushort)data.Length;
             }
 
-            byte[] buffer = new byte[length + 2];
+            byte[] buffer = new byte[length];
             Array.Copy(stream.ToArray(), buffer, Math.Min(buffer.Length, (int)stream.Length));
             return buffer;
         }
