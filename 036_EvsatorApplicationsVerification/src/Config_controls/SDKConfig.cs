@@ -5,6 +5,7 @@ using System.Drawing;
 using System.IO;
 using System.Windows.Forms;
 using Evsator.Application.Framework;
+using Evsator.Application.Framework.Csv;
 
 namespace Evsator.Applications.Verification.Config_controls
 {
@@ -672,15 +673,13 @@ namespace Evsator.Applications.Verification.Config_controls
                                 {
                                     return;
                                 }
-                                string line;
+                                var csv = new SimpleCsvParser(reader);
+                                string[] lineBroken;
                                 // Each row must carry the seven fields in the order the export
                                 // writes them. Rows with fewer fields are skipped without a
                                 // message. A parse failure in any field aborts the whole import.
-                                // Splitting is on every comma, so the field count depends on the
-                                // commas inside quoted values too.
-                                while ((line = reader.ReadLine()) != null)
+                                while ((lineBroken = csv.Read()) != null)
                                 {
-                                    var lineBroken = line.Split(',');
 
                                     if (lineBroken.Length >= 7)
                                     {
