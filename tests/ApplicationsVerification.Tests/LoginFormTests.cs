@@ -1,8 +1,10 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
+using Evsator.Application.Framework;
 using Evsator.Applications.Verification;
 using Xunit;
 using static ApplicationsVerification.Tests.UiTestsHelper;
@@ -69,6 +71,58 @@ namespace ApplicationsVerification.Tests
 			}
 			finally
 			{
+				Framework.Configuration.SetCaptureDevice(null);
+				Framework.Configuration.VerifyFingerprintImage = false;
+				File.Delete(scanner);
+			}
+		}
+
+		/// <summary>
+		/// A finger that matches an operator who may not use this application (no Workstation access)
+		/// logs nobody in, so the form stays open until it is cancelled.
+		/// </summary>
+		[Fact]
+		public void FingerprintOfAnOperatorWhomLoginRefusesLeavesTheFormOpen()
+		{
+			string scanner = Path.GetTempFileName();
+			const int W = 256, H = 360;
+			var random = new Random(1);
+			var pixels = Enumerable.Repeat((byte) 230, W * H).ToArray();
+			for (int r = 0; r < 14; r++)
+			{
+				int x0 = random.Next(30, W - 30), y0 = random.Next(30, H - 30);
+				double angle = random.NextDouble() * Math.PI;
+				for (int t = -20; t <= 20; t++)
+					for (int dx = -2; dx <= 2; dx++)
+						for (int dy = -2; dy <= 2; dy++)
+							pixels[(int) (y0 + t * Math.Sin(angle) + dy) * W + (int) (x0 + t * Math.Cos(angle) + dx)] = 20;
+			}
+			File.WriteAllBytes(scanner, System.Text.Encoding.ASCII.GetBytes("P5\n" + W + " " + H + "\n255\n").Concat(pixels).ToArray());
+			Environment.SetEnvironmentVariable("FINGERPRINT_SCANNER", scanner);
+			var operatorUser = new User
+			{
+				UserId = "mobileonly", Password = "secret123", PIVCheck = false,
+				Fingerprints = new List<byte[]> { DynamicLoader.Load<IFingerprintScannerDevice>("MorphoTrak Capture Plugin.dll").Acquire(new[] { FingerTypes.RightIndexFinger }, false) }
+			};
+			Framework.Configuration.Users.Add(operatorUser);
+			Framework.Configuration.SetCaptureDevice(Framework.Configuration.CaptureDevices.Single(d => d.Name == "MorphoTrak Capture Device"));
+			Framework.Configuration.VerifyFingerprintImage = true;
+			float threshold = Framework.Configuration.FingerprintMatchThreshold;
+			Framework.Configuration.FingerprintMatchThreshold = Framework.VerificationController.DefaultThreshold;
+			try
+			{
+				using (var form = new LoginForm(Framework))
+				{
+					var cancel = new System.Windows.Forms.Timer { Interval = 5000 };
+					cancel.Tick += (s, e) => { cancel.Stop(); form.Close(); };
+					cancel.Start();
+					Assert.NotEqual(DialogResult.OK, form.ShowDialog());
+				}
+			}
+			finally
+			{
+				Framework.Configuration.Users.Remove(operatorUser);
+				Framework.Configuration.FingerprintMatchThreshold = threshold;
 				Framework.Configuration.SetCaptureDevice(null);
 				Framework.Configuration.VerifyFingerprintImage = false;
 				File.Delete(scanner);
