@@ -1,3 +1,4 @@
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -36,6 +37,34 @@ namespace ApplicationsVerification.Tests
 			Assert.Equal(10123, Get<PACSServiceConfig>(reopened, "pacsServiceConfig").ServerPort);
 			Assert.Contains(Get<UsersConfig>(reopened, "usersConfig").Users, u => u.UserId == userId);
 			reopened.Dispose();
+		}
+
+		/// <summary>What the users and ID publishing clients export to CSV, their import reads back whole.</summary>
+		[Fact]
+		public void ExportedUsersAndIdPublishClientsImportWhole()
+		{
+			string usersFile = Path.GetTempFileName() + ".csv", clientsFile = Path.GetTempFileName() + ".csv";
+			try
+			{
+				var users = new UsersConfig();
+				users.Users = new IUser[] { new User { UserId = "admin", Password = "password", Role = UserRole.Administrator, Fingerprints = new List<byte[]> { new byte[] { 1, 2, 3 } } } };
+				Answering(users.ExportUsers, FileDialog(usersFile));
+				users.Users = null;
+				Answering(users.ImportUsers, FileDialog(usersFile));
+				Assert.Equal(new byte[] { 1, 2, 3 }, users.Users.Single().Fingerprints.Single());
+
+				var clients = new IdPublishConfig();
+				clients.Clients = new ISdkClient[] { new SdkClient { IPAddress = "10.0.0.7", Description = "Gate 2, north" } };
+				Answering(() => Click(clients, "exportIdPublishClientsToolStripMenuItem_Click"), FileDialog(clientsFile));
+				clients.Clients = new ISdkClient[0];
+				Answering(() => Click(clients, "importIdPublishClientsToolStripMenuItem_Click"), FileDialog(clientsFile));
+				Assert.Equal("Gate 2, north", clients.Clients.Single().Description);
+			}
+			finally
+			{
+				File.Delete(usersFile);
+				File.Delete(clientsFile);
+			}
 		}
 
 		[Fact]

@@ -79,6 +79,22 @@ namespace ApplicationsVerification.Tests
 			return seen;
 		}
 
+		/// <summary>Answers a file dialog (Mono draws its own form) with the given path.</summary>
+		public static Func<Form, bool> FileDialog(string path)
+		{
+			return form =>
+			{
+				ComboBox fileName = All(form).OfType<ComboBox>().FirstOrDefault(c => c.GetType() == typeof(ComboBox) && c.DropDownStyle == ComboBoxStyle.DropDown);
+				if (fileName == null)
+				{
+					return false;
+				}
+				fileName.Text = path;
+				All(form).OfType<Button>().First(b => new[] { "Save", "Open" }.Contains(b.Text.Replace("&", ""))).PerformClick();
+				return true;
+			};
+		}
+
 		/// <summary>Lets queued window messages and timers run for the given time.</summary>
 		public static void Pump(int milliseconds)
 		{
