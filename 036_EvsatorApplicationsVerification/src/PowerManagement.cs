@@ -57,8 +57,7 @@ namespace Evsator.Applications.Verification
 			// battery.
 			if (powerStatus.PowerLineStatus != PowerLineStatus.Online)
 			{
-				// Removes the Charging flag, so Critical combined with Charging still compares
-				// equal to Critical.
+				// Removes the Charging flag, so the message names the charge level alone.
 				BatteryChargeStatus batteryStatus = powerStatus.BatteryChargeStatus &
 					~BatteryChargeStatus.Charging;
 				// Low or Critical, alone or combined, prompts the user; Unknown, which sets every
