@@ -2,64 +2,75 @@ using System;
 
 namespace TorriBex.Biometric
 {
-    /// <summary>
-    /// Thrown by the scanner when another operation already holds its lock; callers may retry
-    /// later.
-    /// </summary>
-    [Serializable]
-    public class ScannerLockException : Exception
-    {
-        public ScannerLockException() : base() { }
-        public ScannerLockException(string message) : base(message) { }
-        public ScannerLockException(string message, Exception inner) : base(message, inner) { }
-    }
+	/// <summary>
+	/// Provides members for controlling the physical fingerprint scanner
+	/// </summary>
+	public interface IFingerprintScanner : IDisposable
+	{
+		#region Interface Implementation
 
-    /// <summary>
-    /// Defaults ask for an unknown finger, normal quality and no returned image.
-    /// </summary>
-    public class FingerCaptureInfo
-    {
-        public FingerCaptureInfo()
-        {
-            FingerNumber = FingerNumber.Unknown;
-            HighQualityCapture = false;
-            ReturnCapturedImage = false;
-        }
-        public FingerNumber FingerNumber { get; set; }
-        public bool HighQualityCapture { get; set; }
-        public bool ReturnCapturedImage { get; set; }
-    }
+		/// <summary>
+		/// Gets the information about scanner model and information
+		/// </summary>
+		FingerprintScannerInfo ScannerInfo { get; }
 
-    /// <summary>
-    /// Sent to CaptureStatusCallback to report capture progress, with an optional preview bitmap.
-    /// </summary>
-    public class CaptureStatusInfo
-    {
-        public CaptureStatusInfo(string message, FingerStatus imageQuality)
-        {
-            Message = message;
-            ImageQuality = imageQuality;
-            Image = null;
-        }
+		/// <summary>
+		/// Indicates whether the scanner is currently running or has
+		/// been stopped
+		/// </summary>
+		ScannerStateEnum ScannerState { get; }
 
-        public CaptureStatusInfo(string message, FingerStatus imageQuality, System.Drawing.Bitmap image)
-        {
-            Message = message;
-            ImageQuality = imageQuality;
-            Image = image;
-        }
+		/// <summary>
+		/// Gets whether the scanner has been opened successfuly by a previous Open()
+		/// method. The default value is false.
+		/// </summary>
+		bool IsOpen { get; }
 
-        /// <summary>
-        /// This form leaves ImageQuality at the enum's default value.
-        /// </summary>
-        public CaptureStatusInfo(string message)
-        {
-            Message = message;
-            Image = null;
-        }
+		/// <summary>
+		/// Maximal capture timeout in miliseconds
+		/// </summary>
+		int CaptureTimeout { get; set; }
 
-        public string Message { get; set; }
-        public FingerStatus ImageQuality { get; set; }
-        public System.Drawing.Bitmap Image { get; set; }
-    }
+		/// <summary>
+		/// Opens and initializes the fingerprint scanner.
+		/// </summary>
+		void Open();
+
+		/// <summary>
+		/// Closes the fingerprint scanner if required
+		/// </summary>
+		void Close();
+
+		/// <summary>
+		/// Captures a single fingerprint using the fingerprint scanner.
+		/// </summary>
+		/// <param name="rawImage">at the end of the action, the image is returned to this parameter (always same size)</param>
+		/// <param name="captureInfo">specifies the reconstruction configuration for the capture</param>
+		/// <param name="statusCallback">status callback during capture</param>
+		void Capture(out byte[] rawImage, FingerCaptureInfo captureInfo, CaptureStatusCallback statusCallback);
+
+		/// <summary>
+		/// Cancels capture procedure.
+		/// </summary>
+		void CancelCapture();
+
+		/// <summary>
+		/// Detects whether a finger is present on the fingerprint scanner's scan area
+		/// </summary>
+		/// <returns>true, if a finger is detected, false is no finger is detected</returns>
+		bool IsFingerPresent();
+
+
+		/// <summary>
+		/// Calibrates the fingerprint scanner.
+		/// </summary>
+		void Calibrate();
+
+		/// <summary>
+		/// Checks whether the device is still connected.
+		/// </summary>
+		bool IsConnected();
+
+		#endregion
+	}
 }
