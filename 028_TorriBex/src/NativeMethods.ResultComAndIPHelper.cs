@@ -28,13 +28,13 @@ namespace TorriBex
         /// </summary>
         internal static class IPHelper
         {
-            [DllImport("iphlpapi.dll", SetLastError = true)]
+            [DllImport(IPHelperApi, SetLastError = true)]
             internal static extern int GetIfEntry(byte[] ip, ref int size);
 
-            [DllImport("iphlpapi.dll")]
+            [DllImport(IPHelperApi)]
             internal static extern int SendARP(uint destIp, uint srcIP, byte[] macAddr, ref uint physicalAddrLen);
 
-            [DllImport("iphlpapi.dll")]
+            [DllImport(IPHelperApi)]
             internal static extern int GetAdaptersInfo(IntPtr adapterInfoPointer, ref long outputBufferLength);
         }
     }
