@@ -334,10 +334,10 @@ namespace TouchSecureMsg
                     Object obj = iter.Current;
                     if (obj is System.Collections.ArrayList)
                     {
-                        System.Collections.ArrayList foo = (System.Collections.ArrayList)obj;
-                        if (foo.Count == 2 && foo[1] is string)
+                        System.Collections.ArrayList altName = (System.Collections.ArrayList)obj;
+                        if (altName.Count == 2 && altName[1] is string)
                         {
-                            string gccidN = (string)foo[1];
+                            string gccidN = (string)altName[1];
                             if (gccidN.StartsWith("" + "[2.16.840.1.101.3.6.6, [0]"))
                             {
                                 return Org.BouncyCastle.Utilities.Encoders.Hex.Decode(gccidN.Substring(("" + "[2.16.840.1.101.3.6.6, [0]").Length, gccidN.Length - 1 - ("" + "[2.16.840.1.101.3.6.6, [0]").Length));
