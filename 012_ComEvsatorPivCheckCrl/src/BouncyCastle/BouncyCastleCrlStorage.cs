@@ -63,7 +63,7 @@ namespace Com.Evsator.PivCheck.Crl.BouncyCastle
 			IList<ICrl> result = new List<ICrl>();
 			foreach (FileInfo fi in folder.GetFiles("*.crl"))
 			{
-				using (FileStream fs = fi.Open(FileMode.Open))
+				using (FileStream fs = fi.Open(FileMode.Open, FileAccess.Read, FileShare.Read))
 				{
 					foreach (X509Crl crl in parser.ReadCrls(fs))
 					{
