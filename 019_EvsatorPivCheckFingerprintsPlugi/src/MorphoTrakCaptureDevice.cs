@@ -218,10 +218,19 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
             bitmap.UnlockBits(bitmapData);
 
             if (this.form != null)
-                this.form.Invoke(new ThreadStart(() => 
-                    {
-                        this.form.Picture.Image = bitmap;
-                    }));
+            {
+                try
+                {
+                    this.form.Invoke(new ThreadStart(() => 
+                        {
+                            this.form.Picture.Image = bitmap;
+                        }));
+                }
+                catch (InvalidOperationException e)
+                {
+                    // invalid operation occurs when user cancels (closes the window), which is to be expected
+                }
+            }
         }
     }
 }
