@@ -86,9 +86,17 @@ namespace DalbeTia.Common.Configuration
 
         public List<CachedCustomer> GetList()
         {
-            // Cast throws on any value that is not CachedCustomer.
-            List<CachedCustomer> list = Cache.Values.Cast<CachedCustomer>().ToList();
-            return list;
+            PadLock.AcquireWriterLock(Timeout.Infinite);
+            try
+            {
+                // Cast throws on any value that is not CachedCustomer.
+                List<CachedCustomer> list = Cache.Values.Cast<CachedCustomer>().ToList();
+                return list;
+            }
+            finally
+            {
+                PadLock.ReleaseWriterLock();
+            }
         }
         #endregion
 

@@ -65,8 +65,16 @@ namespace DalbeTia.Common.Configuration
 
         public string GetValue(string key)
         {
-            // Lookup ignores case. An unknown name throws KeyNotFoundException.
-            return (string)Cache[key.ToUpper()];
+            PadLock.AcquireWriterLock(System.Threading.Timeout.Infinite);
+            try
+            {
+                // Lookup ignores case. An unknown name throws KeyNotFoundException.
+                return (string)Cache[key.ToUpper()];
+            }
+            finally
+            {
+                PadLock.ReleaseWriterLock();
+            }
         }
         #endregion
     }
