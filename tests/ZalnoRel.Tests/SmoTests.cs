@@ -68,6 +68,19 @@ namespace ZalnoRel.Tests
             Assert.Equal("kept", Exec("SELECT Value FROM MiscProperties WHERE Name = 'Setting'"));
         }
 
+        [Fact]
+        public void RestoreFromADamagedFileRaisesTheErrorAndKeepsTheDatabase()
+        {
+            Exec("INSERT INTO MiscProperties (Name, Value) VALUES ('Setting', 'kept')");
+            smo.BackupDB("Velocity", "damaged.bak");
+            File.WriteAllText(Directory.GetFiles(dir, "damaged.bak", SearchOption.AllDirectories)[0], "not a backup");
+            smo.RestoreDB("Velocity", "damaged.bak");
+
+            Assert.Single(errors);
+            Assert.Contains("damaged.bak", errors[0]);
+            Assert.Equal("kept", Exec("SELECT Value FROM MiscProperties WHERE Name = 'Setting'"));
+        }
+
         public void Dispose()
         {
             server.Stop();
