@@ -221,6 +221,16 @@ namespace CapturePlugins.Tests
                 Assert.Null(error);
         }
 
+        [Fact]
+        public void AuthenTecSilentAcquireAfterTheFormReturnsTheFinger()
+        {
+            var device = Load("AuthenTec Capture Plugin.dll");
+            PlaceFinger(1);
+            Assert.Null(AcquireWithForm(device, new List<Image>(), Click(f => f.OkButton)));
+            PlaceFinger(2);
+            Assert.NotNull(device.Acquire(Fingers, false));
+        }
+
         private bool Lift()
         {
             File.Delete(finger);
