@@ -306,7 +306,7 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
 
                             if (ret == UPEKError.STERR_OK)
                             {
-                                SetImage(image.ImageBuffer, 256, 360);
+                                SetImage(image.ImageBuffer, UPEKAPI.XMAX, UPEKAPI.YMAX);
                             }
                             else
                             {
@@ -433,7 +433,7 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
 
                         if (ret == UPEKError.STERR_OK)
                         {
-                            SetImage(image.ImageBuffer, 256, 360);
+                            SetImage(image.ImageBuffer, UPEKAPI.XMAX, UPEKAPI.YMAX);
                         }
                         else
                         {
