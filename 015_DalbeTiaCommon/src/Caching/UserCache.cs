@@ -89,8 +89,7 @@ namespace DalbeTia.Common.Caching
             PadLock.AcquireWriterLock(Timeout.Infinite);
             try
             {
-                List<CachedUserInformation> list = Cache.Values.OfType<CachedUserInformation>().ToList();
-                return list;
+                return Cache.Values.OfType<CachedUserInformation>().ToList();
             }
             finally
             {

@@ -90,8 +90,7 @@ namespace DalbeTia.Common.Configuration
             try
             {
                 // Cast throws on any value that is not CachedCustomer.
-                List<CachedCustomer> list = Cache.Values.Cast<CachedCustomer>().ToList();
-                return list;
+                return Cache.Values.Cast<CachedCustomer>().ToList();
             }
             finally
             {
