@@ -49,7 +49,7 @@ namespace Com.Evsator.PivCheck.Crl.BouncyCastle
 		/// </summary>
 		public System.DateTime NextUpdate
 		{
-			get { return bouncyCastleCrl.NextUpdate.Value; }
+			get { return bouncyCastleCrl.NextUpdate == null ? bouncyCastleCrl.ThisUpdate.AddDays(1).AddHours(12) : bouncyCastleCrl.NextUpdate.Value; }
 		}
 	}
 }
