@@ -76,6 +76,12 @@ namespace Workstation.Tests
             {
                 foreach (var keypad in Application.OpenForms.OfType<KeyPadForm>().Where(f => f.Visible).ToList())
                 {
+                    // no PIN: the operator cancels the keypad
+                    if (pin == null)
+                    {
+                        keypad.DialogResult = DialogResult.Cancel;
+                        continue;
+                    }
                     Field<TextBox>(keypad, "_pinBox").Text = pin;
                     Field<Button>(keypad, "_okButton").PerformClick();
                 }
@@ -301,6 +307,21 @@ namespace Workstation.Tests
             }
         }
 
+        /// <summary>Fingerprint verification on and the PIN entry cancelled: the card is read without its PIN, so without its fingerprints, and the holder is denied, not let in with neither check.</summary>
+        [Fact]
+        public void ACancelledPinWithFingerprintVerificationOnIsDenied()
+        {
+            card.WritePiv();
+            // the security object is read without the PIN, as on a PIV card
+            File.Move(Path.Combine(card.Staged, "pindo_5FC106"), Path.Combine(card.Staged, "do_5FC106"));
+            Framework.Configuration.SetCaptureDevice(Framework.Configuration.CaptureDevices.Single(d => d.Name == "MorphoTrak Capture Device"));
+            Framework.Configuration.VerifyFingerprintImage = true;
+
+            var lines = Session(null);
+
+            Assert.Equal(new[] { "InsufficientCardData", "UserNotAuthenticated" }, lines.Skip(lines.Count - 2));
+        }
+
         /// <summary>The Identix scanner and its matcher, the default one: the BioEngine refuses the licence that the licence form set.</summary>
         [Fact]
         public void TheIdentixMatchStopsAtTheEnginesLicenceRefusal()
@@ -448,6 +469,8 @@ namespace Workstation.Tests
             });
             var converter = new Evsator.Application.Framework.DoorControl.SimpleWiegandConverter { Address = "127.0.0.1", PortNumber = ((IPEndPoint)listener.LocalEndpoint).Port };
             byte[] bits = DoorController.Fascn48BitGsa(TestCard.Fascn);
+            // the 48 bits fill the 31-byte SIO buffer, zero bytes first
+            Assert.Equal(31, bits.Length);
             try
             {
                 DoorController.SendWiegandData(converter, 48, bits);
