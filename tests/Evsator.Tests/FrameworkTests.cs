@@ -153,5 +153,17 @@ namespace Evsator.Tests
             }));
             Assert.Equal(bytes, File.ReadAllBytes(settings));
         }
+
+        /// <summary>The users import's CSV: a comment ends its record at the line end, and a blank line is skipped.</summary>
+        [Fact]
+        public void CsvRecordsEndAtACommentAndGoOnAfterABlankLine()
+        {
+            var csv = new Evsator.Application.Framework.Csv.SimpleCsvParser(new StringReader("UserId,Name\nann,Ann # first\nbob,Bob\n\ncid,Cid\n"));
+            Assert.Equal(new[] { "UserId", "Name" }, csv.Read());
+            Assert.Equal(new[] { "ann", "Ann" }, csv.Read());
+            Assert.Equal(new[] { "bob", "Bob" }, csv.Read());
+            Assert.Equal(new[] { "cid", "Cid" }, csv.Read());
+            Assert.Null(csv.Read());
+        }
     }
 }
