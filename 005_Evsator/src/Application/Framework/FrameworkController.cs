@@ -896,7 +896,7 @@ namespace Evsator.Application.Framework
 
                 if (_config.EnableCertificateHandling)
                 {
-                    var podzdorz = false;
+                    var retry = false;
                     // Repeats only when the operator answers Retry after a failed check. Continue
                     // records both checks as NotChecked and goes on. Stop ends the session.
                     do
@@ -908,7 +908,7 @@ namespace Evsator.Application.Framework
                             {
                                 _framework.BlacklistController.Verify(credentials, true, audit);
                                 FireProgress(FrameworkState.CertificatesValidated, true, failureMessage, credentials, null);
-                                podzdorz = false;
+                                retry = false;
                             }
                             catch (Exception ex)
                             {
@@ -922,7 +922,7 @@ namespace Evsator.Application.Framework
                                 }
                                 else if (res == PromptResult.Retry)
                                 {
-                                    podzdorz = true;
+                                    retry = true;
                                 }
                                 else if (res == PromptResult.Continue)
                                 {
@@ -931,7 +931,7 @@ namespace Evsator.Application.Framework
 
                                     FireProgress(FrameworkState.CertificatesPostponed);
                                     _args.CertificatesPostponed = true;
-                                    podzdorz = false;
+                                    retry = false;
                                 }
                             }
 
@@ -945,7 +945,7 @@ namespace Evsator.Application.Framework
                             exitNow = true;
                             break;
                         }
-                    } while (!_requestStop && podzdorz == true);
+                    } while (!_requestStop && retry == true);
 
                     if (exitNow)
                         return;
