@@ -63,7 +63,6 @@ namespace Evsator.Application.Framework
             // can get its key back.
             _secretKey = _crypto.EncryptedSecretKey;
             var data = _serial.Serialize(this);
-            // File.Create truncates an existing file, so none of its old trailing bytes remain.
             using (var f = File.Create(filename))
             {
                 f.Write(data, 0, data.Length);
