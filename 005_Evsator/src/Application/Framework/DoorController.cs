@@ -513,7 +513,7 @@ namespace Evsator.Application.Framework
         private static byte[] SerializeBits(BitArray bitArray)
         {
             // all the SIO commands require full bytes
-            byte[] bytes = new byte[((7 + bitArray.Length) & ~(7)) / 8];
+            byte[] bytes = new byte[RoundUp(bitArray.Length, CHAR_BITS) / CHAR_BITS];
 
             //
             // These padding bits are irrelevant as long as they don't trip the
