@@ -73,7 +73,7 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                 {
                     this.form.CaptureButton.Visible = false;
 
-                    this.form.CloseButton.Click += (i,e) => this.Stop();
+                    this.form.FormClosed += (i,e) => this.Stop();
                     this.form.RedoButton.Click += (i,e) => this.StartUICapture();
                     // Capture starts on Load so that the form handle exists before the worker
                     // thread calls Invoke.
