@@ -110,6 +110,10 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                             // through the exception thrown after ShowDialog returns.
                             exception = new CaptureCancelledException( "The fingerprint capture operation was cancelled by the operator." );
                         };
+                        form.FormClosed += ( l, m ) =>
+                        {
+                            StopLiveCaptureThread();
+                        };
                         form.Load += ( l, m ) =>
                         {
                             // Every button starts disabled until the worker thread has read the
