@@ -68,6 +68,10 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                         // throws. It replaces any error the worker recorded.
                         _exception = new CaptureCancelledException("The fingerprint capture operation was cancelled by the operator.");
                     };
+                    form.FormClosed += delegate(object sender, FormClosedEventArgs e)
+                    {
+                        StopCapture();
+                    };
                     // Capture starts on Load, so the form's window already exists when the worker
                     // calls form.Invoke.
                     form.Load += delegate(object sender, EventArgs e)
