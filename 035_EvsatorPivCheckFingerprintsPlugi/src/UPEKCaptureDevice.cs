@@ -97,6 +97,16 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                         _exception = new CaptureCancelledException("The fingerprint capture operation was cancelled by the operator.");
                     });
 
+                    // Closing the window another way stops the worker as Close does, with no cancellation.
+                    form.FormClosed += ((f, g) =>
+                    {
+                        _capturing = false;
+                        while (!_done)
+                        {
+                            Thread.Sleep(50);
+                        }
+                    });
+
                     // Handle form's load event.
                     form.Load += ((f, g) =>
                     {
