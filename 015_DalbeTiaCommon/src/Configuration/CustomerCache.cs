@@ -86,16 +86,8 @@ namespace DalbeTia.Common.Configuration
 
         public List<CachedCustomer> GetList()
         {
-            PadLock.AcquireWriterLock(Timeout.Infinite);
-            try
-            {
-                // Cast throws on any value that is not CachedCustomer.
-                return Cache.Values.Cast<CachedCustomer>().ToList();
-            }
-            finally
-            {
-                PadLock.ReleaseWriterLock();
-            }
+            // Under the cache's lock; throws on any value that is not CachedCustomer.
+            return GetList<CachedCustomer>();
         }
         #endregion
 
