@@ -73,10 +73,7 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                     // one.
                     form.RedoButton.Click += ((f, g) =>
                     {
-                        while (!_done)
-                        {
-                            Thread.Sleep(50);
-                        }
+                        StopCapture();
                         form.OkButton.Enabled = false;
                         form.CaptureButton.Enabled = true;
                         form.CloseButton.Enabled = true;
@@ -88,24 +85,13 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
                     {
                         // Waits for the worker to finish its finally block so the device is closed
                         // before the dialog goes away. The UI thread blocks until then.
-                        _capturing = false;
-                        while (!_done)
-                        {
-                            Thread.Sleep(50);
-                        }
+                        StopCapture();
                         // We want to indicate to the parent that the operator has cancelled the operation.
                         _exception = new CaptureCancelledException("The fingerprint capture operation was cancelled by the operator.");
                     });
 
                     // Closing the window another way stops the worker as Close does, with no cancellation.
-                    form.FormClosed += ((f, g) =>
-                    {
-                        _capturing = false;
-                        while (!_done)
-                        {
-                            Thread.Sleep(50);
-                        }
-                    });
+                    form.FormClosed += ((f, g) => StopCapture());
 
                     // Handle form's load event.
                     form.Load += ((f, g) =>
@@ -164,6 +150,19 @@ namespace Evsator.PivCheck.Fingerprints.Plugins
         }
 
         #region Threaded Methods
+
+        /// <summary>
+        /// Ends the worker's loop after its current grab and blocks until its finally block has
+        /// closed the device.
+        /// </summary>
+        private void StopCapture()
+        {
+            _capturing = false;
+            while (!_done)
+            {
+                Thread.Sleep(50);
+            }
+        }
 
         /// <summary>
         /// Starts a thread to capture a fingerprint image.  The form handles displaying
