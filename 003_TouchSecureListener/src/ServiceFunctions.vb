@@ -695,6 +695,7 @@ Friend Class ServiceFunctions
 
                 colThread.Add(objVelDb)
 
+                IncrementThreadCount()
                 thrMine.Start(colThread)
 
                 'release the client and thread objects to the garbage collector
@@ -765,7 +766,6 @@ Friend Class ServiceFunctions
     ''' </summary>
     Private Sub ProcessClient(ByVal objCollection As Object)
         Dim dtmStart As Date = Now
-        IncrementThreadCount()
 
         Dim colThread As Collection = CType(objCollection, Collection)
         Dim vdb As TcpClient = CType(colThread.Item(1), TcpClient)
