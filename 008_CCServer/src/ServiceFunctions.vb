@@ -486,30 +486,50 @@ Module ServiceFunctions
     End Sub
 
     Private Sub DoTerminate()
-        ' One Try covers all the shutdowns, so an exception from one Shutdown is swallowed and
-        ' skips the calls after it. Listeners are stopped before the enroller and client listener
+        ' Each Shutdown has its own Try, so an exception from one is swallowed and does not
+        ' skip the calls after it. Listeners are stopped before the enroller and client listener
         ' that their events feed.
         Try
             If m_objListener IsNot Nothing Then
                 m_objListener.Shutdown()
             End If
+        Catch ex As Exception
 
+        End Try
+
+        Try
             If m_objBraveVan IsNot Nothing Then
                 m_objBraveVan.Shutdown()
             End If
+        Catch ex As Exception
 
+        End Try
+
+        Try
             If m_objTouchSecureListener IsNot Nothing Then
                 m_objTouchSecureListener.Shutdown()
             End If
+        Catch ex As Exception
 
+        End Try
+
+        Try
             If m_objScheduler IsNot Nothing Then
                 m_objScheduler.Shutdown()
             End If
+        Catch ex As Exception
 
+        End Try
+
+        Try
             If m_objEnroller IsNot Nothing Then
                 m_objEnroller.Shutdown()
             End If
+        Catch ex As Exception
 
+        End Try
+
+        Try
             If m_objClientListener IsNot Nothing Then
                 m_objClientListener.Shutdown()
             End If
