@@ -53,6 +53,7 @@ Public Class frmConfig
                 Me.Cursor = Cursors.WaitCursor
                 Dim frm As New frmConfigNornetroListener
                 dr = frm.ShowDialog(Me)
+                frm.Dispose()
                 Me.Cursor = Cursors.Default
 
             Case rdoBraveVan.Checked
@@ -60,6 +61,7 @@ Public Class frmConfig
                 Me.Cursor = Cursors.WaitCursor
                 Dim frm As New frmConfigBraveVan
                 dr = frm.ShowDialog(Me)
+                frm.Dispose()
                 Me.Cursor = Cursors.Default
 
             Case rdoTouchSecureListener.Checked
@@ -67,6 +69,7 @@ Public Class frmConfig
                 Me.Cursor = Cursors.WaitCursor
                 Dim frm As New frmConfigTouchSecureListener
                 dr = frm.ShowDialog(Me)
+                frm.Dispose()
                 Me.Cursor = Cursors.Default
 
             Case rdoUnattendedEnrollment.Checked
@@ -74,6 +77,7 @@ Public Class frmConfig
                 Me.Cursor = Cursors.WaitCursor
                 Dim frm As New frmConfigUnattendedEnrollment
                 dr = frm.ShowDialog(Me)
+                frm.Dispose()
                 Me.Cursor = Cursors.Default
 
             Case rdoCertScheduler.Checked
@@ -81,6 +85,7 @@ Public Class frmConfig
                 Me.Cursor = Cursors.WaitCursor
                 Dim frm As New frmConfigCertScheduler
                 dr = frm.ShowDialog(Me)
+                frm.Dispose()
                 Me.Cursor = Cursors.Default
 
             Case rdoEnrollmentListener.Checked
@@ -88,6 +93,7 @@ Public Class frmConfig
                 Me.Cursor = Cursors.WaitCursor
                 Dim frm As New frmConfigEnrollmentListener
                 dr = frm.ShowDialog(Me)
+                frm.Dispose()
                 Me.Cursor = Cursors.Default
 
         End Select
