@@ -18,6 +18,10 @@ Public Class frmConfigCertScheduler
     Dim m_ndAppRoot As Xml.XmlNode = Nothing
     Dim m_ndCertCheckRoot As Xml.XmlNode = Nothing
     Dim m_ndVelocityConfigRoot As Xml.XmlNode = Nothing
+    ''' <summary>
+    ''' Set by EncryptString when its last call failed.
+    ''' </summary>
+    Dim m_fCryptError As Boolean = False
 
     Private Sub frmConfig_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ShowConfigData()
@@ -308,6 +312,10 @@ Public Class frmConfigCertScheduler
                     End If
                 Else
                     ctl.Text = strValue
+
+                    If ctl Is txtAppRolePassword Then
+                        txtAppRolePassword2.Text = strValue
+                    End If
                 End If
             Next i
         End If
@@ -821,6 +829,12 @@ Public Class frmConfigCertScheduler
                 ' attribute is left in place.
                 If strValue <> "" Then
                     strValue = EncryptString(strValue)
+                    If m_fCryptError Then
+                        strError = "App Role Password could not be encrypted"
+                        SetFocus(ctl)
+                        SaveConfigData = False
+                        Exit Function
+                    End If
                     RemoveAttribute(nd, "plaintext")
                 End If
             Else
@@ -956,10 +970,13 @@ Public Class frmConfigCertScheduler
         Dim strEncryptedValue As String
         Dim varValue As Object = strValue
 
+        m_fCryptError = False
+
         On Error Resume Next
         oVMO = CreateObject("CommonVMO.Velocity")
         If Err.Number <> 0 Then
             strError = "Error creating CommonVMO.Velocity object; Error #" & Err.Number & ", " & Err.Description
+            m_fCryptError = True
             ShowError(strError, "Encrypt Error")
             EncryptString = strValue
             Exit Function
@@ -977,6 +994,7 @@ Public Class frmConfigCertScheduler
                 strError = "Error returned from EncryptApplicationRole; Error #" & Err.Number & ", " & Err.Description
             End If
 
+            m_fCryptError = True
             oVMO = Nothing
             ShowError(strError, "Encrypt Error")
             EncryptString = strValue

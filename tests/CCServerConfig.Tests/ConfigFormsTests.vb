@@ -96,6 +96,26 @@ Public Class ConfigFormsTests
         End Using
     End Sub
 
+    ''' <summary>A password stored as plain text (plaintext="true") is saved encrypted when OK is pressed with it unchanged.</summary>
+    <Fact>
+    Public Sub CertSchedulerDialog_SavesAPlainTextPasswordEncrypted_OnAnUnchangedOk()
+        D.WriteConfig(Sub(doc)
+                          Dim password As XmlElement = DirectCast(doc.SelectSingleNode("config/velocityConfig/appRolePassword"), XmlElement)
+                          password.InnerText = "plain-pw"
+                          password.SetAttribute("plaintext", "true")
+                      End Sub)
+        D.MessageTitles.Clear()
+        D.Answer(Of frmConfigCertScheduler)(Sub(f) Return) ' starts the timer that closes the message box
+        Using frm As New frmConfigCertScheduler
+            frm.Show()
+            D.Click(D.Find(Of Button)(frm, "btnOk"))
+        End Using
+        Assert.Empty(D.MessageTitles)
+        Dim nd As XmlNode = D.ReadConfig().SelectSingleNode("config/velocityConfig/appRolePassword")
+        Assert.Null(nd.Attributes("plaintext"))
+        Assert.Equal("plain-pw", D.Decrypt(nd.InnerText))
+    End Sub
+
     <Fact>
     Public Sub AddNornetroDialog_RefusesAnEmptyPort()
         D.MessageTitles.Clear()
