@@ -162,7 +162,7 @@ Public Class frmConfigNornetroListener
                     ' Only the first reader seen for each IP goes into the table.
                     For Each objReader As CNornetroReader In m_arrReaders
                         If Not (objReader.m_objData Is Nothing) Then
-                            strHash = objReader.m_objData.m_strIP
+                            strHash = LCase(objReader.m_objData.m_strIP)
                             If Not htReaders.ContainsKey(strHash) Then
                                 htReaders.Add(strHash, objReader)
                             End If
@@ -220,7 +220,7 @@ Public Class frmConfigNornetroListener
                 For Each objTemp As CNornetroReader In m_arrReaders
                     If Not (objTemp Is objReader) Then
                         If Not (objTemp.m_objData Is Nothing) Then
-                            strHash = objTemp.m_objData.m_strIP
+                            strHash = LCase(objTemp.m_objData.m_strIP)
                             If Not htReaders.ContainsKey(strHash) Then
                                 htReaders.Add(strHash, objTemp)
                             End If
@@ -244,6 +244,7 @@ Public Class frmConfigNornetroListener
                 End If
 
             End If
+            objAddNornetro.Dispose()
 
         End If
     End Sub

@@ -73,6 +73,29 @@ Public Class ConfigFormsTests
         End Using
     End Sub
 
+    ''' <summary>A reader address already listed is refused, whatever the case of its letters.</summary>
+    <Fact>
+    Public Sub NornetroListenerDialog_RefusesAReaderAddressAlreadyListed_InAnyCase()
+        D.WriteConfig(Sub(doc)
+                          Dim reader As XmlElement = doc.CreateElement("nornetroReader")
+                          reader.SetAttribute("ip", "Reader-A")
+                          reader.SetAttribute("port", "4001")
+                          doc.SelectSingleNode("config/nornetroListenerConfig").AppendChild(reader)
+                      End Sub)
+        D.MessageTitles.Clear()
+        Using frm As New frmConfigNornetroListener
+            frm.Show()
+            D.Answer(Of frmAddNornetro)(Sub(dlg)
+                                            D.Find(Of TextBox)(dlg, "txtIP").Text = "reader-a"
+                                            D.Find(Of TextBox)(dlg, "txtPort").Text = "4002"
+                                            D.Click(D.Find(Of Button)(dlg, "btnOK"))
+                                        End Sub)
+            D.Click(D.Find(Of Button)(frm, "btnAddNornetro"))
+            Assert.Equal({"Duplicate Error"}, D.MessageTitles)
+            Assert.Equal(1, D.Find(Of ListBox)(frm, "lstNornetro").Items.Count)
+        End Using
+    End Sub
+
     ''' <summary>Each component dialog keeps the app-role password encrypted in velocityConfig and shows it decrypted.</summary>
     <Theory>
     <InlineData(GetType(frmConfigBraveVan))>
