@@ -230,7 +230,7 @@ Friend Class CDb
         "WHERE HostUserId=" & lngUserId & " " & _
         "AND (HostDescription LIKE '%PIV%')" & _
         " AND (HostIsActivated=1 AND fDeactivated=1)" & _
-        " AND ((HostExpirationDate > GetDate() OR HostExpirationDate=NULL) OR (HostExpirationDate <= GetDate() AND (HostExpirationUsed=0 OR HostExpirationUsed=NULL)))"
+        " AND ((HostExpirationDate > GetDate() OR HostExpirationDate IS NULL) OR (HostExpirationDate <= GetDate() AND (HostExpirationUsed=0 OR HostExpirationUsed IS NULL)))"
 
         If strIgnoreDescription <> "" Then
             strSql &= " AND (HostDescription <> " & MyData.SqlForString(strIgnoreDescription, False) & ")"
@@ -284,7 +284,7 @@ Friend Class CDb
         "FROM " & m_strDbName & "..UserCredentials " & _
         "WHERE HostUserId=" & lngUserId & _
         " AND (HostIsActivated=1 AND fDeactivated=1)" & _
-        " AND ((HostExpirationDate > GetDate() OR HostExpirationDate=NULL) OR (HostExpirationDate <= GetDate() AND (HostExpirationUsed=0 OR HostExpirationUsed=NULL)))"
+        " AND ((HostExpirationDate > GetDate() OR HostExpirationDate IS NULL) OR (HostExpirationDate <= GetDate() AND (HostExpirationUsed=0 OR HostExpirationUsed IS NULL)))"
 
         If strIgnoreDescription <> "" Then
             strSql &= " AND (HostDescription <> " & MyData.SqlForString(strIgnoreDescription, False) & ")"
@@ -339,7 +339,7 @@ Friend Class CDb
         "FROM " & m_strDbName & "..UserCredentials " & _
         "WHERE HostUserId=" & lngUserId & _
         " AND (HostIsActivated=1 AND IsRevoked=1)" & _
-        " AND ((HostExpirationDate > GetDate() OR HostExpirationDate=NULL) OR (HostExpirationDate <= GetDate() AND (HostExpirationUsed=0 OR HostExpirationUsed=NULL)))"
+        " AND ((HostExpirationDate > GetDate() OR HostExpirationDate IS NULL) OR (HostExpirationDate <= GetDate() AND (HostExpirationUsed=0 OR HostExpirationUsed IS NULL)))"
 
         If strIgnoreDescription <> "" Then
             strSql &= " AND (HostDescription <> " & MyData.SqlForString(strIgnoreDescription, False) & ")"
@@ -617,7 +617,9 @@ Friend Class CDb
 
             ' The password read from the registry is passed through EncryptString before it is
             ' kept. Native key first, then Wow6432Node, as above.
-            m_strAppRolePassword = EncryptString(CType(Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Torvodor Electronics\Velocity\Client", "ApplicationRole", ""), String), True)
+            If m_strAppRolePassword = "" Then
+                m_strAppRolePassword = EncryptString(CType(Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Torvodor Electronics\Velocity\Client", "ApplicationRole", ""), String), True)
+            End If
             If m_strAppRolePassword = "" Then
                 m_strAppRolePassword = EncryptString(CType(Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Wow6432Node\Torvodor Electronics\Velocity\Client", "ApplicationRole", ""), String), True)
             End If
@@ -751,7 +753,7 @@ Friend Class CDb
         Dim insertSQL As String =
                 "INSERT INTO [FICAMValidationConfigurationLog] (CardProfileID, StartTime, ConfigurationData, Type, Operator, Workstation) " &
                 "VALUES (@CardProfileID, @StartTime, @ConfigurationData, @Type, @Operator, @Workstation); " &
-                "Select IDENT_CURRENT('[FICAMValidationConfigurationLog]');"
+                "Select SCOPE_IDENTITY();"
         Using connection As New SqlConnection(GetConnString)
             Dim command As SqlCommand
             command = New SqlCommand(insertSQL, connection)
@@ -769,7 +771,7 @@ Friend Class CDb
             command.Parameters("@Workstation").Value = sWorkstation
             Try
                 connection.Open()
-                ' IDENT_CURRENT comes back as a decimal, hence the conversion to Int32.
+                ' SCOPE_IDENTITY comes back as a decimal, hence the conversion to Int32.
                 Result = Convert.ToInt32(command.ExecuteScalar)
             Catch E As Exception
                 Log("Exception in StartValidationLog: " & E.Message, enLogIndent.None)

@@ -152,6 +152,16 @@ Public Class SchedulerTests
     End Sub
 
     <Fact>
+    Public Sub PassEnablesADisabledCredentialWithoutExpiryDate()
+        Exec("UPDATE UserCredentials SET HostExpirationDate=NULL WHERE CredentialId=11")
+        Dim strError As String = ""
+        Assert.True(StartScheduler("corestreet", 1, strError), strError)
+        Assert.Equal(1, WaitForCount(FINISHED_EVENTS, 1))
+
+        Assert.Equal({False, True, False}, Deactivated())
+    End Sub
+
+    <Fact>
     Public Sub EvsatorWithoutLicenceFailsEachCheckAndChangesNoCredential()
         Dim strError As String = ""
         Assert.True(StartScheduler("evsator", 1, strError), strError)
