@@ -153,7 +153,15 @@ Friend Class CEvsaTor
         Dim strClass As String = "CEvsatorValidator"
         Dim objValidator As Object = Nothing
 
-        Dim x As New X509Certificate2(bCert)
+        Dim x As X509Certificate2
+        Try
+            x = New X509Certificate2(bCert)
+        Catch ex As Exception
+            strError = "cert data could not be read: " & ex.Message
+            theAssembly = Nothing
+            Return False
+        End Try
+        x.Dispose()
         constructorParameters(0) = strApiLicense
         constructorParameters(1) = arrOcspUrls
         constructorParameters(2) = ""
@@ -312,9 +320,9 @@ Friend Class CEvsaTor
                 extensions = asndata.Format(False)
                 ' The OID 1.3.6.1.5.5.7.48.1 marks an OCSP responder entry in the Authority
                 ' Information Access extension. Format(False) gives it on one line, and the text
-                ' after the last "=" is taken as the address.
+                ' after the last "=" in the entry that follows the OID is taken as the address.
                 If InStr(extensions, "1.3.6.1.5.5.7.48.1") > 0 Then
-                    Dim arrExtension() As String = Split(extensions, "=")
+                    Dim arrExtension() As String = Split(Split(Mid(extensions, InStr(extensions, "1.3.6.1.5.5.7.48.1")), ", ")(1), "=")
                     theOcspUrl = arrExtension(UBound(arrExtension))
                     Exit While
                 End If
