@@ -158,13 +158,13 @@ Module MyGlobals
             ' ensure no parallel execution...
             g_mFile.WaitOne()
             Try
-                Dim w As StreamWriter = File.AppendText(strPath)
-                If fWriteLine = True Then
-                    w.WriteLine(strError)
-                Else
-                    w.Write(strError)
-                End If
-                w.Close()
+                Using w As StreamWriter = File.AppendText(strPath)
+                    If fWriteLine = True Then
+                        w.WriteLine(strError)
+                    Else
+                        w.Write(strError)
+                    End If
+                End Using
             Catch ex As Exception
                 strEventMessage = "LogError exception: " & ex.Message
             End Try
@@ -209,13 +209,13 @@ Module MyGlobals
             ' ensure no parallel execution...
             g_mFile.WaitOne()
             Try
-                Dim w As StreamWriter = File.AppendText(strPath)
-                If fWriteLine = True Then
-                    w.WriteLine(strMsg)
-                Else
-                    w.Write(strMsg)
-                End If
-                w.Close()
+                Using w As StreamWriter = File.AppendText(strPath)
+                    If fWriteLine = True Then
+                        w.WriteLine(strMsg)
+                    Else
+                        w.Write(strMsg)
+                    End If
+                End Using
             Catch ex As Exception
                 strEventMessage = "LogError exception: " & ex.Message
             End Try
@@ -400,9 +400,18 @@ Module MyGlobals
                 End If
             End If
 
-            ' The temp folder is deleted whether or not the copies succeeded. Backups past the
-            ' maximum are discarded with it.
-            DeletePath(strPathOldLogs)
+            ' The temp folder is deleted only when the copies succeeded. Backups past the
+            ' maximum are discarded with it. When a step failed, the current log and the backups
+            ' are put back, since the next rotation clears the temp folder first.
+            If strError = "" Then
+                DeletePath(strPathOldLogs)
+            Else
+                Dim strMoveError As String = ""
+                MoveFile(strPathOldLogs & strPathPrefix & ".txt", strPath & strPathPrefix & ".txt", strMoveError)
+                For Each strPathName In objKeys
+                    CopyFile(strPathOldLogs & strPathName, strPath & strPathName, strMoveError, True)
+                Next
+            End If
         End If
 
         If strError <> "" Then
