@@ -191,8 +191,9 @@ Module ServiceFunctions
             End If
 
             strVar = ""
-            ' OCSPfailover is always read from the database, whichever config mode is in use.
-            g_bOCSPFailOver = Convert.ToBoolean(objTempDb.GetVelocityDBSetting("certCheckApi", "OCSPfailover", 0))
+            ' OCSPfailover is always read from the database, whichever config mode is in use. A
+            ' missing row reads as False; True/False and 1/0 are both taken.
+            g_bOCSPFailOver = CBool(If(objTempDb.GetVelocityDBSetting("certCheckApi", "OCSPfailover", 0), "False"))
             If strVar <> "" Then
                 LogError(strVar, True, False, False)
             End If
@@ -456,7 +457,7 @@ Module ServiceFunctions
                 ' The OCSP list is built when the check type is OCSP, or when the OCSPfailover
                 ' database setting is true in either mode. The URL strings are kept even in SCVP
                 ' mode.
-                If g_eCheckCertType = enCheckCertType.ctOcsp Or Convert.ToBoolean(g_objDb.GetVelocityDBSetting("certCheckApi", "OCSPfailover", 0)) Then
+                If g_eCheckCertType = enCheckCertType.ctOcsp Or g_bOCSPFailOver Then
                     If strOcspUrls <> "" Then
                         Dim arrUrls() As String = Split(strOcspUrls, "|")
                         Dim lng As Integer
@@ -672,6 +673,8 @@ Module ServiceFunctions
             Return True
         Catch ex As Exception
             LogMsg("Error in DoInit:" & ex.Message, True, False)
+            strError = ex.Message
+            Return False
         End Try
     End Function
 

@@ -196,6 +196,13 @@ Public Class SchedulerTests
     End Sub
 
     <Fact>
+    Public Sub StartReadsANumericOCSPfailoverValue()
+        Exec("UPDATE PIVCertCheckingServiceConfig SET [Value]='1' WHERE [Application]='certCheckApi' AND [Property]='OCSPfailover'")
+        Dim strError As String = ""
+        Assert.True(StartScheduler("evsator", 0, strError), strError)
+    End Sub
+
+    <Fact>
     Public Sub ShutdownStopsTheWorkerAndLogsStopped()
         Dim strError As String = ""
         Assert.True(StartScheduler("corestreet", 0, strError), strError)
