@@ -540,6 +540,7 @@ Public Class CEvsatorValidator
     End Function
     Public Function CheckCertWithOcsp(ByVal bCert As Byte(), ByRef strCertName As String, ByRef strCertMsg As String, ByRef strCertMsgType As String, _
                                 ByRef strError As String, ByVal ProfileID As Int64, Optional ByVal sPolicy As String = "", Optional ByVal sEKU As String = "") As Boolean
+        RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf MyResolveEventHandler
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf MyResolveEventHandler
         strCertName = ""
         strCertMsg = ""
@@ -602,6 +603,7 @@ Public Class CEvsatorValidator
     End Function
     Public Function CheckCertWithCPV(ByVal bCert As Byte(), ByRef strCertName As String, ByRef strCertMsg As String, ByRef strCertMsgType As String, _
                                 ByRef strError As String, ByVal ProfileID As Int64, Optional ByVal sPolicy As String = "") As Boolean
+        RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf MyResolveEventHandler
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf MyResolveEventHandler
         strCertName = ""
         strCertMsg = ""
@@ -650,6 +652,7 @@ Public Class CEvsatorValidator
     End Function
 
     Public Function CheckCertWithScvp(ByVal bCert As Byte(), ByRef strCertName As String, ByRef strCertMsg As String, ByRef strCertMsgType As String, ByRef strError As String) As Boolean
+        RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf MyResolveEventHandler
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf MyResolveEventHandler
         strCertName = ""
         strCertMsg = ""
@@ -699,9 +702,9 @@ Public Class CEvsatorValidator
     Public Function MyResolveEventHandler(ByVal sender As Object, ByVal args As ResolveEventArgs) As [Assembly]
         'Look for the assembly name.
         For Each MyAssemblyName As AssemblyName In [Assembly].GetExecutingAssembly().GetReferencedAssemblies
-            If MyAssemblyName.FullName.Substring(0, MyAssemblyName.FullName.IndexOf(",")) = args.Name.Substring(0, args.Name.IndexOf(",")) Then
+            If MyAssemblyName.FullName.Substring(0, MyAssemblyName.FullName.IndexOf(",")) = args.Name.Split(","c)(0) Then
                 'Load assembly from a specific path.
-                Return [Assembly].LoadFrom(MyFunctions.AppPath & args.Name.Substring(0, args.Name.IndexOf(",")) & ".dll")
+                Return [Assembly].LoadFrom(MyFunctions.AppPath & args.Name.Split(","c)(0) & ".dll")
             End If
         Next
         ' Assemblies this one does not reference are left to the default load failure.

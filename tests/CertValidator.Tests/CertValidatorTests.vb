@@ -126,6 +126,13 @@ Public Class CertValidatorTests
         Assert.Equal(Api("Evsator.PIVCheckAPI.PIVCheckAPICore").GetProperty("SystemID").GetValue(Nothing), id)
     End Sub
 
+    ''' <summary>The validator's resolver stays hooked in the process: a name without a version, which it does not reference, is left to the default failure.</summary>
+    <Fact>
+    Public Sub AnAssemblyNameWithoutAVersionFailsAsNotFoundOnceAValidatorIsMade()
+        Validator("", Nothing)
+        Assert.Throws(Of FileNotFoundException)(Function() [Assembly].Load("NoSuchAssembly"))
+    End Sub
+
     <Fact>
     Public Sub WithoutALicenceEachCheckReportsTheLicenceFailureAndNoTemporaryLicenceIsGiven()
         Dim checker As Object = Validator("ABCDEFGHIJKLMNOPQRST", New String() {"http://127.0.0.1:1/ocsp"})
