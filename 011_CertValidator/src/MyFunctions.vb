@@ -31,7 +31,11 @@ Class MyFunctions
         End If
 
         log = New EventLog(strEventLogName, strEventLogComputer, strEventSource)
-        log.WriteEntry(strMsg, eType)
+        Try
+            log.WriteEntry(strMsg, eType)
+        Finally
+            log.Dispose()
+        End Try
 
     End Sub
 
