@@ -358,8 +358,8 @@ Class CCHUID
     End Sub
     ''' <summary>
     ''' Reads a length header at offSet and advances offSet past it. 0x82 means the next two bytes
-    ''' hold the length, high byte first: 82 01 2C gives 300 and advances 3. Any other byte is
-    ''' itself the length, 0 to 255, and advances 1.
+    ''' hold the length, high byte first: 82 01 2C gives 300 and advances 3. 0x81 means the next
+    ''' byte holds the length and advances 2. Any other byte is itself the length and advances 1.
     ''' </summary>
     Private Function getResponseLength(ByVal chuid() As Byte, ByRef offSet As Integer) As Integer
         Dim iLen As Integer
@@ -374,6 +374,12 @@ Class CCHUID
             Dim bLength As String = chuid(offSet + 1).ToString("X2") & chuid(offSet + 2).ToString("X2")
             offSet += 3
             iLen = Integer.Parse(bLength, System.Globalization.NumberStyles.HexNumber)
+        ElseIf chuid(offSet) = &H81 Then
+            If offSet + 1 >= chuid.Length Then
+                Throw New Exception("Invalid CHUID data received.")
+            End If
+            iLen = chuid(offSet + 1)
+            offSet += 2
         Else
             Dim bLength As String = chuid(offSet).ToString("X2")
             offSet += 1
