@@ -287,6 +287,7 @@ Class CDb
             oleCmd.ExecuteNonQuery()
         Catch ex As Exception
             strDbError = "Error saving data: " & ex.Message
+            If oleConn IsNot Nothing Then oleConn.Close()
             oleConn = Nothing
             Return False
         End Try
@@ -470,6 +471,7 @@ Class CDb
                 oleCmd.ExecuteNonQuery()
             Catch ex As Exception
                 strDbError = "Error saving data: " & ex.Message
+                If oleConn IsNot Nothing Then oleConn.Close()
                 oleConn = Nothing
                 Return False
             End Try
@@ -544,6 +546,7 @@ Class CDb
                     adapter.Fill(dtsAudits)
                     If (GetFirstValue(dtsAudits, lngNewUserImageId) = False) Then
                         strDbError = "unexpected error: unable to get id of newly saved image"
+                        conTST.Close()
                         dtsAudits = Nothing
                         comTST = Nothing
                         Return False
@@ -566,6 +569,7 @@ Class CDb
             End If
         Catch e As Exception
             strDbError = "Error updating to UserImages: " & e.Message
+            conTST.Close()
             conTST = Nothing
             comTST = Nothing
             Return False
@@ -854,7 +858,7 @@ Class CDb
              "INSERT INTO [FICAMValidationConfigurationLog] " & _
              "(CardProfileID, StartTime, ConfigurationData, Type, Operator, Workstation) " & _
              "VALUES (@CardProfileID, @StartTime, @ConfigurationData, @Type, @Operator, @Workstation); " & _
-             "Select IDENT_CURRENT('[FICAMValidationConfigurationLog]');"
+             "Select SCOPE_IDENTITY();"
 
         Using SqlConn As New SqlConnection(GetConnectionString)
 
