@@ -133,8 +133,9 @@ Public Class CFacialImageData
 			End If
 
 		Catch ex As Exception
-			' Logged and swallowed. Fields set before the failure keep their new values.
+			' Logged and rethrown. Fields set before the failure keep their new values.
 			MyGlobals.WriteToLog("An exception occured in ProcessData: " & ex.Message, True)
+			Throw
 		End Try
 
 	End Sub
