@@ -143,9 +143,10 @@ Public Class CFingerPrintData
 			End If
 
 		Catch ex As Exception
-			' Errors are logged and swallowed. Fields assigned before the failure keep their new
+			' Errors are logged and rethrown. Fields assigned before the failure keep their new
 			' values.
 			MyGlobals.WriteToLog("An exception occured in ProcessData: " & ex.Message, True)
+			Throw
 		End Try
 
 	End Sub
