@@ -87,6 +87,10 @@ Public Class CSecurityObject
 
 						' Only reaching FE sets the result, so an object without FE returns False.
 						bRet = True
+					Case Else
+						idx += 1
+						len = getResponseLength(SO, idx)
+						idx = idx + len
 				End Select
 			Loop While idx < SO.Length
 
@@ -111,8 +115,13 @@ Public Class CSecurityObject
 			offSet += 3
 			length = Integer.Parse(tmpstr, System.Globalization.NumberStyles.HexNumber)
 
+		ElseIf data(offSet) = &H81 Then
+			' A first byte of &H81 means one length byte follows, and offSet advances by 2.
+			length = data(offSet + 1)
+			offSet += 2
+
 		Else
-			' Short form: the single byte is the length, 0 to 255, and offSet advances by 1.
+			' Short form: the single byte is the length, and offSet advances by 1.
 			Dim tmpstr As String = data(offSet).ToString("X2")
 			offSet += 1
 			length = Integer.Parse(tmpstr, System.Globalization.NumberStyles.HexNumber)
