@@ -21,7 +21,7 @@ Friend Class MyFunctions
         Dim sLog As String = "Application"
         Dim sEvent As String = strMsg
 
-        Const MAX_MSG_LENGTH As Int32 = 32700
+        Const MAX_MSG_LENGTH As Int32 = 31835
 
         Dim sMachine As String = "." 'THIS MACHINE!
 
@@ -30,15 +30,16 @@ Friend Class MyFunctions
             System.Diagnostics.EventLog.CreateEventSource(New System.Diagnostics.EventSourceCreationData(sSource, sLog))
         End If
 
-        Dim eventLogEx As New System.Diagnostics.EventLog(sLog, sMachine, sSource)
+        Using eventLogEx As New System.Diagnostics.EventLog(sLog, sMachine, sSource)
 
-        ' Longer messages are cut to 32700 characters and " ..." is appended, so an entry never
-        ' exceeds 32704 characters.
-        If Len(sEvent) > MAX_MSG_LENGTH Then
-            sEvent = Microsoft.VisualBasic.Left(sEvent, MAX_MSG_LENGTH) & " ..."
-        End If
+            ' Longer messages are cut to 31835 characters and " ..." is appended, so an entry never
+            ' exceeds 31839 characters.
+            If Len(sEvent) > MAX_MSG_LENGTH Then
+                sEvent = Microsoft.VisualBasic.Left(sEvent, MAX_MSG_LENGTH) & " ..."
+            End If
 
-        eventLogEx.WriteEntry(sEvent, eType)
+            eventLogEx.WriteEntry(sEvent, eType)
+        End Using
     End Sub
 
     Public Shared Function MyCreateObject(strProgId As String, ByRef obj As Object, ByRef strError As String) As Boolean
@@ -83,11 +84,12 @@ Friend Class MyFunctions
         Dim sMsg As String = ""
 
         Try
-            Dim fileStream As New System.IO.FileStream(strPath, System.IO.FileMode.Create)
-            ' FileMode.Create truncates an existing file, so shorter data leaves no old bytes
-            ' behind.
-            fileStream.Write(bData, 0, bData.Length)
-            fileStream.Close()
+            Using fileStream As New System.IO.FileStream(strPath, System.IO.FileMode.Create)
+                ' FileMode.Create truncates an existing file, so shorter data leaves no old bytes
+                ' behind.
+                fileStream.Write(bData, 0, bData.Length)
+                fileStream.Close()
+            End Using
 
         Catch exp As Exception
             sMsg = "Error writing data to file '" & strPath & "': " & exp.Message
