@@ -90,7 +90,7 @@ Module MyGlobals
         ' The level name loses its "log" prefix and is padded to five characters, as in "[WARN ]".
         ' Indent n right-aligns "- " in 3n characters, so indent 2 gives four spaces then "- ";
         ' indent 0 adds nothing.
-        WriteToLog(DateTime.Now & "  " & "[" & String.Format("{0,-5}", Replace(level.ToString(), "log", "")) & "]" & " " & String.Format("{0," & (indent * 3) & " }", IIf(indent = 0, "", "- ")) & str)
+        WriteToLog(DateTime.Now & "  " & "[" & String.Format("{0,-5}", Replace(level.ToString(), "log", "")) & "]" & " " & String.Format("{0," & (indent * 3) & " }", IIf(indent = 0, "", "- ")) & strLogLine)
 
     End Sub
 
@@ -399,8 +399,16 @@ Module MyGlobals
                 End If
             End If
 
-            'delete temp directory
-            DeletePath(strTempDir)
+            'delete temp directory, or keep it and put the current log file and the backups back when a step failed
+            If strError = "" Then
+                DeletePath(strTempDir)
+            Else
+                Dim strMoveError As String = ""
+                MoveFile(strTempDir & strFilePrefix & ".txt", strPath & strFilePrefix & ".txt", strMoveError)
+                For Each strFile In colKeys
+                    CopyFile(strTempDir & strFile, strPath & strFile, strMoveError, True)
+                Next
+            End If
 
         End If
 
