@@ -17,6 +17,12 @@ Module MySockFunctions
         Dim fIsIP As Boolean
         Dim intIP As Integer
         Dim sb As System.Text.StringBuilder
+        Dim ipParsed As System.Net.IPAddress = Nothing
+
+        'A value given as an IP address is returned without a lookup
+        If IsIPAddress(strIP) AndAlso System.Net.IPAddress.TryParse(strIP, ipParsed) Then
+            Return ipParsed
+        End If
 
         strMsg = ""
         On Error Resume Next
@@ -172,9 +178,10 @@ Module MySockFunctions
         On Error Resume Next
         cl = New TcpClient(strIP, intXmlPort)
         If Err.Number Then
-            strError = "Unable to connect to ip: '" & strIP & "' and port: '" & intXmlPort & "'; #" & Err.LastDllError & ", " & Err.Description
+            Dim sockEx As SocketException = TryCast(Err.GetException(), SocketException)
+            strError = "Unable to connect to ip: '" & strIP & "' and port: '" & intXmlPort & "'; #" & If(sockEx Is Nothing, Err.Number, sockEx.ErrorCode) & ", " & Err.Description
             ' 10061 is the Winsock "connection refused" code.
-            If Err.LastDllError = 10061 Then
+            If sockEx IsNot Nothing AndAlso sockEx.ErrorCode = 10061 Then
                 fConnectionRefused = True
             End If
             Return False
@@ -195,6 +202,7 @@ Module MySockFunctions
         fMessageSent = True
 
         If Not fWaitForResponse Then
+            cl.Close()
             Return True
         End If
 
@@ -253,6 +261,7 @@ Module MySockFunctions
         sb = New System.Text.StringBuilder
         lngRead = 0
         lngTimeout = 10
+        ns.ReadTimeout = CInt(lngTimeout * 1000)
         fError = False
         Do
 
