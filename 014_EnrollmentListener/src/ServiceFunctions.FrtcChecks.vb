@@ -140,9 +140,9 @@ Partial Class ServiceFunctions
                     CreateNode(ndFRTC, "RequiredDataValidator_SecurityObject", "pass", "Security Object data exists", getFrtcOptionText(g_FrtcOptions.RequiredDataValidator_SecurityObject))
                     m_bSecObj = True
                 Else
-                    CreateNode(ndFRTC, "RequiredDataValidator_SecurityObject", "pass", "Security Object data exists", getFrtcOptionText(g_FrtcOptions.RequiredDataValidator_SecurityObject))
+                    CreateNode(ndFRTC, "RequiredDataValidator_SecurityObject", "fail", Result_String, getFrtcOptionText(g_FrtcOptions.RequiredDataValidator_SecurityObject))
                     bReturn = False
-                    m_bSecObj = True
+                    m_bSecObj = False
                 End If
             Else
                 CreateNode(ndFRTC, "RequiredDataValidator_SecurityObject", "fail", "No Security Object data exists", getFrtcOptionText(g_FrtcOptions.RequiredDataValidator_SecurityObject))
@@ -299,7 +299,7 @@ Partial Class ServiceFunctions
                 ' the photo.
                 If ndFINGERPRINT.Certificate IsNot Nothing Then
                     If Not EngValidateCert(ndFINGERPRINT.Certificate.GetRawCertData, ndFinger, resultcertString, ProfileID, CStr(False), "") Then
-                        CreateNode(ndFRTC, "FingerPrintCertificateValidator", "fail", resultcertString, getFrtcOptionText(g_FrtcOptions.RequiredDataValidator_FingerPrint))
+                        CreateNode(ndFRTC, "FingerPrintCertificateValidator", "fail", resultcertString, getFrtcOptionText(g_FrtcOptions.FINGERPRINTCertCheck))
                         bReturn = False
                     Else
                         Dim ndNewClient As XmlNode = ndFRTC.OwnerDocument.CreateElement("FingerPrintCertificateValidator")
@@ -321,8 +321,8 @@ Partial Class ServiceFunctions
         Log("[SecurityObjectSignatureInvalidValidator Check]", enLogLevels.logINFO, 0)
         Result_String = ""
         If m_bSecObj Then
-            ' Runs whenever m_bSecObj is True. That includes the case above where
-            ' ProcessSecurityObject returned False.
+            ' Runs whenever m_bSecObj is True. That is only the case above where
+            ' ProcessSecurityObject returned True.
             If FRTC_SignatureInvalidValidatorWithoutContent(SecurityObject.Signature, CertNone, Result_String) Then
                 CreateNode(ndFRTC, "SecurityObjectSignatureInvalidValidator", "pass", "The Security Object signature is valid", getFrtcOptionText(g_FrtcOptions.SecurityObjectSignatureInvalidValidator))
             Else
