@@ -217,7 +217,7 @@ Partial Friend Class ServiceFunctions
             Return False
         End Try
         MyGlobals.Log(String.Format("CHUIDExpiryValidator  chuidRaw={0}  chuidConverted={1}  CurrentDateTime={2}", chuid.Expiration, dtChuid.ToString(), Now.ToString()), MyGlobals.enLogLevels.logDEBUG, 1)
-        If DateTime.Compare(dtChuid, Now()) < 0 Then
+        If DateTime.Compare(dtChuid, Now().Date) < 0 Then
             strMessage = strMessage & "This card is invalid (expired CHUID)"
             Return False
         End If
@@ -463,7 +463,7 @@ Partial Friend Class ServiceFunctions
                 ' Look for the AuthorityInfoAccess extension
                 If InStr(myCertExt, "1.3.6.1.5.5.7.48.1") > 0 Then
                     ' Parse this data for the ocsp url
-                    Dim s = Split(myCertExt, "=")
+                    Dim s = Split(Split(Mid(myCertExt, InStr(myCertExt, "1.3.6.1.5.5.7.48.1")), ",")(1), "=")
                     ocspUrl = s(UBound(s))
                     Exit While
                 End If
@@ -472,7 +472,7 @@ Partial Friend Class ServiceFunctions
         Catch ex As Exception
             MyGlobals.Log("Error in GetOcspUrlFromCert: " & ex.Message, MyGlobals.enLogLevels.logERROR, 0)
         End Try
-        Return UCase(ocspUrl)
+        Return ocspUrl
     End Function
 
 
