@@ -592,7 +592,7 @@ Partial Friend Class ServiceFunctions
             ' Re-encodes to JPEG whatever the source format. An encoder exception returns False
             ' with bData still Nothing.
             img.Save(dlgData, System.Drawing.Imaging.ImageFormat.Jpeg)
-            bData = dlgData.GetBuffer()
+            bData = dlgData.ToArray()
             dlgData = Nothing
         Catch ex
             strError = "Exception saving image to binary data: " & ex.Message
@@ -747,7 +747,7 @@ Partial Friend Class ServiceFunctions
                 If udf.m_eField = eField Then
                     udf.m_strValue = strValue
                     'Add the udf to the list of those found in the PersonInfo object
-                    colHtUdfs.Add(obj, obj)
+                    colHtUdfs(obj) = obj
                 End If
             Next
 
