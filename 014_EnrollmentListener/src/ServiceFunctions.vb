@@ -89,11 +89,12 @@ Partial Friend Class ServiceFunctions
 
         Try
             ' A failure to start the batch is logged and processing continues, so the events below
-            ' use whatever m_BatchID already holds.
+            ' use batch id 0.
             m_BatchID = m_DB.StartValidationLog(cardinfo.CardProfileID, cardinfo.OperatorName, cardinfo.WorkstationName)
             Log("StartValidationLog  BatchID=" & m_BatchID, enLogLevels.logDEBUG, 0)
         Catch ex As Exception
             Log("Error starting batch=" & ex.Message, enLogLevels.logERROR, 0)
+            m_BatchID = 0
         End Try
         m_CardID = cardinfo.RequestId
         Try
@@ -195,7 +196,7 @@ Partial Friend Class ServiceFunctions
                 ' OuterXml is empty and the reply carries only the exception text.
                 docResponse.AppendChild(ndResponse)
             Catch ex As Exception
-                strExceptionError = "Exception creating General node: " & ex.Message
+                strExceptionError &= "Exception creating General node: " & ex.Message
             End Try
         Catch ex As Exception
             strExceptionError &= ex.Message
@@ -340,9 +341,8 @@ Partial Friend Class ServiceFunctions
 
         ' Start certcheck tcp port listener...
         Dim thrdCertCheckListener As New Thread(AddressOf StartCertCheckListener)
-        ' The cert check listener starts regardless of m_fIgnoreEnrollmentListener, and it is
-        ' already running if StartListener below fails.
-        thrdCertCheckListener.Start()
+        ' The cert check listener starts regardless of m_fIgnoreEnrollmentListener, and only
+        ' once StartListener below has not failed.
 
         ' Start State Control and Communication
         If (m_fIgnoreEnrollmentListener = False) Then        ' Do not start the listener if configured not to
@@ -357,6 +357,7 @@ Partial Friend Class ServiceFunctions
                 Exit Sub
             End If
         End If
+        thrdCertCheckListener.Start()
 
         Dim sb As StringBuilder = New StringBuilder()
 
