@@ -34,10 +34,14 @@ Class MyFunctions
     ' message is cut and ends with " ...".
     Dim lMaxMessageLength As Integer = 32700
 
-    If Not System.Diagnostics.EventLog.SourceExists(strSource) Then
-      ' Creating the event source requires admin priveleges, which we may not have.
-      EventLog.CreateEventSource(New System.Diagnostics.EventSourceCreationData(strSource, strLog))
-    End If
+    Try
+      If Not System.Diagnostics.EventLog.SourceExists(strSource) Then
+        ' Creating the event source requires admin priveleges, which we may not have.
+        EventLog.CreateEventSource(New System.Diagnostics.EventSourceCreationData(strSource, strLog))
+      End If
+    Catch ex As System.Security.SecurityException
+      Return
+    End Try
 
     ' Example: a 40,000 character message keeps its first 32,700 characters plus " ...", so 32,704
     ' characters are written.
@@ -46,8 +50,9 @@ Class MyFunctions
     End If
 
     ' "." means the local machine.
-    Dim objLog As EventLog = New EventLog(strLog, ".", strSource)
-    objLog.WriteEntry(strMsg, eType)
+    Using objLog As EventLog = New EventLog(strLog, ".", strSource)
+      objLog.WriteEntry(strMsg, eType)
+    End Using
 
   End Sub
 
@@ -112,9 +117,10 @@ Class MyFunctions
     Dim eMsg As String = ""
     Try
       ' FileMode.Create truncates an existing file or creates a new one.
-      Dim objFile As New System.IO.FileStream(strPath, System.IO.FileMode.Create)
-      objFile.Write(bData, 0, bData.Length)
-      objFile.Close()
+      Using objFile As New System.IO.FileStream(strPath, System.IO.FileMode.Create)
+        objFile.Write(bData, 0, bData.Length)
+        objFile.Close()
+      End Using
     Catch ex As Exception
       ' The exception becomes a message, and RaiseError logs it and raises it again with the file
       ' path included.
