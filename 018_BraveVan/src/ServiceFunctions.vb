@@ -251,7 +251,7 @@ Friend Class ServiceFunctions
         ' Create a temp log file handle just to make sure everything is copasetic with the passed in txt file
         Dim sw As StreamWriter
         On Error Resume Next
-        sw = New StreamWriter(m_strDebugFile)
+        sw = New StreamWriter(m_strDebugFile, True)
         sw.Close()
         If (Err.Number <> 0) Then
             strErr = "Error creating log file '" & m_strDebugFile & "'; #" & Err.Number & ", " & Err.Description
@@ -267,7 +267,7 @@ Friend Class ServiceFunctions
         strErr = ""
         ' Create a temp log file handle just to make sure everything is copasetic with the passed in txt file
         On Error Resume Next
-        sw = New StreamWriter(m_strCertCheckDebugFile)
+        sw = New StreamWriter(m_strCertCheckDebugFile, True)
         sw.Close()
         If (Err.Number <> 0) Then
             strErr = "Error creating CertCheck log file '" & m_strCertCheckDebugFile & "'; #" & Err.Number & ", " & Err.Description
@@ -859,6 +859,7 @@ Friend Class ServiceFunctions
                 Dim col As Collection = New Collection
                 col.Add(sck, Nothing, Nothing, Nothing)
                 col.Add(thread, Nothing, Nothing, Nothing)
+                IncrementThreadCount()
                 thread.Start(col)
                 col = Nothing
                 sck = Nothing
@@ -965,6 +966,7 @@ Friend Class ServiceFunctions
                 Dim col As Collection = New Collection
                 col.Add(sck, Nothing, Nothing, Nothing)
                 col.Add(thread, Nothing, Nothing, Nothing)
+                IncrementThreadCount()
                 thread.Start(col)
                 col = Nothing
                 sck = Nothing
@@ -1072,8 +1074,7 @@ Friend Class ServiceFunctions
     Private Sub ProcessClient(ByVal objCollection As Object)
 
         Dim strAcceptTime As DateTime = Now
-        ' Increment thread count
-        IncrementThreadCount()
+        ' Thread count is incremented by the listener before this thread starts
 
         ' We can't pass in multiple params into a thread proc so we cram everything into a collection, what a pain.
         Dim col As Collection = CType(objCollection, Collection)

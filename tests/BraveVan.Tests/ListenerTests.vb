@@ -31,9 +31,11 @@ Public Class ListenerFixture
     Public ReadOnly Messages As New BlockingCollection(Of String)
     Public ReadOnly GoodCert As Byte() = MakeCert("CN=Good Reader", 1001)
     Public ReadOnly RevokedCert As Byte() = MakeCert("CN=Revoked Reader", 1002)
+    Public Const EARLIER_RUN_LINE As String = "A line that an earlier run wrote"
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
+        File.WriteAllText(Path.Combine(Dir, "BraveVanLog.txt"), EARLIER_RUN_LINE & vbCrLf)
         File.WriteAllText(Path.Combine(Dir, "ntlm"), "DOMAIN:tester:secret" & vbLf)
         Environment.SetEnvironmentVariable("NTLM_USER_FILE", Path.Combine(Dir, "ntlm"))
         File.WriteAllText(Path.Combine(Dir, "revoked.txt"), New System.Security.Cryptography.X509Certificates.X509Certificate2(RevokedCert).Thumbprint & vbLf)
@@ -137,6 +139,11 @@ Public Class ListenerTests
     Public Sub New(fx As ListenerFixture)
         m_fx = fx
         Assert.Equal("", fx.StartError)
+    End Sub
+
+    <Fact>
+    Public Sub StartKeepsTheLogOfAnEarlierRun()
+        Assert.StartsWith(ListenerFixture.EARLIER_RUN_LINE, File.ReadAllText(Path.Combine(m_fx.Dir, "BraveVanLog.txt")))
     End Sub
 
     <Fact>
