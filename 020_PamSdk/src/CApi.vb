@@ -16,13 +16,15 @@ Partial Public Class CApi
             Return False
         End If
 
+        Dim objClient As SecurityModuleManagerImpl.SecurityModuleManagerServiceClient = Nothing
         Try
-            Dim objClient As New SecurityModuleManagerImpl.SecurityModuleManagerServiceClient()
+            objClient = New SecurityModuleManagerImpl.SecurityModuleManagerServiceClient()
             ' The action text is the same as CConstants.ProcessAction_ACTIVATE.
             objClient.performProcess(objSecModId, "ACTIVATE")
             objClient.Close()
         Catch ex As System.Exception
             strError = "Activate exception: " & ex.Message
+            CloseSecClient(objClient)
             Return False
         End Try
 
@@ -42,13 +44,15 @@ Partial Public Class CApi
             Return False
         End If
 
+        Dim objClient As SecurityModuleManagerImpl.SecurityModuleManagerServiceClient = Nothing
         Try
-            Dim objClient As New SecurityModuleManagerImpl.SecurityModuleManagerServiceClient()
+            objClient = New SecurityModuleManagerImpl.SecurityModuleManagerServiceClient()
             ' The action text is the same as CConstants.ProcessAction_DEACTIVATE.
             objClient.performProcess(objSecModId, "DEACTIVATE")
             objClient.Close()
         Catch ex As System.Exception
             strError = "Deactivate exception: " & ex.Message
+            CloseSecClient(objClient)
             Return False
         End Try
 
@@ -210,7 +214,7 @@ Partial Public Class CApi
 
             ' With no aliases the loop is skipped and the call still succeeds with arrIds left as
             ' Nothing.
-            If Not objSecMod.aliases Is Nothing Then
+            If Not objSecMod.aliases Is Nothing AndAlso objSecMod.aliases.Length > 0 Then
 
                 'find first alias (each alias has a different security module component type)
                 Dim objSecModAlias As SecurityModuleManagerImpl.SecurityModuleAlias = objSecMod.aliases(0)
@@ -284,6 +288,7 @@ Partial Public Class CApi
             objCredClient = New CredentialManagerService.CredentialManagerServiceClient()
 
             arrCreds = objCredClient.findCredentials(eqC, Nothing, 0, intMaxCredentialCount)
+            CloseCredClient(objCredClient)
         Catch ex As System.Exception
             strError = "Exception: " & ex.Message
             CloseCredClient(objCredClient)
@@ -347,13 +352,15 @@ Partial Public Class CApi
             Return False
         End If
 
+        Dim objClient As SecurityModuleManagerImpl.SecurityModuleManagerServiceClient = Nothing
         Try
-            Dim objClient As New SecurityModuleManagerImpl.SecurityModuleManagerServiceClient()
+            objClient = New SecurityModuleManagerImpl.SecurityModuleManagerServiceClient()
             objSecMod = objClient.getSecurityModule(objSecModId)
             objClient.Close()
             objClient = Nothing
         Catch ex As System.Exception
             strError = "getSecurityModule exception: " & ex.Message
+            CloseSecClient(objClient)
             Return False
         End Try
 
@@ -489,8 +496,9 @@ Partial Public Class CApi
         '//////////////////////////////////////////////////////////////
         ' Import security module to PAM
         '//////////////////////////////////////////////////////////////
+        Dim objClient As SecurityModuleManagerImpl.SecurityModuleManagerServiceClient = Nothing
         Try
-            Dim objClient As New SecurityModuleManagerImpl.SecurityModuleManagerServiceClient()
+            objClient = New SecurityModuleManagerImpl.SecurityModuleManagerServiceClient()
             ' objSecModId is assigned only here. After any earlier False it stays Nothing, which
             ' the other CApi methods reject.
             objSecModId = objClient.importSecurityModule(objSecModData)
@@ -498,6 +506,7 @@ Partial Public Class CApi
             objClient = Nothing
         Catch ex As System.Exception
             strError = "Exception importing security module: " & ex.Message
+            CloseSecClient(objClient)
             Return False
         End Try
 
