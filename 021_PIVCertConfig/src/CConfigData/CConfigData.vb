@@ -167,9 +167,13 @@ Namespace CConfigData
                         ' This runs only after _Instance is assigned, because GetConfigData writes
                         ' through _Instance rather than Me; the defaults above stay for any
                         ' property that has no row or an empty value. If it throws, _Instance is
-                        ' already set, so later calls return this partly loaded object and do not
-                        ' query again.
-                        _Instance.GetConfigData()
+                        ' cleared, so the next call creates and loads it again.
+                        Try
+                            _Instance.GetConfigData()
+                        Catch
+                            _Instance = Nothing
+                            Throw
+                        End Try
                     End If
 
                     Return _Instance
@@ -483,9 +487,14 @@ Namespace CConfigData
 
                         ' Runs only after _Instance is assigned and the defaults are set, because
                         ' GetConfigData writes through _Instance; missing or empty rows keep those
-                        ' defaults. If it throws, later calls return this instance without
-                        ' reloading.
-                        _Instance.GetConfigData()
+                        ' defaults. If it throws, _Instance is cleared, so the next call creates
+                        ' and loads it again.
+                        Try
+                            _Instance.GetConfigData()
+                        Catch
+                            _Instance = Nothing
+                            Throw
+                        End Try
                     End If
 
                     Return _Instance
