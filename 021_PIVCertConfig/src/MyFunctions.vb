@@ -81,9 +81,10 @@ Friend Class MyFunctions
     Public Shared Sub WriteBinaryFile(ByVal strPath As String, ByVal bData As Byte())
         Dim strError As String = ""
         Try
-            Dim myFile As New FileStream(strPath, FileMode.Create)
-            myFile.Write(bData, 0, bData.Length)
-            myFile.Close()
+            Using myFile As New FileStream(strPath, FileMode.Create)
+                myFile.Write(bData, 0, bData.Length)
+                myFile.Close()
+            End Using
         Catch ex As Exception
             strError = "Error writing data to file '" & strPath & "': " & ex.Message
         End Try
