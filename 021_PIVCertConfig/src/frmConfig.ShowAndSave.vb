@@ -149,6 +149,7 @@ Partial Public Class frmConfig
 
             End If
         End If
+        frmEdit.Dispose()
 
     End Sub
 
