@@ -436,7 +436,7 @@ Public Class CConfig
                     fEncrypted = False
                 End If
 
-                If Not fEncrypted Then
+                If Not fEncrypted AndAlso strXmlChildValue <> "" Then
                     ' Clear text stored in config file, need to encrypt.
                     strXmlChildValue = EncryptString(strXmlChildValue, strError, True)
                     If strError <> "" Then
@@ -589,7 +589,7 @@ Public Class CConfig
     ''' The COM object is created late-bound through CreateObject. On any failure, the input string
     ''' is returned unchanged.
     ''' </summary>
-    Public Shared Function EncryptString(strValue As String, strError As String, Optional fDecrypt As Boolean = False) As String
+    Public Shared Function EncryptString(strValue As String, ByRef strError As String, Optional fDecrypt As Boolean = False) As String
         Dim objVelocity As Object
         Dim strNewVal As String
         Dim oldStrValue As Object

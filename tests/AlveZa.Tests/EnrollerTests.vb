@@ -177,4 +177,18 @@ Public Class EnrollerTests
         Assert.Equal("", strError)
         Assert.Equal({"Velocity", "127.0.0.1,1433", "Velocity Users", "s3cret"}, {strDb, strServer, strRole, strPassword})
     End Sub
+
+    <Fact>
+    Public Sub AppRolePasswordThatDoesNotDecryptIsReportedAndAnEmptyOneIsKept()
+        Dim doc As New XmlDocument
+        doc.LoadXml("<velocity><sqlServer>127.0.0.1</sqlServer><appRolePassword>s3cret</appRolePassword></velocity>")
+        Dim strDb As String = "", strServer As String = "", strRole As String = "", strPassword As String = "", strError As String = ""
+        AlveZa.CConfig.LoadVelocityDbConfig(doc.DocumentElement, strDb, strServer, strRole, strPassword, strError)
+        Assert.Contains("Error decrypting string value for var 'appRolePassword'", strError)
+
+        doc.DocumentElement("appRolePassword").InnerText = ""
+        AlveZa.CConfig.LoadVelocityDbConfig(doc.DocumentElement, strDb, strServer, strRole, strPassword, strError)
+        Assert.Equal("", strError)
+        Assert.Equal({"127.0.0.1", ""}, {strServer, strPassword})
+    End Sub
 End Class

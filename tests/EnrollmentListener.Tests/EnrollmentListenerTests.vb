@@ -48,7 +48,7 @@ Public Class ListenerFixture
         doc.LoadXml("<config><enrollmentListenerConfig><ip>127.0.0.1</ip><port>" & Port & "</port><certCheckPort>" & CertCheckPort & "</certCheckPort>" &
                     "<certValidatorPath>" & strBase & "</certValidatorPath><enrollmentCertCheck>true</enrollmentCertCheck></enrollmentListenerConfig>" &
                     "<certCheckConfig><certCheckApi>corestreet</certCheckApi></certCheckConfig>" &
-                    "<velocityConfig><sqlServer>127.0.0.1," & m_objSql.Port & "</sqlServer><database>Velocity</database><appRole>Velocity Users</appRole><appRolePassword>pw</appRolePassword></velocityConfig>" &
+                    "<velocityConfig><sqlServer>127.0.0.1," & m_objSql.Port & "</sqlServer><database>Velocity</database><appRole>Velocity Users</appRole><appRolePassword>" & AlveZa.CConfig.EncryptString("pw", "") & "</appRolePassword></velocityConfig>" &
                     "<fascnUdfConfig><fascnUdfs><agencyCode udf=""1"" /><systemCode udf=""2"" /><credentialNumber udf=""3"" /></fascnUdfs></fascnUdfConfig>" &
                     "<uuidUdfConfig><uuidUdfs><uuid udf=""10"" /></uuidUdfs></uuidUdfConfig><pamConfig /></config>")
         Dim r As XmlNode = doc.DocumentElement
