@@ -54,7 +54,10 @@ Friend Module MyGlobals
         Dim strFilepath As String = MyFunctions.AppPath() & LOG_FILE
         ' The mutex is created on first use and again after InitGlobalVars has cleared it.
         If (g_mFile Is Nothing) Then
-            g_mFile = New System.Threading.Mutex(False)
+            Dim mNew As New System.Threading.Mutex(False)
+            If Not (System.Threading.Interlocked.CompareExchange(g_mFile, mNew, Nothing) Is Nothing) Then
+                mNew.Close()
+            End If
         End If
 
         g_mFile.WaitOne()
@@ -145,7 +148,7 @@ Friend Module MyGlobals
 
     ''' <summary>
     ''' Rotates the live log into numbered backups and then recreates it. It holds g_mFile for
-    ''' the whole run, and both return paths release it, so any new early return must release it
+    ''' the whole run, and every return path releases it, so any new early return must release it
     ''' too.
     ''' </summary>
     Private Function ClearAndSaveLogFiles(ByVal strPath As String) As Boolean
@@ -156,6 +159,14 @@ Friend Module MyGlobals
 
         strPath = GetValidPathString(strPath)
         Dim strPrefix As String = FilePrefixOnly(LOG_FILE)
+        ' Another thread may have rotated the log while this one waited for g_mFile.
+        Dim numCurrSize As Single
+        If (GetFileSize(strPath & strPrefix & ".txt", numCurrSize)) AndAlso (numCurrSize < g_lngMaxLogFileSize) Then
+            If (Not g_mFile Is Nothing) Then
+                g_mFile.ReleaseMutex()
+            End If
+            Return False
+        End If
         Dim htOldLogFiles As New Hashtable
         ' The pattern also matches the live log, which is skipped. Only names with exactly
         ' three dot-separated parts and an integer middle part are treated as backups. If an
@@ -233,7 +244,28 @@ Friend Module MyGlobals
                     End If
                 End If
             End If
-            DeletePath(strTempPath)
+            ' On failure the live log and any moved backups are copied back before the temp
+            ' folder is removed; the temp folder is kept if that does not succeed.
+            Dim fRestored As Boolean = True
+            If (strError <> "") Then
+                Dim strRestoreError As String = ""
+                Dim strRestoreFile As String
+                For Each strRestoreFile In colKeys
+                    If (IO.File.Exists(strTempPath & strRestoreFile)) Then
+                        If Not (CopyFile(strTempPath & strRestoreFile, strPath & strRestoreFile, strRestoreError, True)) Then
+                            fRestored = False
+                        End If
+                    End If
+                Next
+                If (IO.File.Exists(strTempPath & strPrefix & ".txt")) Then
+                    If Not (CopyFile(strTempPath & strPrefix & ".txt", strPath & strPrefix & ".txt", strRestoreError, True)) Then
+                        fRestored = False
+                    End If
+                End If
+            End If
+            If (fRestored) Then
+                DeletePath(strTempPath)
+            End If
         End If
 
         ' On failure the message is appended to the log and g_mFile is released before the
