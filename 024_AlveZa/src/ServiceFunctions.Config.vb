@@ -428,6 +428,8 @@ Partial Friend Class ServiceFunctions
                 ' application path.
                 g_strCertValidatorAssemblyPath = MyFunctions.AppPath & "CertValidator\"
             Catch ex As Exception
+                strError = "Error loading transaction and certificate check settings: " & ex.Message
+                Return False
 
             End Try
         End If
