@@ -560,9 +560,8 @@ Partial Friend Class ServiceFunctions
     Dim blnProcessCredential As Boolean
     Dim lngCredentialId As Integer
 
-    ' ProcessNewUser receives a new CPrintedInfo instance, not objPrintedInfo loaded by
-    ' LoadPivData.
-    If Not ProcessNewUser(objVelocity, lngExistingUserId, arrFascnUdf, blnPivIcardFound, objUuidUdf, objPhoto, arrPivCertData, arrCardCertData, blnPivCardFound, blnAuthCardFound, objMessage, blnProcessCredential, lngCredentialId, strError, New CPrintedInfo()) Then
+    ' ProcessNewUser receives objPrintedInfo loaded by LoadPivData.
+    If Not ProcessNewUser(objVelocity, lngExistingUserId, arrFascnUdf, blnPivIcardFound, objUuidUdf, objPhoto, arrPivCertData, arrCardCertData, blnPivCardFound, blnAuthCardFound, objMessage, blnProcessCredential, lngCredentialId, strError, objPrintedInfo) Then
       ' This rollback clears the FASCN or UUID UDFs so a retry of the same card does not match
       ' this partial user and take the existing-user path. A credential is deleted only when
       ' ProcessNewUser reports one was started, and lngCredentialId names it. Cleanup failures are

@@ -124,6 +124,20 @@ Public Class EnrollerTests
         Assert.Equal(1, m_fx.WaitForCount("SELECT COUNT(*) FROM UserCertificates WHERE HostUserId=@p0", 1, intUser))
     End Sub
 
+    ''' <summary>The card's printed expiry goes to UDF 1, the default outside DB mode, after the certificate's expiry.</summary>
+    <Fact>
+    Public Sub NewCardHolderGetsThePrintedExpiryOfTheCard()
+        Dim strXml As String = "<nornetro><messageNumber>2006</messageNumber><readerIP>127.0.0.1</readerIP>" &
+            "<fascn><agencyCode>5555</agencyCode><systemCode>0005</systemCode><credentialNumber>555555</credentialNumber></fascn>" &
+            "<printedInfo><name>Pia Printed</name><expirationDate>2030-12-31</expirationDate></printedInfo><authCert>" & EnrollerFixture.CERT & "</authCert></nornetro>"
+        Dim strError As String = ""
+        Assert.True(m_fx.Enroller.ProcessTransaction(New AlveZa.CEnroller.CNornetroTransactionData("127.0.0.1", 4001, strXml), strError), strError)
+
+        Assert.Equal(1, m_fx.WaitForCount("SELECT COUNT(*) FROM Users u JOIN UserCredentials c ON c.HostUserId=u.HostUserId WHERE u.LastName='Printed'", 1))
+        Dim intUser As Integer = CInt(m_fx.Scalar("SELECT HostUserId FROM Users WHERE LastName='Printed'"))
+        Assert.Equal("2030-12-31", m_fx.Scalar("SELECT Value FROM UserDefinedFields WHERE FieldNo=1 AND UserID=@p0", intUser))
+    End Sub
+
     <Fact>
     Public Sub SameCardAgainIsMatchedAndNotAddedTwice()
         Assert.True(m_fx.SendTwiceAndWaitForMatch(EnrollerFixture.NornetroXml(2010, "2222", "0002", "222222", "Rita Roe")))
