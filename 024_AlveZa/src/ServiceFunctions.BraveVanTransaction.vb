@@ -607,6 +607,7 @@ Partial Friend Class ServiceFunctions
 											   bPivCertificate, bCardCertificate, fPivCertIsValid, fCardCertIsValid,
 											   sbCurrentThreadInfo, bPamEnrollmentFailed, intBadgeId, strEventError, objPrintedInfo) Then
 						strEventError = "Failed to update users UDFs " & strEventError
+						WriteDalrivexThreadAndVelocityEventError(sbCurrentThreadInfo, strEventError, strClientConnectionInfo, fIsAccessGrant, strDalrivexIP, dbVelocity)
 						RaiseEvent DalrivexUserRegistrationFailed(strDalrivexIP, objPrintedInfo.m_strName, strEventError)
 						sbCurrentThreadInfo = Nothing
 						DecrementThreadCount()
@@ -720,6 +721,7 @@ Partial Friend Class ServiceFunctions
 			' Exceptions, including a failed cast of the collection items, are written to the log
 			' file only. No failure event is raised from here.
 			WriteToLog("Exception in ProcessBraveVanTransaction: " & ex.ToString, True)
+			DecrementThreadCount()
 		End Try
 
 	End Sub
