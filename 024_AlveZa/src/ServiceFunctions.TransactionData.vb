@@ -561,8 +561,12 @@ Partial Friend Class ServiceFunctions
         ' g_mFile must be released by the same thread that acquired it, so acquire and release
         ' stay in this method.
         g_mFile.WaitOne() 'serialize image processing
-        Dim fImageLoaded As Boolean = GetFacialImage(ndRoot, strImageError, fFacialImageFound, bmpPhoto)
-        g_mFile.ReleaseMutex()
+        Dim fImageLoaded As Boolean
+        Try
+            fImageLoaded = GetFacialImage(ndRoot, strImageError, fFacialImageFound, bmpPhoto)
+        Finally
+            g_mFile.ReleaseMutex()
+        End Try
         ' A missing image is not an error even when fIgnoreImageError is False. strImageError
         ' still carries GetFacialImage's message in that case.
         If Not fImageLoaded Then
