@@ -256,7 +256,7 @@ Partial Class ServiceFunctions
 
         ms = New IO.MemoryStream
         bmp.Save(ms, Imaging.ImageFormat.Jpeg)
-        arrPhoto = ms.GetBuffer
+        arrPhoto = ms.ToArray
         ms = Nothing
 
         Return arrPhoto
