@@ -2071,7 +2071,7 @@ Friend Class CMessage
         Dim barray As BitArray
 
         'Save the timestamp into the byte values...
-        barray = GetBitsFromInt(CShort(intSeconds / 2), 5)
+        barray = GetBitsFromInt(CShort(intSeconds \ 2), 5)
         Dim lngIndex As Long = -1
         For lng = 0 To barray.Length - 1
             lngIndex = lngIndex + 1

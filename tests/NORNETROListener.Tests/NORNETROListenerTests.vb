@@ -250,6 +250,23 @@ Public Class NORNETROListenerTests
         Assert.Equal(3023, ReplyNumber(Send(m_fx.Port, Frame(3022, New Byte() {}))))
     End Sub
 
+    ''' <summary>The time goes out in two-second steps: at an odd second such as :03 it is rounded down to :02, never up to :04.</summary>
+    <Fact>
+    Public Sub HeartbeatReplyTimeIsNotAheadOfTheClock()
+        Dim dtBefore As Date = Now
+        While dtBefore.Second Mod 4 <> 3 OrElse dtBefore.Second = 59 OrElse dtBefore.Millisecond > 500
+            Threading.Thread.Sleep(20)
+            dtBefore = Now
+        End While
+        Dim bReply() As Byte = Send(m_fx.Port, Frame(3008, New Byte() {}))
+        Dim dtAfter As Date = Now
+
+        ' Bits 0-4 hold the seconds divided by two, 5-10 the minute, 11-15 the hour.
+        Dim intStamp As Integer = BitConverter.ToInt32(bReply, 12)
+        Dim tsReply As New TimeSpan((intStamp >> 11) And &H1F, (intStamp >> 5) And &H3F, 2 * (intStamp And &H1F))
+        Assert.InRange(tsReply, New TimeSpan(dtBefore.Hour, dtBefore.Minute, dtBefore.Second - 1), dtAfter.TimeOfDay)
+    End Sub
+
     <Fact>
     Public Sub CertCheck3014IsStoredAnd3020PollsUntilTheCheckEnds()
         Dim bMsg() As Byte = Frame(3014, AuthCert(CertBytes))
