@@ -172,6 +172,9 @@ Friend Class CRUUSock
                     bAllData = Nothing
                     Exit Do
                 End If
+                If strError <> "" Then
+                    Exit Do
+                End If
                 ' The timer restarts on each chunk, so the timeout counts from the last data
                 ' received, not from the start.
                 dt = Now()
