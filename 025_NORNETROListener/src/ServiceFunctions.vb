@@ -620,13 +620,14 @@ Friend Class ServiceFunctions
 
             ' Each '|'-separated entry is read as ip,port,timezoneOffset, optionally followed
             ' by xmlIP,xmlPort. The third item goes through CInt before the blank check, so
-            ' every entry needs at least three items with a numeric third one. An empty
-            ' setting still yields one empty entry. For example, "readerIP,3001,-5,xmlIP,8080"
+            ' it has to be numeric. An entry with fewer than three items is skipped, as is the
+            ' one empty entry an empty setting yields. For example, "readerIP,3001,-5,xmlIP,8080"
             ' adds a reader on port 3001 with offset -5 that forwards XML to xmlIP on port
             ' 8080.
             Dim arr() As String = Split(objDb.GetPIVCertCheckSetting("nornetroListener", "nornetroReader"), "|")
             For Each strLine As String In arr
                 Dim arrItems() As String = Split(strLine, ",")
+                If (UBound(arrItems) < 2) Then Continue For
                 Dim objXmlServer As CRUUFuncs.CXmlServer = Nothing
 
                 'ST-538; add ability to forward xml to another server
@@ -1699,9 +1700,9 @@ Friend Class ServiceFunctions
             'Dispose database instance
             objDb = Nothing
 
-            ' The init threads check g_fShutdown after each reader, and the cert-check accept
-            ' loop checks it after each accept, so setting it also winds those down.
-            g_fShutdown = True
+            ' The init threads check g_fShutdown after each reader. DoServerShutdown sets it
+            ' and also stops the cert-check listener, so its blocked accept returns.
+            DoServerShutdown()
 
             'ST-683
             If (m_thTimeClockInit IsNot Nothing) Then
@@ -2379,6 +2380,8 @@ Friend Class ServiceFunctions
                 WriteDebugLine(objDb, strError, True)
 
                 WriteToEventLog(strError, EventLogEntryType.Error)
+                networkStream.Close()
+                sckClient.Close()
                 DecrementThreadCount()
                 Return
             End If
@@ -3044,6 +3047,8 @@ Friend Class ServiceFunctions
                 strError = "ERROR for CertCheck client " & strClientString & "; Unable to parse message data: " & strError
                 WriteOcspDebugLine(objDb, strError, True)
                 WriteToEventLog(strError, EventLogEntryType.Error)
+                networkStream.Close()
+                sckClient.Close()
                 DecrementOcspThreadCount()
                 Return
             End If
@@ -3062,6 +3067,8 @@ Friend Class ServiceFunctions
 
                 WriteOcspDebugLine(objDb, strError, True)
                 WriteToEventLog(strError, EventLogEntryType.Error)
+                networkStream.Close()
+                sckClient.Close()
                 DecrementOcspThreadCount()
                 Return
             End If
@@ -3071,6 +3078,8 @@ Friend Class ServiceFunctions
 
                 WriteOcspDebugLine(objDb, strError, True)
                 WriteToEventLog(strError, EventLogEntryType.Error)
+                networkStream.Close()
+                sckClient.Close()
                 DecrementOcspThreadCount()
                 Return
             End If
@@ -3117,6 +3126,8 @@ Friend Class ServiceFunctions
                                     WriteToEventLog(strSaveErrorB, EventLogEntryType.Error)
                                 End If
 
+                                networkStream.Close()
+                                sckClient.Close()
                                 DecrementOcspThreadCount()
                                 Return
                             End If
@@ -3140,6 +3151,8 @@ Friend Class ServiceFunctions
                     WriteToEventLog(strSaveError2, EventLogEntryType.Error)
                 End If
 
+                networkStream.Close()
+                sckClient.Close()
                 DecrementOcspThreadCount()
 
                 Return

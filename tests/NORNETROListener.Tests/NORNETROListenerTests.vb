@@ -140,8 +140,8 @@ Public Class NORNETROListenerTests
         Return ms.ToArray()
     End Function
 
-    Friend Shared Function Send(intPort As Integer, bMsg() As Byte, Optional ByRef intLocalPort As Integer = 0) As Byte()
-        Using c As New TcpClient()
+    Friend Shared Function Send(intPort As Integer, bMsg() As Byte, Optional ByRef intLocalPort As Integer = 0, Optional strLocalIP As String = "127.0.0.1") As Byte()
+        Using c As New TcpClient(New IPEndPoint(IPAddress.Parse(strLocalIP), 0))
             c.Connect(IPAddress.Loopback, intPort)
             intLocalPort = CType(c.Client.LocalEndPoint, IPEndPoint).Port
             c.ReceiveTimeout = 20000
@@ -331,6 +331,14 @@ Public Class NORNETROListenerTests
         Assert.Empty(Send(m_fx.Port, Frame(2010, New Byte() {1, 2, 3}, -5)))
         Assert.Equal(3009, ReplyNumber(Send(m_fx.Port, Frame(3008, New Byte() {}))))
     End Sub
+
+    <Fact>
+    Public Sub MessagesThatEndInAnErrorGetNoReplyAndTheirConnectionClosed()
+        ' A reader that has sent no 3014 yet sends a 3020, then a 3014 without its certificate; then a message of unknown number.
+        Assert.Empty(Send(m_fx.OcspPort, Frame(3020, New Byte() {}), strLocalIP:="127.0.0.2"))
+        Assert.Empty(Send(m_fx.OcspPort, Frame(3014, New Byte() {}), strLocalIP:="127.0.0.2"))
+        Assert.Empty(Send(m_fx.Port, Frame(9999, New Byte() {1, 2, 3})))
+    End Sub
 End Class
 
 ''' <summary>
@@ -430,6 +438,46 @@ Public Class ReaderSetupTests
             ListenerFixture.WaitForServiceEnd()
             reader.Stop()
             xmlServer.Stop()
+            server.Stop()
+        End Try
+    End Sub
+End Class
+
+''' <summary>
+''' Velocity database mode: the settings come from PIVCertCheckingServiceConfig as 021 stores them, and 021 writes no
+''' nornetroReader row when no reader is configured.
+''' </summary>
+<Collection("NORNETRO listener")>
+Public Class DatabaseModeTests
+
+    <Fact>
+    Public Sub ListenerStartsWithNoReaderConfigured()
+        Dim strDir As String = Path.Combine(Path.GetTempPath(), "NornetroTests_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(strDir)
+        Dim server As SqlServerStandIn.TdsServer = ListenerFixture.StartSqlServer(strDir)
+        Dim intPort As Integer = ListenerFixture.FreePort()
+        Using cn As New SqlConnection("Server=127.0.0.1," & server.Port & ";Database=Velocity;User Id=sa;Password=sa;Pooling=false")
+            cn.Open()
+            Dim cmd As New SqlCommand("INSERT INTO VelocityServices (ServiceName, Installed) VALUES ('Velocity Cert Check Service', 1); " &
+                                      "INSERT INTO PIVCertCheckingServiceConfig (Application, Property, Value) VALUES ('enrollmentListener', 'ip', '127.0.0.1'), " &
+                                      "('nornetroListener', 'port', @port), ('nornetroListener', 'ocspPort', @ocspPort), ('certCheckApi', 'certCheckApi', '0')", cn)
+            cmd.Parameters.AddWithValue("@port", CStr(intPort))
+            cmd.Parameters.AddWithValue("@ocspPort", CStr(ListenerFixture.FreePort()))
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim doc As New XmlDocument
+        doc.LoadXml("<config><nornetroListenerConfig/><certCheckConfig/><velocityConfig/></config>")
+        Dim listener As New NORNETROListener.CListener
+        Dim strError As String = ""
+        Try
+            ' Start waits for the service thread without a time limit, and an exception there would end that thread unreported.
+            Dim tStart As Task(Of Boolean) = Task.Run(Function() listener.Start(VelConfig.CConfig.enCCServerMode.smDEFAULT, doc.SelectSingleNode("config/nornetroListenerConfig"),
+                                                                                doc.SelectSingleNode("config/certCheckConfig"), doc.SelectSingleNode("config/velocityConfig"), strError))
+            Assert.True(tStart.Wait(30000) AndAlso tStart.Result, strError)
+            Assert.Equal(3009, NORNETROListenerTests.ReplyNumber(NORNETROListenerTests.Send(intPort, NORNETROListenerTests.Frame(3008, New Byte() {}))))
+        Finally
+            listener.Shutdown()
+            ListenerFixture.WaitForServiceEnd()
             server.Stop()
         End Try
     End Sub
