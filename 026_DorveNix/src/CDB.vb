@@ -112,8 +112,8 @@ Public Class CDb
         ' Both bounds are inclusive. A transaction is listed once even if several of its messages
         ' fall in the range, because it is matched through IN.
         Dim strSQL As String = "SELECT ReaderTransactionId FROM " & DbNameForSql() & "..ReaderTransactions WHERE " & _
-                "MessageId IN (SELECT MessageId FROM " & DbNameForSql() & "..Messages WHERE [DateTime] >= " & MyData.SqlForString(dtStart.ToString, False) & _
-                " AND [DateTime] <= " & MyData.SqlForString(dtEnd.ToString, False) & ") ORDER BY ReaderTransactionId DESC"
+                "MessageId IN (SELECT MessageId FROM " & DbNameForSql() & "..Messages WHERE [DateTime] >= " & MyData.SqlForString(dtStart.ToString(System.Globalization.CultureInfo.InvariantCulture), False) & _
+                " AND [DateTime] <= " & MyData.SqlForString(dtEnd.ToString(System.Globalization.CultureInfo.InvariantCulture), False) & ") ORDER BY ReaderTransactionId DESC"
         Dim ds As DataSet
         Try
             ds = MyData.GetDataSet(strSQL, m_strConnString, Nothing, True)
