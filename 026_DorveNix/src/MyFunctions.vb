@@ -40,7 +40,7 @@ Public Class MyFunctions
     ''' FileMode.Create truncates an existing file.
     ''' </summary>
     Public Shared Function WriteBinaryFile(ByVal strPath As String, ByVal bData() As Byte, ByRef strError As String) As Boolean
-        Dim stream As System.IO.FileStream
+        Dim stream As System.IO.FileStream = Nothing
         strError = ""
         Try
             stream = New System.IO.FileStream(strPath, System.IO.FileMode.Create)
@@ -49,6 +49,10 @@ Public Class MyFunctions
         Catch ex As Exception
             strError = "Error writing data to file '" & strPath & "': " & ex.Message
             Return False
+        Finally
+            If Not stream Is Nothing Then
+                stream.Close()
+            End If
         End Try
         Return True
     End Function
