@@ -253,11 +253,11 @@ Public Class frmMain
         Dim strDb As String = ""
 
         'init the datetimepickers
-        dtStart = GetMonthDayYear & " 12:00:00 AM"
-        ' Both bounds are month/day/year text converted to DateTime with the current culture, so
-        ' this relies on a month-first date format. The end bound of 11:59:59 PM covers the whole
+        dtStart = DateTime.Parse(GetMonthDayYear() & " 12:00:00 AM", Globalization.CultureInfo.InvariantCulture)
+        ' Both bounds are month/day/year text converted to DateTime with the invariant culture,
+        ' which reads them month-first. The end bound of 11:59:59 PM covers the whole
         ' day, even though the pickers show only minutes.
-        dtEnd = GetMonthDayYear() & " 11:59:59 PM"
+        dtEnd = DateTime.Parse(GetMonthDayYear() & " 11:59:59 PM", Globalization.CultureInfo.InvariantCulture)
         SetDate(Me.dtStart, dtStart)
         SetDate(Me.dtEnd, dtEnd)
 
