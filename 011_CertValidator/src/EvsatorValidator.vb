@@ -493,9 +493,11 @@ Public Class CEvsatorValidator
 
     ''' <summary>
     ''' The resolver is hooked up before any call into CEvsaTor, so referenced assemblies can be
-    ''' loaded from the application folder. Each check method hooks it again before its own call.
+    ''' loaded from the application folder. It is shared, so the constructor and each check method
+    ''' unhook it before they hook it again and it stands once however many validators are made.
     ''' </summary>
     Public Sub New(ByVal strEvsatorLicense As String, ByVal arrOcspUrls As String(), ByVal strScvpUrl As String, ByVal strEvsatorTimeout As String)
+        RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf MyResolveEventHandler
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf MyResolveEventHandler
         m_strEvsatorLicense = strEvsatorLicense
         m_arrOcspUrls = arrOcspUrls
@@ -699,7 +701,7 @@ Public Class CEvsatorValidator
         Return True
     End Function
 
-    Public Function MyResolveEventHandler(ByVal sender As Object, ByVal args As ResolveEventArgs) As [Assembly]
+    Public Shared Function MyResolveEventHandler(ByVal sender As Object, ByVal args As ResolveEventArgs) As [Assembly]
         'Look for the assembly name.
         For Each MyAssemblyName As AssemblyName In [Assembly].GetExecutingAssembly().GetReferencedAssemblies
             If MyAssemblyName.FullName.Substring(0, MyAssemblyName.FullName.IndexOf(",")) = args.Name.Split(","c)(0) Then
