@@ -12,7 +12,7 @@ Class MyFunctions
 
     ''' <summary>
     ''' Creating the source, and checking whether it exists, can need administrative rights until
-    ''' the source is registered.
+    ''' the source is registered; without them nothing is logged.
     ''' </summary>
     Public Shared Sub WriteToEventLog(strMsg As String, eType As EventLogEntryType)
         Dim strEventSource As String = "Torvodor CertValidator"
@@ -20,9 +20,13 @@ Class MyFunctions
         Dim strEventLogComputer As String = "."
         Dim log As EventLog
 
-        If Not System.Diagnostics.EventLog.SourceExists(strEventSource) Then
-            System.Diagnostics.EventLog.CreateEventSource(New EventSourceCreationData(strEventSource, strEventLogName))
-        End If
+        Try
+            If Not System.Diagnostics.EventLog.SourceExists(strEventSource) Then
+                System.Diagnostics.EventLog.CreateEventSource(New EventSourceCreationData(strEventSource, strEventLogName))
+            End If
+        Catch ex As System.Security.SecurityException
+            Return
+        End Try
 
         ' Longer messages are cut to 32700 characters and marked with " ...", giving 32704 in all.
         Dim iMaxLength As Integer = 32700
