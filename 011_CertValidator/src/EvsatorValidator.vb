@@ -458,7 +458,7 @@ ValidCert:
         ' Subject is the distinguished name as formatted by X509Certificate, not just a common
         ' name.
         strName = cert.Subject
-        cert = Nothing
+        cert.Dispose()
         Return True
     End Function
 
