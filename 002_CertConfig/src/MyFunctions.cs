@@ -68,9 +68,10 @@ namespace CertConfig
             {
                 // FileMode.Create truncates an existing file, so a shorter write never leaves old
                 // bytes at the end.
-                FileStream fs = new FileStream(strPath, FileMode.Create);
-                fs.Write(bData, 0, bData.Length);
-                fs.Close();
+                using (FileStream fs = new FileStream(strPath, FileMode.Create))
+                {
+                    fs.Write(bData, 0, bData.Length);
+                }
             }
             catch (Exception ex)
             {
