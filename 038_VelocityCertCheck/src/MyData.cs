@@ -117,16 +117,21 @@ namespace VelocityCertCheck
 					throw;
 				}
 			}
-			if (strAppRole != "")
+			try
 			{
-				SetAppRole(conn, strAppRole, strAppRolePassword);
+				if (strAppRole != "")
+				{
+					SetAppRole(conn, strAppRole, strAppRolePassword);
+				}
+				return new SqlCommand(strSql, conn).ExecuteNonQuery();
 			}
-			int intRowsAffected = new SqlCommand(strSql, conn).ExecuteNonQuery();
-			if (fCloseConnection)
+			finally
 			{
-				conn.Close();
+				if (fCloseConnection)
+				{
+					conn.Close();
+				}
 			}
-			return intRowsAffected;
 		}
 	}
 }
