@@ -207,10 +207,10 @@ Friend Class ServiceFunctions
 
         'make sure debug files can be written
         strErr = ""
-        ' Opening with New StreamWriter truncates the file, so each start begins a fresh log. On
-        ' failure the path is blanked, which turns file logging off instead of failing init.
+        ' The file is opened for appending, so the lines of earlier runs are kept. On failure the
+        ' path is blanked, which turns file logging off instead of failing init.
         On Error Resume Next
-        sw = New StreamWriter(m_strDebugFile)
+        sw = New StreamWriter(m_strDebugFile, True)
         sw.Close()
         If Err.Number <> 0 Then
             strErr = "Error creating log file '" & m_strDebugFile & "'; #" & Err.Number & ", " & Err.Description
@@ -225,7 +225,7 @@ Friend Class ServiceFunctions
         strErr = ""
         ' Same probe for the CertCheck log. A failure here disables only that log.
         On Error Resume Next
-        sw = New StreamWriter(m_strCertCheckDebugFile)
+        sw = New StreamWriter(m_strCertCheckDebugFile, True)
         sw.Close()
         If Err.Number <> 0 Then
             strErr = "Error creating CertCheck log file '" & m_strCertCheckDebugFile & "'; #" & Err.Number & ", " & Err.Description
