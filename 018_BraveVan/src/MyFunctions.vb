@@ -32,7 +32,7 @@ Class MyFunctions
     Dim strLog As String = "Application"
     ' The cap keeps a message under the event log's size limit for a single entry. A longer
     ' message is cut and ends with " ...".
-    Dim lMaxMessageLength As Integer = 32700
+    Dim lMaxMessageLength As Integer = 31835
 
     Try
       If Not System.Diagnostics.EventLog.SourceExists(strSource) Then
@@ -43,7 +43,7 @@ Class MyFunctions
       Return
     End Try
 
-    ' Example: a 40,000 character message keeps its first 32,700 characters plus " ...", so 32,704
+    ' Example: a 40,000 character message keeps its first 31,835 characters plus " ...", so 31,839
     ' characters are written.
     If Len(strMsg) > lMaxMessageLength Then
       strMsg = Left(strMsg, lMaxMessageLength) & " ..."
