@@ -51,6 +51,11 @@ Public Class CListenerTests
     End Sub
 
     <Fact>
+    Public Sub StartKeepsTheLogOfAnEarlierRun()
+        Assert.Contains(m_fx.m_strEarlierRunLine, File.ReadAllText(m_fx.m_strLogFile))
+    End Sub
+
+    <Fact>
     Public Sub MalformedRequestIsRecordedAndListenerGoesOnServing()
         Dim bTlv() As Byte = ListenerFixture.PivCertTlv(HolderCert(), False)
         bTlv(0) = &H54

@@ -21,9 +21,12 @@ Public Class ListenerFixture
     Public ReadOnly m_objServer As SqlServerStandIn.TdsServer
     Public ReadOnly m_intPort As Integer
     Public ReadOnly m_objListener As New CListener()
+    Public ReadOnly m_strLogFile As String = Path.Combine(Path.GetDirectoryName(GetType(CListener).Assembly.Location), "TouchSecureListenerLog.txt")
+    Public ReadOnly m_strEarlierRunLine As String = "A line that an earlier run wrote " & Guid.NewGuid().ToString("N")
 
     Public Sub New()
         Directory.CreateDirectory(m_strDir)
+        File.AppendAllText(m_strLogFile, m_strEarlierRunLine & vbCrLf)
         Dim strUsers As String = Path.Combine(m_strDir, "ntlm_users")
         File.WriteAllText(strUsers, "WORKGROUP:tester:secret" & vbLf)
         Environment.SetEnvironmentVariable("NTLM_USER_FILE", strUsers)
