@@ -28,9 +28,9 @@ Class MyFunctions
             Return
         End Try
 
-        ' Longer messages are cut to 32700 characters and marked with " ...", giving 32704 in all.
-        Dim iMaxLength As Integer = 32700
-        If Len(strMsg) > 32700 Then
+        ' Longer messages are cut to 31835 characters and marked with " ...", giving 31839 in all.
+        Dim iMaxLength As Integer = 31835
+        If Len(strMsg) > iMaxLength Then
             strMsg = Left(strMsg, iMaxLength) & " ..."
         End If
 
