@@ -85,7 +85,12 @@ Namespace CConfigData
                     _Instance.Enabled = False
                     _Instance.IP = ""
                     _Instance.Port = ""
-                    _Instance.GetConfigData()
+                    Try
+                        _Instance.GetConfigData()
+                    Catch
+                        _Instance = Nothing
+                        Throw
+                    End Try
                 End If
                 Return _Instance
             End SyncLock
@@ -141,7 +146,12 @@ Namespace CConfigData
                     _Instance = New CertSchedulerConfig()
                     _Instance.IntervalHours = 24
                     _Instance.IgnoreCreds = ""
-                    _Instance.GetConfigData()
+                    Try
+                        _Instance.GetConfigData()
+                    Catch
+                        _Instance = Nothing
+                        Throw
+                    End Try
                 End If
                 Return _Instance
             End SyncLock
@@ -222,7 +232,12 @@ Namespace CConfigData
                     _Instance.IP = ""
                     _Instance.Port = ""
                     _Instance.CertCheckPort = ""
-                    _Instance.GetConfigData()
+                    Try
+                        _Instance.GetConfigData()
+                    Catch
+                        _Instance = Nothing
+                        Throw
+                    End Try
                 End If
                 Return _Instance
             End SyncLock
@@ -321,7 +336,12 @@ Namespace CConfigData
             SyncLock padlock
                 If _Instance Is Nothing Then
                     _Instance = New FRTCValidationOptions()
-                    _Instance.GetConfigData()
+                    Try
+                        _Instance.GetConfigData()
+                    Catch
+                        _Instance = Nothing
+                        Throw
+                    End Try
                 End If
                 Return _Instance
             End SyncLock

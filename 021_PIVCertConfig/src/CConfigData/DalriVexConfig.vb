@@ -96,7 +96,8 @@ Namespace CConfigData
         Public Shared Function Instance() As DalriVexConfig
             Try
                 ' Creation and loading both happen inside the lock, so concurrent first callers
-                ' wait and the table is read only once per process.
+                ' wait and the table is read once per process; a load that throws clears
+                ' _Instance, so the next call reads it again.
                 SyncLock (padlock)
                     '//If we never created an instance
                     If _Instance Is Nothing Then
@@ -112,7 +113,12 @@ Namespace CConfigData
                         _Instance.CertCheckPort = "6041"
 
                         '//Load the data
-                        _Instance.GetConfigData()
+                        Try
+                            _Instance.GetConfigData()
+                        Catch
+                            _Instance = Nothing
+                            Throw
+                        End Try
                     End If
                     Return _Instance
                 End SyncLock
