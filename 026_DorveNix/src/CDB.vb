@@ -222,8 +222,8 @@ Public Class CDb
 
         ' Both bounds are inclusive.
         Dim strSQL As String = "SELECT Message FROM " & DbNameForSql() & "..Log_ReaderThread WHERE " & _
-            "[DateTime] >= " & MyData.SqlForString(dtStart.ToString, False) & _
-                " AND [DateTime] <= " & MyData.SqlForString(dtEnd.ToString, False) & _
+            "[DateTime] >= " & MyData.SqlForString(dtStart.ToString(System.Globalization.CultureInfo.InvariantCulture), False) & _
+                " AND [DateTime] <= " & MyData.SqlForString(dtEnd.ToString(System.Globalization.CultureInfo.InvariantCulture), False) & _
                 " ORDER BY [DateTime]"
         Dim ds As DataSet
         Try
@@ -253,8 +253,8 @@ Public Class CDb
         sbLog = New StringBuilder
 
         Dim strSQL As String = "SELECT Message FROM " & DbNameForSql() & "..Log_OcspThread WHERE " & _
-            "[DateTime] >= " & MyData.SqlForString(dtStart.ToString, False) & _
-                " AND [DateTime] <= " & MyData.SqlForString(dtEnd.ToString, False) & _
+            "[DateTime] >= " & MyData.SqlForString(dtStart.ToString(System.Globalization.CultureInfo.InvariantCulture), False) & _
+                " AND [DateTime] <= " & MyData.SqlForString(dtEnd.ToString(System.Globalization.CultureInfo.InvariantCulture), False) & _
                 " ORDER BY [DateTime]"
         Dim ds As DataSet
         Try
