@@ -134,6 +134,24 @@ Public Class DorveNixTests
         frm.Close()
     End Sub
 
+    ''' <summary>Under a day-first culture the pickers open on today and the queries read the picked days as the server does.</summary>
+    <Fact>
+    Public Sub UnderADayFirstCultureTheFormOpensOnTodayAndRefreshFindsTheRange()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Dim frm As New DorveNix.frmMain
+        frm.Show()
+        Application.DoEvents()
+        Assert.Equal(Today, Ctl(Of DateTimePicker)(frm, "dtStart").Value)
+        Assert.Equal(Today.AddDays(1).AddSeconds(-1), Ctl(Of DateTimePicker)(frm, "dtEnd").Value)
+        frm.Close()
+
+        frm = OpenAndRefresh(m_fx.Day, m_fx.Day.AddHours(23))
+        Assert.Equal("reader line 7", Ctl(Of TextBox)(frm, "txtReaderLog").Text.Trim())
+        Assert.Equal("ocsp line 7", Ctl(Of TextBox)(frm, "txtOcspLog").Text.Trim())
+        Assert.Equal(1, Ctl(Of ComboBox)(frm, "cmbTransactions").Items.Count)
+        frm.Close()
+    End Sub
+
     <Fact>
     Public Sub BinaryRequestAndResponseWriteTheStoredBytes()
         Dim frm = OpenAndRefresh(m_fx.Day, m_fx.Day.AddHours(23))
