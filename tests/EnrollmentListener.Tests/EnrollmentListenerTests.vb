@@ -235,27 +235,30 @@ Public Class EnrollmentListenerTests
     End Sub
 
     Private Shared Function Tlv(bTag As Byte, bValue As Byte()) As Byte()
-        Dim bHead = If(bValue.Length > 127, New Byte() {bTag, &H82, CByte(bValue.Length >> 8), CByte(bValue.Length And 255)}, New Byte() {bTag, CByte(bValue.Length)})
+        Dim bHead = If(bValue.Length > 255, New Byte() {bTag, &H82, CByte(bValue.Length >> 8), CByte(bValue.Length And 255)},
+                       If(bValue.Length > 127, New Byte() {bTag, &H81, CByte(bValue.Length)}, New Byte() {bTag, CByte(bValue.Length)}))
         Return bHead.Concat(bValue).ToArray()
     End Function
 
-    ''' <summary>A CHUID container (FASC-N, GUID, expiry, error detection) with a detached CMS issuer signature made by the signer; fTamper changes the GUID after signing.</summary>
-    Private Shared Function MakeChuid(strExpiry As String, fTamper As Boolean, bSignerCert As Byte(), keys As Org.BouncyCastle.Crypto.AsymmetricCipherKeyPair) As String
+    ''' <summary>A CHUID container (FASC-N, GUID, expiry, optional authentication key map, error detection) with a detached CMS issuer signature made by the signer; fTamper changes the GUID after signing.</summary>
+    Private Shared Function MakeChuid(strExpiry As String, fTamper As Boolean, bSignerCert As Byte(), keys As Org.BouncyCastle.Crypto.AsymmetricCipherKeyPair, Optional bKeyMap As Byte() = Nothing) As String
         Dim bGuid = Enumerable.Range(1, 16).Select(Function(i) CByte(i)).ToArray()
-        Dim bSigned = Tlv(&H30, New Byte(24) {}).Concat(Tlv(&H34, bGuid)).Concat(Tlv(&H35, Encoding.ASCII.GetBytes(strExpiry))).Concat(New Byte() {&HFE, 0}).ToArray()
+        Dim bKeyMapTlv = If(bKeyMap Is Nothing, New Byte() {}, Tlv(&H3D, bKeyMap))
+        Dim bSigned = Tlv(&H30, New Byte(24) {}).Concat(Tlv(&H34, bGuid)).Concat(Tlv(&H35, Encoding.ASCII.GetBytes(strExpiry))).Concat(bKeyMapTlv).Concat(New Byte() {&HFE, 0}).ToArray()
         Dim bcCert = New X509CertificateParser().ReadCertificate(bSignerCert)
         Dim gen As New Org.BouncyCastle.Cms.CmsSignedDataGenerator()
         gen.AddSigner(keys.Private, bcCert, Org.BouncyCastle.Cms.CmsSignedDataGenerator.DigestSha256)
         gen.AddCertificates(Org.BouncyCastle.X509.Store.X509StoreFactory.Create("Certificate/Collection", New Org.BouncyCastle.X509.Store.X509CollectionStoreParameters(New List(Of X509Certificate) From {bcCert})))
         Dim bSignature = gen.Generate(New Org.BouncyCastle.Cms.CmsProcessableByteArray(bSigned), False).GetEncoded()
         If fTamper Then bGuid(0) = &HFF
-        Dim bChuid = Tlv(&H30, New Byte(24) {}).Concat(Tlv(&H34, bGuid)).Concat(Tlv(&H35, Encoding.ASCII.GetBytes(strExpiry))).Concat(Tlv(&H3E, bSignature)).Concat(New Byte() {&HFE, 0}).ToArray()
+        Dim bChuid = Tlv(&H30, New Byte(24) {}).Concat(Tlv(&H34, bGuid)).Concat(Tlv(&H35, Encoding.ASCII.GetBytes(strExpiry))).Concat(bKeyMapTlv).Concat(Tlv(&H3E, bSignature)).Concat(New Byte() {&HFE, 0}).ToArray()
         Return Convert.ToBase64String(bChuid)
     End Function
 
     ''' <summary>Sends the card's containers for the FRTC checks and returns each check's result from ServerResponse and from FICAMValidationLog.</summary>
-    Private Function FrtcChecks(strRequestId As String, strChuid As String, strPak As String, ByRef strGeneral As String) As Dictionary(Of String, String)
-        Dim reply = ListenerFixture.Request("<FRTCChecks><RequestId>" & strRequestId & "</RequestId><PAK_Certificate>" & strPak & "</PAK_Certificate><CHUIDContainer_base64>" & strChuid & "</CHUIDContainer_base64></FRTCChecks>")
+    Private Function FrtcChecks(strRequestId As String, strChuid As String, strPak As String, ByRef strGeneral As String, Optional strSecurityObject As String = "") As Dictionary(Of String, String)
+        Dim reply = ListenerFixture.Request("<FRTCChecks><RequestId>" & strRequestId & "</RequestId><PAK_Certificate>" & strPak & "</PAK_Certificate><CHUIDContainer_base64>" & strChuid & "</CHUIDContainer_base64>" &
+                                            "<SecurityObject_base64>" & strSecurityObject & "</SecurityObject_base64></FRTCChecks>")
         Dim doc As New XmlDocument
         doc.LoadXml(reply("ServerResponse").InnerText)
         strGeneral = doc.SelectSingleNode("/ServerResponse/General/Result").InnerText
@@ -293,6 +296,23 @@ Public Class EnrollmentListenerTests
         Assert.Equal("pass", expired("ChuidSignatureInvalidValidator"))
         Assert.Equal("fail", expired("CHUIDExpiryValidator"))
         Assert.Equal("fail", expired("log:CHUIDExpiry"))
+
+        ' Valid through its expiry day; the 200-byte key map has the one-byte long form length 81 C8.
+        Dim lastDay = FrtcChecks("card-lastday", MakeChuid(DateTime.Today.ToString("yyyyMMdd"), False, bSigner, keys, Enumerable.Repeat(CByte(&HFF), 200).ToArray()), strPak, strGeneral)
+        Assert.Equal("pass", lastDay("RequiredDataValidator_CHUID"))
+        Assert.Equal("pass", lastDay("ChuidSignatureInvalidValidator"))
+        Assert.Equal("pass", lastDay("CHUIDExpiryValidator"))
+
+        ' A security object (53: BA mapping, BB signed CMS, FE) holding an element of a tag the parser does not know.
+        Dim bcSigner = New X509CertificateParser().ReadCertificate(bSigner)
+        Dim gen As New Org.BouncyCastle.Cms.CmsSignedDataGenerator()
+        gen.AddSigner(keys.Private, bcSigner, Org.BouncyCastle.Cms.CmsSignedDataGenerator.DigestSha256)
+        gen.AddCertificates(Org.BouncyCastle.X509.Store.X509StoreFactory.Create("Certificate/Collection", New Org.BouncyCastle.X509.Store.X509CollectionStoreParameters(New List(Of X509Certificate) From {bcSigner})))
+        Dim bSecurityObject = gen.Generate(New Org.BouncyCastle.Cms.CmsProcessableByteArray(Encoding.ASCII.GetBytes("data group hashes")), True).GetEncoded()
+        Dim bContent = Tlv(&HBA, New Byte() {1, &H30, 1}).Concat(Tlv(&HC1, New Byte() {0, 0})).Concat(Tlv(&HBB, bSecurityObject)).Concat(New Byte() {&HFE, 0}).ToArray()
+        Dim withSecurityObject = FrtcChecks("card-so", MakeChuid(strFuture, False, bSigner, keys), strPak, strGeneral, Convert.ToBase64String(Tlv(&H53, bContent)))
+        Assert.Equal("pass", withSecurityObject("RequiredDataValidator_SecurityObject"))
+        Assert.Equal("pass", withSecurityObject("SecurityObjectSignatureInvalidValidator"))
     End Sub
 
     <Fact>
