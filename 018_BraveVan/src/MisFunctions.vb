@@ -6,6 +6,12 @@ Imports System.IO
 Module MySockFunctions
     Public Function GetIP(ByVal strIP As String) As System.Net.IPAddress
         Dim strError As String = ""
+        Dim ipParsed As System.Net.IPAddress = Nothing
+
+        'A value given as an IP address is returned without a lookup
+        If IsIPAddress(strIP) AndAlso System.Net.IPAddress.TryParse(strIP, ipParsed) Then
+            Return ipParsed
+        End If
         On Error Resume Next
         Dim IHE As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(strIP)
         If Err.Number <> 0 Then
