@@ -863,7 +863,7 @@ Friend Class CDb
         End If
         Dim insertSQL As String =
                 "INSERT INTO [FICAMValidationLog] ([FICAMValidationConfigurationID], [ValidatorName], [Option], [Result], [Description], [Uuid]) " &
-                "VALUES (@FICAMValidationConfigurationID, @ValidatorName, @Option, @Result, @Description, @Uuid); Select IDENT_CURRENT('[FICAMValidationLog]');"
+                "VALUES (@FICAMValidationConfigurationID, @ValidatorName, @Option, @Result, @Description, @Uuid); Select SCOPE_IDENTITY();"
         Using connection As New SqlConnection(GetConnString)
             Dim command As SqlCommand
             command = New SqlCommand(insertSQL, connection)
