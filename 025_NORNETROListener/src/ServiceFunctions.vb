@@ -3224,6 +3224,8 @@ Friend Class ServiceFunctions
                     WriteToEventLog(strSaveError3, EventLogEntryType.Error)
                 End If
 
+                networkStream.Close()
+                sckClient.Close()
                 DecrementOcspThreadCount()
                 Return
             End If
