@@ -1934,7 +1934,7 @@ Friend Class ServiceFunctions
             'Dispose database instance
             objDb = Nothing
 
-            g_fShutdown = True
+            DoServerShutdown()
 
             'ST-683
             If (m_thTimeClockInit IsNot Nothing) Then
