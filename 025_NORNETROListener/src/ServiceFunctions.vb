@@ -273,10 +273,10 @@ Friend Class ServiceFunctions
                 Dim strDebugError As String = ""
 
                 On Error Resume Next
-                ' Opening a StreamWriter on a path truncates any existing file, so debug.txt
-                ' and ocspDebug.txt start empty on each service start. A file that cannot be
-                ' created turns off only that one file log, and start-up continues.
-                Dim sw As System.IO.StreamWriter = New System.IO.StreamWriter(m_strDebugFile)
+                ' debug.txt and ocspDebug.txt are opened for appending, so the lines of earlier
+                ' runs are kept. A file that cannot be created turns off only that one file log,
+                ' and start-up continues.
+                Dim sw As System.IO.StreamWriter = New System.IO.StreamWriter(m_strDebugFile, True)
                 sw.Close()
                 If (Err.Number <> 0) Then
                     strDebugError = "Error creating debug file '" & m_strDebugFile & "'; #" & Err.Number & ", " & Err.Description
@@ -292,7 +292,7 @@ Friend Class ServiceFunctions
 
                 strDebugError = ""
                 On Error Resume Next
-                sw = New System.IO.StreamWriter(m_strOcspDebugFile)
+                sw = New System.IO.StreamWriter(m_strOcspDebugFile, True)
                 sw.Close()
                 If (Err.Number <> 0) Then
                     strDebugError = "Error creating ocspDebug file '" & m_strOcspDebugFile & "'; #" & Err.Number & ", " & Err.Description
