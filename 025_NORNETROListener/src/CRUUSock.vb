@@ -46,10 +46,11 @@ Friend Class CRUUSock
         On Error Resume Next
         tcp = New TcpClient(strHostName, intReaderPort)
         If Err.Number <> 0 Then
-            strError = "Unable to connect to ip: '" & strHostName & "' and port: '" & intReaderPort & "'; #" & Err.LastDllError & ", " & Err.Description
+            Dim sockEx As SocketException = TryCast(Err.GetException(), SocketException)
+            strError = "Unable to connect to ip: '" & strHostName & "' and port: '" & intReaderPort & "'; #" & If(sockEx Is Nothing, Err.Number, sockEx.ErrorCode) & ", " & Err.Description
             ' 10061 is the Winsock "connection refused" code. This lets callers tell a refused
             ' connection apart from other connect failures.
-            If Err.LastDllError = 10061 Then
+            If sockEx IsNot Nothing AndAlso sockEx.ErrorCode = 10061 Then
                 fConnectionRefused = True
             End If
             Return False
