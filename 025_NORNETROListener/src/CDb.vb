@@ -109,7 +109,7 @@ Friend Class CDb
         'First insert the Message record and get its id
         sql = "INSERT INTO " & m_strDbName & "..Messages " &
                 "([DateTime],ReaderIP,ReaderPort,BinaryMessage,MessageNumber)" &
-                " VALUES(" & MyData.SqlForString(dtDateTime.ToString, False) & "," & MyData.SqlForString(strReaderIP, False) & "," & lngReaderPort & ",@bMessage," & lngMessageNumber & ")" &
+                " VALUES(" & MyData.SqlForString(dtDateTime.ToString(System.Globalization.CultureInfo.InvariantCulture), False) & "," & MyData.SqlForString(strReaderIP, False) & "," & lngReaderPort & ",@bMessage," & lngMessageNumber & ")" &
                 "; SELECT @@IDENTITY AS MessageID"
 
         Dim strOleDb As String = m_strConnString
@@ -251,7 +251,7 @@ Friend Class CDb
         'First insert the Message record and get its id
         sql = "INSERT INTO " & m_strDbName & "..Messages " &
                 "([DateTime],ReaderIP,ReaderPort,BinaryMessage,MessageNumber,ReaderTransactionId)" &
-                " VALUES(" & MyData.SqlForString(dtDateTime.ToString, False) & "," & MyData.SqlForString(strReaderIP, False) & "," & lngReaderPort & ",@bMessage," &
+                " VALUES(" & MyData.SqlForString(dtDateTime.ToString(System.Globalization.CultureInfo.InvariantCulture), False) & "," & MyData.SqlForString(strReaderIP, False) & "," & lngReaderPort & ",@bMessage," &
                 lngMessageNumber & "," & lngReaderTransactionId & ")" &
                 "; SELECT @@IDENTITY AS MessageID"
 
