@@ -26,7 +26,10 @@ namespace Evsator.Applications.Verification.Example
 		{
 			System.Windows.Forms.Application.EnableVisualStyles();
 			IApplicationFramework framework = AppFramework.Init();
-			if (new LoginForm(framework).ShowDialog() != DialogResult.OK)
+			var login = new LoginForm(framework);
+			DialogResult loggedIn = login.ShowDialog();
+			login.Dispose();
+			if (loggedIn != DialogResult.OK)
 			{
 				return;
 			}
@@ -66,20 +69,20 @@ namespace Evsator.Applications.Verification.Example
 		{
 			return new Dictionary<string, Action<Form>>
 			{
-				{ "ServerConfiguration", owner => new ServerConfiguration(framework, false).ShowDialog(owner) },
-				{ "ClientConfigurationForm", owner => new ClientConfigurationForm(framework).ShowDialog(owner) },
-				{ "ClientInfoDialog", owner => new ClientInfoDialog(framework).ShowDialog(owner) },
-				{ "LicenseForm", owner => new LicenseForm(framework, AppFramework.IsPacsService).ShowDialog(owner) },
+				{ "ServerConfiguration", owner => { using (var form = new ServerConfiguration(framework, false)) form.ShowDialog(owner); } },
+				{ "ClientConfigurationForm", owner => { using (var form = new ClientConfigurationForm(framework)) form.ShowDialog(owner); } },
+				{ "ClientInfoDialog", owner => { using (var form = new ClientInfoDialog(framework)) form.ShowDialog(owner); } },
+				{ "LicenseForm", owner => { using (var form = new LicenseForm(framework, AppFramework.IsPacsService)) form.ShowDialog(owner); } },
 				{ "ReportsForm", owner => ReportsForm.DisplayForm(framework) },
-				{ "ExportAuditLogsForm", owner => new ExportAuditLogsForm(framework).ShowDialog(owner) },
-				{ "SynchronizeDataForm", owner => new SynchronizeDataForm(owner, framework).ShowDialog(owner) },
-				{ "SoftwareUpdateForm", owner => new SoftwareUpdateForm(owner, framework).ShowDialog(owner) },
-				{ "ReregisterCredentialsForm", owner => new ReregisterCredentialsForm(framework).ShowDialog(owner) },
-				{ "GenerateKeyForm", owner => new GenerateKeyForm().ShowDialog(owner) },
-				{ "LenelDESFireOptionsForm", owner => new LenelDESFireOptionsForm().ShowDialog(owner) },
-				{ "ChangePassword", owner => new ChangePassword().ShowDialog(owner) },
-				{ "AboutForm", owner => new AboutForm().ShowDialog(owner) },
-				{ "LicenseKeyDownloadForm", owner => new LicenseKeyDownloadForm(framework, true).ShowDialog(owner) },
+				{ "ExportAuditLogsForm", owner => { using (var form = new ExportAuditLogsForm(framework)) form.ShowDialog(owner); } },
+				{ "SynchronizeDataForm", owner => { using (var form = new SynchronizeDataForm(owner, framework)) form.ShowDialog(owner); } },
+				{ "SoftwareUpdateForm", owner => { using (var form = new SoftwareUpdateForm(owner, framework)) form.ShowDialog(owner); } },
+				{ "ReregisterCredentialsForm", owner => { using (var form = new ReregisterCredentialsForm(framework)) form.ShowDialog(owner); } },
+				{ "GenerateKeyForm", owner => { using (var form = new GenerateKeyForm()) form.ShowDialog(owner); } },
+				{ "LenelDESFireOptionsForm", owner => { using (var form = new LenelDESFireOptionsForm()) form.ShowDialog(owner); } },
+				{ "ChangePassword", owner => { using (var form = new ChangePassword()) form.ShowDialog(owner); } },
+				{ "AboutForm", owner => { using (var form = new AboutForm()) form.ShowDialog(owner); } },
+				{ "LicenseKeyDownloadForm", owner => { using (var form = new LicenseKeyDownloadForm(framework, true)) form.ShowDialog(owner); } },
 				{ "Wizard: PACS Service", owner => Page(owner, new PacsServiceWizardPageControl { ApplicationFramework = framework }) },
 				{ "Wizard: PACS plug-in", owner => Page(owner, new PacsWizardPageControl { ApplicationFramework = framework }) },
 				{ "Wizard: Smart card reader", owner => Page(owner, new SmartCardReaderWizardPageControl { ApplicationFramework = framework }) },

@@ -266,7 +266,9 @@ namespace Evsator.Applications.Verification
                     errors.Add(string.Concat("[", errors.Count + 1, "] Two or more users have the following user ID: ", kvp.Key));
             }
 
-            return errors.Count == 0 || new ConflictsForm(errors).ShowDialog(this) == DialogResult.OK;
+            if (errors.Count == 0) return true;
+            using (var conflicts = new ConflictsForm(errors))
+                return conflicts.ShowDialog(this) == DialogResult.OK;
         }
 
         /// <summary>

@@ -65,6 +65,7 @@ namespace Evsator.Applications.Verification
             } else {
                 form.ShowDialog(owner);
             }
+            form.Dispose();
         }
 
         private void buttonCopyToClipboard_Click(object sender, EventArgs e)

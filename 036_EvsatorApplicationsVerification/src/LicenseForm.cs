@@ -278,6 +278,7 @@ namespace Evsator.Applications.Verification
         {
             var licenseDownloadForm = new LicenseKeyDownloadForm(_framework, true);
             licenseDownloadForm.ShowDialog(this);
+            licenseDownloadForm.Dispose();
             idPublishLicenseKeyTextBox.Text = _framework.IdPublishLicenseController.LicenseKey;
             identixComputerIdTextBox.Text = _framework.VerificationController.ComputerID;
             identixCustomerIdTextBox.Text = _framework.VerificationController.CustomerID;

@@ -303,6 +303,7 @@ namespace Evsator.Applications.Verification
 			  {
 					_newPassword = string.Empty;
 			  }
+			  frm.Dispose();
 		 }
 
 		 private bool _showUnableToChangePwd;

@@ -417,6 +417,7 @@ namespace Evsator.Applications.Verification
                 textBoxTlsKey.Text = form.KeyFile;
                 textBoxKeyPassword.Text = form.KeyPassword;
             }
+            form.Dispose();
         }
         #endregion
     }

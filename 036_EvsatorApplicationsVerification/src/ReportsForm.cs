@@ -240,6 +240,7 @@ namespace Evsator.Applications.Verification
 
             var export = new ExportToCSV(reportsDataGridView);
             export.ShowDialog();
+            export.Dispose();
         }
 
         private void EditReport(bool isNewAddedReport)
@@ -254,8 +255,10 @@ namespace Evsator.Applications.Verification
             };
             // Cancelling the editor leaves everything unchanged. Nothing is written unless the
             // dialog returns OK.
-            if (form.ShowDialog(Owner) != DialogResult.OK) return;
+            var result = form.ShowDialog(Owner);
             var updatedReport = form.Report;
+            form.Dispose();
+            if (result != DialogResult.OK) return;
 
             // Dont bother doing anything if there are no changes
             if (Equals(report, updatedReport)) return;

@@ -703,7 +703,11 @@ namespace Evsator.Applications.Verification
 
 			// With no errors the save goes ahead without any prompt. Otherwise the save goes ahead
 			// only if the user confirms the conflicts form with OK.
-			return errors.Count == 0 || new ConflictsForm(errors).ShowDialog(this) == DialogResult.OK;
+			if (errors.Count == 0) return true;
+			using (var conflicts = new ConflictsForm(errors))
+			{
+				return conflicts.ShowDialog(this) == DialogResult.OK;
+			}
 		}
 
 		private void buttonApply_Click(object sender, EventArgs e)

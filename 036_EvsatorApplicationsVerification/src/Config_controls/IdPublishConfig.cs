@@ -231,6 +231,7 @@ namespace Evsator.Applications.Verification.Config_controls
                 client.PACS = dlg.PacsPlugin;
                 AddClient(client);
             }
+            dlg.Dispose();
         }
         private void buttonRemove_Click(object sender, EventArgs e)
         {
@@ -319,6 +320,7 @@ namespace Evsator.Applications.Verification.Config_controls
                 textBoxTlsKey.Text = form.KeyFile;
                 textBoxKeyPassword.Text = form.KeyPassword;
             }
+            form.Dispose();
         }
 
         private void buttonModify_Click(object sender, EventArgs e)

@@ -173,6 +173,7 @@ namespace Evsator.Applications.Verification.Config_controls {
 
                 this.listView.Items.Add(listItem);
             }
+            form.Dispose();
 
             // Called whether or not the dialog was accepted, so button states reflect any new
             // selection.
@@ -211,6 +212,7 @@ namespace Evsator.Applications.Verification.Config_controls {
                 listItem.SubItems.Add(converter.Encrypt ? "Yes" : "No");
                 listItem.Tag = new SimpleWiegandConverter(converter);
             }
+            form.Dispose();
 
             this.DoControlSensitivity();
         }

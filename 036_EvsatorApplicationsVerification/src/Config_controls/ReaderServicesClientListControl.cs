@@ -391,9 +391,11 @@ namespace Evsator.Applications.Verification.Config_controls
 			var form = new ReaderServicesClientForm(ApplicationFramework) { ReaderServicesClient = new SdkClient() };
 			if (form.ShowDialog(this) != DialogResult.OK)
 			{
+				form.Dispose();
 				return;
 			}
 			var readerServicesClient = form.ReaderServicesClient;
+			form.Dispose();
 
 			var item = new ListViewItem(readerServicesClient.Description);
 			var assuranceProfile = String.Empty;
@@ -517,11 +519,13 @@ namespace Evsator.Applications.Verification.Config_controls
 			// kept.
 			if (string.IsNullOrEmpty(form.KeyFile))
 			{
+				form.Dispose();
 				return;
 			}
 
 			tlsKeyTextBox.Text = form.KeyFile;
 			tlsKeyPasswordTextBox.Text = form.KeyPassword;
+			form.Dispose();
 		}
 
 		private void javelinApiEnabledCheckBox_CheckedChanged(object sender, EventArgs e)
@@ -564,9 +568,11 @@ namespace Evsator.Applications.Verification.Config_controls
 			var form = new ReaderServicesClientForm(ApplicationFramework) {ReaderServicesClient = (ISdkClient) item.Tag};
 			if (form.ShowDialog(this) != DialogResult.OK)
 			{
+				form.Dispose();
 				return;
 			}
 			var readerServicesClient = form.ReaderServicesClient;
+			form.Dispose();
 
 			var assuranceProfile = string.Empty;
 			if ((ApplicationFramework != null) && (ApplicationFramework.Configuration != null) && (ApplicationFramework.Configuration.AssuranceProfiles != null))

@@ -446,6 +446,7 @@ namespace Evsator.Applications.Verification.Config_controls
                 AddClient(client);
                 RestrictClients();
             }
+            sdkClientForm.Dispose();
         }
 
         /// <summary>
@@ -584,6 +585,7 @@ namespace Evsator.Applications.Verification.Config_controls
                 textBoxTlsKey.Text = keyForm.KeyFile;
                 textBoxKeyPassword.Text = keyForm.KeyPassword;
             }
+            keyForm.Dispose();
         }
 
         private void checkBoxEnableJavelin_CheckedChanged(object sender, EventArgs e)
