@@ -166,6 +166,7 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                 _SigningCertTextBox.Text = s.KeyFile;
                 _SigningCertPasswordTextBox.Text = s.KeyPassword;
             }
+            s.Dispose();
         }
 
         private void ToggleSensitivity(bool enabled)
@@ -336,6 +337,7 @@ namespace Evsator.PivCheck.Blacklists.Plugins
                 _ClientTlsCertTextBox.Text = s.KeyFile;
                 _ClientTlsCertPasswordTextBox.Text = s.KeyPassword;
             }
+            s.Dispose();
         }
         #endregion
 
