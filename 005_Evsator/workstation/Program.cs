@@ -24,7 +24,10 @@ namespace Evsator.Applications.Verification.Workstation
 		{
 			System.Windows.Forms.Application.EnableVisualStyles();
 			IApplicationFramework framework = AppFramework.Init();
-			if (new LoginForm(framework).ShowDialog() != DialogResult.OK)
+			var login = new LoginForm(framework);
+			DialogResult loggedIn = login.ShowDialog();
+			login.Dispose();
+			if (loggedIn != DialogResult.OK)
 			{
 				return;
 			}
