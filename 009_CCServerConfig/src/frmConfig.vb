@@ -436,8 +436,8 @@ Public Class frmConfig
         chkNornetroListener.Checked = True
 
         ' The NORNETRO listener box was checked just above, so it stays on when its element is absent.
-        Dim nodeRoot_OLD As System.Xml.XmlNode = GetRootNode(m_docConfig)
-        If (nodeRoot_OLD IsNot Nothing) Then
+        Dim nodeConfigRoot As System.Xml.XmlNode = GetRootNode(m_docConfig)
+        If (nodeConfigRoot IsNot Nothing) Then
             '// loop thru
             For i As Long = 1 To 6
                 '// initialize
@@ -461,7 +461,7 @@ Public Class frmConfig
                 End Select
 
                 '// get corresponding value
-                Dim nodeVal As System.Xml.XmlNode = nodeRoot_OLD.SelectSingleNode(obj.Tag)
+                Dim nodeVal As System.Xml.XmlNode = nodeConfigRoot.SelectSingleNode(obj.Tag)
                 Dim strValue As String = ""
                 If (Not nodeVal Is Nothing) Then strValue = nodeVal.InnerText
 
