@@ -229,7 +229,7 @@ Public Class frmConfigEnrollmentListener
                     End If
                     ' Both boxes get the same text so the match check in SaveConfigData passes
                     ' when the user leaves the password alone.
-                    CType(ctl, TextBox).Text = strValue
+                    ctl.Text = strValue
                     txtAppRolePassword2.Text = strValue
                 Else
                     ctl.Text = strValue
