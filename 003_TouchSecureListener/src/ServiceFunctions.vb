@@ -768,7 +768,7 @@ Friend Class ServiceFunctions
         Dim dtmStart As Date = Now
 
         Dim colThread As Collection = CType(objCollection, Collection)
-        Dim vdb As TcpClient = CType(colThread.Item(1), TcpClient)
+        Dim objClient As TcpClient = CType(colThread.Item(1), TcpClient)
         Dim tr As Thread = CType(colThread.Item(2), Thread)
         Dim objVel As CVelocityDb = CType(colThread.Item(3), CVelocityDb)
 
@@ -781,7 +781,7 @@ Friend Class ServiceFunctions
         Dim strClientString As String = ""
         ' If the remote end point is Nothing, the client IP stays empty in both the logs and the
         ' recorded events.
-        Dim IP As IPEndPoint = CType(vdb.Client.RemoteEndPoint, System.Net.IPEndPoint)
+        Dim IP As IPEndPoint = CType(objClient.Client.RemoteEndPoint, System.Net.IPEndPoint)
         If IP IsNot Nothing Then
             strClientIP = IP.Address.ToString()
             intClientPort = IP.Port
@@ -817,7 +817,7 @@ Friend Class ServiceFunctions
 
         'call handleCertRequest
         On Error Resume Next
-        objTSMessaging = New TCPHandleClient(vdb, g_fAlwaysReturnValidCertStatus)
+        objTSMessaging = New TCPHandleClient(objClient, g_fAlwaysReturnValidCertStatus)
         If Err.Number <> 0 Then
             strHandleError = "Exception creating TouchSecureMsg instance; #" & Err.Number & ", " & Err.Description
         Else
@@ -840,7 +840,7 @@ Friend Class ServiceFunctions
             WriteDebugLine(Now.ToString & vbTab & "ERROR for client " & strClientString & "; " & strError)
             DecrementThreadCount()
             On Error Resume Next
-            vdb.Close()
+            objClient.Close()
             On Error GoTo 0
             Return
         End If
@@ -858,7 +858,7 @@ Friend Class ServiceFunctions
             WriteDebugLine(Now.ToString & vbTab & "ERROR for client " & strClientString & "; " & strError)
             DecrementThreadCount()
             On Error Resume Next
-            vdb.Close()
+            objClient.Close()
             On Error GoTo 0
             Return
         End If
@@ -907,7 +907,7 @@ Friend Class ServiceFunctions
 
         'close the connection from our side
         On Error Resume Next
-        vdb.Close()
+        objClient.Close()
         On Error GoTo 0
         DecrementThreadCount()
     End Sub
