@@ -765,8 +765,6 @@ Friend Class ServiceFunctions
     ''' DecrementThreadCount exactly once and close the client, or WaitForThreads never returns.
     ''' </summary>
     Private Sub ProcessClient(ByVal objCollection As Object)
-        Dim dtmStart As Date = Now
-
         Dim colThread As Collection = CType(objCollection, Collection)
         Dim objClient As TcpClient = CType(colThread.Item(1), TcpClient)
         Dim tr As Thread = CType(colThread.Item(2), Thread)
