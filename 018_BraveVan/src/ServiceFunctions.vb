@@ -1073,7 +1073,6 @@ Friend Class ServiceFunctions
 #Region " Client processing functions "
     Private Sub ProcessClient(ByVal objCollection As Object)
 
-        Dim strAcceptTime As DateTime = Now
         ' Thread count is incremented by the listener before this thread starts
 
         ' We can't pass in multiple params into a thread proc so we cram everything into a collection, what a pain.
@@ -1122,7 +1121,7 @@ Friend Class ServiceFunctions
         fData = False
 
         ' Set up vars to implement timeout
-        Dim strLastReadTime As DateTime = Now
+        Dim dtmLastReadTime As DateTime = Now
         Dim lngTimeoutSeconds As Long = 30 ' Total number of seconds before we disconnect due to inactivity
 
         ' Create string stream builder
@@ -1178,13 +1177,13 @@ Friend Class ServiceFunctions
                         strMsg = strmMsg.ToString.Substring(0, CInt(lngEndIndex1)) ' strip off the last chr(1)
                         fData = True
                     End If
-                    strLastReadTime = Now
+                    dtmLastReadTime = Now
                 End If
             Else
                 ' Put a pause in here so that we don't overload the server while we wait for incoming data
                 Thread.Sleep(100)
                 ' Check our overall timeout
-                If (DateDiff(DateInterval.Second, strLastReadTime, Now) > lngTimeoutSeconds) Then
+                If (DateDiff(DateInterval.Second, dtmLastReadTime, Now) > lngTimeoutSeconds) Then
                     ' Tell client there was an error and hang up
                     Dim strError1 As String
                     strError1 = "ERROR for client " & strClientInfo & "; Message timeout.  More than " & lngTimeoutSeconds & " seconds have elapsed since data was received"
