@@ -481,7 +481,7 @@ Public Class frmMain
             txtReaderLog.Text = ""
         Else
             'show output
-            txtReaderLog.Text = CType(sbOutput.ToString(), String)
+            txtReaderLog.Text = sbOutput.ToString()
         End If
 
         'get the OCSP log
@@ -491,7 +491,7 @@ Public Class frmMain
             txtOcspLog.Text = ""
         Else
             'show output
-            txtOcspLog.Text = CType(sbOutput.ToString(), String)
+            txtOcspLog.Text = sbOutput.ToString()
         End If
 
         ' Reached on both success and failure, so the wait cursor is always reset.
