@@ -229,7 +229,7 @@ Partial Class ServiceFunctions
                     CreateNode(ndFRTC, "ChuidCertificateValidator", "fail", resultcertString, getFrtcOptionText(g_FrtcOptions.CHUIDCertCheck))
                     bReturn = False
                 Else
-                    'massage resultcert string for use case Issue Number MON0067243
+                    'massage resultcert string
                     Dim strResult = ndReturn.Attributes("certMessageType").InnerText
                     ' When EngValidateCert returns True, bReturn is left unchanged, even if
                     ' certMessageType says "fail". Only a False return counts against the overall

@@ -234,7 +234,7 @@ Partial Friend Class ServiceFunctions
         colParams.Add(iClient)
         colParams.Add(person)
         colParams.Add(thrdValidateCerts)
-        'ENGINT-115: creating new db object for every new thread
+        'creating new db object for every new thread
         'since this will run as thread, the previous instance was shared across all threads
         'now new db instance is created every time new thread comes which will solve the race condition problem
         colParams.Add(GetDbObject())
@@ -259,7 +259,7 @@ Partial Friend Class ServiceFunctions
         colParams.Add(person)
         colParams.Add(GetFascnUdfsForNewThread(m_htFascnUdfs)) ' Array of CFascnUDF()
         colParams.Add(GetUuidUdfForNewThread(m_objUuidUdf))
-        'ENGINT-115: creating new db object for every new thread
+        'creating new db object for every new thread
         'since this will run as thread, the previous instance was shared across all threads
         'now new db instance is created every time new thread comes which will solve the race condition problem
         colParams.Add(GetDbObject())
@@ -282,7 +282,7 @@ Partial Friend Class ServiceFunctions
         colParams.Add(person)
         colParams.Add(GetFascnUdfsForNewThread(m_htFascnUdfs)) ' Array of CFascnUDF()
         colParams.Add(GetUuidUdfForNewThread(m_objUuidUdf))
-        'ENGINT-115: creating new db object for every new thread
+        'creating new db object for every new thread
         'since this will run as thread, the previous instance was shared across all threads
         'now new db instance is created every time new thread comes which will solve the race condition problem
         colParams.Add(GetDbObject())
