@@ -38,9 +38,9 @@ Partial Class ServiceFunctions
         Dim ndReturn As XmlNode = Nothing
         Dim ndPhotoReturn As XmlNode = Nothing
         Dim ndFinger As XmlNode = Nothing
-        Dim ndCHUID As New CCHUID
-        Dim ndPHOTO As New CFacialImageData
-        Dim ndFINGERPRINT As New CFingerPrintData
+        Dim objChuid As New CCHUID
+        Dim objPhoto As New CFacialImageData
+        Dim objFingerprint As New CFingerPrintData
         Dim Result_String As String = ""
         Dim CertNone As New System.Security.Cryptography.X509Certificates.X509Certificate2
         Dim SecurityObject As New CSecurityObject
@@ -85,7 +85,7 @@ Partial Class ServiceFunctions
         Try
             Log("[RequiredDataValidator_CHUID Check]", enLogLevels.logINFO, 0)
             If strChuid <> "" Then
-                ndCHUID.ProcessCHUID(System.Convert.FromBase64String(strChuid))
+                objChuid.ProcessCHUID(System.Convert.FromBase64String(strChuid))
                 CreateNode(ndFRTC, "RequiredDataValidator_CHUID", "pass", "CHUID data exists", getFrtcOptionText(g_FrtcOptions.RequiredDataValidator_CHUID))
                 m_bChuid = True
             Else
@@ -101,7 +101,7 @@ Partial Class ServiceFunctions
         Try
             Log("[RequiredDataValidator_PHOTO Check]", enLogLevels.logINFO, 0)
             If strFacialImage <> "" Then
-                ndPHOTO.ProcessData(System.Convert.FromBase64String(strFacialImage))
+                objPhoto.ProcessData(System.Convert.FromBase64String(strFacialImage))
                 CreateNode(ndFRTC, "RequiredDataValidator_PHOTO", "pass", "PHOTO data exists", getFrtcOptionText(g_FrtcOptions.RequiredDataValidator_PHOTO))
                 m_bPhoto = True
             Else
@@ -117,7 +117,7 @@ Partial Class ServiceFunctions
         Try
             Log("[RequiredDataValidator_FINGERPRINT Check]", enLogLevels.logINFO, 0)
             If strFingerPrintObject <> "" Then
-                ndFINGERPRINT.ProcessData(System.Convert.FromBase64String(strFingerPrintObject))
+                objFingerprint.ProcessData(System.Convert.FromBase64String(strFingerPrintObject))
                 CreateNode(ndFRTC, "RequiredDataValidator_FINGERPRINT", "pass", "FINGERPRINT data exists", getFrtcOptionText(g_FrtcOptions.RequiredDataValidator_FingerPrint))
                 m_bFingerPrint = True
             Else
@@ -162,7 +162,7 @@ Partial Class ServiceFunctions
         ' earlier check's text out of this check's node.
         Result_String = ""
         If m_bPIVCert And m_bChuid Then
-            If FRTC_CertExpiryAfterChuidExpiryValidator(pivCert, ndCHUID, Result_String) Then
+            If FRTC_CertExpiryAfterChuidExpiryValidator(pivCert, objChuid, Result_String) Then
                 CreateNode(ndFRTC, "CertExpiryAfterChuidExpiryValidator", "pass", "The PKI-AUTH certificate does not expire after the CHUID expiration date", getFrtcOptionText(g_FrtcOptions.CertExpiryAfterChuidExpiryValidator))
             Else
                 CreateNode(ndFRTC, "CertExpiryAfterChuidExpiryValidator", "fail", Result_String, getFrtcOptionText(g_FrtcOptions.CertExpiryAfterChuidExpiryValidator))
@@ -175,7 +175,7 @@ Partial Class ServiceFunctions
         Log("[CHUIDExpiryValidator Check]", enLogLevels.logINFO, 0)
         Result_String = ""
         If m_bChuid Then
-            If FRTC_CHUIDExpiryValidator(ndCHUID, Result_String) Then
+            If FRTC_CHUIDExpiryValidator(objChuid, Result_String) Then
                 CreateNode(ndFRTC, "CHUIDExpiryValidator", "pass", "The CHUID has not expired", getFrtcOptionText(g_FrtcOptions.CHUIDExpiryValidator))
             Else
                 CreateNode(ndFRTC, "CHUIDExpiryValidator", "fail", Result_String, getFrtcOptionText(g_FrtcOptions.CHUIDExpiryValidator))
@@ -190,7 +190,7 @@ Partial Class ServiceFunctions
         ' Needs the CHUID and both certificates. The photo and fingerprint objects are passed to
         ' the validator whether or not their flags are set.
         If m_bChuid And m_bPIVCert And m_bCACCert Then
-            If FRTC_ChuidToCertValidator(pivCert, cacCert, ndCHUID, ndPHOTO, ndFINGERPRINT, Result_String) Then
+            If FRTC_ChuidToCertValidator(pivCert, cacCert, objChuid, objPhoto, objFingerprint, Result_String) Then
                 CreateNode(ndFRTC, "ChuidToCertValidator", "pass", "The UUIDs are consistent across PIV Cert, CAK Cert, CHUID, and PHOTO", getFrtcOptionText(g_FrtcOptions.CHUIDToCertValidator))
             Else
                 CreateNode(ndFRTC, "ChuidToCertValidator", "fail", Result_String, getFrtcOptionText(g_FrtcOptions.CHUIDToCertValidator))
@@ -206,7 +206,7 @@ Partial Class ServiceFunctions
         Log("[ChuidSignatureInvalidValidator Check]", enLogLevels.logINFO, 0)
         Result_String = ""
         If m_bChuid Then
-            If FRTC_SignatureInvalidValidator(ndCHUID.CHUIDSignature, ndCHUID.IssuerAsymmetricSignature, CertNone, Result_String) Then
+            If FRTC_SignatureInvalidValidator(objChuid.CHUIDSignature, objChuid.IssuerAsymmetricSignature, CertNone, Result_String) Then
                 CreateNode(ndFRTC, "ChuidSignatureInvalidValidator", "pass", "The CHUID signature is valid", getFrtcOptionText(g_FrtcOptions.CHUIDSignatureInvalidValidator))
             Else
                 CreateNode(ndFRTC, "ChuidSignatureInvalidValidator", "fail", Result_String, getFrtcOptionText(g_FrtcOptions.CHUIDSignatureInvalidValidator))
@@ -267,8 +267,8 @@ Partial Class ServiceFunctions
             If m_bPhoto Then
                 ' The certificate inside the photo object is optional. Its absence is reported as
                 ' a "pass" and leaves bReturn unchanged.
-                If ndPHOTO.Certificate IsNot Nothing Then
-                    If Not EngValidateCert(ndPHOTO.Certificate.GetRawCertData, ndPhotoReturn, resultcertString, ProfileID, CStr(False), "") Then
+                If objPhoto.Certificate IsNot Nothing Then
+                    If Not EngValidateCert(objPhoto.Certificate.GetRawCertData, ndPhotoReturn, resultcertString, ProfileID, CStr(False), "") Then
                         CreateNode(ndFRTC, "PhotoCertificateValidator", "fail", resultcertString, getFrtcOptionText(g_FrtcOptions.PHOTOCertCheck))
                         bReturn = False
                     Else
@@ -297,8 +297,8 @@ Partial Class ServiceFunctions
             If m_bFingerPrint Then
                 ' A fingerprint object without a certificate counts as a "pass", the same as for
                 ' the photo.
-                If ndFINGERPRINT.Certificate IsNot Nothing Then
-                    If Not EngValidateCert(ndFINGERPRINT.Certificate.GetRawCertData, ndFinger, resultcertString, ProfileID, CStr(False), "") Then
+                If objFingerprint.Certificate IsNot Nothing Then
+                    If Not EngValidateCert(objFingerprint.Certificate.GetRawCertData, ndFinger, resultcertString, ProfileID, CStr(False), "") Then
                         CreateNode(ndFRTC, "FingerPrintCertificateValidator", "fail", resultcertString, getFrtcOptionText(g_FrtcOptions.FINGERPRINTCertCheck))
                         bReturn = False
                     Else
@@ -336,7 +336,7 @@ Partial Class ServiceFunctions
         Log("[PhotoSignatureInvalidValidator Check]", enLogLevels.logINFO, 0)
         Result_String = ""
         If m_bPhoto Then
-            If FRTC_SignatureInvalidValidator(ndPHOTO.SignedData, ndPHOTO.Signature, CertNone, Result_String) Then
+            If FRTC_SignatureInvalidValidator(objPhoto.SignedData, objPhoto.Signature, CertNone, Result_String) Then
                 CreateNode(ndFRTC, "PhotoSignatureInvalidValidator", "pass", "The PHOTO signature is valid", getFrtcOptionText(g_FrtcOptions.PhotoSignatureInvalidValidator))
             Else
                 CreateNode(ndFRTC, "PhotoSignatureInvalidValidator", "fail", Result_String, getFrtcOptionText(g_FrtcOptions.PhotoSignatureInvalidValidator))
@@ -349,7 +349,7 @@ Partial Class ServiceFunctions
         Log("[FingerPrintSignatureInvalidValidator Check]", enLogLevels.logINFO, 0)
         Result_String = ""
         If m_bFingerPrint Then
-            If FRTC_SignatureInvalidValidator(ndFINGERPRINT.SignedData, ndFINGERPRINT.Signature, CertNone, Result_String) Then
+            If FRTC_SignatureInvalidValidator(objFingerprint.SignedData, objFingerprint.Signature, CertNone, Result_String) Then
                 CreateNode(ndFRTC, "FingerPrintSignatureInvalidValidator", "pass", "The FINGERPRINT signature is valid", getFrtcOptionText(g_FrtcOptions.FingerPrintSignatureInvalidValidator))
             Else
                 CreateNode(ndFRTC, "FingerPrintSignatureInvalidValidator", "fail", Result_String, getFrtcOptionText(g_FrtcOptions.FingerPrintSignatureInvalidValidator))
@@ -365,15 +365,15 @@ Partial Class ServiceFunctions
         If m_bChuid And m_bPhoto Then
 
             Log("[Facial Validation Checks]", enLogLevels.logINFO, 0)
-            Log("CHUID Expires        :" & ndCHUID.Expiration, enLogLevels.logDEBUG, 1)
-            Log("Facial Validity Start:" & ndPHOTO.ValidityPeriodStart.ToString, enLogLevels.logDEBUG, 1)
-            Log("Facial Validity End  :" & ndPHOTO.ValidityPeriodEnd.ToString, enLogLevels.logDEBUG, 1)
+            Log("CHUID Expires        :" & objChuid.Expiration, enLogLevels.logDEBUG, 1)
+            Log("Facial Validity Start:" & objPhoto.ValidityPeriodStart.ToString, enLogLevels.logDEBUG, 1)
+            Log("Facial Validity End  :" & objPhoto.ValidityPeriodEnd.ToString, enLogLevels.logDEBUG, 1)
             Log("Current Date         :" & DateTime.Now.ToString, enLogLevels.logDEBUG, 1)
             'comparing chuid expiration datetime to the Facial Expired datetime
-            Dim ChuidExpired As DateTime = DateTime.Parse(Left(ndCHUID.Expiration, 4) & "-" & Mid(ndCHUID.Expiration, 5, 2) & "-" & Mid(ndCHUID.Expiration, 7, 2))
+            Dim ChuidExpired As DateTime = DateTime.Parse(Left(objChuid.Expiration, 4) & "-" & Mid(objChuid.Expiration, 5, 2) & "-" & Mid(objChuid.Expiration, 7, 2))
             ' The photo's end date is compared against midnight of the CHUID expiry day, so an end
             ' date later on that same day does not raise the warning.
-            If ndPHOTO.ValidityPeriodEnd < ChuidExpired Then
+            If objPhoto.ValidityPeriodEnd < ChuidExpired Then
                 ' A warning only. bReturn is not touched by any of the date checks.
                 CreateNode(ndFRTC, "FacialExpiresBeforeChuid", "warning", "The Facial Image validity period expires before CHUID", "Validate")
             Else
@@ -381,7 +381,7 @@ Partial Class ServiceFunctions
             End If
 
             'comparing facial expiration datetimes to the Now datetime
-            If ndPHOTO.ValidityPeriodEnd < DateTime.Now Then
+            If objPhoto.ValidityPeriodEnd < DateTime.Now Then
                 CreateNode(ndFRTC, "FacialExpiry", "warning", "The Facial Image validity period has expired", "Validate")
             Else
                 CreateNode(ndFRTC, "FacialExpiry", "pass", "The Facial Image validity period is within its Validity Period", "Validate")
@@ -391,20 +391,20 @@ Partial Class ServiceFunctions
         If m_bChuid And m_bFingerPrint Then
 
             Log("[Fingerprint Validation Checks]", enLogLevels.logINFO, 0)
-            Log("CHUID Expires        :" & ndCHUID.Expiration, enLogLevels.logDEBUG, 1)
-            Log("Fingerprint Validity Start:" & ndFINGERPRINT.ValidityPeriodStart.ToString, enLogLevels.logDEBUG, 1)
-            Log("Fingerprint Validity End  :" & ndFINGERPRINT.ValidityPeriodEnd.ToString, enLogLevels.logDEBUG, 1)
+            Log("CHUID Expires        :" & objChuid.Expiration, enLogLevels.logDEBUG, 1)
+            Log("Fingerprint Validity Start:" & objFingerprint.ValidityPeriodStart.ToString, enLogLevels.logDEBUG, 1)
+            Log("Fingerprint Validity End  :" & objFingerprint.ValidityPeriodEnd.ToString, enLogLevels.logDEBUG, 1)
             Log("Current Date         :" & DateTime.Now.ToString, enLogLevels.logDEBUG, 1)
             'comparing chuid expiration datetime to the Fingerprint Expired datetime
-            Dim ChuidExpired As DateTime = DateTime.Parse(Left(ndCHUID.Expiration, 4) & "-" & Mid(ndCHUID.Expiration, 5, 2) & "-" & Mid(ndCHUID.Expiration, 7, 2))
-            If ndFINGERPRINT.ValidityPeriodEnd < ChuidExpired Then
+            Dim ChuidExpired As DateTime = DateTime.Parse(Left(objChuid.Expiration, 4) & "-" & Mid(objChuid.Expiration, 5, 2) & "-" & Mid(objChuid.Expiration, 7, 2))
+            If objFingerprint.ValidityPeriodEnd < ChuidExpired Then
                 CreateNode(ndFRTC, "FingerprintExpiresBeforeChuid", "warning", "The Fingerprint validity period expires before CHUID", "Validate")
             Else
                 CreateNode(ndFRTC, "FingerprintExpiresBeforeChuid", "pass", "The Fingerprint validity period does not expire before CHUID", "Validate")
             End If
 
             'comparing fingerprint expiration datetimes to the Now datetime
-            If ndFINGERPRINT.ValidityPeriodEnd < DateTime.Now Then
+            If objFingerprint.ValidityPeriodEnd < DateTime.Now Then
                 ' An expired fingerprint is reported as "fail", whereas an expired photo is only a
                 ' "warning". In both cases bReturn stays unchanged.
                 CreateNode(ndFRTC, "FingerprintExpiry", "fail", "The Fingerprint validity period has expired", "Validate")
