@@ -105,7 +105,7 @@ Partial Friend Class ServiceFunctions
         Try
             Dim signerInfoErrorMessage = ""
             Dim signedMessageDigest = ""
-            Dim SHA256Managed = New SHA256Cng()
+            Dim objSha256 = New SHA256Cng()
             Dim contentInfoHash As Byte()
             Dim messageDigest As String = ""
 
@@ -180,7 +180,7 @@ Partial Friend Class ServiceFunctions
                 MyGlobals.Log("Content is detached=" & signedDataSig.Detached, MyGlobals.enLogLevels.logDEBUG, 1)
                 MyGlobals.Log("Content=" & getHexString(signedDataSig.ContentInfo.Content), MyGlobals.enLogLevels.logDEBUG, 1)
 
-                contentInfoHash = SHA256Managed.ComputeHash(signedDataSig.ContentInfo.Content)
+                contentInfoHash = objSha256.ComputeHash(signedDataSig.ContentInfo.Content)
                 messageDigest = getHexString(contentInfoHash)
                 MyGlobals.Log("MS Computed SHA256 hash of content=" & messageDigest, MyGlobals.enLogLevels.logDEBUG, 2)
                 If messageDigest = signedMessageDigest Then
@@ -399,13 +399,13 @@ Partial Friend Class ServiceFunctions
     ''' <returns>string</returns>
     ''' <remarks></remarks>
     Private Function GetFascnOrUuidFromSignature(bSignature As Byte(), sType As String) As String
-        Dim book_signature As New SignedCms()
+        Dim signedDataSig As New SignedCms()
         Dim id As String = ""
 
-        book_signature.Decode(bSignature)
-        If book_signature.SignerInfos(0).SignedAttributes.Count > 0 Then
+        signedDataSig.Decode(bSignature)
+        If signedDataSig.SignerInfos(0).SignedAttributes.Count > 0 Then
             Dim attribEnumerator As CryptographicAttributeObjectEnumerator = _
-                            book_signature.SignerInfos(0).SignedAttributes.GetEnumerator()
+                            signedDataSig.SignerInfos(0).SignedAttributes.GetEnumerator()
             While attribEnumerator.MoveNext()
                 Dim attribute As CryptographicAttributeObject = attribEnumerator.Current
                 If (attribute.Oid.Value = "1.3.6.1.1.16.4") Or (attribute.Oid.Value = "2.16.840.1.101.3.6.6") Or (attribute.Oid.Value = "1.3.6.1.4.1.29138.6.6") Then
