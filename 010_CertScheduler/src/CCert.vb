@@ -148,9 +148,9 @@ Friend Class CCert
 			Exit Sub
 		End If
 		If (arrData.Length = 1) Then
-			LogMsg(CType(arrData.Length, String) & " certificate found", True)
+			LogMsg(arrData.Length & " certificate found", True)
 		Else
-			LogMsg(CType(arrData.Length, String) & " certificates found", True)
+			LogMsg(arrData.Length & " certificates found", True)
 		End If
 		Dim objCert As CCertificateData
 		Dim lngCount As Long = 0
@@ -569,9 +569,9 @@ Friend Class CCert
 			Exit Sub
 		End If
 		If (arrData.Length = 1) Then
-			Log(CType(arrData.Length, String) & " user with certificates found", 1)
+			Log(arrData.Length & " user with certificates found", 1)
 		Else
-			Log(CType(arrData.Length, String) & " users with certificates found", 1)
+			Log(arrData.Length & " users with certificates found", 1)
 		End If
 
 		Dim objUserCert As CUserCertificateData
@@ -582,7 +582,7 @@ Friend Class CCert
 			If (objUserCert.CertCount = 1) Then
 				strUserCertNamePlural = "1 certificate"
 			Else
-				strUserCertNamePlural = CType(objUserCert.CertCount, String) & " certificates"
+				strUserCertNamePlural = objUserCert.CertCount & " certificates"
 			End If
 			Dim strBasicUserInfo As String = " (firstname='" & objUserCert.m_strFirstName & "',lastname='" & objUserCert.m_strLastName & "',user id=" & objUserCert.m_intHostUserId & ") "
 			Log("Checking user #" & lngUserCount & " with " & strUserCertNamePlural & strBasicUserInfo & "at: " & Now.ToString, 0)
@@ -872,7 +872,7 @@ Friend Class CCert
 											If (objCertHandler.GetVelocityCredentialIdForCert(objCert.m_bData, g_strIgnoreCredentialDescription, Convert.ToInt32(g_eCredentialDescription), iCredID, strLocalError2) = True) Then
 
 												If (iCredID > 0) Then
-													LogMsg("debug: GetVelocityCredentialIdForCert1 returned iCredID = " & CType(iCredID, String), True)
+													LogMsg("debug: GetVelocityCredentialIdForCert1 returned iCredID = " & iCredID, True)
 													If (CApi.UpdateRevokeCredential(g_objDb.m_strSqlServerName, g_objDb.m_strDbName, g_objDb.m_strAppRolePassword, objCert.m_intHostUserId, iCredID, True, strError) = False) Then
 														strLocalError2 = "Error revoking credential for CredentialID(" & iCredID & ") " & strError
 														LogError(strLocalError2, True, True)
@@ -1113,7 +1113,7 @@ Friend Class CCert
 											If (objCertHandler.GetVelocityCredentialIdForCert(objCert.m_bData, g_strIgnoreCredentialDescription, Convert.ToInt32(g_eCredentialDescription), iCredID2, strLocalError3) = True) Then
 
 												If (iCredID2 > 0) Then
-													LogMsg("debug: GetVelocityCredentialIdForCert2 returned iCredID = " & CType(iCredID2, String), True)
+													LogMsg("debug: GetVelocityCredentialIdForCert2 returned iCredID = " & iCredID2, True)
 													If (CApi.UpdateRevokeCredential(g_objDb.m_strSqlServerName, g_objDb.m_strDbName, g_objDb.m_strAppRolePassword, objCert.m_intHostUserId, iCredID2, True, strError) = False) Then
 														strLocalError3 = "Error revoking credential for CredentialID(" & iCredID2 & ") " & strError
 														LogError(strLocalError3, True, True)
@@ -1201,8 +1201,8 @@ Friend Class CCert
 									' certificate of the same user.
 									If (lngCount < objUserCert.CertCount()) Then
 
-										Log("Valid certificate found; this is cert #" & CType(lngCount, String) & " of " & CType(objUserCert.CertCount(), String) & " for this user", 1)
-										strCertAction2 = CType("Valid certificate found; this is cert #" & CType(lngCount, String) & " of " & CType(objUserCert.CertCount(), String) & " for this user, about to check the next cert...", String)
+										Log("Valid certificate found; this is cert #" & lngCount & " of " & objUserCert.CertCount() & " for this user", 1)
+										strCertAction2 = "Valid certificate found; this is cert #" & lngCount & " of " & objUserCert.CertCount() & " for this user, about to check the next cert..."
 										'save this event to Credential_Certificate_Log
 										g_objDb.SaveCredentialCertificateLog(objCert.m_intHostUserId, objResult.m_strCertName, objResult.m_strCertMsg, objResult.m_eCertMsgType, strCertAction2, strCheckCertError, strDbError)
 										If (strDbError <> "") Then
@@ -1219,8 +1219,8 @@ Friend Class CCert
 									' iInvalidCnt = 1 on the third, so nothing is enabled.
 									If (iInvalidCnt > 0) Then
 
-										Log("Valid certificate found but " & CType(iInvalidCnt, String) & " previous invalid certs were found for this user.  No action will be taken", 1)
-										strCertAction2 = CType("Valid certificate found but " & CType(iInvalidCnt, String) & " previous invalid certs were found for this user.  No action will be taken", String)
+										Log("Valid certificate found but " & iInvalidCnt & " previous invalid certs were found for this user.  No action will be taken", 1)
+										strCertAction2 = "Valid certificate found but " & iInvalidCnt & " previous invalid certs were found for this user.  No action will be taken"
 										'save this event to Credential_Certificate_Log
 										g_objDb.SaveCredentialCertificateLog(objCert.m_intHostUserId, objResult.m_strCertName, objResult.m_strCertMsg, objResult.m_eCertMsgType, strCertAction2, strCheckCertError, strDbError)
 										If (strDbError <> "") Then
@@ -1394,7 +1394,7 @@ Friend Class CCert
 														If (objCertHandler.GetVelocityCredentialIdForCert(objCert.m_bData, g_strIgnoreCredentialDescription, Convert.ToInt32(g_eCredentialDescription), iCredID, strLocalError3) = True) Then
 
 															If (iCredID > 0) Then
-																LogMsg("debug: GetVelocityCredentialIdForCert3 returned iCredID = " & CType(iCredID, String), True)
+																LogMsg("debug: GetVelocityCredentialIdForCert3 returned iCredID = " & iCredID, True)
 
 																' False reverses the flag that the suspend and
 																' revoke branches set with True.
@@ -1587,7 +1587,7 @@ Friend Class CCert
 													If (objCertHandler.GetVelocityCredentialIdForCert(objCert.m_bData, g_strIgnoreCredentialDescription, Convert.ToInt32(g_eCredentialDescription), iCredID, strLocalError3) = True) Then
 
 														If (iCredID > 0) Then
-															LogMsg("debug: GetVelocityCredentialIdForCert4 returned iCredID = " & CType(iCredID, String), True)
+															LogMsg("debug: GetVelocityCredentialIdForCert4 returned iCredID = " & iCredID, True)
 															If (CApi.UpdateRevokeCredential(g_objDb.m_strSqlServerName, g_objDb.m_strDbName, g_objDb.m_strAppRolePassword, objCert.m_intHostUserId, iCredID, True, strError) = False) Then
 																strLocalError3 = "Error revoking credential for CredentialID(" & iCredID & ") " & strError
 																LogError(strLocalError3, True, True)
