@@ -339,18 +339,18 @@ Friend Class CEvsaTor
     Public Shared Function getCPVFlagsInUse(ByVal flags As Integer) As String
         Dim strFlags As String = ""
 
-        strFlags = strFlags & IIf((flags And 1) = 1, "IgnoreNotTimeValid | ", "")
-        strFlags = strFlags & IIf((flags And 2) = 2, "IgnoreCtlNotTimeValid | ", "")
-        strFlags = strFlags & IIf((flags And 4) = 4, "IgnoreNotTimeNested | ", "")
-        strFlags = strFlags & IIf((flags And 8) = 8, "IgnoreInvalidBasicConstraints | ", "")
-        strFlags = strFlags & IIf((flags And 16) = 16, "AllowUnknownCertificateAuthority | ", "")
-        strFlags = strFlags & IIf((flags And 32) = 32, "IgnoreWrongUsage | ", "")
-        strFlags = strFlags & IIf((flags And 64) = 64, "IgnoreInvalidName | ", "")
-        strFlags = strFlags & IIf((flags And 128) = 128, "IgnoreInvalidPolicy | ", "")
-        strFlags = strFlags & IIf((flags And 256) = 256, "IgnoreEndRevocationUnknown | ", "")
-        strFlags = strFlags & IIf((flags And 512) = 512, "IgnoreCtlSignerRevocationUnknown | ", "")
-        strFlags = strFlags & IIf((flags And 1024) = 1024, "IgnoreCertificateAuthorityRevocationUnknown | ", "")
-        strFlags = strFlags & IIf((flags And 2048) = 2048, "IgnoreRootRevocationUnknown | ", "")
+        strFlags = strFlags & IIf((flags And CPVFlags.IgnoreNotTimeValid) = CPVFlags.IgnoreNotTimeValid, "IgnoreNotTimeValid | ", "")
+        strFlags = strFlags & IIf((flags And CPVFlags.IgnoreCtlNotTimeValid) = CPVFlags.IgnoreCtlNotTimeValid, "IgnoreCtlNotTimeValid | ", "")
+        strFlags = strFlags & IIf((flags And CPVFlags.IgnoreNotTimeNested) = CPVFlags.IgnoreNotTimeNested, "IgnoreNotTimeNested | ", "")
+        strFlags = strFlags & IIf((flags And CPVFlags.IgnoreInvalidBasicConstraints) = CPVFlags.IgnoreInvalidBasicConstraints, "IgnoreInvalidBasicConstraints | ", "")
+        strFlags = strFlags & IIf((flags And CPVFlags.AllowUnknownCertificateAuthority) = CPVFlags.AllowUnknownCertificateAuthority, "AllowUnknownCertificateAuthority | ", "")
+        strFlags = strFlags & IIf((flags And CPVFlags.IgnoreWrongUsage) = CPVFlags.IgnoreWrongUsage, "IgnoreWrongUsage | ", "")
+        strFlags = strFlags & IIf((flags And CPVFlags.IgnoreInvalidName) = CPVFlags.IgnoreInvalidName, "IgnoreInvalidName | ", "")
+        strFlags = strFlags & IIf((flags And CPVFlags.IgnoreInvalidPolicy) = CPVFlags.IgnoreInvalidPolicy, "IgnoreInvalidPolicy | ", "")
+        strFlags = strFlags & IIf((flags And CPVFlags.IgnoreEndRevocationUnknown) = CPVFlags.IgnoreEndRevocationUnknown, "IgnoreEndRevocationUnknown | ", "")
+        strFlags = strFlags & IIf((flags And CPVFlags.IgnoreCtlSignerRevocationUnknown) = CPVFlags.IgnoreCtlSignerRevocationUnknown, "IgnoreCtlSignerRevocationUnknown | ", "")
+        strFlags = strFlags & IIf((flags And CPVFlags.IgnoreCertificateAuthorityRevocationUnknown) = CPVFlags.IgnoreCertificateAuthorityRevocationUnknown, "IgnoreCertificateAuthorityRevocationUnknown | ", "")
+        strFlags = strFlags & IIf((flags And CPVFlags.IgnoreRootRevocationUnknown) = CPVFlags.IgnoreRootRevocationUnknown, "IgnoreRootRevocationUnknown | ", "")
 
         If strFlags = "" Then
             Return "NoFlags"
