@@ -43,7 +43,7 @@ Partial Friend Class ServiceFunctions
     Dim objPhoto As Bitmap
     Dim strUserFirstName As String
     Dim strUserLastName As String
-    Dim strCertValue As String
+    Dim strReaderIP As String
     Dim strFascnData As String
     Dim arrPivCertData As Byte()
     Dim arrCardCertData As Byte()
@@ -161,7 +161,7 @@ Partial Friend Class ServiceFunctions
     ' The first and last names parsed here are the ones a new user is created with.
     ParseFirstLastName(objPrintedInfo.m_strName, strUserFirstName, strUserLastName)
 
-    strCertValue = ""
+    strReaderIP = ""
     strFascnData = ""
     arrPivCertData = Nothing
     arrCardCertData = Nothing
@@ -169,7 +169,7 @@ Partial Friend Class ServiceFunctions
     blnAuthCardFound = False
     blnPivIcardFound = False
 
-    If Not LoadReaderCertData(False, objMessage, xmlIncomingData, arrFascnUdf, objUuidUdf, strCertValue, strFascnData, blnPivIcardFound, arrPivCertData, arrCardCertData, strError) Then
+    If Not LoadReaderCertData(False, objMessage, xmlIncomingData, arrFascnUdf, objUuidUdf, strReaderIP, strFascnData, blnPivIcardFound, arrPivCertData, arrCardCertData, strError) Then
       If lngTransactionMessageNumber > 0 Then
         If arrTransactionNums Is Nothing Then
           blnProcessTransaction = True
@@ -202,8 +202,7 @@ Partial Friend Class ServiceFunctions
       Exit Sub
     End If
 
-    ' strCertValue is filled by LoadReaderCertData and logged as the reader's IP address.
-    objMessage.AppendLine("Successfully loaded NORNETRO data; NORNETRO Reader's IP address is '" & strCertValue & "', transaction message number is '" & lngTransactionMessageNumber & "'")
+    objMessage.AppendLine("Successfully loaded NORNETRO data; NORNETRO Reader's IP address is '" & strReaderIP & "', transaction message number is '" & lngTransactionMessageNumber & "'")
     objMessage.AppendLine("PrintedInformation Name for current PIV card is '" & objPrintedInfo.m_strName & "', (Parsed FirstName='" & strUserFirstName & "', LastName='" & strUserLastName & "')")
 
     If arrTransactionNums Is Nothing Then
