@@ -413,8 +413,8 @@ Partial Friend Class ServiceFunctions
 
         Else
             Try
-                Dim fUpdateExistingDbUserCerts As Boolean = db.GetPIVCertCheckSetting("UnattendedAlveZa", "logAllTransactions")
-                g_fLogAllTransactions = fUpdateExistingDbUserCerts
+                Dim fLogAllTransactions As Boolean = db.GetPIVCertCheckSetting("UnattendedAlveZa", "logAllTransactions")
+                g_fLogAllTransactions = fLogAllTransactions
                 Dim fCheckPivCert As Boolean = db.GetPIVCertCheckSetting("UnattendedAlveZa", "checkPivCert")
                 g_fCheckPivCert = fCheckPivCert
 
