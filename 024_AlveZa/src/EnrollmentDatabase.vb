@@ -1007,7 +1007,7 @@ Public Class EnrollmentDatabase
       Dim strDbName As String = ""
       Dim strStartTimout As String = ""
       Dim strConn As String = ""
-      Dim strServersEncrypted As String = ""
+      Dim strDecryptError As String = ""
 
       Try
          strSqlServer = Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Torvodor Electronics\Velocity\Database", "ServerName", "")
@@ -1046,7 +1046,7 @@ Public Class EnrollmentDatabase
          End If
 
          If m_strAppRolePassword <> "" Then
-            m_strAppRolePassword = CConfig.EncryptString(m_strAppRolePassword, strServersEncrypted, True)
+            m_strAppRolePassword = CConfig.EncryptString(m_strAppRolePassword, strDecryptError, True)
          End If
 
          If m_strAppRole = "" Then
