@@ -2010,8 +2010,6 @@ Friend Class ServiceFunctions
 
     'Listen for client data
     Private Sub ProcessClient(ByVal objCollection As Object)
-        Dim dtStart As Date = Now
-
         ' Every return from this method has to call DecrementThreadCount exactly once.
         ' WaitForThreads does not return during shutdown until this count is back to zero.
         IncrementThreadCount()
