@@ -2048,11 +2048,9 @@ Friend Class ServiceFunctions
         colDebug.Add("Client connection info is: " & strClientString)
 
         Dim strError As String = "" 'Return value from subs
-        Dim strDebugError As String = "" 'error information for debug log
         'if can, read data
         Dim networkStream As NetworkStream = sckClient.GetStream
         If (networkStream.CanRead = False) Then
-            strDebugError = "Unable to read from socket"
             WriteToEventLog("Unable to read client socket " & strClientString, EventLogEntryType.Error)
 
             WriteDebugLines(objDb, colDebug)
