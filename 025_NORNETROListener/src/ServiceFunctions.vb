@@ -109,7 +109,6 @@ Friend Class ServiceFunctions
     ''' only signals and stops the listeners; RunService does the waiting and clean-up.
     ''' </summary>
     Public Sub DoServerShutdown()
-        'ST-92
         g_fShutdown = True
 
         'close the socket; if it isn't open, this will simply fail
@@ -248,7 +247,7 @@ Friend Class ServiceFunctions
             ndVelocityRoot.AppendChild(m_docConfig.ImportNode(ndVelocityConfig, True))
         Next
 
-        'ST-679; add checkcert config data to config data app will use
+        'add checkcert config data to config data app will use
         If (g_ndCertCheckConfigRoot Is Nothing) Then
             strError = "CertCheck config root data not set"
             Return False
@@ -259,7 +258,7 @@ Friend Class ServiceFunctions
             ndRoot.AppendChild(m_docConfig.ImportNode(ndCertCheckConfig, True))
         Next
 
-        'ST-262; Check that if debug path load successfully, that we can write to path
+        'Check that if debug path load successfully, that we can write to path
         Dim ndDebug As Xml.XmlNode = ndRoot.SelectSingleNode("debugFilePath")
         ' debugFilePath is read from its value attribute. When it is missing or empty, both
         ' file logs stay off and only the database service log is written.
@@ -394,7 +393,7 @@ Friend Class ServiceFunctions
             ndVelocityRoot.AppendChild(m_docConfig.ImportNode(ndVelocityConfig, True))
         Next
 
-        'ST-679; add checkcert config data to config data app will use
+        'add checkcert config data to config data app will use
         If (g_ndCertCheckConfigRoot Is Nothing) Then
             strError = "CertCheck config root data not set"
             Return False
@@ -405,7 +404,7 @@ Friend Class ServiceFunctions
             ndRoot.AppendChild(m_docConfig.ImportNode(ndCertCheckConfig, True))
         Next
 
-        'ST-262; Check that if debug path load successfully, that we can write to path
+        'Check that if debug path load successfully, that we can write to path
         Dim ndDebug As Xml.XmlNode = ndRoot.SelectSingleNode("debugFilePath")
         If (Not (ndDebug Is Nothing)) Then
             Dim strPath As String = ""
@@ -630,7 +629,7 @@ Friend Class ServiceFunctions
                 If (UBound(arrItems) < 2) Then Continue For
                 Dim objXmlServer As CRUUFuncs.CXmlServer = Nothing
 
-                'ST-538; add ability to forward xml to another server
+                'add ability to forward xml to another server
                 '4th and 5th item, if present and they both have values, represent a different xmlServer ip and port to send CHUID data to
                 If (UBound(arrItems) > 3) Then
                     ' Both XML items have to be non-empty, and the port goes through CInt.
@@ -810,7 +809,6 @@ Friend Class ServiceFunctions
                 End If
             End If
 
-            'ST-183
             'If evsator api is used, load the systemid value from the license
             'The systemid value is calculated from values in the license and provided to the app via the API
             If Not (CEvsaTor.GetEvsatorSystemId(GetCertValidatorFile(), g_strEvsatorSystemId, strError)) Then
@@ -845,7 +843,7 @@ Friend Class ServiceFunctions
             End If
 
 
-            'ST-334; add support for evsator OCSP api calls
+            'add support for evsator OCSP api calls
             If (g_eCheckCertApi = enCheckCertApi.cmEvsator) Then
                 Select Case g_eCheckCertType
                     Case enCheckCertType.ctScvp
@@ -947,7 +945,7 @@ Friend Class ServiceFunctions
         ' ignored, and the reader then has no XML forwarding.
         Dim ndReaders As Xml.XmlNodeList = root.SelectNodes("nornetroReader")
         For Each nd In ndReaders
-            'ST-538; add xmlServer ip and port properties to nornetroReader xml elements
+            'add xmlServer ip and port properties to nornetroReader xml elements
             Dim objXmlServer As CRUUFuncs.CXmlServer = Nothing
             Dim nodeXml As Xml.XmlNode = nd.SelectSingleNode("xmlServer")
             If (Not (nodeXml Is Nothing)) Then
@@ -961,8 +959,7 @@ Friend Class ServiceFunctions
             Dim strIP As String = ""
             Dim intPort As Integer
 
-            'ST-331; add 'checkOcsp' flag to NORNETROReader XML file
-            'ST-510
+            'add 'checkOcsp' flag to NORNETROReader XML file
             'Added flag 'send1938' to enable/disable sending 1938 messages
             Dim fCheckOcsp As Boolean = True
             Dim fSend1938 As Boolean = True
@@ -985,7 +982,7 @@ Friend Class ServiceFunctions
             End If
 
 
-            'ST-868; set timezone for reader
+            'set timezone for reader
             'Xml attribute 'timezoneOffset' represents the number of hours to add to the current time before sending a 'set clock' time reader command
             Dim intTimeZoneOffset As Integer = 0 'Default to 0; UTC or Zulu time or GMT zone
             Dim intTimeZone As Integer = 0
@@ -999,7 +996,7 @@ Friend Class ServiceFunctions
 
             If (LoadIPAndPort(nd, strIP, intPort)) Then
 
-                'ST-538; xml server cannot use this service's IP and ports
+                'xml server cannot use this service's IP and ports
                 If Not (objXmlServer Is Nothing) Then
                     If (LCase(objXmlServer.m_strXmlIP) = LCase(g_strIP)) Then
                         'xml server and current service have the same IP address values
@@ -1104,8 +1101,8 @@ Friend Class ServiceFunctions
 
         ' With all five flags set, intFlag is 4 + 16 + 128 + 512 + 1024 = 1684, which is
         ' &H694.
-        intFlag = intFlag Or &H200 'ST-1301; Send decoded CHUID messages
-        intFlag = intFlag Or &H400 'ST-1301; Send SDK Extended Fields
+        intFlag = intFlag Or &H200 'Send decoded CHUID messages
+        intFlag = intFlag Or &H400 'Send SDK Extended Fields
 
         Dim fSuccess As Boolean
         Dim intReaderMessageNumber As Integer
@@ -1116,8 +1113,7 @@ Friend Class ServiceFunctions
         SyncLock m_colReaderData
         For Each objReader In m_colReaderData
             Dim fSkipReader As Boolean = True
-            'ST-331; add 'checkOcsp' flag to NORNETROReader XML file
-            'ST-510
+            'add 'checkOcsp' flag to NORNETROReader XML file
             'Added flag 'send1938' to enable/disable sending 1938 messages
 
             'Only readers with fCheckOcsp = false and fSend1938 = true get the 1938 message
@@ -1157,7 +1153,6 @@ Friend Class ServiceFunctions
                 intSentReaderCount = intSentReaderCount + 1
             End If
 
-            'ST-92
             If (g_fShutdown) Then
                 ' Shutdown is checked after each reader, so a stop does not wait for the
                 ' remaining readers to be contacted.
@@ -1185,7 +1180,7 @@ Friend Class ServiceFunctions
         SyncLock m_colReaderData
         For Each objReader As CRUUFuncs.CReaderData In m_colReaderData
 
-            ' ST-945: only send the command to the reader with the given IP, if one is given
+            ' only send the command to the reader with the given IP, if one is given
             Dim bSkipReader As Boolean = False
 
             If ((strCurrentIP <> "") AndAlso (LCase(strCurrentIP) <> LCase(objReader.m_strIP))) Then
@@ -1195,7 +1190,7 @@ Friend Class ServiceFunctions
             If Not (bSkipReader) Then
                 Dim strReaderInfoString As String
 
-                ' ST-868; add timezone information to log messages only if timezoneOffset is non-zero
+                ' add timezone information to log messages only if timezoneOffset is non-zero
                 If (objReader.m_intTimeZoneOffset <> 0) Then
                     strReaderInfoString = "(IP=" & objReader.m_strIP & ", Port=" & CStr(objReader.m_intPort) & ",TimezoneOffset=" & CStr(objReader.m_intTimeZoneOffset) & ")"
                 Else
@@ -1210,7 +1205,7 @@ Friend Class ServiceFunctions
                     intEventLogLevel = EventLogEntryType.Error
                 End If
 
-                ' ST-868; send time zone adjusted time commands to identified reader
+                ' send time zone adjusted time commands to identified reader
                 If (Not (CMessage.Send1058Message(objReader.m_strIP, objReader.m_intPort, intResponseMsgNumber, strErrorMsg, objReader.m_intTimeZoneOffset))) Then
                     WriteToEventLog("Error returned when trying to send 'set real-time clock' command to NORNETRO Reader " & strReaderInfoString & ".  Returned error is: " & strErrorMsg, intEventLogLevel)
                     WriteDebugLine(objDb, "Error returned when trying to send 'set real-time clock' command to NORNETRO Reader " & strReaderInfoString & ".  Returned error is: " & strErrorMsg, True)
@@ -1229,7 +1224,6 @@ Friend Class ServiceFunctions
                 intSentReaderCount = intSentReaderCount + 1
             End If
 
-            'ST-92
             If (g_fShutdown) Then Return
         Next
         End SyncLock
@@ -1260,7 +1254,6 @@ Friend Class ServiceFunctions
 
             End If
 
-            'ST-92
             If (g_fShutdown) Then Return
         Next
         End SyncLock
@@ -1678,7 +1671,7 @@ Friend Class ServiceFunctions
         Try
             g_sckServer.Start()
         Catch ex As Exception
-            'ST-574; Do not throw error if the listener cannot be started
+            'Do not throw error if the listener cannot be started
             strError = "Unable to start listening on port: " & CStr(g_intPort) & "; Returned error is: '" & ex.Message & "'"
         End Try
 
@@ -1704,7 +1697,6 @@ Friend Class ServiceFunctions
             ' and also stops the cert-check listener, so its blocked accept returns.
             DoServerShutdown()
 
-            'ST-683
             If (m_thTimeClockInit IsNot Nothing) Then
                 Try
                     m_thTimeClockInit.Abort()
@@ -1713,7 +1705,6 @@ Friend Class ServiceFunctions
                 m_thTimeClockInit = Nothing
             End If
 
-            'ST-684
             If (m_thOptionalDataInit IsNot Nothing) Then
                 Try
                     m_thOptionalDataInit.Abort()
@@ -1834,13 +1825,10 @@ Friend Class ServiceFunctions
                 thClient = Nothing
             End If
 
-            'ST-92
             If (g_fShutdown) Then Exit Do
 
         Loop
 
-        'ST-92
-        'ST-683
         Dim intExitLoops = 0
         ' Both init threads share one 10-second budget. intExitLoops is not reset, so if the
         ' first thread used all ten seconds, the second is not waited on. Only the Running
@@ -1864,7 +1852,6 @@ Friend Class ServiceFunctions
             m_thOptionalDataInit = Nothing
         End If
 
-        'ST-684
         If ((m_thTimeClockInit IsNot Nothing) And (intExitLoops < 10)) Then
             'Wait up to 10 seconds for this thread to exit
             Do While (m_thTimeClockInit.ThreadState = Threading.ThreadState.Running)
@@ -1936,7 +1923,6 @@ Friend Class ServiceFunctions
 
             DoServerShutdown()
 
-            'ST-683
             If (m_thTimeClockInit IsNot Nothing) Then
                 Try
                     m_thTimeClockInit.Abort()
@@ -1945,7 +1931,6 @@ Friend Class ServiceFunctions
                 m_thTimeClockInit = Nothing
             End If
 
-            'ST-684
             If (m_thOptionalDataInit IsNot Nothing) Then
                 Try
                     m_thOptionalDataInit.Abort()
@@ -2001,7 +1986,6 @@ Friend Class ServiceFunctions
                 objVelDb = Nothing
             End If
 
-            'ST-92
             If (g_fShutdown) Then Exit Do
 
         Loop
@@ -2347,7 +2331,7 @@ Friend Class ServiceFunctions
         ' keeps them, and every line written later for this message, out of the database
         ' service log, while the debug file still receives them.
         If ((intMessageNumber = 3008) Or (intMessageNumber = 3022)) Then
-            'ST-870 - heartbeat and time sync messages are not logged
+            'heartbeat and time sync messages are not logged
             objDb = Nothing
         Else
             WriteDebugLines(objDb, colDebug)
@@ -2577,7 +2561,6 @@ Friend Class ServiceFunctions
             End If
         End If
 
-        'ST-108
         Dim bReaderReply() As Byte = Nothing
 
         Dim fSkipDefaultReply As Boolean = False
@@ -2598,7 +2581,7 @@ Friend Class ServiceFunctions
                     End If
                 Next
 
-                ' ST-868; attach time info to response message so Reader knows the server time
+                ' attach time info to response message so Reader knows the server time
                 bReaderReply = CMessage.Get3009TimeSyncReply(intAppliedTimeZoneOffset)
                 fSkipDefaultReply = True
 
@@ -2698,7 +2681,6 @@ Friend Class ServiceFunctions
             colMatchingReaderData = Nothing
 
         Else
-            'ST-931
             Dim intReaderCount As Integer
 
             TurnOnOptionalDataInReader(objDb, strClientIP, , intReaderCount)
@@ -2710,7 +2692,6 @@ Friend Class ServiceFunctions
 
     End Sub
 
-    ' ST-1540
     ': Checks whether the auth cert data from the checkCert response matches the PIV cert or the card auth cert data
     ': if a match is found, fIsPivCert tells whether the PIV cert matched
     Private Function MatchingOcspCertFound(ByVal bPivCert() As Byte, ByVal bCardCert() As Byte, ByVal bOcspCert() As Byte, ByRef fIsPivCert As Boolean) As Boolean
@@ -3035,7 +3016,6 @@ Friend Class ServiceFunctions
             Dim bPivCert() As Byte = Nothing
             Dim bCardCert() As Byte = Nothing
 
-            'ST-464
             ': Added readers card auth cert data to be sent to the server if available
             Dim objChuid1 As CChuidFuncs.CChuid = Nothing
 
@@ -3154,7 +3134,7 @@ Friend Class ServiceFunctions
                 Return
             End If
 
-            'ST-334; add support for evsator OCSP api calls
+            'add support for evsator OCSP api calls
             If (g_eCheckCertApi = enCheckCertApi.cmCorestreet) Then
                 'Start CheckCert session/thread
                 SetCheckCertData(strClientIP, bNornetro3014Cert)
@@ -3269,7 +3249,7 @@ Friend Class ServiceFunctions
                 Dim eOcspCertStatus As CCertFunctions.enCertMessageType
                 Dim bAuthCertData() As Byte = Nothing
 
-                'ST-334; add support for evsator OCSP api calls
+                'add support for evsator OCSP api calls
                 Dim eCheckApi As enCheckCertApi = enCheckCertApi.cmUNDEFINED
                 Dim eCheckType As enCheckCertType = enCheckCertType.ctUNDEFINED
 
@@ -3371,8 +3351,8 @@ Friend Class ServiceFunctions
 
         Dim objAuthCert As CCheckAuthCert = Nothing
 
-        ' ST-334: Add support for evsator OCSP api calls
-        ' ST-334: Replace singleton method for evsator ocsp ApiCall with an instance method
+        ' Add support for evsator OCSP api calls
+        ' Replace singleton method for evsator ocsp ApiCall with an instance method
 
         If (GetCheckCertData(strIP, objAuthCert)) Then
             Dim strErrorMsg As String = ""
@@ -3386,12 +3366,12 @@ Friend Class ServiceFunctions
             Dim bCert() As Byte = objAuthCert.m_bCert
             g_mCertStatus.ReleaseMutex()
 
-            'ST-334; add support for CheckCert OCSP api call to evsator
-            'ST-249 Update NORNETROListener to only pass auth cert data to evsator watcher
+            'add support for CheckCert OCSP api call to evsator
+            'Update NORNETROListener to only pass auth cert data to evsator watcher
             If Not (CEvsaTor.CheckCertWithOCSP(GetCertValidatorFile, objAuthCert.m_bCert, strEvsatorLicense, strOcspUrls, strCertName, strCertMsg, eCertStatus, strErrorMsg, CStr(intTimeout))) Then
                 strErrorMsg = "CheckCertWithOCSP failed for reader with IP '" & strIP & "' with the following error: " & strErrorMsg
 
-                'ST-293 Update NORNETROListener to write to VELOCITY db on evsator OCSP errors
+                'Update NORNETROListener to write to VELOCITY db on evsator OCSP errors
                 Dim strSaveLogError1 As String = ""
                 If Not (LogCheckCertErrorToVelocity(objVelDb, New CertSdk.CCertCheckEvent.CCertCheckErrorEvent("NORNETROListener", "CheckCertWithOCSP failed: " & strErrorMsg), strSaveLogError1)) Then
                     strSaveLogError1 = "LogCheckCertErrorToVelocity failed: " & strSaveLogError1
@@ -3482,11 +3462,10 @@ Friend Class ServiceFunctions
             Dim bCert() As Byte = objAuthCert.m_bCert
             g_mCertStatus.ReleaseMutex()
 
-            'ST-25
             If Not (CEvsaTor.CheckCertWithSCVP(GetCertValidatorFile, objAuthCert.m_bCert, strEvsatorLicense, strScvpUrl, strCertName, strCertMsg, eCertStatus, strErrorMsg, CStr(intTimeout))) Then
                 strErrorMsg = "CheckCertWithSCVP failed for reader with IP '" & strIP & "' with the following error: " & strErrorMsg
 
-                'ST-293 Update NORNETROListener to write to VELOCITY db on evsator errors
+                'Update NORNETROListener to write to VELOCITY db on evsator errors
                 Dim strSaveLogError1 As String = ""
                 If Not (LogCheckCertErrorToVelocity(objVelDb, New CertSdk.CCertCheckEvent.CCertCheckErrorEvent("NORNETROListener", "CheckCertWithSCVP failed: " & strErrorMsg), strSaveLogError1)) Then
                     strSaveLogError1 = "LogCheckCertErrorToVelocity failed: " & strSaveLogError1
@@ -3599,7 +3578,7 @@ Friend Class ServiceFunctions
             If Not (CCertFunctions.CheckCertWithCorestreet(GetCertValidatorFile, objAuthCert.m_bCert, strCertName, strCertMsg, eCertStatus, strErrorMsg)) Then
                 strErrorMsg = "CheckCert failed for reader with IP '" & strIP & "' with the following error: " & strErrorMsg
 
-                'ST-293 Update NORNETROListener to write to VELOCITY db on cert check errors
+                'Update NORNETROListener to write to VELOCITY db on cert check errors
                 Dim strSaveLogError As String = ""
                 If Not (LogCheckCertErrorToVelocity(objVelDb, New CertSdk.CCertCheckEvent.CCertCheckErrorEvent("NORNETROListener", "CheckCert failed: " & strErrorMsg), strSaveLogError)) Then
                     strSaveLogError = "LogCheckCertErrorToVelocity failed: " & strSaveLogError
@@ -3709,7 +3688,6 @@ Friend Class ServiceFunctions
     ''' </summary>
     Private Sub WriteDebugLine(ByVal objDb As CDb, ByVal str As String, Optional ByVal fWriteLine As Boolean = True)
 
-        ' ST-483
         ' Changed the way the data is stored at db ( one line per record, time in one column and the text directly in another column )
         ' to make a cleaner data reporting and processing with third party applications
         '
@@ -3748,7 +3726,6 @@ Friend Class ServiceFunctions
     ''' </summary>
     Private Sub WriteOcspDebugLine(ByVal objDb As CDb, ByVal str As String, Optional ByVal fWriteLine As Boolean = True)
 
-        ' ST-483
         ' Changed the way the data is stored at db ( one line per record, time in one column and the text directly in another column )
         ' to make a cleaner data reporting and processing with third party applications
         '
