@@ -604,9 +604,13 @@ Friend Class CCert
 
 				Dim objCert As CCertificateData = objUserCert.m_arrCertData(lngCount - 1)
 
-				' A validation batch is opened for each certificate. g_iBatchID must be set before
+				' A validation batch is opened for each certificate, once the batch of the user's
+				' previous certificate is stopped. g_iBatchID must be set before
 				' CheckUserCredentialCertificate runs, because that call writes its validation
 				' event under this batch.
+				If (lngCount > 1) Then
+					g_objDb.StopValidationLog(g_iBatchID)
+				End If
 				g_iBatchID = g_objDb.StartValidationLog(objCert.m_ProfileID, "Cert Service", "Server")
 
 				' These counters are reset for every certificate, so after the loops they hold

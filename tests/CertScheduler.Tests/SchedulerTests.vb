@@ -152,6 +152,18 @@ Public Class SchedulerTests
     End Sub
 
     <Fact>
+    Public Sub PassStopsTheBatchOfEachCertificateOfAUser()
+        Dim bCert As Byte() = Convert.FromBase64String(REVOKED_CERT), strHash As String = "", strError As String = ""
+        VelocityCertCheck.CertCheck.GetSha256Hash(bCert, strHash, strError)
+        Exec("INSERT INTO UserCertificates (HostUserId, CertificateType, Certificate, SHA256, Uuid, ValidationProfileID) VALUES (1, 'PIVAuthenticationCert', @p0, @p1, 'uuid-1b', 0)", bCert, strHash)
+        Assert.True(StartScheduler("corestreet", 1, strError), strError)
+        Assert.Equal(1, WaitForCount(FINISHED_EVENTS, 1))
+
+        Assert.Equal(4, CInt(Scalar("SELECT COUNT(*) FROM FICAMValidationConfigurationLog")))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM FICAMValidationConfigurationLog WHERE EndTime IS NULL")))
+    End Sub
+
+    <Fact>
     Public Sub PassEnablesADisabledCredentialWithoutExpiryDate()
         Exec("UPDATE UserCredentials SET HostExpirationDate=NULL WHERE CredentialId=11")
         Dim strError As String = ""
