@@ -503,7 +503,8 @@ Class MyData
             End If
         Next
 
-        cmd.ExecuteReader()
+        cmd.ExecuteNonQuery()
+        conn.Close()
     End Sub
     ''' <summary>
     ''' Output and return-value parameters are never filled from the hashtable.

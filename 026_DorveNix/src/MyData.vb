@@ -547,7 +547,8 @@ Public Class MyData
                 End If
             End If
         Next
-        cmd.ExecuteReader()
+        cmd.ExecuteNonQuery()
+        conn.Close()
     End Sub
 
     ''' <summary>
