@@ -26,7 +26,7 @@ namespace TorriBex.Tests
             return generator.GenerateKeyPair();
         }
 
-        private static X509Certificate Issue(string subject, AsymmetricKeyParameter key, X509Name issuer, AsymmetricKeyParameter signer, long serial, string ocspUrl)
+        private static X509Certificate Issue(string subject, AsymmetricKeyParameter key, X509Name issuer, AsymmetricKeyParameter signer, long serial, string ocspUrl, bool ocspSigning = false)
         {
             var generator = new X509V3CertificateGenerator();
             generator.SetSerialNumber(BigInteger.ValueOf(serial));
@@ -38,6 +38,8 @@ namespace TorriBex.Tests
             if (ocspUrl != null)
                 generator.AddExtension(X509Extensions.AuthorityInfoAccess, false,
                     new AuthorityInformationAccess(AccessDescription.IdADOcsp, new GeneralName(GeneralName.UniformResourceIdentifier, ocspUrl)));
+            if (ocspSigning)
+                generator.AddExtension(X509Extensions.ExtendedKeyUsage, false, new ExtendedKeyUsage(KeyPurposeID.IdKPOcspSigning));
             return generator.Generate(new Asn1SignatureFactory("SHA256WITHRSA", signer));
         }
 
@@ -80,6 +82,48 @@ namespace TorriBex.Tests
                 Assert.Equal(OcspResponseStatus.Successful, status.ResponseStatus);
                 Assert.Equal(OcspCertificateStatus.Revoked, status.CertificateStatus);
                 Assert.Equal(CrlReason.KeyCompromise, status.RevocationReason);
+            }
+            finally
+            {
+                responder.Join(10000);
+                listener.Close();
+            }
+        }
+
+        [Theory]
+        [InlineData(true)]
+        [InlineData(false)]
+        public void GoodStatusSignedByAKeyTheIssuerNeverCertifiedIsRefused(bool embedSigner)
+        {
+            var caKey = NewKey();
+            var ca = Issue("CN=Test CA", caKey.Public, null, caKey.Private, 1, null);
+            var probe = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
+            probe.Start();
+            string url = "http://127.0.0.1:" + ((IPEndPoint)probe.LocalEndpoint).Port + "/";
+            probe.Stop();
+            var card = Issue("CN=Card", NewKey().Public, ca.SubjectDN, caKey.Private, 79, url);
+            var otherKey = NewKey();
+            var other = Issue("CN=Test Responder", otherKey.Public, ca.SubjectDN, otherKey.Private, 2, null, true);
+
+            var listener = new HttpListener();
+            listener.Prefixes.Add(url);
+            listener.Start();
+            var responder = new Thread(() =>
+            {
+                var context = listener.GetContext();
+                var request = new OcspReq(new BinaryReader(context.Request.InputStream).ReadBytes((int)context.Request.ContentLength64));
+                var generator = new BasicOcspRespGenerator(otherKey.Public);
+                foreach (Req one in request.GetRequestList())
+                    generator.AddResponse(one.GetCertID(), CertificateStatus.Good);
+                var basic = generator.Generate(new Asn1SignatureFactory("SHA256WITHRSA", otherKey.Private), embedSigner ? new[] { other } : null, DateTime.UtcNow);
+                byte[] body = new OCSPRespGenerator().Generate(OCSPRespGenerator.Successful, basic).GetEncoded();
+                context.Response.OutputStream.Write(body, 0, body.Length);
+                context.Response.Close();
+            });
+            responder.Start();
+            try
+            {
+                Assert.Throws<OCSPException>(() => OCSPClient.CheckOCSPFromCert(card.GetEncoded(), ca.GetEncoded(), 10, OCSPUrlType.HTTP));
             }
             finally
             {

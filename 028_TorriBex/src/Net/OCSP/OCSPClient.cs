@@ -3,6 +3,7 @@ using System.Net;
 using System.Security.Cryptography;
 using System.IO;
 using System.Globalization;
+using System.Collections;
 using System.Collections.Generic;
 using Org.BouncyCastle.Ocsp;
 using Org.BouncyCastle.Security;
@@ -93,11 +94,14 @@ namespace TorriBex.Net.OCSP
         /// <param name="request">A OCSP request</param>
         /// <param name="url">The URL of the OCSP server</param>
         /// <param name="timeout">The timeout of the request in seconds.</param>
+        /// <param name="issuerCert">The issuer certificate of the certificate to
+        /// be checked, whose key or certified responder signs the response</param>
         /// <returns>Returns an OcspStatus struct</returns>
         public static OcspStatus SendHttpOCSPRequest(
             OcspReq request,
             String url,
-            int timeout)
+            int timeout,
+            X509Certificate issuerCert)
         {
             if (request == null)
             {
@@ -163,8 +167,28 @@ namespace TorriBex.Net.OCSP
 
                 BasicOcspResp responseObj = (BasicOcspResp)response.GetResponseObject();
                 X509Certificate[] certs = responseObj == null ? null : responseObj.GetCerts();
-                if (certs != null && certs.Length > 0
-                    && !responseObj.Verify(certs[0].GetPublicKey()))
+                // The response is signed by the issuer itself, or by a responder that the
+                // issuer certified for OCSP signing.
+                X509Certificate signer = issuerCert;
+                if (certs != null && certs.Length > 0 && !certs[0].Equals(issuerCert))
+                {
+                    signer = certs[0];
+                    IList usage = signer.GetExtendedKeyUsage();
+                    if (usage == null || !usage.Contains(
+                        Org.BouncyCastle.Asn1.X509.KeyPurposeID.IdKPOcspSigning.Id))
+                    {
+                        throw new OCSPException("Failed to validate response");
+                    }
+                    try
+                    {
+                        signer.Verify(issuerCert.GetPublicKey());
+                    }
+                    catch (GeneralSecurityException e)
+                    {
+                        throw new OCSPException("Failed to validate response", e);
+                    }
+                }
+                if (responseObj != null && !responseObj.Verify(signer.GetPublicKey()))
                 {
                     throw new OCSPException("Failed to validate response");
                 }
@@ -245,7 +269,7 @@ namespace TorriBex.Net.OCSP
             OcspStatus status = 
                 SendHttpOCSPRequest(
                         GenerateOCSPRequest(issuerCert, certificate.SerialNumber),
-                        ocspUrl, timeout);
+                        ocspUrl, timeout, issuerCert);
 
             return status;
         }
@@ -298,7 +322,7 @@ namespace TorriBex.Net.OCSP
             OcspStatus status =
                     SendHttpOCSPRequest(GenerateOCSPRequest(issuerCert,
                     certificate.SerialNumber, signingAlgorithm, privateKey, chain), 
-                    ocspUrl, timeout);
+                    ocspUrl, timeout, issuerCert);
 
             return status;
         }
@@ -371,7 +395,7 @@ namespace TorriBex.Net.OCSP
                             status = 
                                 SendHttpOCSPRequest(GenerateOCSPRequest(issuerCert,
                                         certificate.SerialNumber),
-                                        url.Substring(upperCase.IndexOf(type)), timeout);
+                                        url.Substring(upperCase.IndexOf(type)), timeout, issuerCert);
                             break;
                         }
                     }
@@ -462,7 +486,7 @@ namespace TorriBex.Net.OCSP
                                 SendHttpOCSPRequest(GenerateOCSPRequest(issuerCert,
                                         certificate.SerialNumber, signingAlgorithm, 
                                         privateKey, chain),
-                                        url.Substring(upperCase.IndexOf(type)), timeout);
+                                        url.Substring(upperCase.IndexOf(type)), timeout, issuerCert);
                             break;
                         }
                     }
