@@ -250,9 +250,8 @@ namespace Evsator.Applications.Verification {
 
                 foreach (string file in files) {
                     SetStatus(string.Format("Performing batch registration ({0}/{1})...", successes + failures, files.Length));
-                    EncryptedDataFile data = EncryptedDataFile.Load(file);
-
                     try {
+                        EncryptedDataFile data = EncryptedDataFile.Load(file);
                         comm.SubmitEncryptedCredentials(_framework.LicenseController.SystemID, data.Get("credential"), data.SecretKey, CommunicationsProgress);
                         successes++;
                         File.Delete(file);

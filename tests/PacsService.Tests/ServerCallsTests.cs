@@ -119,6 +119,29 @@ namespace PacsService.Tests
             Assert.Empty(Framework.AuditController.SavedAuditSessions);
         }
 
+        [Fact]
+        public void SynchronisationGoesOnPastAnUnreadableOfflineRegistrationAndOffersToDeleteIt()
+        {
+            Framework.KeyManager.PubKey = Framework.RemoteCommunications.GetServerKey(Framework.LicenseController.SystemID);
+            Directory.CreateDirectory(Framework.Configuration.OfflineFolder);
+            File.WriteAllText(Path.Combine(Framework.Configuration.OfflineFolder, "127.0.0.1_20260101-110000.dat"), "not a registration");
+            string offlineFile = Path.Combine(Framework.Configuration.OfflineFolder, "127.0.0.1_20260101-120000.dat");
+            var edf = new EncryptedDataFile { CryptoProvider = new CryptoProvider(Framework.KeyManager.PubKey, true) };
+            edf.Set("credential", new CardholderCredentials { CardId = "0FF12E", CardholderName = "Offline" });
+            edf.Save(offlineFile);
+
+            Exception error = null;
+            using (var form = new SynchronizeDataForm(null, Framework))
+            {
+                Assert.NotEqual(IntPtr.Zero, form.Handle);
+                Assert.Equal(new[] { "Offline credentials error" }, ClosingDialogs(() => error = Record.Exception(() => Call(form, "SynchronizeData")).InnerException));
+            }
+
+            Assert.Equal("1 out of 2 failed during batch registration.", error.Message);
+            Assert.False(File.Exists(offlineFile));
+            Framework.RemoteCommunications.ValidateCard("0FF12E");
+        }
+
         private static int FreePort()
         {
             var listener = new TcpListener(IPAddress.Loopback, 0);
