@@ -307,26 +307,41 @@ namespace Evsator.Commons.SmartCards {
                         { readers[i].szReader, readers[i].dwEventState, readers[i].dwCurrentState });
                 }
                 readers[i].dwCurrentState = readers[i].dwEventState;
+                // A caller of Readers may add another reader's entry at the same time, so each
+                // lookup and write of the reader's entry is made under the same lock.
+                bool present;
+                lock (this.cardPresent) {
+                    present = this.cardPresent[readers[i].szReader];
+                }
                 // An event fires only when the CHANGED and PRESENT bits are both set and the
                 // recorded state differs. This filters out repeated or spurious notifications.
                 if (((readers[i].dwEventState & (SCardReaderStates.SCARD_STATE_CHANGED 
                     | SCardReaderStates.SCARD_STATE_PRESENT)) == (SCardReaderStates.SCARD_STATE_CHANGED 
-                    | SCardReaderStates.SCARD_STATE_PRESENT)) && !this.cardPresent[readers[i].szReader]) {
-                    this.cardPresent[readers[i].szReader] = true;
+                    | SCardReaderStates.SCARD_STATE_PRESENT)) && !present) {
+                    present = true;
+                    lock (this.cardPresent) {
+                        this.cardPresent[readers[i].szReader] = present;
+                    }
                     this.OnCardInserted(new CardEventArgs(readers[i].szReader));
                 }
                 if (((readers[i].dwEventState & (SCardReaderStates.SCARD_STATE_CHANGED 
                     | SCardReaderStates.SCARD_STATE_EMPTY)) == (SCardReaderStates.SCARD_STATE_CHANGED 
-                    | SCardReaderStates.SCARD_STATE_EMPTY)) && this.cardPresent[readers[i].szReader]) {
-                    this.cardPresent[readers[i].szReader] = false;
+                    | SCardReaderStates.SCARD_STATE_EMPTY)) && present) {
+                    present = false;
+                    lock (this.cardPresent) {
+                        this.cardPresent[readers[i].szReader] = present;
+                    }
                     this.OnCardRemoved(new CardEventArgs(readers[i].szReader));
                 }
                 // A reader reporting UNKNOWN, for example one that was unplugged, counts as a
                 // removal if a card was recorded there.
                 if (((readers[i].dwEventState & (SCardReaderStates.SCARD_STATE_CHANGED 
                     | SCardReaderStates.SCARD_STATE_UNKNOWN)) == (SCardReaderStates.SCARD_STATE_CHANGED 
-                    | SCardReaderStates.SCARD_STATE_UNKNOWN)) && this.cardPresent[readers[i].szReader]) {
-                    this.cardPresent[readers[i].szReader] = false;
+                    | SCardReaderStates.SCARD_STATE_UNKNOWN)) && present) {
+                    present = false;
+                    lock (this.cardPresent) {
+                        this.cardPresent[readers[i].szReader] = present;
+                    }
                     this.OnCardRemoved(new CardEventArgs(readers[i].szReader));
                 }
             }
