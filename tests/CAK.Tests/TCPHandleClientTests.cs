@@ -142,5 +142,35 @@ namespace CAK.Tests
             Assert.Equal(FascnHex, Org.BouncyCastle.Utilities.Encoders.Hex.ToHexString(o.Response.fascn));
             Assert.False(o.Found);
         }
+
+        /// <summary>The thread that startClient starts has no database to check the certificate with.</summary>
+        [Theory]
+        [InlineData(false)]
+        [InlineData(true)]
+        public void StartClientAnswersUncheckedCertificateInvalid(bool certificateParses)
+        {
+            byte[] cert = certificateParses ? MakeCert("CN=Card Holder, SERIALNUMBER=" + FascnHex) : new byte[] { 1, 2, 3 };
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            try
+            {
+                using (var reader = new TcpClient())
+                {
+                    reader.Connect(IPAddress.Loopback, ((IPEndPoint)listener.LocalEndpoint).Port);
+                    TcpClient accepted = listener.AcceptTcpClient();
+                    new TCPHandleClient(accepted, false).startClient(accepted, "1");
+                    NetworkStream stream = reader.GetStream();
+                    byte[] request = Request(PivCertTlv(cert, false));
+                    stream.Write(request, 0, request.Length);
+                    var answer = new MemoryStream();
+                    stream.ReadTimeout = 20000;
+                    stream.CopyTo(answer);
+                    Assert.NotEqual(0, answer.Length);
+                    answer.Position = 0;
+                    Assert.Equal(CertificateStatus.INVALID, ProtoBuf.Serializer.Deserialize<PivCardAuthenticationResponse>(answer).certificateStatus);
+                }
+            }
+            finally { listener.Stop(); }
+        }
     }
 }

@@ -143,7 +143,7 @@ namespace TouchSecureMsg
                 // Receive request from client
                 while (true)
                 {
-                    int bytesRead = networkStreamReader.Read(bytesFrom, 0, clientSocket.ReceiveBufferSize);
+                    int bytesRead = networkStreamReader.Read(bytesFrom, 0, Math.Min(bytesFrom.Length, clientSocket.ReceiveBufferSize));
                     if (bytesRead == 0) { throw new Exception("Socket was closed"); }
                     memoryStreamRequest.Seek(0, SeekOrigin.End);
                     memoryStreamRequest.Write(bytesFrom, 0, bytesRead);
@@ -170,7 +170,15 @@ namespace TouchSecureMsg
             {
                 Console.WriteLine(ex.Message);
 
-                networkStreamReader.Write(sendBytes, 0, 0); // send 0 byte
+                try
+                {
+                    // An empty answer reads as the default status, VALID, so answer INVALID as handleCertRequest does
+                    CAK.PivCardAuthenticationResponse authenticationResponse = new PivCardAuthenticationResponse();
+                    authenticationResponse.certificateStatus = CertificateStatus.INVALID;
+                    ProtoBuf.Serializer.Serialize<CAK.PivCardAuthenticationResponse>(networkStreamReader, authenticationResponse);
+                }
+                catch (Exception)
+                { networkStreamReader.Write(sendBytes, 0, 0); } // send 0 byte
                 networkStreamReader.Flush();
                 clientSocket.Close();
             }
@@ -224,7 +232,9 @@ namespace TouchSecureMsg
             byte[] derEncodedObject = x509Certificate2.Export(X509ContentType.Cert);
 
             CAK.PivCardAuthenticationResponse authenticationResponse = new PivCardAuthenticationResponse();
-            authenticationResponse.certificateStatus = CertificateStatus.VALID;
+            // Nothing here checks the certificate's signature, chain, expiry or revocation (the other validate
+            // asks the Velocity database), so it is not reported VALID
+            authenticationResponse.certificateStatus = CertificateStatus.INVALID;
             if (CertificateStatus.VALID == authenticationResponse.certificateStatus)
             {
 			    authenticationResponse.fascn = getFasnc(x509Certificate);
