@@ -26,7 +26,7 @@ namespace CAK.Tests
     {
         internal const string FascnHex = "d4e739da739ced39ce739d836858210842108421384210c3f2";
 
-        internal static byte[] MakeCert(string subject)
+        internal static byte[] MakeCert(string subject, int extensionBytes = 0)
         {
             var keys = new RsaKeyPairGenerator();
             keys.Init(new KeyGenerationParameters(new SecureRandom(), 1024));
@@ -38,6 +38,7 @@ namespace CAK.Tests
             gen.SetNotBefore(DateTime.UtcNow.AddDays(-1));
             gen.SetNotAfter(DateTime.UtcNow.AddDays(30));
             gen.SetPublicKey(pair.Public);
+            if (extensionBytes > 0) { gen.AddExtension("1.2.3.4", false, new byte[extensionBytes]); }
             return gen.Generate(new Asn1SignatureFactory("SHA256WITHRSA", pair.Private)).GetEncoded();
         }
 
@@ -46,7 +47,8 @@ namespace CAK.Tests
             var ms = new MemoryStream();
             ms.WriteByte(tag);
             if (value.Length < 0x80) { ms.WriteByte((byte)value.Length); }
-            else { ms.WriteByte(0x82); ms.WriteByte((byte)(value.Length >> 8)); ms.WriteByte((byte)value.Length); }
+            else if (value.Length < 0x10000) { ms.WriteByte(0x82); ms.WriteByte((byte)(value.Length >> 8)); ms.WriteByte((byte)value.Length); }
+            else { ms.WriteByte(0x83); ms.WriteByte((byte)(value.Length >> 16)); ms.WriteByte((byte)(value.Length >> 8)); ms.WriteByte((byte)value.Length); }
             ms.Write(value, 0, value.Length);
             return ms.ToArray();
         }
@@ -141,6 +143,17 @@ namespace CAK.Tests
             Assert.Equal(CertificateStatus.INVALID, o.Response.certificateStatus);
             Assert.Equal(FascnHex, Org.BouncyCastle.Utilities.Encoders.Hex.ToHexString(o.Response.fascn));
             Assert.False(o.Found);
+        }
+
+        [Fact]
+        public void CertificateThatInflatesPastACardsObjectIsRefused()
+        {
+            byte[] cert = MakeCert("CN=Card Holder, SERIALNUMBER=" + FascnHex, 70000);
+            Outcome o = Exchange(Request(PivCertTlv(cert, true)), true, null);
+
+            Assert.False(o.Result);
+            Assert.Equal("Exception: Decompressed certificate is larger than 65535 bytes", o.Error);
+            Assert.Equal(CertificateStatus.INVALID, o.Response.certificateStatus);
         }
 
         /// <summary>The thread that startClient starts has no database to check the certificate with.</summary>

@@ -191,6 +191,9 @@ namespace TouchSecureMsg
 
     class Util
     {
+        // A PIV card's certificate object gives its length in at most two bytes, so no certificate it holds is larger
+        const int maxCertificateLength = 65535;
+
         public static CAK.PivCardAuthenticationResponse validate(PivCardAuthenticationRequest request)
         {
             Org.BouncyCastle.Asn1.Asn1Object asn1Object = Org.BouncyCastle.Asn1.Asn1Object.FromByteArray(request.pivCertificateTlv);
@@ -217,6 +220,7 @@ namespace TouchSecureMsg
                         if (count > 0)
                         {
                             memory.Write(buffer, 0, count);
+                            if (memory.Length > maxCertificateLength) { throw new Exception("Decompressed certificate is larger than " + maxCertificateLength + " bytes"); }
                         }
                     }
                     while (count > 0);
@@ -278,6 +282,7 @@ namespace TouchSecureMsg
                         if (count > 0)
                         {
                             memory.Write(buffer, 0, count);
+                            if (memory.Length > maxCertificateLength) { throw new Exception("Decompressed certificate is larger than " + maxCertificateLength + " bytes"); }
                         }
                     }
                     while (count > 0);
