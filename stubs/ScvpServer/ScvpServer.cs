@@ -1,5 +1,6 @@
 // Stand-in for an SCVP server (RFC 5055): an HTTP listener on 127.0.0.1 that answers an unsigned CVRequest
-// (CMS ContentInfo, id-ct-scvp-certValRequest) with an unsigned CVResponse for its first queried certificate.
+// (CMS ContentInfo, id-ct-scvp-certValRequest) with a CVResponse for its first queried certificate, signed
+// (CMS SignedData, as the request's protectResponse asks) when its caller gives a signing certificate and key.
 // The certificate is valid when the trust anchor's key verifies its signature, it is within its dates and
 // its serial number is not in Revoked; the state is what the test gives.
 using System;
@@ -9,8 +10,11 @@ using System.Net;
 using System.Net.Sockets;
 using Org.BouncyCastle.Asn1;
 using Org.BouncyCastle.Asn1.Cms;
+using Org.BouncyCastle.Cms;
+using Org.BouncyCastle.Crypto;
 using Org.BouncyCastle.Math;
 using Org.BouncyCastle.X509;
+using Org.BouncyCastle.X509.Store;
 
 namespace ScvpServerStandIn
 {
@@ -21,13 +25,16 @@ namespace ScvpServerStandIn
         private const int Success = 0, CertPathConstructFail = 5, CertPathNotValid = 6;
 
         private readonly HttpListener listener = new HttpListener();
-        private readonly X509Certificate trustAnchor;
+        private readonly X509Certificate trustAnchor, signer;
+        private readonly AsymmetricKeyParameter signerKey;
         public readonly List<BigInteger> Revoked = new List<BigInteger>();
         public readonly string Url;
 
-        public ScvpServer(X509Certificate trustAnchor)
+        public ScvpServer(X509Certificate trustAnchor, X509Certificate signer = null, AsymmetricKeyParameter signerKey = null)
         {
             this.trustAnchor = trustAnchor;
+            this.signer = signer;
+            this.signerKey = signerKey;
             var port = new TcpListener(IPAddress.Loopback, 0);
             port.Start();
             Url = "http://127.0.0.1:" + ((IPEndPoint)port.LocalEndpoint).Port + "/scvp/";
@@ -103,7 +110,12 @@ namespace ScvpServerStandIn
                 if (tagged != null && tagged.TagNo == 1)
                     response.Add(new DerTaggedObject(false, 5, Asn1OctetString.GetInstance(tagged, false)));
             }
-            return new ContentInfo(new DerObjectIdentifier(ResponseType), new DerSequence(response)).GetDerEncoded();
+            if (signer == null)
+                return new ContentInfo(new DerObjectIdentifier(ResponseType), new DerSequence(response)).GetDerEncoded();
+            var generator = new CmsSignedDataGenerator();
+            generator.AddSigner(signerKey, signer, CmsSignedGenerator.DigestSha256);
+            generator.AddCertificates(X509StoreFactory.Create("Certificate/Collection", new X509CollectionStoreParameters(new[] { signer })));
+            return generator.Generate(ResponseType, new CmsProcessableByteArray(new DerSequence(response).GetDerEncoded()), true).GetEncoded();
         }
 
         public void Dispose()

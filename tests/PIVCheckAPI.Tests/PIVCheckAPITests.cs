@@ -338,7 +338,7 @@ namespace PIVCheckAPI.Tests
         {
             var good = _pki.CardCert(DateTime.UtcNow.AddYears(1));
             var revoked = _pki.CardCert(DateTime.UtcNow.AddYears(1));
-            using (var server = new ScvpServer(_pki.Root))
+            using (var server = new ScvpServer(_pki.Root, _pki.Root, _pki.RootKey.Private))
             {
                 server.Revoked.Add(revoked.SerialNumber);
                 var manager = Manager();

@@ -30,7 +30,9 @@ namespace PkiPlugin.Tests
 
         public ScvpTests()
         {
-            _server = new ScvpServer(_pki.Root);
+            // The stand-in signs its answers with the trusted root, as the request's protectResponse asks.
+            _server = new ScvpServer(_pki.Root, _pki.Root, _pki.RootKey.Private);
+            _pki.Trust();
             Directories.DataDir = _dataDir;
             Directory.CreateDirectory(_dataDir);
         }
@@ -144,13 +146,16 @@ namespace PkiPlugin.Tests
         }
 
         [Fact]
-        public void UnsignedResponseIsRefusedWhenTheResponseSignatureIsValidated()
+        public void UnsignedResponseIsRefusedByDefault()
         {
             var card = _pki.CardCert(DateTime.UtcNow.AddYears(1));
 
-            var error = Assert.ThrowsAny<Exception>(() => Verify(card, new ScvpConfig { ScvpServer = _server.Url, ValidateScvpSignature = true }));
+            using (var unsigned = new ScvpServer(_pki.Root))
+            {
+                var error = Assert.ThrowsAny<Exception>(() => Verify(card, new ScvpConfig { ScvpServer = unsigned.Url }));
 
-            Assert.Contains("not signed", error.Message);
+                Assert.Contains("not signed", error.Message);
+            }
             Assert.NotEqual(PkiResults.Success, _session.PkiResult);
         }
 
@@ -160,17 +165,18 @@ namespace PkiPlugin.Tests
             var policy = new DerSequence(new DerSequence(new DerObjectIdentifier("1.3.6.1.5.5.7.19.1")),
                 new DerTaggedObject(false, 5, new DerSequence(new DerTaggedObject(false, 0, _pki.Root.CertificateStructure))),
                 new DerTaggedObject(false, 6, new DerSequence(new KeyUsage(KeyUsage.DigitalSignature))));
-            // The stand-in's answer gets the policy as respValidationPolicy ([0], after responseStatus).
+            // The unsigned stand-in's answer gets the policy as respValidationPolicy ([0], after responseStatus).
+            using (var unsigned = new ScvpServer(_pki.Root))
             using (var front = new LocalHttpServer(request =>
             {
-                var answer = ContentInfo.GetInstance(Asn1Object.FromByteArray(new WebClient().UploadData(_server.Url,
+                var answer = ContentInfo.GetInstance(Asn1Object.FromByteArray(new WebClient().UploadData(unsigned.Url,
                     new BinaryReader(request.InputStream).ReadBytes((int)request.ContentLength64))));
                 var fields = Asn1Sequence.GetInstance(answer.Content).Cast<Asn1Encodable>().ToList();
                 fields.Insert(4, new DerTaggedObject(false, 0, policy));
                 return new ContentInfo(answer.ContentType, new DerSequence(fields.ToArray())).GetDerEncoded();
             }))
             {
-                Verify(_pki.CardCert(DateTime.UtcNow.AddYears(1)), new ScvpConfig { ScvpServer = front.Url });
+                Verify(_pki.CardCert(DateTime.UtcNow.AddYears(1)), new ScvpConfig { ScvpServer = front.Url, ValidateScvpSignature = false });
             }
             Assert.Equal(PkiResults.Success, _session.PkiResult);
         }

@@ -13,7 +13,7 @@ namespace Evsator.PivCheck.Blacklists.Plugins
     public class ScvpConfig
     {
         /// <summary>
-        /// The plugin and server HTTPS certificate validation are enabled by default, while every other flag here defaults to false.
+        /// The plugin, server HTTPS certificate validation and response signature validation are enabled by default, while every other flag here defaults to false.
         /// </summary>
         private bool _enabled = true;
         /// <summary>
@@ -249,10 +249,10 @@ namespace Evsator.PivCheck.Blacklists.Plugins
             get { return _trustAnchors; }
         }
 
-        private bool _validateScvpSignature;
+        private bool _validateScvpSignature = true;
         /// <summary>
         /// Gets or sets whether the SCVP response signature (and certificate chain built for the signing certificate) should be
-        /// checked or not. Default value is false.
+        /// checked or not. Default value is true.
         /// </summary>
         public bool ValidateScvpSignature
         {
