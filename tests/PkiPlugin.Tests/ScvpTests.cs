@@ -160,6 +160,17 @@ namespace PkiPlugin.Tests
         }
 
         [Fact]
+        public void CheckWithoutTheServerCertificateCheckLeavesTheProcessWideValidationAlone()
+        {
+            var before = ServicePointManager.ServerCertificateValidationCallback;
+
+            Verify(_pki.CardCert(DateTime.UtcNow.AddYears(1)), new ScvpConfig { ScvpServer = _server.Url, ValidateSslCertificate = false });
+
+            Assert.Equal(PkiResults.Success, _session.PkiResult);
+            Assert.Same(before, ServicePointManager.ServerCertificateValidationCallback);
+        }
+
+        [Fact]
         public void ResponseThatEchoesAPolicyWithOneTrustAnchorAndAKeyUsageIsRead()
         {
             var policy = new DerSequence(new DerSequence(new DerObjectIdentifier("1.3.6.1.5.5.7.19.1")),

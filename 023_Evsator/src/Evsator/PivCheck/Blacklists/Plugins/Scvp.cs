@@ -35,12 +35,6 @@ namespace Evsator.PivCheck.Blacklists.Plugins
         {
             _scvpConfig = config;
             _pkiFlags = pkiFlags;
-            ServicePointManager.ServerCertificateValidationCallback =
-                delegate(object sender, System.Security.Cryptography.X509Certificates.X509Certificate certificate, X509Chain chain, System.Net.Security.SslPolicyErrors sslPolicyErrors)
-                {
-                    return _scvpConfig.ValidateSslCertificate ?
-                        sslPolicyErrors == System.Net.Security.SslPolicyErrors.None : true;
-                };
         }
 
         public ScvpResult PerformScvpCheck(Org.BouncyCastle.X509.X509Certificate cert)
@@ -376,6 +370,10 @@ namespace Evsator.PivCheck.Blacklists.Plugins
             log.DebugFormat("Using SCVP URL: {0}", _scvpConfig.ScvpServer);
             WebRequest webRequest = WebRequest.Create(_scvpConfig.ScvpServer);
             webRequest.Timeout = _scvpConfig.Timeout*1000;
+
+            // Only this request skips the server HTTPS certificate check, and only when the configuration turns it off.
+            if (!_scvpConfig.ValidateSslCertificate && webRequest is HttpWebRequest)
+                (webRequest as HttpWebRequest).ServerCertificateValidationCallback = delegate { return true; };
 
             // SSL Client Certificate
             if (_scvpConfig.UseSslClientCert && !string.IsNullOrEmpty(_scvpConfig.SslClientCert) && webRequest is HttpWebRequest)
