@@ -171,6 +171,19 @@ namespace PkiPlugin.Tests
         }
 
         [Fact]
+        public void CertReplyReadsItsOwnEncodingAgain()
+        {
+            var reply = new DerSequence(new DerTaggedObject(false, 0, _pki.CardCert(DateTime.UtcNow.AddYears(1)).CertificateStructure),
+                new DerEnumerated(0), new DerGeneralizedTime(DateTime.UtcNow), new DerSequence(), new DerSequence());
+            var type = typeof(ScvpConfig).Assembly.GetType("Evsator.PivCheck.Blacklists.Plugins.scvp.CertReply");
+
+            var encoded = ((Asn1Encodable)Activator.CreateInstance(type, reply)).ToAsn1Object();
+
+            Assert.Equal(reply.GetDerEncoded(), encoded.GetDerEncoded());
+            Activator.CreateInstance(type, Asn1Object.FromByteArray(encoded.GetDerEncoded()));
+        }
+
+        [Fact]
         public void ResponseThatEchoesAPolicyWithOneTrustAnchorAndAKeyUsageIsRead()
         {
             var policy = new DerSequence(new DerSequence(new DerObjectIdentifier("1.3.6.1.5.5.7.19.1")),

@@ -174,9 +174,8 @@ namespace Evsator.PivCheck.Blacklists.Plugins.scvp
         public CertReply(Asn1Sequence sequence) {
             int ii = 0;
 
-            // The cert reference is read as an implicitly tagged sequence, so only the tag's
-            // contents are kept.
-            _cert = new CertReference(Asn1Sequence.GetInstance((DerTaggedObject)sequence[ii++], false));
+            // The cert reference keeps its tag (pkc [0]/[1], ac [2]/[3]), so it encodes as it was read.
+            _cert = new CertReference((DerTaggedObject)sequence[ii++]);
             // The status is recognised by its ENUMERATED type rather than by its position, since
             // it may be absent.
             if (sequence[ii] is DerEnumerated) {
