@@ -123,12 +123,12 @@ namespace Evsator.PivCheck.Fingerprints.Plugins.Identix
         }
 
         /// <summary>
-        /// The StringBuilder has only its default capacity, so the native side writes into that
-        /// buffer.
+        /// The native side writes the ID into the StringBuilder's buffer, which is given room for
+        /// 256 characters.
         /// </summary>
         public static string GetDeviceId()
         {
-            StringBuilder id = new StringBuilder();
+            StringBuilder id = new StringBuilder( 256 );
             ItStatus errorCode = ItfGetDeviceId( id );
             ItfException.CheckItStatus( "The Identix frame grabber was unable to determine the device ID of the capture equipment.", errorCode );
             return id.ToString();
