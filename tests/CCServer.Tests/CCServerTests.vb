@@ -18,7 +18,7 @@ Public Class ServiceRun
     Public ReadOnly RunDir As String = Path.Combine(Dir, "run")
     Public ReadOnly Server As SqlServerStandIn.TdsServer
     Public ReadOnly Config As New XmlDocument
-    Public ReadOnly NornetroPort, TouchSecurePort, EnrollmentPort As Integer
+    Public ReadOnly NornetroPort, BraveVanPort, TouchSecurePort, EnrollmentPort As Integer
     Private m_objProcess As Process
 
     Private Shared Function SetRegistryPath() As String
@@ -45,7 +45,7 @@ Public Class ServiceRun
         Config.Load(Path.Combine(strRepo, "008_CCServer", "config.xml"))
         NornetroPort = FreePortInto("nornetroListenerConfig/port")
         FreePortInto("nornetroListenerConfig/ocspPort")
-        FreePortInto("braveVanConfig/port")
+        BraveVanPort = FreePortInto("braveVanConfig/port")
         FreePortInto("braveVanConfig/certCheckPort")
         TouchSecurePort = FreePortInto("touchSecureListenerConfig/port")
         EnrollmentPort = FreePortInto("enrollmentListenerConfig/port")
@@ -312,6 +312,26 @@ Public Class CCServerTests
             SendFrame(run.NornetroPort, 2006, data)
             Assert.Contains("Velocity user with id '1' has matching FASCN UDF values", run.WaitForLog("has matching FASCN UDF values", "AlveZaLog.txt"))
             Assert.Equal(1, CInt(run.Exec("SELECT COUNT(*) FROM Users")))
+        End Using
+    End Sub
+
+    ''' <summary>A DalriVex card whose PIV certificate does not decode makes AlveZa's transaction throw; the service still stops.</summary>
+    <Fact>
+    Public Sub ServiceStopsAfterADalrivexTransactionThatThrows()
+        Using run As New ServiceRun
+            run.Enable("braveVan", "alveZa")
+            run.Config.SelectSingleNode("config/alveZaConfig/checkPivCert").InnerText = "false"
+            run.Exec("INSERT INTO CredentialTemplates (CredentialTemplateId, HostDescription) VALUES (1, 'PIV badge')")
+            run.Start()
+            Assert.Contains(STARTED, run.WaitForLog(STARTED))
+            Using reader As New TcpClient("127.0.0.1", run.BraveVanPort)
+                Dim b() As Byte = Text.Encoding.ASCII.GetBytes("<dalrivex><readerIP>127.0.0.1</readerIP><accessGranted>true</accessGranted><fascn><agencyCode>1234</agencyCode>" &
+                    "<systemCode>5678</systemCode><credentialNumber>123456</credentialNumber><cs>1</cs><ici>1</ici><pi>0000012345</pi><oc>2</oc><oi>0001</oi><poa>1</poa></fascn>" &
+                    "<printedInfo><name>Dale Vex</name></printedInfo><authCert>AAAA</authCert></dalrivex>" & Chr(1))
+                reader.GetStream().Write(b, 0, b.Length)
+            End Using
+            Assert.Contains("Exception in ProcessBraveVanTransaction", run.WaitForLog("Exception in ProcessBraveVanTransaction", "AlveZaLog.txt"))
+            Assert.Equal(0, run.StopService())
         End Using
     End Sub
 
