@@ -335,6 +335,28 @@ Public Class CCServerTests
         End Using
     End Sub
 
+    ''' <summary>DB mode: an AlveZa certificate check setting that is missing stops the start, as a missing template id does.</summary>
+    <Fact>
+    Public Sub DbModeAlveZaWithoutItsCheckSettingsDoesNotStart()
+        Using run As New ServiceRun
+            run.InstallInDb("UnattendedAlveZa")
+            run.Exec("UPDATE PIVCertCheckingServiceConfig SET [Value]='True' WHERE [Application]='braveVan'")
+            Dim arrRows As New List(Of String) From {"braveVan:listenAllIps:False", "braveVan:ip:127.0.0.1", "braveVan:port:" & ServiceRun.FreePort(), "braveVan:certCheckPort:" & ServiceRun.FreePort(),
+                "UUIDUdfConfig:UUIDUDFField:11", "UUIDUdfConfig:CheckAgencyCodeOnly:False", "UnattendedAlveZa:PIVCredentialTemplateId:1", "UnattendedAlveZa:PIV-ICredentialTemplateId:1",
+                "UnattendedAlveZa:logAllTransactions:False", "UnattendedAlveZa:maxLogSize:10", "UnattendedAlveZa:logBackupCount:5"}
+            For Each strField As String In {"agencyCode", "systemCode", "credentialNumber", "credentialSeries", "credentialCode", "personId", "orgCategory", "orgId", "personOrgAssoc"}
+                arrRows.Add("FASCNUdfConfig:" & strField & ":" & (arrRows.Count + 1))
+            Next
+            For Each strRow As String In arrRows
+                Dim arr() As String = strRow.Split(":"c)
+                run.Exec("INSERT INTO PIVCertCheckingServiceConfig ([Application], [Property], [Value]) VALUES (@p0, @p1, @p2)", arr(0), arr(1), arr(2))
+            Next
+            run.Start()
+            Assert.NotEqual(0, run.ExitCode)
+            Assert.Contains("Error loading transaction and certificate check settings", run.ReadLog())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub NornetroTransactionIsRelayedToTheEnrollmentClients()
         Using run As New ServiceRun
