@@ -111,10 +111,14 @@ Partial Friend Class ServiceFunctions
             Dim arrSubStrings As String() = Split(cardinfo.CardChallengeResult, "|")
             Log("Challenge Data=" & cardinfo.CardChallengeResult, enLogLevels.logDEBUG, 1)
 
-            ' UBound of 3 means exactly four fields, e.g. "A|B|C|D". Any other count records no
-            ' event and adds nothing to strError, so it cannot fail the request.
+            ' UBound of 3 means exactly four fields: name, option, result and description. A "fail"
+            ' result, or a result given with any other count, adds to strError and so fails the
+            ' request; a request without a challenge result records nothing.
             If UBound(arrSubStrings) = 3 Then
                 m_DB.InsertValidationEvent(m_BatchID, arrSubStrings(0), arrSubStrings(1), arrSubStrings(2), arrSubStrings(3), m_CardID)
+                If LCase(arrSubStrings(2)) = "fail" Then strError &= "Card challenge response failed: " & arrSubStrings(3) & " "
+            ElseIf cardinfo.CardChallengeResult <> "" Then
+                strError &= "Card challenge response result is malformed "
             End If
 
 

@@ -256,13 +256,13 @@ Public Class EnrollmentListenerTests
     End Function
 
     ''' <summary>Sends the card's containers for the FRTC checks and returns each check's result from ServerResponse and from FICAMValidationLog.</summary>
-    Private Function FrtcChecks(strRequestId As String, strChuid As String, strPak As String, ByRef strGeneral As String, Optional strSecurityObject As String = "") As Dictionary(Of String, String)
+    Private Function FrtcChecks(strRequestId As String, strChuid As String, strPak As String, ByRef strGeneral As String, Optional strSecurityObject As String = "", Optional strChallengeResult As String = "") As Dictionary(Of String, String)
         Dim reply = ListenerFixture.Request("<FRTCChecks><RequestId>" & strRequestId & "</RequestId><PAK_Certificate>" & strPak & "</PAK_Certificate><CHUIDContainer_base64>" & strChuid & "</CHUIDContainer_base64>" &
-                                            "<SecurityObject_base64>" & strSecurityObject & "</SecurityObject_base64></FRTCChecks>")
+                                            "<SecurityObject_base64>" & strSecurityObject & "</SecurityObject_base64><CardChallengeResult>" & strChallengeResult & "</CardChallengeResult></FRTCChecks>")
         Dim doc As New XmlDocument
         doc.LoadXml(reply("ServerResponse").InnerText)
         strGeneral = doc.SelectSingleNode("/ServerResponse/General/Result").InnerText
-        Dim results As New Dictionary(Of String, String)
+        Dim results As New Dictionary(Of String, String) From {{"general:Description", doc.SelectSingleNode("/ServerResponse/General/Description").InnerText}}
         For Each nd As XmlNode In doc.SelectNodes("/ServerResponse/FRTC/*")
             results(nd.Name) = nd("Result").InnerText
         Next
@@ -286,6 +286,13 @@ Public Class EnrollmentListenerTests
         Assert.Equal("pass", good("CHUIDExpiryValidator"))
         Assert.Equal("pass", good("log:ChuidSignatureInvalid"))
         Assert.Equal("Fail", strGeneral) ' no CAK, photo, fingerprints or security object on this card
+        Assert.DoesNotContain("Card challenge response", good("general:Description")) ' nor a challenge result
+
+        Dim challengeFailed = FrtcChecks("card-challenge", MakeChuid(strFuture, False, bSigner, keys), strPak, strGeneral, "", "ChallengeResponse|Validate|fail|The response did not verify")
+        Assert.Contains("Card challenge response failed: The response did not verify", challengeFailed("general:Description"))
+        Assert.Equal("fail", challengeFailed("log:ChallengeResponse"))
+        Dim challengeMalformed = FrtcChecks("card-challenge-malformed", MakeChuid(strFuture, False, bSigner, keys), strPak, strGeneral, "", "garbage")
+        Assert.Contains("Card challenge response result is malformed", challengeMalformed("general:Description"))
 
         Dim badSignature = FrtcChecks("card-badsig", MakeChuid(strFuture, True, bSigner, keys), strPak, strGeneral)
         Assert.Equal("fail", badSignature("ChuidSignatureInvalidValidator"))
