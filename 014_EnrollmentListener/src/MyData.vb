@@ -280,6 +280,12 @@ Class MyData
                     conn = Nothing
                     MyFunctions.RaiseError("GetOleDbDataSet", "Timed out trying to open remote connection")
                 End If
+                ' A failed open comes back from the child thread as item 3 and is thrown here, as
+                ' the same-thread open throws it.
+                If colParams.Count > 2 Then
+                    conn = Nothing
+                    Throw CType(colParams(3), Exception)
+                End If
 
             Else 'do it on the same thread'
                 Try
@@ -355,7 +361,8 @@ Class MyData
         Catch ex As Exception
             conn.Close()
             conn = Nothing
-            Throw
+            ' Thrown on this thread it would end the process, so the waiting caller throws it.
+            colParams.Add(ex)
         End Try
     End Sub
 

@@ -357,6 +357,12 @@ Public Class MyData
                     conn = Nothing
                     MyFunctions.RaiseError("GetOleDbDataSet", "Timed out trying to open remote connection")
                 End If
+                ' A failed open comes back from the child thread as Item(3) and is thrown here, as
+                ' the same-thread open throws it.
+                If colParams.Count > 2 Then
+                    conn = Nothing
+                    Throw CType(colParams.Item(3), Exception)
+                End If
 
 
             Else
@@ -402,7 +408,8 @@ Public Class MyData
         Catch ex As Exception
             ocConn.Close()
             ocConn = Nothing
-            Throw
+            ' Thrown on this thread it would end the process, so the waiting caller throws it.
+            colParam.Add(ex)
         End Try
     End Sub
 

@@ -226,4 +226,16 @@ Public Class DorveNixTests
             frm.Close()
         Next
     End Sub
+
+    <Fact>
+    Public Sub GetOleDbDataSetOnASeparateThreadThrowsAFailedOpenToTheCaller()
+        Dim free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        free.Start()
+        Dim intPort = CType(free.LocalEndpoint, Net.IPEndPoint).Port
+        free.Stop() ' nothing listens there now
+
+        ' Outside the test host, which keeps going, an open failure left unhandled on its thread ends the process; here the app role
+        ' would then be set on the unopened connection.
+        Assert.Throws(Of SqlException)(Function() DorveNix.MyData.GetOleDbDataSet("SELECT 1", "Server=127.0.0.1," & intPort & ";Database=NORNETROListener;Trusted_Connection=yes;Connect Timeout=5", Nothing, True, True, "Velocity Users", "pw", True))
+    End Sub
 End Class

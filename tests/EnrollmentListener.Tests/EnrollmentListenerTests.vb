@@ -323,6 +323,20 @@ Public Class EnrollmentListenerTests
     End Sub
 
     <Fact>
+    Public Sub GetOleDbDataSet_OnSeparateThread_ThrowsAFailedOpenToTheCaller()
+        Dim free As New TcpListener(System.Net.IPAddress.Loopback, 0)
+        free.Start()
+        Dim intPort = CType(free.LocalEndpoint, System.Net.IPEndPoint).Port
+        free.Stop() ' nothing listens there now
+        Dim method = GetType(EnrollmentListener.CListener).Assembly.GetType("EnrollmentListener.MyData").GetMethods().Single(Function(m) m.Name = "GetOleDbDataSet" AndAlso m.GetParameters().Length = 8)
+
+        ' Outside the test host, which keeps going, an open failure left unhandled on its thread ends the process; here the app role
+        ' would then be set on the unopened connection.
+        Dim ex = Assert.Throws(Of Reflection.TargetInvocationException)(Function() method.Invoke(Nothing, New Object() {"SELECT 1", "Server=127.0.0.1," & intPort & ";Database=Velocity;Trusted_Connection=yes;Connect Timeout=5", Nothing, True, True, "Velocity Users", "pw", True}))
+        Assert.IsType(Of SqlException)(ex.InnerException)
+    End Sub
+
+    <Fact>
     Public Sub XmlCertCheck_AnswersOnCertCheckPort()
         Dim strReply = ListenerFixture.Exchange(ListenerFixture.CertCheckPort, "<x name=""checkCert"">" & Convert.ToBase64String(ListenerFixture.MakeCert(1003)) & "</x>", Chr(1))
 
