@@ -8,6 +8,19 @@ Namespace CConfigData
     ''' </summary>
     Friend Class ConfigRows
 
+        ''' <summary>
+        ''' Runs the first load of a singleton; if it throws, the instance is cleared, so the next
+        ''' call creates and loads it again.
+        ''' </summary>
+        Public Shared Sub LoadInstance(Of T As Class)(ByRef objInstance As T, ByVal load As Action)
+            Try
+                load()
+            Catch
+                objInstance = Nothing
+                Throw
+            End Try
+        End Sub
+
         Public Shared Function Load(ByVal strApplication As String) As DataTable
             Using Ops As New SqlServerDatabaseOperation
                 Ops.CommandType = CommandType.Text
@@ -85,12 +98,7 @@ Namespace CConfigData
                     _Instance.Enabled = False
                     _Instance.IP = ""
                     _Instance.Port = ""
-                    Try
-                        _Instance.GetConfigData()
-                    Catch
-                        _Instance = Nothing
-                        Throw
-                    End Try
+                    ConfigRows.LoadInstance(_Instance, AddressOf _Instance.GetConfigData)
                 End If
                 Return _Instance
             End SyncLock
@@ -146,12 +154,7 @@ Namespace CConfigData
                     _Instance = New CertSchedulerConfig()
                     _Instance.IntervalHours = 24
                     _Instance.IgnoreCreds = ""
-                    Try
-                        _Instance.GetConfigData()
-                    Catch
-                        _Instance = Nothing
-                        Throw
-                    End Try
+                    ConfigRows.LoadInstance(_Instance, AddressOf _Instance.GetConfigData)
                 End If
                 Return _Instance
             End SyncLock
@@ -232,12 +235,7 @@ Namespace CConfigData
                     _Instance.IP = ""
                     _Instance.Port = ""
                     _Instance.CertCheckPort = ""
-                    Try
-                        _Instance.GetConfigData()
-                    Catch
-                        _Instance = Nothing
-                        Throw
-                    End Try
+                    ConfigRows.LoadInstance(_Instance, AddressOf _Instance.GetConfigData)
                 End If
                 Return _Instance
             End SyncLock
@@ -336,12 +334,7 @@ Namespace CConfigData
             SyncLock padlock
                 If _Instance Is Nothing Then
                     _Instance = New FRTCValidationOptions()
-                    Try
-                        _Instance.GetConfigData()
-                    Catch
-                        _Instance = Nothing
-                        Throw
-                    End Try
+                    ConfigRows.LoadInstance(_Instance, AddressOf _Instance.GetConfigData)
                 End If
                 Return _Instance
             End SyncLock

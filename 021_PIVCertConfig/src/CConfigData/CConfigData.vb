@@ -168,12 +168,7 @@ Namespace CConfigData
                         ' through _Instance rather than Me; the defaults above stay for any
                         ' property that has no row or an empty value. If it throws, _Instance is
                         ' cleared, so the next call creates and loads it again.
-                        Try
-                            _Instance.GetConfigData()
-                        Catch
-                            _Instance = Nothing
-                            Throw
-                        End Try
+                        ConfigRows.LoadInstance(_Instance, AddressOf _Instance.GetConfigData)
                     End If
 
                     Return _Instance
@@ -489,12 +484,7 @@ Namespace CConfigData
                         ' GetConfigData writes through _Instance; missing or empty rows keep those
                         ' defaults. If it throws, _Instance is cleared, so the next call creates
                         ' and loads it again.
-                        Try
-                            _Instance.GetConfigData()
-                        Catch
-                            _Instance = Nothing
-                            Throw
-                        End Try
+                        ConfigRows.LoadInstance(_Instance, AddressOf _Instance.GetConfigData)
                     End If
 
                     Return _Instance

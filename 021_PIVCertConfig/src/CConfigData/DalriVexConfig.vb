@@ -113,12 +113,7 @@ Namespace CConfigData
                         _Instance.CertCheckPort = "6041"
 
                         '//Load the data
-                        Try
-                            _Instance.GetConfigData()
-                        Catch
-                            _Instance = Nothing
-                            Throw
-                        End Try
+                        ConfigRows.LoadInstance(_Instance, AddressOf _Instance.GetConfigData)
                     End If
                     Return _Instance
                 End SyncLock
