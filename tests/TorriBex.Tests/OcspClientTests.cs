@@ -43,25 +43,51 @@ namespace TorriBex.Tests
             return generator.Generate(new Asn1SignatureFactory("SHA256WITHRSA", signer));
         }
 
-        [Fact]
-        public void ResponderNamedInTheCertificatesAiaReportsItRevoked()
+        private static string FreeUrl()
         {
-            var caKey = NewKey();
-            var ca = Issue("CN=Test CA", caKey.Public, null, caKey.Private, 1, null);
             var probe = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
             probe.Start();
             string url = "http://127.0.0.1:" + ((IPEndPoint)probe.LocalEndpoint).Port + "/";
             probe.Stop();
-            var card = Issue("CN=Card", NewKey().Public, ca.SubjectDN, caKey.Private, 77, url);
-            BigInteger asked = null;
+            return url;
+        }
 
+        /// <summary>Runs check while a responder at url answers the first OCSP request with what answer gives for it.</summary>
+        private static void Responding(string url, Func<OcspReq, byte[]> answer, Action check)
+        {
             var listener = new HttpListener();
             listener.Prefixes.Add(url);
             listener.Start();
             var responder = new Thread(() =>
             {
                 var context = listener.GetContext();
-                var request = new OcspReq(new BinaryReader(context.Request.InputStream).ReadBytes((int)context.Request.ContentLength64));
+                byte[] body = answer(new OcspReq(new BinaryReader(context.Request.InputStream).ReadBytes((int)context.Request.ContentLength64)));
+                context.Response.OutputStream.Write(body, 0, body.Length);
+                context.Response.Close();
+            });
+            responder.Start();
+            try
+            {
+                check();
+            }
+            finally
+            {
+                responder.Join(10000);
+                listener.Close();
+            }
+        }
+
+        [Fact]
+        public void ResponderNamedInTheCertificatesAiaReportsItRevoked()
+        {
+            var caKey = NewKey();
+            var ca = Issue("CN=Test CA", caKey.Public, null, caKey.Private, 1, null);
+            string url = FreeUrl();
+            var card = Issue("CN=Card", NewKey().Public, ca.SubjectDN, caKey.Private, 77, url);
+            BigInteger asked = null;
+
+            Responding(url, request =>
+            {
                 var generator = new BasicOcspRespGenerator(caKey.Public);
                 foreach (Req one in request.GetRequestList())
                 {
@@ -69,12 +95,8 @@ namespace TorriBex.Tests
                     generator.AddResponse(one.GetCertID(), new RevokedStatus(DateTime.UtcNow.AddHours(-2), (int)CrlReason.KeyCompromise));
                 }
                 var basic = generator.Generate(new Asn1SignatureFactory("SHA256WITHRSA", caKey.Private), new[] { ca }, DateTime.UtcNow);
-                byte[] body = new OCSPRespGenerator().Generate(OCSPRespGenerator.Successful, basic).GetEncoded();
-                context.Response.OutputStream.Write(body, 0, body.Length);
-                context.Response.Close();
-            });
-            responder.Start();
-            try
+                return new OCSPRespGenerator().Generate(OCSPRespGenerator.Successful, basic).GetEncoded();
+            }, () =>
             {
                 OcspStatus status = OCSPClient.CheckOCSPFromCert(card.GetEncoded(), ca.GetEncoded(), 10, OCSPUrlType.HTTP);
 
@@ -82,12 +104,7 @@ namespace TorriBex.Tests
                 Assert.Equal(OcspResponseStatus.Successful, status.ResponseStatus);
                 Assert.Equal(OcspCertificateStatus.Revoked, status.CertificateStatus);
                 Assert.Equal(CrlReason.KeyCompromise, status.RevocationReason);
-            }
-            finally
-            {
-                responder.Join(10000);
-                listener.Close();
-            }
+            });
         }
 
         [Theory]
@@ -97,39 +114,22 @@ namespace TorriBex.Tests
         {
             var caKey = NewKey();
             var ca = Issue("CN=Test CA", caKey.Public, null, caKey.Private, 1, null);
-            var probe = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            string url = "http://127.0.0.1:" + ((IPEndPoint)probe.LocalEndpoint).Port + "/";
-            probe.Stop();
+            string url = FreeUrl();
             var card = Issue("CN=Card", NewKey().Public, ca.SubjectDN, caKey.Private, 79, url);
             var otherKey = NewKey();
             var other = Issue("CN=Test Responder", otherKey.Public, ca.SubjectDN, otherKey.Private, 2, null, true);
 
-            var listener = new HttpListener();
-            listener.Prefixes.Add(url);
-            listener.Start();
-            var responder = new Thread(() =>
+            Responding(url, request =>
             {
-                var context = listener.GetContext();
-                var request = new OcspReq(new BinaryReader(context.Request.InputStream).ReadBytes((int)context.Request.ContentLength64));
                 var generator = new BasicOcspRespGenerator(otherKey.Public);
                 foreach (Req one in request.GetRequestList())
                     generator.AddResponse(one.GetCertID(), CertificateStatus.Good);
                 var basic = generator.Generate(new Asn1SignatureFactory("SHA256WITHRSA", otherKey.Private), embedSigner ? new[] { other } : null, DateTime.UtcNow);
-                byte[] body = new OCSPRespGenerator().Generate(OCSPRespGenerator.Successful, basic).GetEncoded();
-                context.Response.OutputStream.Write(body, 0, body.Length);
-                context.Response.Close();
-            });
-            responder.Start();
-            try
+                return new OCSPRespGenerator().Generate(OCSPRespGenerator.Successful, basic).GetEncoded();
+            }, () =>
             {
                 Assert.Throws<OCSPException>(() => OCSPClient.CheckOCSPFromCert(card.GetEncoded(), ca.GetEncoded(), 10, OCSPUrlType.HTTP));
-            }
-            finally
-            {
-                responder.Join(10000);
-                listener.Close();
-            }
+            });
         }
 
         [Fact]
@@ -137,36 +137,17 @@ namespace TorriBex.Tests
         {
             var caKey = NewKey();
             var ca = Issue("CN=Test CA", caKey.Public, null, caKey.Private, 1, null);
-            var probe = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            string url = "http://127.0.0.1:" + ((IPEndPoint)probe.LocalEndpoint).Port + "/";
-            probe.Stop();
+            string url = FreeUrl();
             var card = Issue("CN=Card", NewKey().Public, ca.SubjectDN, caKey.Private, 78, url);
 
-            var listener = new HttpListener();
-            listener.Prefixes.Add(url);
-            listener.Start();
-            var responder = new Thread(() =>
-            {
-                var context = listener.GetContext();
-                // A non-successful answer carries no response body.
-                byte[] body = new OCSPRespGenerator().Generate(OCSPRespGenerator.TryLater, null).GetEncoded();
-                context.Response.OutputStream.Write(body, 0, body.Length);
-                context.Response.Close();
-            });
-            responder.Start();
-            try
+            // A non-successful answer carries no response body.
+            Responding(url, request => new OCSPRespGenerator().Generate(OCSPRespGenerator.TryLater, null).GetEncoded(), () =>
             {
                 OcspStatus status = OCSPClient.CheckOCSPFromCert(card.GetEncoded(), ca.GetEncoded(), 10, OCSPUrlType.HTTP);
 
                 Assert.Equal(OcspResponseStatus.TryLater, status.ResponseStatus);
                 Assert.Equal(OcspCertificateStatus.Unknown, status.CertificateStatus);
-            }
-            finally
-            {
-                responder.Join(10000);
-                listener.Close();
-            }
+            });
         }
     }
 }
