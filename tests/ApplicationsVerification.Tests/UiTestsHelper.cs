@@ -82,6 +82,9 @@ namespace ApplicationsVerification.Tests
 		/// <summary>Answers a file dialog (Mono draws its own form) with the given path.</summary>
 		public static Func<Form, bool> FileDialog(string path)
 		{
+			// Mono's file dialog opens in the folder it last used, or on the Desktop once that folder is gone; a Save or Open
+			// there in a folder that doesn't exist shows a box that no answer reaches, so its Desktop is the file's folder.
+			Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", System.IO.Path.GetDirectoryName(path));
 			return form =>
 			{
 				ComboBox fileName = All(form).OfType<ComboBox>().FirstOrDefault(c => c.GetType() == typeof(ComboBox) && c.DropDownStyle == ComboBoxStyle.DropDown);

@@ -19,6 +19,9 @@ Public Class ViewerFixture
     Public Sub New()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Directory.CreateDirectory(Dir)
+        ' Mono's file dialog opens in the folder it last used, or on the Desktop once that folder is gone; a Save there
+        ' in a folder that doesn't exist shows a box that no answer reaches, so its Desktop is a folder that does.
+        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Dir)
         Dim strRoot As String = AppDomain.CurrentDomain.BaseDirectory
         While Not Directory.Exists(Path.Combine(strRoot, "008_CCServer", "schema"))
             strRoot = Path.GetDirectoryName(strRoot.TrimEnd("/"c))
