@@ -32,14 +32,17 @@ Namespace CConfigData
 
         ''' <summary>
         ''' Replaces the application's row of each pair (name, value, name, value...); rows of other
-        ''' properties, such as the service's own settings, stay. The first failure is logged and
-        ''' ends the save.
+        ''' properties, such as the service's own settings, stay. Each row's delete and insert run
+        ''' in one transaction, so a failed insert keeps the row's old value. The first failure is
+        ''' logged and ends the save.
         ''' </summary>
         Public Shared Sub Save(ByVal strApplication As String, ByVal ParamArray values() As Object)
             Using Ops As New SqlServerDatabaseOperation
                 Ops.CommandType = CommandType.Text
-                Ops.CommandText = "DELETE FROM pivcertcheckingserviceconfig WHERE Application=@Application AND Property=@Property AND CardProfileID=0;" &
-                    "INSERT INTO pivcertcheckingserviceconfig (Application, Property, Value) Values(@Application, @Property, @Value)"
+                Ops.CommandText = "SET XACT_ABORT ON; BEGIN TRANSACTION;" &
+                    "DELETE FROM pivcertcheckingserviceconfig WHERE Application=@Application AND Property=@Property AND CardProfileID=0;" &
+                    "INSERT INTO pivcertcheckingserviceconfig (Application, Property, Value) Values(@Application, @Property, @Value);" &
+                    "COMMIT TRANSACTION; SET XACT_ABORT OFF"
                 For i As Integer = 0 To values.Length - 2 Step 2
                     Ops.Parameters.Clear()
                     Ops.Parameters.AddWithValue("@Application", strApplication)

@@ -271,9 +271,12 @@ Namespace CConfigData
 
                     Ops.CommandType = CommandType.Text
                     ' All rows for this application are deleted first, then each property is
-                    ' inserted. If a step reports failure the method returns at once, so the table
-                    ' keeps only the rows written so far, and a later load fills the rest from the
-                    ' defaults.
+                    ' inserted, in one transaction. If a step reports failure the method returns at
+                    ' once; XACT_ABORT has rolled the transaction back, so the table keeps the rows
+                    ' it had before the save.
+                    Ops.CommandText = "SET XACT_ABORT ON; BEGIN TRANSACTION"
+                    Ops.ExecuteNonQuery()
+
                     Ops.CommandText = "DELETE FROM pivcertcheckingserviceconfig WHERE Application='nornetroListener'"
 
                     result = Ops.ExecuteNonQuery()
@@ -345,6 +348,14 @@ Namespace CConfigData
                             Logger.Instance.WriteLog("Error saving NORNETRO Listener NORNETRO Reader Data")
                             Exit Sub
                         End If
+                    End If
+
+                    Ops.CommandText = "COMMIT TRANSACTION; SET XACT_ABORT OFF"
+
+                    result = Ops.ExecuteNonQuery()
+
+                    If Not result Then
+                        Logger.Instance.WriteLog("Error committing NORNETRO Listener Configuration")
                     End If
 
                 End Using
@@ -574,9 +585,12 @@ Namespace CConfigData
                 Using Ops As New SqlServerDatabaseOperation
 
                     Ops.CommandType = CommandType.Text
-                    ' All certCheckApi rows are deleted before the inserts. Returning at the first
-                    ' failed step leaves only the rows written so far, and a later load supplies
-                    ' defaults for the rest.
+                    ' All certCheckApi rows are deleted before the inserts, in one transaction.
+                    ' Returning at the first failed step leaves the rows stored before the save,
+                    ' because XACT_ABORT has rolled the transaction back.
+                    Ops.CommandText = "SET XACT_ABORT ON; BEGIN TRANSACTION"
+                    Ops.ExecuteNonQuery()
+
                     Ops.CommandText = "DELETE FROM pivcertcheckingserviceconfig WHERE Application='certCheckApi'"
 
                     result = Ops.ExecuteNonQuery()
@@ -641,6 +655,14 @@ Namespace CConfigData
                     If Not result Then
                         Logger.Instance.WriteLog("Error saving Cert Check API CertCheck Timeout Configuration")
                         Exit Sub
+                    End If
+
+                    Ops.CommandText = "COMMIT TRANSACTION; SET XACT_ABORT OFF"
+
+                    result = Ops.ExecuteNonQuery()
+
+                    If Not result Then
+                        Logger.Instance.WriteLog("Error committing Cert Check API Configuration")
                     End If
                 End Using
             Catch ex As Exception

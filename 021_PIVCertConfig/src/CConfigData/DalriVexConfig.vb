@@ -183,8 +183,11 @@ Namespace CConfigData
 
                     '// Delete current Dalrivex configuration 
                     dbOp.CommandType = CommandType.Text
-                    ' Rows are deleted before the inserts. If a later step fails, the rows not yet
-                    ' written are missing, and the next load uses defaults for them.
+                    ' Rows are deleted before the inserts, in one transaction. If a later step fails,
+                    ' XACT_ABORT rolls it back, so the rows stored before the save stay.
+                    dbOp.CommandText = "SET XACT_ABORT ON; BEGIN TRANSACTION"
+                    dbOp.ExecuteNonQuery()
+
                     dbOp.CommandText = "DELETE FROM pivcertcheckingserviceconfig WHERE Application='braveVan'"
 
                     resul = dbOp.ExecuteNonQuery()
@@ -222,6 +225,12 @@ Namespace CConfigData
                     If Not resul Then
                         DalbeTia.Common.Log.Logger.Instance.WriteLog("Error saving BraveVan CertCheck Port Configuration")
                         Exit Sub
+                    End If
+
+                    dbOp.CommandText = "COMMIT TRANSACTION; SET XACT_ABORT OFF"
+                    resul = dbOp.ExecuteNonQuery()
+                    If Not resul Then
+                        DalbeTia.Common.Log.Logger.Instance.WriteLog("Error committing BraveVan Configuration")
                     End If
 
                 End Using
