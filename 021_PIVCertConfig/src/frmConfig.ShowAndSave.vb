@@ -68,13 +68,16 @@ Partial Public Class frmConfig
                 bContinue = True
                 ' Lowercasing the key makes the duplicate check ignore case.
                 strKey = LCase(objReaderData.IP)
-                ' The duplicate check runs only when NornetroReaders exists.
+                ' The duplicate check runs only when NornetroReaders exists; otherwise it is
+                ' created for this first reader.
                 If Not (m_oNORNETROConfig.NornetroReaders Is Nothing) Then
                     ' Check for duplicate
                     If m_oNORNETROConfig.NornetroReaders.ContainsKey(strKey) Then
                         MyFunctions.ShowError("You have already configured an NORNETRO for ip '" & objReaderData.IP & "'", "Duplicate Error")
                         bContinue = False
                     End If
+                Else
+                    m_oNORNETROConfig.NornetroReaders = New Dictionary(Of String, PIVCertConfig.CConfigData.NORNETROReader)
                 End If
 
                 If bContinue = True Then
