@@ -19,6 +19,8 @@ namespace ApplicationsVerification.Tests
 			var form = new ServerConfiguration(framework, false);
 			form.Show();
 			Get<PACSServiceConfig>(form, "pacsServiceConfig").ServerPort = 10123;
+			// A cleared ID publishing port is read as 0, not thrown on.
+			Get<TextBox>(Get<IdPublishConfig>(form, "idPublisherConfig"), "textBoxPort").Text = "";
 			var users = Get<UsersConfig>(form, "usersConfig");
 			// A new user id each run: the saved configuration outlives the run.
 			string userId = "operator" + System.DateTime.Now.Ticks;

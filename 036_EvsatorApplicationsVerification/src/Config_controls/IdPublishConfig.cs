@@ -62,9 +62,9 @@ namespace Evsator.Applications.Verification.Config_controls
         [DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
         public int Port
         {
-            // int.Parse throws on empty text, which the digit filter still allows, and it throws
-            // on values too large for int.
-            get { return int.Parse(textBoxPort.Text); }
+            // Empty text, which the digit filter still allows, and values too large for int
+            // read as 0, as the PACS Service port does.
+            get { int port; int.TryParse(textBoxPort.Text, out port); return port; }
             set { textBoxPort.Text = value.ToString(); }
         }
 
