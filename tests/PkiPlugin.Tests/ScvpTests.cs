@@ -184,11 +184,13 @@ namespace PkiPlugin.Tests
         }
 
         [Fact]
-        public void ResponseThatEchoesAPolicyWithOneTrustAnchorAndAKeyUsageIsRead()
+        public void ResponseThatEchoesAPolicyWithOneTrustAnchorAKeyUsageAndKeyPurposesIsRead()
         {
             var policy = new DerSequence(new DerSequence(new DerObjectIdentifier("1.3.6.1.5.5.7.19.1")),
                 new DerTaggedObject(false, 5, new DerSequence(new DerTaggedObject(false, 0, _pki.Root.CertificateStructure))),
-                new DerTaggedObject(false, 6, new DerSequence(new KeyUsage(KeyUsage.DigitalSignature))));
+                new DerTaggedObject(false, 6, new DerSequence(new KeyUsage(KeyUsage.DigitalSignature))),
+                new DerTaggedObject(false, 7, new DerSequence(KeyPurposeID.IdKPClientAuth)),
+                new DerTaggedObject(false, 8, new DerSequence(KeyPurposeID.IdKPSmartCardLogon)));
             // The unsigned stand-in's answer gets the policy as respValidationPolicy ([0], after responseStatus).
             using (var unsigned = new ScvpServer(_pki.Root))
             using (var front = new LocalHttpServer(request =>
