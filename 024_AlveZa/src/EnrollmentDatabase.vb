@@ -1132,7 +1132,7 @@ Public Class EnrollmentDatabase
          If GetPIVCertCheckSetting(sApplication, sProperty) = "" Then
             Dim sbInsert As New Text.StringBuilder
 
-            sbInsert.Append("INSERT INTO [Velocity].[dbo].[PIVCertCheckingServiceConfig] " & vbCrLf)
+            sbInsert.Append("INSERT INTO [PIVCertCheckingServiceConfig] " & vbCrLf)
             sbInsert.Append("           ([Application] " & vbCrLf)
             sbInsert.Append("           ,[Property] " & vbCrLf)
             sbInsert.Append("           ,[Value]) " & vbCrLf)

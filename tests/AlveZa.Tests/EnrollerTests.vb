@@ -178,6 +178,21 @@ Public Class EnrollerTests
         Assert.Equal(0, CInt(m_fx.Scalar("SELECT COUNT(*) FROM Users WHERE LastName='Nofascn'")))
     End Sub
 
+    ''' <summary>A new setting goes to the database the connection names, where it is read back.</summary>
+    <Fact>
+    Public Sub NewSettingIsStoredInTheConfiguredDatabase()
+        m_fx.Exec("CREATE DATABASE VelocityTwo")
+        Dim strConn As String = m_fx.ConnectionString.Replace("Database=Velocity;", "Database=VelocityTwo;")
+        Using conn As New SqlConnection(strConn), cmd As New SqlCommand("CREATE TABLE PIVCertCheckingServiceConfig ([Application] nvarchar(64), [Property] nvarchar(64), [Value] nvarchar(4000))", conn)
+            conn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim db As New AlveZa.EnrollmentDatabase(strConn, "", "", "VelocityTwo", "127.0.0.1," & m_fx.Server.Port, 7, 7)
+        db.SetPIVCertCheckSetting("UnattendedAlveZa", "newUserPersonGroup", "Visitors")
+        Assert.Equal("Visitors", db.GetPIVCertCheckSetting("UnattendedAlveZa", "newUserPersonGroup"))
+        Assert.Equal(0, CInt(m_fx.Scalar("SELECT COUNT(*) FROM PIVCertCheckingServiceConfig WHERE [Application]='UnattendedAlveZa'")))
+    End Sub
+
     <Fact>
     Public Sub VelocitySectionRoundTripsWithTheAppRolePasswordEncrypted()
         Dim doc As New XmlDocument
