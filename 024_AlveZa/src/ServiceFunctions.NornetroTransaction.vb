@@ -120,10 +120,12 @@ Partial Friend Class ServiceFunctions
       Exit Sub
     End If
 
-    ' When arrTransactionNums is Nothing, no message number passes this check and every
-    ' transaction is logged as ignored.
+    ' When arrTransactionNums is Nothing, every message number passes this check, as in the
+    ' checks below.
     blnProcessTransaction = False
-    If Not arrTransactionNums Is Nothing Then
+    If arrTransactionNums Is Nothing Then
+      blnProcessTransaction = True
+    Else
       For x = 0 To UBound(arrTransactionNums)
         If arrTransactionNums(x) = lngTransactionMessageNumber Then
           blnProcessTransaction = True
