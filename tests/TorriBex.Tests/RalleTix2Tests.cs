@@ -132,6 +132,37 @@ namespace TorriBex.Tests
             }
         }
 
+        [Theory]
+        [InlineData(false)]
+        [InlineData(true)]
+        public void EmulatorExchangeThrowsWhenTheConnectionIsLostWhileWaitingForTheReply(bool closedByClient)
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            var client = new EmulatorTCPClient(EmulatorTCPWorkMode.Active);
+            Assert.True(client.Connect((IPEndPoint)listener.LocalEndpoint));
+            Exception thrown = null;
+            var exchange = new System.Threading.Thread(() =>
+            {
+                try { client.ExchangeMessage(new ProtocolMessage { MessageId = MessageID.EmulatorListReaders }); }
+                catch (Exception e) { thrown = e; }
+            }) { IsBackground = true };
+            using (Socket emulator = listener.AcceptSocket())
+            {
+                exchange.Start();
+                emulator.Receive(new byte[4096]);
+                System.Threading.Thread.Sleep(300);
+                if (closedByClient)
+                    client.Close();
+                else
+                    emulator.Close();
+
+                Assert.True(exchange.Join(5000));
+                Assert.NotNull(thrown);
+            }
+            listener.Stop();
+        }
+
         [Fact]
         public void UdpClientMessageReachesTheUdpServer()
         {

@@ -72,7 +72,7 @@ namespace TorriBex.Messaging.RalleTix2 {
 
         /// <summary>
         /// Waits until a message becomes available in the stream. This method does not return unless
-        /// a valid message has been received.
+        /// a valid message has been received; it throws when the connection drops or is closed.
         /// This method must be thread safe.
         /// </summary>
         /// <returns>
@@ -91,10 +91,13 @@ namespace TorriBex.Messaging.RalleTix2 {
                             }
 
                             return msg;
+                        } else if (this.tcp.Client.Poll(0, SelectMode.SelectRead) && !this.workStream.DataAvailable) {
+                            throw new IOException("The connection was closed.");
                         } else {
                             System.Threading.Thread.Sleep(200);
                         }
                     } catch (Exception) {
+                        throw;
                     }
                 }
             }
