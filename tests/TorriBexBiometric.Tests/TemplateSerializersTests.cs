@@ -84,6 +84,18 @@ namespace TorriBexBiometric.Tests
         }
 
         [Fact]
+        public void TwoIsoTemplatesConvertedToPivGiveOneMergedPivTemplate()
+        {
+            byte[] bytes;
+            RoundTrip(Fill(new ISOTemplate { Format = new byte[] { 0x46, 0x4D, 0x52, 0x00 } }, new ISOPrintView(), new ISOPrintMinutia()), out bytes);
+
+            var converted = TemplateSerializers.Deserialize(new MemoryStream(TemplateUtility.ConvertToPiv(bytes, bytes)));
+
+            Assert.IsType<PiVTemplate>(converted);
+            Assert.Equal(2, converted.Count());
+        }
+
+        [Fact]
         public void PivTemplateRoundTripsAndIsDetectedAsPiv()
         {
             var template = Fill(new PiVTemplate { Format = new byte[] { 0x46, 0x4D, 0x52, 0x00 }, CBEFFProductIdOwner = new byte[] { 0, 0x33 }, CBEFFProductIdType = new byte[] { 0, 0x11 } },

@@ -9,8 +9,8 @@ namespace TorriBex.Biometric.Templates
     public static class TemplateUtility
     {
         /// <summary>
-        /// Despite its name this does the same as Merge(byte[], byte[]): the result keeps t1's
-        /// format, not PIV.
+        /// Merges the two templates as Merge(byte[], byte[]) does and converts the result to PIV
+        /// format.
         /// </summary>
         public static byte[] ConvertToPiv(byte[] t1, byte[] t2)
         {
@@ -22,7 +22,7 @@ namespace TorriBex.Biometric.Templates
                     {
                         PrintSetTemplate template1 = TemplateSerializers.Deserialize(stream1);
                         PrintSetTemplate template2 = TemplateSerializers.Deserialize(stream2);
-                        PrintSetTemplate output = Merge(template1, template2);
+                        PrintSetTemplate output = ConvertToPiv(Merge(template1, template2));
                         TemplateSerializers.Serialize(output, outputStream);
                         // ToArray copies only the bytes that were written, without the unused
                         // tail of the internal buffer.
