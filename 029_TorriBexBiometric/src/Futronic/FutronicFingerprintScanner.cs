@@ -278,13 +278,14 @@ namespace TorriBex.Biometric.Futronic
             // These flags are set before taking the lock so a running capture loop sees them and
             // exits, which frees captureLock for the wait below.
             cancelCapture = true;
-            ScannerInfo = null;
-            // If the lock is not free within 3 s the handle is left open and nothing is thrown;
-            // IsOpen is still false, so the object cannot capture.
+            // If the lock is not free within 3 s the handle is left open, ScannerInfo is kept and
+            // nothing is thrown; IsOpen is still false, so the object cannot capture.
             if (WaitForLock(this.captureLock, 3000, 500))
             {
                 try
                 {
+                    // Cleared under the lock, so a running capture loop never reads it as null.
+                    ScannerInfo = null;
                     if (deviceHandle != IntPtr.Zero)
                     {
                         FutronicNative.ftrScanCloseDevice(deviceHandle);
