@@ -263,13 +263,13 @@ namespace Evsator.Commons.SmartCards {
 
                     SCardReturnCodes code = this.PollOnce(readers);
                     // Cancelled on a context that is no longer valid means it was disposed, so the
-                    // loop exits.
+                    // loop exits. On a context that is still valid, Cancel only ended this wait.
                     if ((code == SCardReturnCodes.SCARD_E_CANCELLED) && !this.IsValid) {
                         return;
                     }
-                    // Any result other than success, no readers, timeout or unknown reader ends
-                    // the loop for good.
-                    if (((code != SCardReturnCodes.SCARD_S_SUCCESS) && (code != SCardReturnCodes.SCARD_E_NO_READERS_AVAILABLE)) && ((code != SCardReturnCodes.SCARD_E_TIMEOUT) && (code != SCardReturnCodes.SCARD_E_UNKNOWN_READER))) {
+                    // Any result other than success, cancelled, no readers, timeout or unknown
+                    // reader ends the loop for good.
+                    if (((code != SCardReturnCodes.SCARD_S_SUCCESS) && (code != SCardReturnCodes.SCARD_E_CANCELLED) && (code != SCardReturnCodes.SCARD_E_NO_READERS_AVAILABLE)) && ((code != SCardReturnCodes.SCARD_E_TIMEOUT) && (code != SCardReturnCodes.SCARD_E_UNKNOWN_READER))) {
                         return;
                     }
                     if ((code == SCardReturnCodes.SCARD_E_NO_READERS_AVAILABLE) || (readers.Length == 0)) {

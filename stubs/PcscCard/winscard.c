@@ -58,8 +58,9 @@ static int tries_left(void) { char b[8] = {0}; return read_file("tries", (unsign
 static void set_tries(int n) { FILE *f = fopen(path("tries"), "w"); if (f) { fprintf(f, "%d", n); fclose(f); } }
 
 DWORD SCardEstablishContext(DWORD scope, void *r1, void *r2, HANDLE *ctx) { *ctx = next_context++ & 0xff; cancelled[*ctx] = 0; return OK; }
-DWORD SCardReleaseContext(HANDLE ctx) { cancelled[ctx & 0xff] = 1; return OK; }
-DWORD SCardIsValidContext(HANDLE ctx) { return cancelled[ctx & 0xff] ? 0x80100003u : OK; }
+/* A released context (2) stays invalid and ends every wait; a cancel (1) ends one wait only. */
+DWORD SCardReleaseContext(HANDLE ctx) { cancelled[ctx & 0xff] = 2; return OK; }
+DWORD SCardIsValidContext(HANDLE ctx) { return cancelled[ctx & 0xff] == 2 ? 0x80100003u : OK; }
 DWORD SCardCancel(HANDLE ctx) { cancelled[ctx & 0xff] = 1; return OK; }
 /* Declared Unicode by the caller: the list is written as UTF-16 characters. */
 DWORD SCardListReaders(HANDLE ctx, const uint16_t *groups, uint16_t *readers, DWORD *len) {
@@ -81,7 +82,7 @@ DWORD SCardGetStatusChange(HANDLE ctx, DWORD timeout, READERSTATE *states, DWORD
             } else states[i].event = states[i].current & ~0x2u;
         }
         if (changed) return OK;
-        if (cancelled[ctx & 0xff]) { cancelled[ctx & 0xff] = 0; return E_CANCELLED; }
+        if (cancelled[ctx & 0xff]) { if (cancelled[ctx & 0xff] == 1) cancelled[ctx & 0xff] = 0; return E_CANCELLED; }
         if (timeout != 0xffffffffu && waited >= timeout) return E_TIMEOUT;
         usleep(50000);
     }

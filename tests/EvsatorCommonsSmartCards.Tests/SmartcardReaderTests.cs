@@ -46,6 +46,24 @@ namespace EvsatorCommonsSmartCards.Tests
         }
 
         [Fact]
+        public void AContextWhoseWaitIsCancelledStillSeesTheNextCardInserted()
+        {
+            var card = new TestCard();
+            card.WritePiv();
+            using (var context = new CardContextFactory().EstablishContext())
+            {
+                var inserted = new ManualResetEvent(false);
+                context.CardInserted += (s, e) => inserted.Set();
+
+                Thread.Sleep(300);
+                context.Cancel();
+                Thread.Sleep(300);
+                card.Insert();
+                Assert.True(inserted.WaitOne(5000));
+            }
+        }
+
+        [Fact]
         public void AcquireWithThePinReturnsTheVerifiedCredentials()
         {
             var card = new TestCard();
