@@ -46,8 +46,8 @@ namespace DalbeTia.Common.Caching
                     dbop.CommandText = GET_USERS;
                     dbop.CommandType = CommandType.StoredProcedure;
 
-                    // When every retry fails this is an empty table, so the Clear below leaves the
-                    // cache empty while success still becomes true.
+                    // When every retry fails this throws, so the cache keeps what it held and
+                    // success stays false.
                     DataTable dt = dbop.ExecuteDataTable();
 
                     //clear the users

@@ -46,8 +46,8 @@ namespace DalbeTia.Common.Configuration
                     dbop.CommandText = GET_CUSTOMERS;
                     dbop.CommandType = CommandType.StoredProcedure;
 
-                    // When every retry fails this is an empty table, so the Clear below empties
-                    // the cache and success still becomes true.
+                    // When every retry fails this throws, so the cache keeps what it held and
+                    // success stays false.
                     DataTable dt = dbop.ExecuteDataTable();
 
                     Cache.Clear();

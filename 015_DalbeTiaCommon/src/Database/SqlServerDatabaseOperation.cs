@@ -101,7 +101,7 @@ namespace DalbeTia.Common.Database
 		}
 
 		/// <summary>
-		/// Always returns a table; after every attempt fails it is empty.
+		/// Returns the filled table; when every attempt fails, the last attempt's exception is thrown.
 		/// </summary>
 		public DataTable ExecuteDataTable()
 		{
@@ -122,6 +122,8 @@ namespace DalbeTia.Common.Database
 				catch (Exception ex)
 				{
 					Logger.Instance.WriteException(ex, string.Format("{0} of {1} database attempts", i + 1, NumRetries));
+					if (i + 1 >= NumRetries)
+						throw;
 				}
 			}
 
