@@ -15,6 +15,16 @@ Public Class DalbeTiaCommonCacheTests
     End Sub
 
     <Fact>
+    Public Sub ProductConfigCacheReadsTheDatabaseItIsGiven()
+        Using fxOther As New VelocityFixture(False)
+            GlobalResource.Instance.ConnectionString = m_fx.ConnString
+            fxOther.Exec("INSERT INTO MiscProperties VALUES ('CacheSource','other database')")
+
+            Assert.Equal("other database", New ProductConfigCache(fxOther.ConnString).GetValue("cachesource"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CustomerCacheKeepsItsCustomersWhenAReloadFails()
         m_fx.Exec("INSERT INTO Customers VALUES ('Acme','http://crm.example/acme')")
         Try

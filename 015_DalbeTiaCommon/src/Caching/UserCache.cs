@@ -17,10 +17,9 @@ namespace DalbeTia.Common.Caching
 
         #region Ctor
         /// <summary>
-        /// base() has already loaded once, before _connString is set. ReloadCache then clears and
-        /// refills the cache a second time.
+        /// The only load at construction is ReloadCache's, from the database that connString names.
         /// </summary>
-        public UserCache(string connString) : base()
+        public UserCache(string connString) : base(false)
         {
             _connString = connString;
             ReloadCache();            
@@ -41,7 +40,7 @@ namespace DalbeTia.Common.Caching
             try
             {
 
-                using (SqlServerDatabaseOperation dbop = new SqlServerDatabaseOperation())
+                using (SqlServerDatabaseOperation dbop = new SqlServerDatabaseOperation(_connString, GlobalResource.Instance.ApplicationRole, string.Empty))
                 {
                     dbop.CommandText = GET_USERS;
                     dbop.CommandType = CommandType.StoredProcedure;

@@ -17,9 +17,9 @@ namespace DalbeTia.Common.Configuration
 
         #region Ctor
         /// <summary>
-        /// base() has already loaded once; ReloadCache clears and refills the cache a second time.
+        /// The only load at construction is ReloadCache's, from the database that connString names.
         /// </summary>
-        public CustomerCache(string connString) : base()
+        public CustomerCache(string connString) : base(false)
         {
             _connString = connString;
             ReloadCache();
@@ -41,7 +41,7 @@ namespace DalbeTia.Common.Configuration
             try
             {
 
-                using (SqlServerDatabaseOperation dbop = new SqlServerDatabaseOperation())
+                using (SqlServerDatabaseOperation dbop = new SqlServerDatabaseOperation(_connString, GlobalResource.Instance.ApplicationRole, string.Empty))
                 {
                     dbop.CommandText = GET_CUSTOMERS;
                     dbop.CommandType = CommandType.StoredProcedure;

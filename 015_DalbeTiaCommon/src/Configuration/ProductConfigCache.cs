@@ -15,9 +15,14 @@ namespace DalbeTia.Common.Configuration
         #region Ctor
 
         /// <summary>
-        /// The only load is the one the base constructor runs; this class has no reload method.
+        /// The only load is this one, from the database that connString names; this class has no
+        /// reload method.
         /// </summary>
-        public ProductConfigCache(string connString) : base() { }
+        public ProductConfigCache(string connString) : base(false)
+        {
+            _connString = connString;
+            LoadCache();
+        }
 
         #endregion
 
@@ -30,7 +35,7 @@ namespace DalbeTia.Common.Configuration
 
             try
             {
-                using (SqlServerDatabaseOperation dbop = new SqlServerDatabaseOperation())
+                using (SqlServerDatabaseOperation dbop = new SqlServerDatabaseOperation(_connString, GlobalResource.Instance.ApplicationRole, string.Empty))
                 {
                     dbop.CommandText = GET_CONFIGURATION;
                     dbop.CommandType = CommandType.StoredProcedure;
@@ -76,6 +81,10 @@ namespace DalbeTia.Common.Configuration
                 PadLock.ReleaseWriterLock();
             }
         }
+        #endregion
+
+        #region Data
+        private string _connString;
         #endregion
     }
 }
