@@ -178,7 +178,11 @@ namespace TouchSecureMsg
                     ProtoBuf.Serializer.Serialize<CAK.PivCardAuthenticationResponse>(networkStreamReader, authenticationResponse);
                 }
                 catch (Exception)
-                { networkStreamReader.Write(sendBytes, 0, 0); } // send 0 byte
+                {
+                    // send 0 byte; on a connection the client has reset this throws as well
+                    try { networkStreamReader.Write(sendBytes, 0, 0); }
+                    catch (Exception) { }
+                }
                 networkStreamReader.Flush();
                 clientSocket.Close();
             }
