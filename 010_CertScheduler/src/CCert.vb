@@ -574,6 +574,12 @@ Friend Class CCert
 			Log(arrData.Length & " users with certificates found", 1)
 		End If
 
+		' These counters are reset once a pass, so after the loops they hold the counts of every
+		' certificate checked.
+		g_iBatchFailCount = 0
+		g_iBatchValidCount = 0
+		g_iBatchInvalidCount = 0
+
 		Dim objUserCert As CUserCertificateData
 		Dim lngUserCount As Long = 0
 		For Each objUserCert In arrData
@@ -612,12 +618,6 @@ Friend Class CCert
 					g_objDb.StopValidationLog(g_iBatchID)
 				End If
 				g_iBatchID = g_objDb.StartValidationLog(objCert.m_ProfileID, "Cert Service", "Server")
-
-				' These counters are reset for every certificate, so after the loops they hold
-				' only the counts of the last certificate checked.
-				g_iBatchFailCount = 0
-				g_iBatchValidCount = 0
-				g_iBatchInvalidCount = 0
 
 				Dim strAuthCertTypeValue As String = ""
 				Dim strApplication As String = ""
@@ -1628,9 +1628,9 @@ Friend Class CCert
 			g_objDb.StopValidationLog(g_iBatchID)
 		Next objUserCert
 
-		' The failed-run event is sent when the batch counters show neither a valid nor an invalid
+		' The failed-run event is sent when checks failed and none gave a valid or an invalid
 		' result. Otherwise the finished event is sent only in FICAM mode.
-		If ((g_iBatchFailCount >= 0) And (g_iBatchValidCount = 0) And (g_iBatchInvalidCount = 0)) Then
+		If ((g_iBatchFailCount > 0) And (g_iBatchValidCount = 0) And (g_iBatchInvalidCount = 0)) Then
 
 			'log event to event log
 			If (LogSchedulerEventToVelocity(g_objDb, New CCertSchedulerEvent.CFinishedCertChecksFailed("ScheduledCertCheck"), strLocalError) = False) Then

@@ -134,6 +134,20 @@ Public Class SchedulerTests
         Assert.NotEqual("", CStr(Scalar("SELECT CheckCertError FROM PSGUserCredentialCertificateLog WHERE HostUserId=3")))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM IntegratedEvents WHERE EventID=52513")))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM IntegratedEvents WHERE EventID=52514")))
+        ' Una's check, the last of the pass, fails, but the pass as a whole finished
+        Assert.Equal({1, 0}, {CInt(Scalar("SELECT COUNT(*) FROM IntegratedEvents WHERE EventID=52518")),
+                              CInt(Scalar("SELECT COUNT(*) FROM IntegratedEvents WHERE EventID=52539"))})
+    End Sub
+
+    <Fact>
+    Public Sub PassWhoseProfileSkipsEveryCertificateIsReportedFinished()
+        Exec("UPDATE PIVCertCheckingServiceConfig SET [Value] = '0' WHERE [Application] = 'FRTCValidationOptions' AND [Property] = 'PAKCertCheck'")
+        Dim strError As String = ""
+        Assert.True(StartScheduler("corestreet", 1, strError), strError)
+        Assert.Equal(1, WaitForCount(FINISHED_EVENTS, 1))
+
+        Assert.Equal(3, CInt(Scalar("SELECT COUNT(*) FROM FICAMValidationLog WHERE Description='Not checked due to profile'")))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM IntegratedEvents WHERE EventID=52518")))
     End Sub
 
     <Fact>
@@ -141,7 +155,10 @@ Public Class SchedulerTests
         Exec("DELETE FROM MiscProperties WHERE [Name]='FICAMEnabled'")
         Dim strError As String = ""
         Assert.True(StartScheduler("corestreet", 1, strError), strError)
-        Assert.Equal(1, WaitForCount(FINISHED_EVENTS, 1))
+        ' outside FICAM mode only a pass whose checks all fail sends an event at its end
+        Assert.Equal(3, WaitForCount("SELECT COUNT(*) FROM FICAMValidationConfigurationLog WHERE EndTime IS NOT NULL", 3))
+        m_objScheduler.Shutdown()
+        Assert.Equal(0, CInt(Scalar(FINISHED_EVENTS)))
 
         Assert.Equal({False, True, False}, Deactivated())
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM UserCertificates WHERE FICAMState <> ''")))
