@@ -227,9 +227,9 @@ SecondAttempt:
             If Trim(sPolicy) <> "" Then strPolicies = Split(sPolicy, ",")
             If Trim(sEKU) <> "" Then strEKUs = Split(sEKU, ",")
 
-            ' The flags argument is 0 here, as in the strict call. Only the two chaining options
-            ' come from the DB, so intDbCPVFlags only affects logging and the fallback decision.
-            Dim validationOptions As CertificateValidationContext = New CertificateValidationContext(bCert, arrOcspUrls, intTimeout, CType(0, CPVFlags), True, bDbUseStrictAKIDSKIDChaining, bDbUseStrictNameChaining, strPolicies, strEKUs)
+            ' In loosened mode the flags and the two chaining options are the DB settings. When the
+            ' DB mode is not loosened the flags are 0 and the chaining options their defaults.
+            Dim validationOptions As CertificateValidationContext = New CertificateValidationContext(bCert, arrOcspUrls, intTimeout, CType(IIf(bCardAuthLoosened, intDbCPVFlags, 0), CPVFlags), True, bDbUseStrictAKIDSKIDChaining, bDbUseStrictNameChaining, strPolicies, strEKUs)
             pcoreOcsp.PKIManager.ValidateCertificate(validationOptions)
 
             ' When the DB mode is not loosened, there was no strict attempt and this is the only
