@@ -80,6 +80,19 @@ namespace CAK.Tests
         /// <summary>Plays the reader: sends the request bytes and reads until the listener closes.</summary>
         internal static Outcome Exchange(byte[] requestBytes, bool alwaysValid, CDb db)
         {
+            var o = new Outcome();
+            byte[] answer = Play(requestBytes, accepted =>
+            {
+                o.Result = new TCPHandleClient(accepted, alwaysValid).handleCertRequest(db, ref o.ReaderStatus, ref o.Fascn,
+                    ref o.Found, ref o.Status, ref o.HostUserId, ref o.FirstName, ref o.LastName, ref o.Error);
+            });
+            o.Response = ProtoBuf.Serializer.Deserialize<PivCardAuthenticationResponse>(new MemoryStream(answer));
+            return o;
+        }
+
+        /// <summary>Sends the request bytes to a connection that serve answers on, and reads until it closes.</summary>
+        internal static byte[] Play(byte[] requestBytes, Action<TcpClient> serve)
+        {
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();
             try
@@ -88,21 +101,14 @@ namespace CAK.Tests
                 {
                     reader.Connect(IPAddress.Loopback, ((IPEndPoint)listener.LocalEndpoint).Port);
                     TcpClient accepted = listener.AcceptTcpClient();
-                    var o = new Outcome();
-                    Task server = Task.Run(() =>
-                    {
-                        o.Result = new TCPHandleClient(accepted, alwaysValid).handleCertRequest(db, ref o.ReaderStatus, ref o.Fascn,
-                            ref o.Found, ref o.Status, ref o.HostUserId, ref o.FirstName, ref o.LastName, ref o.Error);
-                    });
+                    Task server = Task.Run(() => serve(accepted));
                     NetworkStream stream = reader.GetStream();
                     stream.Write(requestBytes, 0, requestBytes.Length);
                     var answer = new MemoryStream();
                     stream.ReadTimeout = 20000;
                     stream.CopyTo(answer);
                     Assert.True(server.Wait(20000));
-                    answer.Position = 0;
-                    o.Response = ProtoBuf.Serializer.Deserialize<PivCardAuthenticationResponse>(answer);
-                    return o;
+                    return answer.ToArray();
                 }
             }
             finally { listener.Stop(); }
@@ -163,27 +169,10 @@ namespace CAK.Tests
         public void StartClientAnswersUncheckedCertificateInvalid(bool certificateParses)
         {
             byte[] cert = certificateParses ? MakeCert("CN=Card Holder, SERIALNUMBER=" + FascnHex) : new byte[] { 1, 2, 3 };
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            try
-            {
-                using (var reader = new TcpClient())
-                {
-                    reader.Connect(IPAddress.Loopback, ((IPEndPoint)listener.LocalEndpoint).Port);
-                    TcpClient accepted = listener.AcceptTcpClient();
-                    new TCPHandleClient(accepted, false).startClient(accepted, "1");
-                    NetworkStream stream = reader.GetStream();
-                    byte[] request = Request(PivCertTlv(cert, false));
-                    stream.Write(request, 0, request.Length);
-                    var answer = new MemoryStream();
-                    stream.ReadTimeout = 20000;
-                    stream.CopyTo(answer);
-                    Assert.NotEqual(0, answer.Length);
-                    answer.Position = 0;
-                    Assert.Equal(CertificateStatus.INVALID, ProtoBuf.Serializer.Deserialize<PivCardAuthenticationResponse>(answer).certificateStatus);
-                }
-            }
-            finally { listener.Stop(); }
+            byte[] answer = Play(Request(PivCertTlv(cert, false)), accepted => new TCPHandleClient(accepted, false).startClient(accepted, "1"));
+
+            Assert.NotEqual(0, answer.Length);
+            Assert.Equal(CertificateStatus.INVALID, ProtoBuf.Serializer.Deserialize<PivCardAuthenticationResponse>(new MemoryStream(answer)).certificateStatus);
         }
     }
 }
